@@ -574,7 +574,7 @@ Public Class MOCompletion
                 If InStr(1, pIndex, ".") > 0 Then
                     ' Navigation reading is switched on before the object field is read, and this
                     ' code never switches it back off.
-                    mData.let_Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.SAFOReadNavigation, True)
+                    mData.Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.SAFOReadNavigation) = True
                     ' For example, "MOOPERATION.CODE": pdot = 12, Left(…, 11) = "MOOPERATION",
                     ' Mid(…, 13) = "CODE". For "A.B.C" the sub-path "B.C" is passed on to A.
                     Dim pdot As Integer = InStr(1, pIndex, ".")
@@ -585,7 +585,7 @@ Public Class MOCompletion
                     o.Field(Mid(pIndex, pdot + 1)) = value
                 Else
                     'will throw an error if pIndex is a navigation pattern and mData is the Proxy
-                    mData.let_Field(pIndex, value)
+                    mData.Field(pIndex) = value
                 End If
             End If
 
@@ -711,7 +711,7 @@ Public Class MOCompletion
             If IsReference(value) AndAlso Not TypeOf value Is String Then
                 mData.Attributes(index) = value
             Else
-                mData.let_Attributes(index, value)
+                mData.Attributes(index) = value
             End If
         End Set
     End Property

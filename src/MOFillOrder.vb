@@ -717,7 +717,7 @@ Imports System.Runtime.InteropServices
             ElseIf InStr(1, pIndex, ".") > 0 Then
                 ' This attribute is set on mData before the link field is read and is left set
                 ' afterwards.
-                mData.let_Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.oaFullCheck_And_SetNullAndRead, True)
+                mData.Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.oaFullCheck_And_SetNullAndRead) = True
                 ' The name is split at its first dot. For "WORKER.NAME", Index is 7, the link
                 ' field is "WORKER" (Left 6) and the target is "NAME" (Mid from 8). For "A.B.C",
                 ' the remainder "B.C" is passed on to the linked object.
@@ -727,7 +727,7 @@ Imports System.Runtime.InteropServices
                 Dim Ref As ISAFObject = CType(mData.Field(Left(pIndex, Index - 1)), ISAFObject)
                 Ref.Field(Mid(pIndex, Index + 1)) = Value
             Else
-                mData.let_Field(pIndex, Value)
+                mData.Field(pIndex) = Value
                 Exit Property
             End If
         End Set
@@ -847,7 +847,7 @@ Imports System.Runtime.InteropServices
             If IsReference(Value) AndAlso Not TypeOf Value Is String Then
                 mData.Attributes(index) = Value
             Else
-                mData.let_Attributes(index, Value)
+                mData.Attributes(index) = Value
             End If
         End Set
     End Property

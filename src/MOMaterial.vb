@@ -323,12 +323,12 @@ Public Class MOMaterial
             ' "B.C" on to A. The part before the dot must hold an ISAFObject, or the cast fails.
             If InStr(1, pIndex, ".") > 0 Then
                'PR a sub-attribute
-               mData.let_Attributes(SAFFieldSavePreviousAttributes, True)
+               mData.Attributes(SAFFieldSavePreviousAttributes) = True
                Dim dotPos = InStr(1, pIndex, ".")
                Dim obj As ISAFObject = mData.Field(Left(pIndex, dotPos - 1))
                obj.Field(Mid(pIndex, dotPos + 1)) = Value
             Else
-               mData.let_Field(pIndex, Value)
+               mData.Field(pIndex) = Value
             End If
          End If
       End Set
@@ -432,7 +432,7 @@ Public Class MOMaterial
          If IsReference(Value) AndAlso Not TypeOf Value Is String Then
             mData.Attributes(index) = Value
          Else
-            mData.let_Attributes(index, Value)
+            mData.Attributes(index) = Value
          End If
       End Set
    End Property

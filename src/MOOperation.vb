@@ -543,13 +543,13 @@ Imports Mellaria.SAF.ServFunctions
                 If InStr(1, pIndex, ".") > 0 Then
                     ' External field updates are switched on here and never switched off, so they
                     ' stay allowed on mData after the first dotted write.
-                    mData.let_Attributes(ISAFObjectAttributeEnum.ISAFObjectAttributeAllowExtFieldUpdate, True)
+                    mData.Attributes(ISAFObjectAttributeEnum.ISAFObjectAttributeAllowExtFieldUpdate) = True
                     Dim i = InStr(1, pIndex, ".")
                     Dim obj As ISAFObject
                     obj = CType(mData.Field((Left(pIndex, i - 1))), ISAFObject)
                     obj.Field(Mid(pIndex, i + 1)) = value
                 Else
-                    mData.let_Field(pIndex, value)
+                    mData.Field(pIndex) = value
                 End If
             End If
         End Set
@@ -674,7 +674,7 @@ Imports Mellaria.SAF.ServFunctions
             If IsReference(value) AndAlso Not TypeOf value Is String Then
                 mData.Attributes(index) = value
             Else
-                mData.let_Attributes(index, value)
+                mData.Attributes(index) = value
             End If
         End Set
     End Property

@@ -612,7 +612,7 @@ ExitSub:
             Else
                 If InStr(1, pIndex, ".", CompareMethod.Binary) > 0 Then
                     mData.Attributes(ISAFObjectAttributeEnum.SAF_oaSubst) = True
-                    Dim varPos%, varRS As ISAFObject
+                    Dim varPos As Integer, varRS As ISAFObject
                     varPos = InStr(1, pIndex, ".", CompareMethod.Binary)
                     varRS = mData.Field(Left(pIndex, varPos - 1))
                     varRS.Field(Mid(pIndex, varPos + 1)) = Value

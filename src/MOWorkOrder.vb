@@ -323,7 +323,7 @@ ErrLabel:
 84:                 vFailedMessage = mSAFConnect.Parent.Translate("Err_CreateDoc", SAFLanguageEnum.SAFUserLanguage, SAFLanguageEnum.SAFSystemLanguage) & vbCrLf & CStr(.Attributes(ISAFObjectAttributeEnum.SAFLastError))
 85:                 .Execute("EnableLogging")
 
-86:                 GoTo ErrLabel
+86:                 vOK = True : GoTo ErrLabel
 87:             End If
 88:             IDDoc = .Field("ID")
 
@@ -771,12 +771,12 @@ ErrLabel:
             If IsReference(value) AndAlso Not TypeOf value Is String Then
                 mData.Field(pIndex) = value
             ElseIf InStr(1, pIndex, ".") > 0 Then
-                mData.let_Attributes(ISAFObjectAttributeEnum.SAFLinkObjectSetValue, True)
+                mData.Attributes(ISAFObjectAttributeEnum.SAFLinkObjectSetValue) = True
                 Dim i As Integer = InStr(1, pIndex, ".")
                 Dim p As ISAFObject = mData.Field(Left(pIndex, i - 1))
                 p.Field(Mid(pIndex, i + 1)) = value
             Else
-                mData.let_Field(pIndex, value)
+                mData.Field(pIndex) = value
             End If
         End Set
     End Property
@@ -885,7 +885,7 @@ ErrLabel:
             If IsReference(value) AndAlso Not TypeOf value Is String Then
                 mData.Attributes(Index) = value
             Else
-                mData.let_Attributes(Index, value)
+                mData.Attributes(Index) = value
             End If
         End Set
     End Property

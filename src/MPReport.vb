@@ -107,7 +107,7 @@ Public Class MPReport
                         vGroup = "D.IDGRArticle, R.IDMaterial, R.IDMRWorkCentre, O.IDGRProject"
                         vWhere = "D.IDGRArticle=R.IDGRArticle AND RO.IDMaterial=R.IDMaterial AND RO.IDMRWorkCentre=R.IDMRWorkCentre AND (O.IDGRProject=R.IDGRProject OR (O.IDGRProject IS NULL AND R.IDGRProject IS NULL))"
                     Else
-                        vDimensions = vDimensions & ", MIN(R.ExpectedBegin), MAX(D.ExpectedDate)"
+                        vDimensions = vDimensions & If(.Field("PeriodGroup") = "D", "", ", MIN(R.ExpectedBegin), MAX(D.ExpectedDate)")
                         vGroup = Mid(vGroup, 3)
                         vWhere = Mid(vWhere, 6)
                     End If
@@ -193,6 +193,29 @@ handle:
         mData = mSAFConnect.Parent.InitObject(SAFType, , "ID=" & ParamsValue(pParams, "ID", 1), , SAFRecordSetType.UpdateRecordSet)
         If FillCodes(mData) Then ParamsValue(pParams, "ReturnID") = mData("ID")
         mData = Nothing
+    End Function
+
+    ''' <summary>
+    ''' Fills the code lists from the identifier lists, in the lists' order, and saves the report.
+    ''' Returns True when it was saved.
+    ''' </summary>
+    Private Function FillCodes(ByVal pReport As ISAFObject) As Boolean
+        If pReport.EOF Then Return False
+        pReport("WorkCentreCodes") = CodeList("MRWorkCentre", pReport("WorkCentreIDs"))
+        pReport("MaterialCodes") = CodeList("GRArticle", pReport("MaterialIDs"))
+        pReport("ArticleCodes") = CodeList("GRArticle", pReport("GRArticleIDs"))
+        pReport("ProjectCodes") = CodeList("GRProject", pReport("GRProjectIDs"))
+        Return pReport.Update()
+    End Function
+
+    Private Function CodeList(ByVal pTable As String, ByVal pIDs As Object) As String
+        Dim vCodes As New List(Of String)
+        If Trim(pIDs & "") = "" Then Return ""
+        Dim vRS As ISAFObject = mSAFConnect.Parent.InitObject("SELECT ID, Code FROM " & pTable, , , , SAFRecordSetType.LoadRecordSet)
+        For Each vID As String In Split(IDList(Trim(pIDs)), ",")
+            If vRS.Find("ID=" & vID) Then vCodes.Add(vRS("Code"))
+        Next
+        Return String.Join(",", vCodes)
     End Function
 
     Private Function ISAFObject_Execute(ByVal name As String, Optional ByRef params As ISAFParams = Nothing, Optional ByVal pID As Integer = 0) As Object Implements ISAFObject.Execute
@@ -635,14 +658,14 @@ handle:
             If IsReference(Value) AndAlso Not TypeOf (Value) Is String Then
                 mData.Field(pIndex) = Value
             ElseIf InStr(1, pIndex, ".", CompareMethod.Binary) > 0 Then
-                mData.let_Attributes(ISAFObjectAttributeEnum.ObjectAutoLink, True)
+                mData.Attributes(ISAFObjectAttributeEnum.ObjectAutoLink) = True
                 Dim vIndex As Integer
                 vIndex = InStr(1, pIndex, ".", CompareMethod.Binary)
                 With CType(mData(Left(pIndex, vIndex - 1)), ISAFObject)
                     .Field(Mid(pIndex, vIndex + 1)) = Value
                 End With
             Else
-                mData.let_Field(pIndex, Value)
+                mData.Field(pIndex) = Value
             End If
         End Set
     End Property
@@ -755,7 +778,7 @@ handle:
             If IsReference(Value) AndAlso Not TypeOf (Value) Is String Then
                 mData.Attributes(index) = Value
             Else
-                mData.let_Attributes(index, Value)
+                mData.Attributes(index) = Value
             End If
         End Set
     End Property

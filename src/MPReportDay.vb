@@ -227,7 +227,7 @@ Public Class MPReportDay
 				mData.Field(pIndex) = Value
 			ElseIf InStr(1, pIndex, ".", CompareMethod.Binary) > 0 Then
 				'       Allow set graph field (Object.Field_1.Field_2)
-				mData.let_Attributes(ISAFObjectAttributeEnum.saObjectGraphUpdate, True)
+				mData.Attributes(ISAFObjectAttributeEnum.saObjectGraphUpdate) = True
 				
 				' The path is split at the first dot only. For example, "MPREPORT.ID" reads the
 				' linked object from field "MPREPORT" and sets its field "ID". With "A.B.C", the
@@ -241,7 +241,7 @@ Public Class MPReportDay
 			Else
 				' Strings and value types go through let_Field, while non-string references take
 				' the Set-style branch above.
-				mData.let_Field(pIndex, Value)
+				mData.Field(pIndex) = Value
 			End If
 		End Set
 	End Property
@@ -344,7 +344,7 @@ Public Class MPReportDay
 				mData.Attributes(index) = Value
 			Else
 				'    Normal variant attributes
-				mData.let_Attributes(index, Value)
+				mData.Attributes(index) = Value
 			End If
 		End Set
 	End Property

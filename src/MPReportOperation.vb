@@ -400,12 +400,12 @@ Public Class MPReportOperation
             ElseIf InStr(1, pIndex, ".") > 0 Then
                 ' Link handling is switched on before the link field is read, so that the read
                 ' below gets the linked object rather than a plain value.
-                mData.let_Attributes(ISAFObjectAttributeEnum.SAFAOBJECTLINK, True)
+                mData.Attributes(ISAFObjectAttributeEnum.SAFAOBJECTLINK) = True
                 Dim pointIndex As Integer = InStr(1, pIndex, ".")
                 Dim LObject As ISAFObject = mData.Field(Left(pIndex, pointIndex - 1))
                 LObject.Field(Mid(pIndex, pointIndex + 1)) = value
             Else
-                mData.let_Field(pIndex, value)
+                mData.Field(pIndex) = value
             End If
         End Set
     End Property
@@ -561,7 +561,7 @@ Public Class MPReportOperation
             If IsReference(value) AndAlso Not(TypeOf value Is String) Then
                 mData.Attributes(index) = value
             Else
-                mData.let_Attributes(index, value)
+                mData.Attributes(index) = value
             End If
         End Set
     End Property

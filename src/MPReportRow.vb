@@ -347,7 +347,7 @@ Imports Mellaria.SAF.ServFunctions
             ElseIf InStr(1, pIndex, ".") > 0 Then
                 ' These flags are set on this object's data before the write is passed to the
                 ' linked object. They are not reset within this setter.
-                mData.let_Attributes(SAFConnectFieldAttrEnum.SAFDoNotAdviseGetFieldAttrEnum Or SAFConnectFieldAttrEnum.SAFDoNotAdviseSetFieldAttrEnum Or SAFConnectFieldAttrEnum.SAFDoNotAdviseExecuteFieldAttrEnum, True)
+                mData.Attributes(SAFConnectFieldAttrEnum.SAFDoNotAdviseGetFieldAttrEnum Or SAFConnectFieldAttrEnum.SAFDoNotAdviseSetFieldAttrEnum Or SAFConnectFieldAttrEnum.SAFDoNotAdviseExecuteFieldAttrEnum) = True
                 ' Only the first dot splits the name. For example, "MPREPORT.ID" gives ind = 9, so
                 ' the link field is "MPREPORT" and "ID" is written on the linked object. Any
                 ' further dots stay in the part passed on.
@@ -358,7 +358,7 @@ Imports Mellaria.SAF.ServFunctions
                 l_Field = mData.Field(Left(pIndex, ind - 1))
                 l_Field.Field(Mid(pIndex, ind + 1)) = value
             Else
-                mData.let_Field(pIndex, value)
+                mData.Field(pIndex) = value
             End If
         End Set
     End Property
@@ -479,7 +479,7 @@ Imports Mellaria.SAF.ServFunctions
             If IsReference(value) AndAlso Not TypeOf value Is String Then
                 mData.Attributes(index) = value
             Else
-                mData.let_Attributes(index, value)
+                mData.Attributes(index) = value
             End If
         End Set
     End Property

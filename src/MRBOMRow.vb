@@ -574,7 +574,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
                 ' The link-resolved attribute is switched on before the linked object is read, and
                 ' nothing here switches it off again. From then on it stays set on the engine for
                 ' every later call.
-                Call mData.let_Attributes(ISAFObjectAttributeEnum.SAFLinkResolved, True)
+                mData.Attributes(ISAFObjectAttributeEnum.SAFLinkResolved) = True
                 Dim aPos As Integer
                 ' The name is split at the first dot only. For example, "GRUNIT.CODE" gives aPos =
                 ' 7, so the link field is "GRUNIT" and "CODE" is set on the linked object. With
@@ -588,7 +588,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
                     .Field(Mid(pIndex, aPos + 1)) = Value
                 End With
             Else
-                Call mData.let_Field(pIndex, Value)
+                mData.Field(pIndex) = Value
             End If
         End Set
     End Property
@@ -833,7 +833,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
                 ' everything else, strings included, as a value.
                 mData.Attributes(index) = Value
             Else
-                Call mData.let_Attributes(index, Value)
+                mData.Attributes(index) = Value
             End If
 
         End Set

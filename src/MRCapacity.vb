@@ -190,7 +190,7 @@ Imports Mellaria.SAF.SAFTypeLibNET
         ' Clears only the bit with value 256 and keeps every other bit. For example, 300 And (300
         ' Xor 256) = 300 And 44 = 44. A value without that bit, such as 44, comes back unchanged:
         ' 44 And 300 = 44.
-        mData.Let_Field("SYS_FLAGS", CInt(mData.Field("SYS_FLAGS")) And (CInt(mData.Field("SYS_FLAGS")) Xor 256))
+        mData.Field("SYS_FLAGS") = CInt(mData.Field("SYS_FLAGS")) And (CInt(mData.Field("SYS_FLAGS")) Xor 256)
         Dim uniqueFieldsError As String
         ' The uniqueness check runs after DXCode and TS are filled, so a generated DXCode is
         ' checked too. On a clash the pending edit is cancelled, and the error is stored on mData,
@@ -265,14 +265,14 @@ Imports Mellaria.SAF.SAFTypeLibNET
                 ' "Child.Field" is split at the first dot only. Auto-create is switched on so the
                 ' child object exists before its field is written, and it stays on afterwards.
                 If InStr(1, pIndex, ".", CompareMethod.Binary) > 0 Then
-                    mData.Let_Attributes(ISAFObjectAttributeEnum.SAFObjAttrAutoCreateObject, True)
+                    mData.Attributes(ISAFObjectAttributeEnum.SAFObjAttrAutoCreateObject) = True
                     Dim Pos As Integer
                     Pos = InStr(1, pIndex, ".", CompareMethod.Binary)
                     Dim vChildObj As ISAFObject
                     vChildObj = mData.Field(Left(pIndex, Pos - 1))
                     vChildObj.Field(Mid(pIndex, Pos + 1)) = Value
                 Else
-                    mData.Let_Field(pIndex, Value)
+                    mData.Field(pIndex) = Value
                 End If
             End If
         End Set
@@ -379,7 +379,7 @@ Imports Mellaria.SAF.SAFTypeLibNET
             If IsReference(Value) AndAlso Not TypeOf Value Is String Then
                 mData.Attributes(index) = Value
             Else
-                mData.Let_Attributes(index, Value)
+                mData.Attributes(index) = Value
             End If
         End Set
     End Property

@@ -321,12 +321,12 @@ Public Class MRCapacityRow
                 If InStr(1, pIndex, ".") > 0 Then
                     ' Link following is switched on before the link field is read, and nothing
                     ' here switches it back off.
-                    mData.let_Attributes(ISAFObjectAttributeEnum.SAFObject_FollowLink, True)
+                    mData.Attributes(ISAFObjectAttributeEnum.SAFObject_FollowLink) = True
                     Dim pos = InStr(1, pIndex, ".")
                     Dim iLink As ISAFObject = mData.Field(Left(pIndex, pos - 1))
                     iLink.Field(Mid(pIndex, pos + 1)) = value
                 Else
-                    mData.let_Field(pIndex, value)
+                    mData.Field(pIndex) = value
                 End If
             End If
         End Set
@@ -429,7 +429,7 @@ Public Class MRCapacityRow
             If IsReference(value) AndAlso Not TypeOf (value) Is String Then
                 mData.Attributes(index) = value
             Else
-                mData.let_Attributes(index, value)
+                mData.Attributes(index) = value
             End If
         End Set
     End Property

@@ -498,12 +498,12 @@ Public Class MROperation
                 ' A name such as "GRARTICLE.CODE" splits at the first dot only. "GRARTICLE" is
                 ' read from this record as a linked object, and "CODE" is assigned on it. Any
                 ' further dots are left to that object's own Field.
-                mData.let_Attributes(ISAFObjectAttributeEnum.SAFOAMULTIPLELINKPATH, True)
+                mData.Attributes(ISAFObjectAttributeEnum.SAFOAMULTIPLELINKPATH) = True
                 Dim p As Integer = InStr(1, pIndex, ".")
                 Dim bk As ISAFObject = CType(mData.Field(Left(pIndex, p - 1)), ISAFObject)
                 bk.Field(Mid(pIndex, p + 1)) = value
             Else
-                mData.let_Field(pIndex, value)
+                mData.Field(pIndex) = value
             End If
         End Set
         Get
@@ -583,7 +583,7 @@ Public Class MROperation
             If IsReference(value) AndAlso TypeOf value IsNot String Then
                 mData.Attributes(index) = value
             Else
-                mData.let_Attributes(index, value)
+                mData.Attributes(index) = value
             End If
         End Set
         Get

@@ -394,8 +394,8 @@ Imports Mellaria.SAF.SAFParamsTypeLib
       mData.Field("TS") = Now
       ' x And (x Xor 256) clears only bit 256 and keeps every other bit. For example, 260 becomes
       ' 260 And 4 = 4, and 4 stays 4 And 260 = 4.
-      mData.let_Field("SYS_FLAGS", CInt(mData.Field("SYS_FLAGS")) And _
-          (CInt(mData.Field("SYS_FLAGS")) Xor 256))
+      mData.Field("SYS_FLAGS") = CInt(mData.Field("SYS_FLAGS")) And _
+          (CInt(mData.Field("SYS_FLAGS")) Xor 256)
 
       ' The uniqueness check runs after DXCode and TS are filled, so the generated DXCode is
       ' checked too.
@@ -470,7 +470,7 @@ Imports Mellaria.SAF.SAFParamsTypeLib
         If IsReference(Value) AndAlso Not TypeOf Value Is String Then
           mData.Field(pIndex) = Value
         ElseIf InStr(1, pIndex, ".", CompareMethod.Binary) > 0 Then
-          mData.let_Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.SAFLevel, True)
+          mData.Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.SAFLevel) = True
           Dim p As Integer = InStr(1, pIndex, ".", CompareMethod.Binary)
           ' If the part before the dot is not an ISAFObject field, CType throws
           ' InvalidCastException.
@@ -478,7 +478,7 @@ Imports Mellaria.SAF.SAFParamsTypeLib
             .Field(Mid(pIndex, p + 1)) = Value
           End With
         Else
-          mData.let_Field(pIndex, Value)
+          mData.Field(pIndex) = Value
         End If
       End Set
     End Property
@@ -585,7 +585,7 @@ Imports Mellaria.SAF.SAFParamsTypeLib
         If IsReference(Value) AndAlso Not TypeOf Value Is String Then
           mData.Attributes(index) = Value
         Else
-          mData.let_Attributes(index, Value)
+          mData.Attributes(index) = Value
         End If
       End Set
     End Property

@@ -379,12 +379,12 @@ Public Class MRResourceRow
                 If InStr(1, pIndex, ".") > 0 Then
                     ' The own and sub-property attributes are set on mData before the linked
                     ' object is written.
-                    mData.let_Attributes(ISAFObjectAttributeEnum.SAFOwnProperty Or ISAFObjectAttributeEnum.SAFSubProperty, True)
+                    mData.Attributes(ISAFObjectAttributeEnum.SAFOwnProperty Or ISAFObjectAttributeEnum.SAFSubProperty) = True
                     Dim i As Integer = InStr(1, pIndex, ".")
                     Dim lRef As ISAFObject = mData.Field(Left(pIndex, i - 1))
                     lRef.Field(Mid(pIndex, i + 1)) = Value
                 Else
-                    mData.let_Field(pIndex, Value)
+                    mData.Field(pIndex) = Value
                 End If
             End If
         End Set
@@ -490,7 +490,7 @@ Public Class MRResourceRow
             If IsReference(Value) AndAlso Not TypeOf Value Is String Then
                 mData.Attributes(index) = Value
             Else
-                mData.let_Attributes(index, Value)
+                mData.Attributes(index) = Value
             End If
 
         End Set

@@ -267,7 +267,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
         mData.Field("TS") = Now
         ' Clears only bit &H100 and keeps all other bits. For example, 0x105 Xor 0x100 = 0x005,
         ' and 0x105 And 0x005 = 0x005. A value without the bit, such as 0x005, stays 0x005.
-        mData.LetField("SYS_FLAGS") = CInt(mData.Field("SYS_FLAGS")) And (CInt(mData.Field("SYS_FLAGS")) Xor &H100)
+        mData.Field("SYS_FLAGS") = CInt(mData.Field("SYS_FLAGS")) And (CInt(mData.Field("SYS_FLAGS")) Xor &H100)
 
         ' A non-empty result is the duplicate message. The pending edit is cancelled, Modified is
         ' cleared and the message is stored, so the caller gets False and the user's changes are
@@ -362,11 +362,11 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
                 ' case-sensitive search. The owner flag is set before the subobject is fetched.
                 pos = InStr(1, pIndex, ".", CompareMethod.Binary)
                 If pos > 0 Then
-                    mData.LetAttributes(AddOwnerToSubobject) = True
+                    mData.Attributes(AddOwnerToSubobject) = True
                     mSAFObject = mData.Field(Left$(pIndex, pos - 1))
                     mSAFObject.Field(Mid$(pIndex, pos + 1)) = Value
                 Else
-                    mData.LetField(pIndex) = Value
+                    mData.Field(pIndex) = Value
                 End If
             End If
         End Set
@@ -480,7 +480,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             If IsReference(Value) AndAlso Not TypeOf Value Is String Then
                 mData.Attributes(index) = Value
             Else
-                mData.LetAttributes(index) = Value
+                mData.Attributes(index) = Value
             End If
         End Set
     End Property

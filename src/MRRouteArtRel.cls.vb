@@ -286,14 +286,14 @@ Public Class MRRouteArtRel
 	            ' the first dot is passed on unchanged.
 	            If InStr(1, pIndex, ".") > 0 Then
 	                ' This attribute is set on mData before the link field is read.
-	                mData.let_Attributes(ISAFObjectAttributeEnum.SAF_ObjectCanExecute, True)
+	                mData.Attributes(ISAFObjectAttributeEnum.SAF_ObjectCanExecute) = True
 	                Dim pPos As Integer
 	                pPos = InStr(1, pIndex, ".")
 	                Dim tSAF As ISAFObject
 	                tSAF = mData.Field(Left(pIndex, pPos - 1))
 	                tSAF.Field(Mid(pIndex, pPos + 1)) = value
 	            Else
-	                mData.let_Field(pIndex, value)
+	                mData.Field(pIndex) = value
 	            End If
 	        End If
 	    End Set
@@ -405,7 +405,7 @@ Public Class MRRouteArtRel
 			If IsReference(value) AndAlso Not TypeOf value Is String Then
 			  mData.Attributes(index) = value
 			Else
-			  mData.let_Attributes(index, value)
+			  mData.Attributes(index) = value
 			End If
 		End Set
 	End Property

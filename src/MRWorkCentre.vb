@@ -330,7 +330,7 @@ Partial Public Class MRWorkCentre
         If (CStr(fieldName) <> "") Then
             ' The unique-field clash ends the update here. The rollback flag is then reset and the
             ' error text set.
-            ISAFObject_CancelUpdate()
+            MellaRia_ISAFObject_CancelUpdate()
             mData.Attributes(ISAFObjectAttributeEnum.SAF_ATTRIBUTE_ROLLBACKSTARTED) = False
             ' The clashing field name is stored on mData, not in mErrorDescription.
             mData.Attributes(ISAFObjectAttributeEnum.SAF_ATTRIBUTE_ERRORDESCRIPTION) = fieldName

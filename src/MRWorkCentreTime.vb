@@ -291,7 +291,7 @@ Imports Mellaria.SAF.ServFunctions
                 If InStr(1, pIndex, ".") > 0 Then 'this is a property bag
                     ' This attribute is switched on before the bag is read and is not switched
                     ' back afterwards.
-                    mData.let_Attributes(ISAFObjectAttributeEnum.SAF_OA_BYREFERENCEFIELD_LEX, True)
+                    mData.Attributes(ISAFObjectAttributeEnum.SAF_OA_BYREFERENCEFIELD_LEX) = True
                     ' The name is split at the first dot. For example, "Props.Colour" writes key
                     ' "Colour" in the bag held by field "Props". A dotted name with an object
                     ' value takes the by-reference branch and is not split.
@@ -299,7 +299,7 @@ Imports Mellaria.SAF.ServFunctions
                     Dim propertyBag As ISAFObject = mData.Field(Left(pIndex, pos - 1))
                     propertyBag.Field(Mid(pIndex, pos + 1)) = value
                 Else
-                    mData.let_Field(pIndex, value)
+                    mData.Field(pIndex) = value
                 End If
             End If
         End Set
@@ -388,7 +388,7 @@ Imports Mellaria.SAF.ServFunctions
             If IsReference(value) AndAlso TypeOf (value) IsNot String Then
                 mData.Attributes(index) = value
             Else
-                mData.let_Attributes(index, value)
+                mData.Attributes(index) = value
             End If
         End Set
     End Property

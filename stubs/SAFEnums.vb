@@ -1,0 +1,590 @@
+' Stand-in for the SAF framework's enums (Mellaria.SAF.SAFTypeLibNET): every name that a file of
+' the Manufacturing module uses, each file having its own words for the framework's values.
+' Names that stand for one value share it; the others only need to be declared.
+Namespace Mellaria.SAF.SAFTypeLibNET
+
+    ' Field types. The numbers are those of the classic database engine (1 Boolean, 2 byte, 3 short, 4 long, 5 currency, 7 double, 8 date, 10 text, 12 memo, 15 GUID, 20 decimal); 1000 marks a link to other records.
+    Public Enum SAFDataType
+        SAFLong = 4
+        SAFInteger = 4
+        SAFBoolean = 1
+        SAFCurrency = 5
+        SAFText = 10
+        SAFParent = 1000
+        SAFIDispatch = 0
+        SAFInt = 4
+        SAFWord = 3
+        SAFChar = 10
+        SAFTimestamp = 8
+        SAFVarChar = 10
+        SAFObject = 1000
+        types_Long = 4
+        types_Integer = 3
+        types_Bool = 1
+        types_String = 10
+        types_Double = 7
+        types_DateTime = 8
+        types_Memo = 12
+        types_Object = 1000
+        FIXED_PRECISION = 4
+        flags = 4
+        varchar = 10
+        FLOATING_POINT = 8
+        CURRENCY = 5
+        TEXT = 12
+        PARENT = 1000
+        SAF_dtLong = 4
+        SAF_dtByte = 2
+        SAF_dtCharArr = 10
+        SAF_dtDouble = 7
+        SAF_dtDate = 8
+        SAF_dtGUID = 15
+        SAF_dtString = 10
+        SAF_dtReference = 1000
+        SAFInt4 = 4
+        SAFInt2 = 3
+        SAFDate = 8
+        SAFLongtext = 12
+        SAFAnchorRecord = 1000
+        saInteger = 4
+        saByte = 2
+        saCurrency = 5
+        saDate = 8
+        saObject = 1000
+        SAFSMALLINT = 3
+        SAFDOUBLE = 7
+        SAFLINKOBJECT = 1000
+        SAFNumeric = 20
+        SAFLongType = 4
+        SAFIntegerType = 3
+        SAFStringType = 10
+        SAFObjectType = 1000
+        SAFLongInt = 4
+        SAFLink = 1000
+        SAFID = 4
+        SAFString = 10
+        SAFCollection = 1000
+        SAFShort = 3
+        SAFObjectLink = 1000
+        DTInteger = 4
+        DTFlags = 4
+        DTTextVar = 10
+        DTReal = 7
+        DTMemo = 12
+        DTObject = 1000
+        SAFByte = 2
+        SAFDateTime = 8
+        SAFMemo = 12
+        SAFSAFObject = 1000
+        SAF_INTEGER_FIELD = 4
+        SAF_BYTE_FIELD = 2
+        SAF_CHAR_FIELD = 10
+        SAF_LINK_FIELD = 1000
+        DATATYPE_INTEGER = 4
+        DATATYPE_NUMBER = 4
+        DATATYPE_STRING = 10
+        DATATYPE_TIMESTAMP = 8
+        DATATYPE_MONEY = 5
+        DATATYPE_BOOLEAN = 1
+        DATATYPE_MEMO = 12
+        DATATYPE_COLLECTION = 1000
+        dtLong = 4
+        dtTimeStamp = 8
+        dtNVarChar = 10
+        dtFloat = 7
+        dtUnknown = 1000
+        SAF_DT_COUNTER = 4
+        SAF_DT_LONG = 4
+        SAF_DT_STR = 10
+        SAF_DT_LONG_DOUBLE = 7
+        SAF_DT_LINKOBJECT = 1000
+        SAFDecimal = 20
+        DTShort = 3
+        DTChar = 10
+        DTDateTime = 8
+        DTText = 12
+        DTExpandlink = 1000
+    End Enum
+
+    ' Object attributes. The names that stand for one role share its value (see SAFRoles).
+    Public Enum ISAFObjectAttributeEnum
+        WriteOnCascade = 768
+        ErrorDescription = 37
+        MinimumParams = 1
+        DeleteOnCascade = 100
+        Transient = 101
+        SAFOReadNavigation = 768
+        SAFOErrorDescription = 37
+        SAFOClassAttributes = 1
+        SAFOReadCollectionNavigationPath = 2
+        SAFOIsDirty = 102
+        SAFOIsNew = 103
+        oaFullCheck_And_SetNullAndRead = 768
+        oaErrorDescription = 37
+        oaFilters = 1
+        oaIsDirty = 104
+        oaIsNew = 105
+        oaDate = 106
+        ISAFObjectAttributeAllowExtFieldUpdate = 768
+        ISAFObjectAttributeErrorDescription = 37
+        ISAFObjectAttributeFindParams = 1
+        ISAFObjectAttributeTopHandlers = 2
+        ISAFObjectAttributeEnablePreviewGrid = 107
+        ISAFObjectAttributeEnableModify = 108
+        ISAFObjectAttributePreviewGridFormat = 109
+        SAF_oaErrorDescription = 37
+        SAF_oaNewRecord = 4
+        SAF_oaSubst = 768
+        SAF_oaKeysDefault = 1
+        SAF_oaSearchCriterias = 2
+        SAF_oaCanSubst = 110
+        SAF_oaCanLink = 111
+        SAFLastError = 37
+        SAFLinkObjectSetValue = 768
+        SAFInternalQueryOptions = 1
+        SAFRelations = 2
+        SAFDeleteReadOnly = 112
+        SAFSecClassField = 113
+        SAFStdForm = 114
+        ObjectAutoLink = 768
+        ObjectErrorDescription = 37
+        DefaultIndex = 1
+        DetailLinks = 2
+        ObjectIsModified = 115
+        ObjectCanBeEmpty = 116
+        CheckQueries = 117
+        saObjectGraphUpdate = 768
+        saObjectLastErrorDescription = 37
+        saObjectParamsForAdding = 1
+        saObjectModified = 118
+        saObjectUpdatable = 119
+        SAFAOBJECTLINK = 768
+        SAFAOBJECTERRORDESCRIPTION = 37
+        SAFAOBJECTPARAMS = 1
+        SAFAOBJECTREADONLY = 120
+        SAFAOBJECTMULTIROWINIT = 121
+        SAFErrorDescriptionObjAttrEnum = 37
+        SAFClusteredIndexAttribute = 1
+        SAFUseQueryFieldAttribute = 2
+        SAFPrototypeObjAttrEnum = 122
+        SAFShowNewLoadedFieldsAttribute = 123
+        ERROR_DESCRIPTION = 37
+        SAF_FORCE_LINK = 768
+        SAF_INDEXES = 1
+        SAF_MEMBERS = 2
+        EDITOR_EDIT = 124
+        EDITOR_INSERT = 125
+        EDITOR_FLAGS = 126
+        SAFLinkResolved = 768
+        SAFErrorDescription = 37
+        SAFQueryPars = 1
+        SAFOrders = 2
+        SAFObjAttFields = 127
+        SAFObjAttTransactions = 128
+        SAFObjAttrErrorDescription = 37
+        SAFObjAttrIsValid = 5
+        SAFObjAttrAutoCreateObject = 768
+        SAFObjAttrPrimaryKey = 1
+        SAFObjAttrDeleteChildren = 2
+        SAFObjAttrMapGetByIndex = 129
+        SAFObjAttrMapClearBeforeUpdate = 130
+        SAFObjAttrTypeVersionNumber = 131
+        SAFObject_FollowLink = 768
+        SAFObject_ErrorDescription = 37
+        SAFObject_FieldAttributes = 1
+        SAFObject_Virtual = 132
+        SAFObject_Cached = 133
+        SAFOAMULTIPLELINKPATH = 768
+        SAFOAVALIDATIONERROR = 37
+        SAFOACLUSTERING = 1
+        SAFOAOBJECTSMAPPING = 2
+        SAFOAREJECTINDEX = 134
+        SAFOADEFERREDUPDATE = 135
+        SAFReadOnly = 4
+        SAFLevel = 768
+        SAFSuitableForUnique = 1
+        SAFBlindChildren = 2
+        SAFNeedingChildRefreshed = 136
+        SAFRowsConsistent = 137
+        SAFOwnProperty = 256
+        SAFSubProperty = 512
+        SAFOEnabledEvents = 1
+        SAFUpdating = 138
+        SAFExists = 139
+        SAF_ObjectCanExecute = 768
+        SAF_ObjectErrorDescription = 37
+        SAF_ObjectLocalQuery = 1
+        SAF_ObjectIsNew = 140
+        SAF_ObjectIsEmpty = 141
+        SAF_ATTRIBUTE_ERRORDESCRIPTION = 37
+        SAF_ATTRIBUTE_ROLLBACKSTARTED = 4
+        SAF_ATTRIBUTE_FROMDESCENDANT = 768
+        SAF_ATTRIBUTE_REQUIRED = 1
+        SAF_ATTRIBUTE_CHILDREN = 2
+        SAF_ATTRIBUTE_SELECTALL = 142
+        SAF_ATTRIBUTE_ISDOCUMENT = 143
+        SAF_ATTRIBUTE_HELPCONTEXTID = 144
+        erEMessageDescription = 37
+        isafObjectAttributeSearchFields = 1
+        isafObjectAttributeMembers = 2
+        isafObjectAttributeAlwaysSeparate = 145
+        isafObjectAttributePartialObject = 146
+        isafObjectRegisterFlags = 147
+        SAF_OA_ERRORTEXT = 37
+        SAF_OA_BYREFERENCEFIELD_LEX = 768
+        SAF_OA_CONTAINERPARAMETERS = 1
+        SAF_OA_SHOWNULLS = 148
+        SAF_OA_SAVEONESPATH = 149
+        isafObjectAttributeUseIDString = 768
+        AddOwnerToSubobject = 768
+        CanDelete = 150
+        CanUpdate = 151
+        Modified = 4
+        SAFDescriptors = 1
+        SAFLinksFromThis = 2
+        ShowMessage = 152
+        SAFFieldSavePreviousAttributes = 768
+        SAFLinkParams = 1
+        SAFObjectBOF = 153
+        SAFObjectEOF = 154
+        SAFObjectLastError = 37
+    End Enum
+
+    Public Enum ISAFFieldAttributeEnum
+        [ReadOnly] = 100
+        AutoInc = 101
+        WasChanged = 102
+        AllowNull = 103
+        SAFISAutoIncrement = 104
+        SAFIIsPrimaryKey = 105
+        SAFINotNullable = 106
+        SAFIIsRequired = 107
+        faKey = 108
+        faHidden = 109
+        faClientScr = 110
+        faRepositoryHidden = 111
+        faTrackChangesHidden = 112
+        ISAFFieldAttributeReadOnly = 113
+        ISAFFieldAttributeHidden = 114
+        ISAFFieldAttributeMandatory = 115
+        ISAFFieldAttributeIndispensable = 116
+        ISAFFieldAttributeInternal = 117
+        SAF_fdClusteredIndex = 118
+        SAF_fdPrimaryKey = 119
+        SAF_fdSearched = 120
+        SAF_fdNotNull = 121
+        SAF_fdHidden = 122
+        SAFKey = 123
+        SAFNotNull = 124
+        SAFSystem = 125
+        SAFSysLanguageDependence = 126
+        SAFRequired = 127
+        Indexed = 128
+        SysField = 129
+        CanBeEmpty = 130
+        NotNull = 131
+        ForeignKey = 132
+        saFieldKey = 133
+        saFieldUpdatable = 134
+        saFieldNondefault = 135
+        saFieldRequired = 136
+        SAFFIELDKEY = 137
+        SAFFIELDMANDATORY = 138
+        SAFFIELDSAVEHISTORY = 139
+        SAFFIELDINDEXED = 140
+        SAFKeyFieldAttribute = 141
+        SAFNOTEDITABLEFieldAttribute = 142
+        SAFFieldIsNotPersistent = 143
+        SAFNOTNULLFieldAttribute = 144
+        READ_ONLY = 145
+        NO_WRITE = 146
+        NULL_VALUE = 147
+        COLUMN_EDITABLE = 148
+        NOT_NULL = 149
+        SAFKeyField = 150
+        SAFClusterKeyField = 151
+        SAFUpdatableField = 152
+        SAFMandatoryField = 153
+        SAFForeignKeyField = 154
+        SAFFldAttrPrimaryKey = 155
+        SAFFldAttrIndexed = 156
+        SAFFldAttrProtectedOnInsert = 157
+        SAFFldAttrMustHaveValue = 158
+        SAFFieldAttribute_ReadOnly = 159
+        SAFFieldAttribute_Clustered = 160
+        SAFFieldAttribute_UserField = 161
+        SAFFieldAttribute_Concatenated = 162
+        SAFFieldAttribute_Queriable = 163
+        SAFFieldAttributeProtected = 164
+        SAFFieldAttributeInternal = 165
+        SAFFieldAttributeCalculable = 166
+        SAFFieldAttributeUpdatable = 167
+        SAFFieldAttributePersistent = 168
+        SAFReadOnly = 169
+        SAFSys_Field = 170
+        SAFMapped = 171
+        SAFIndexed = 172
+        SAFAutoIncrement = 173
+        SAFHidden = 174
+        SAFNullable = 175
+        SAFUnique = 176
+        SAF_FieldIsClusterKey = 177
+        SAF_FieldIsSystem = 178
+        SAF_FieldCanDisplay = 179
+        SAF_FieldIsRequired = 180
+        SAF_ATTRIBUTE_VISIBLE = 181
+        SAF_ATTRIBUTE_UNIQUE = 182
+        SAF_ATTRIBUTE_KERNELVIEW = 183
+        SAF_ATTRIBUTE_REQUIRED = 184
+        SAF_ATTRIBUTE_NOTNULL = 185
+        SAF_FA_READONLY = 186
+        SAF_FA_NODELETE = 187
+        SAF_FA_CALCULATED = 188
+        SAF_FA_SERVERCALC = 189
+        SAF_FA_HIDDEN = 190
+        isafFieldAttributeDoNotSave = 191
+        isafFieldAttributeDoNotTranslate = 192
+        isafFieldAttributeKey = 193
+        DBKeyField = 194
+        ReadOnlyField = 195
+        RequiredField = 196
+        ResourceField = 197
+        SAFFieldAutoIncrement = 198
+        SAFFieldPrimaryKey = 199
+        SAFFieldReadOnly = 200
+        SAFFieldSynthetic = 201
+    End Enum
+
+    Public Enum IndexTypeEnum
+        Primary = 2
+        Secondary = 100
+        SAFPrimary = 2
+        SAFIndexed = 101
+        indexUnique = 2
+        indexText = 102
+        Unique = 2
+        NotUnique = 103
+        SAF_ixPrimaryKey = 2
+        SAF_ixUnique = 104
+        IndexNormal = 105
+        NoDuplicates = 106
+        saIndexSimpleAscending = 2
+        saIndexDuplicated = 107
+        SAFINDEX = 2
+        SAFSECDUPINDEX = 108
+        CLUSTERED_UNIQUE = 2
+        NOT_UNIQUE = 109
+        CLUSTERED = 110
+        IndexPrimary = 2
+        IndexForeign = 111
+        IndexSecondary = 112
+        SAFNoDuplicates = 2
+        SAFDuplicatesNotSorted = 113
+        SAFIndex_Primary = 2
+        SAFFieldIndexTypePrimaryKeyAutoIncrement = 2
+        SAFFieldIndexTypeLookupIndex = 114
+        SAFPrimaryIndex = 2
+        SAFUniqueIndex = 115
+        SAFNormalIndex = 116
+        SAFMultipleAllowed = 2
+        SAF_ClusterIndex = 2
+        SAF_SecondaryIndex = 117
+        SAF_INDEX_IDENTIFIER = 2
+        SAF_INDEX_DESC = 118
+        SAF_INDEX_ASC = 119
+        iclClustered = 2
+        iclUnique = 120
+        iclSecondary = 121
+        SAF_IT_CLUSTERED = 2
+        SAF_IT_SIMPLE = 122
+        SAFSortedIndex = 2
+        SAFUnsortedIndex = 123
+    End Enum
+
+    Public Enum LinkAttributeEnum
+        Transient = 100
+        SAFLMemberQuery = 101
+        SAFLOutput = 102
+        SAFLUpdate = 103
+        SAFLLocalQuery = 104
+        laLookup = 105
+        oneToOne = 106
+        OneToMany = 107
+        SAF_lnWhereSubst = 108
+        SAF_lnDefault = 109
+        AUTOLINKGROUP = 110
+        LINKEXCLUSIVE = 111
+        AUTOLINKREFERENCE = 112
+        JOINLINK = 113
+        saList = 114
+        SAFLINKOBJECTERROR = 115
+        SAFLinkFieldsNotNullImplyLeftJoin = 116
+        SAFLinkIsOneToOne = 117
+        SAFLinkAutoJoin = 118
+        SAFLinkIsOneToMany = 119
+        LINK_FORWARD = 120
+        LINK_FIELD = 121
+        LINK_NOMEMBERQUERY = 122
+        LINK_AUTOMATIC = 123
+        LINK_OPTIONAL = 124
+        SAFLinkSecondary = 125
+        SAFLinkAttrClustered = 126
+        SAFLinkAttrDirect = 127
+        SAFLinkAttrMasterDetail = 128
+        SAFLinkAttrOwnDetail = 129
+        SAFAttr_Lookup = 130
+        SAFFieldLinkSLAVE = 131
+        SAFFieldLinkMASTER = 132
+        SAFLinkMember = 133
+        SAFLinkQuery = 134
+        SAFLinkMemberObject = 135
+        SAFObjectType = 136
+        SAF_LinkToID = 137
+        SAF_LinkCanAssign = 138
+        SAF_OBJECTLINK_BACKWARD = 139
+        SAF_OBJECTLINK_CASCADE = 140
+        SAF_OBJECTLINK_FORWARD = 141
+        idlUserIdentity = 142
+        idlMember = 143
+        idlDeep = 144
+        idlUseIDString = 145
+        SAF_LC_FORCEIOIELSE = 146
+        LinkClustered = 147
+        LinkMembers = 148
+        LinkOwned = 149
+        SAFLinkAsCommand = 150
+    End Enum
+
+    Public Enum SAFFindDirectionEnum
+        findForward = 0
+        SAFFindNext = 0
+        SAF_frFirst = 0
+        NoDirection = 0
+        SAFflFindFirst = 0
+        SAFFindForward = 0
+        [NEXT] = 0
+        SAFFindDown = 0
+        SAFFindFirst = 0
+        SAFBackward = 0
+        SAF_FINDFIRST = 0
+        SAFSearchFromTop = 0
+    End Enum
+
+    Public Enum SAFRecordSetType
+        SAF_rsDynamic = 100
+        SAF_rsKeySet = 101
+        SAFForwardRecordSet = 102
+        SAFDynaset = 103
+        SAFSnapshot = 104
+        LoadRecordSet = 105
+        UpdateRecordSet = 106
+    End Enum
+
+    Public Enum SAFTransactionType
+        SAF_transNestedTrans = 100
+        ttReadCommited = 101
+    End Enum
+
+    Public Enum SAFServerAttributeEnum
+        SAF_saModuleManufacturing = 100
+        SAF_saModuleManufacturingAdvanced = 101
+    End Enum
+
+    Public Enum ISAFConnectAttributeEnum
+        CacheCleanEntity = 100
+    End Enum
+
+    Public Enum SAFLanguageEnum
+        SAF_lgTranslate = 100
+        SAF_lgDefault = 101
+        SAFUserLanguage = 102
+        SAFSystemLanguage = 103
+        Español = 104
+        Catalan = 105
+        SLNGCurrentLanguage = 106
+        SLNGEditorialLanguage = 107
+        SAFTR_ITEM = 108
+        SAFTR_ATTRIBUTE = 109
+        SAFCurrentLanguage = 110
+        SAFMasterLanguage = 111
+        SAFLANGUAGE_SYSTEM_MESSAGES = 112
+        SAFLANGUAGE_CURRENT = 113
+        SAF_SL_ENGLISH = 114
+        SAF_SL_NATIVE = 115
+    End Enum
+
+    Public Enum DBTypeEnum
+        SAF_dbMicrosoftAzure = 100
+        SAF_dbSQLite = 101
+    End Enum
+
+    Public Enum LogActionEnum
+        SAFLogUpdate = 100
+    End Enum
+
+    Public Enum SAFRegisterFlagsEnum
+        safregAudit = 100
+        safregID = 101
+        safregDeepDescription = 102
+        safregComposition = 103
+        safregDXCode = 104
+    End Enum
+
+    Public Enum SAFStandardFunctionsEnum
+        SAFStdNone = 100
+    End Enum
+
+    Public Enum enuSAFNotifies
+        enuSAFNotify1 = 100
+        enuSAFNotify2 = 101
+        enuSAFNotifyEnd = 102
+        Analizing = 103
+        Executing = 104
+        Executed = 105
+    End Enum
+
+    Public Enum SQLExecuteEnum
+        sqlExecuteNoRecords = 4
+        SAF_sqlDefault = 0
+        SAF_sqlWithEvents = 4
+        SQLInsUpdDelExec = 100
+        SQLInterconnectionExec = 101
+        ieAdoExecute = 102
+        ieAdoCommandNoWait = 103
+    End Enum
+
+    Public Enum SAFConnectFieldAttrEnum
+        SAFDoNotAdviseGetFieldAttrEnum = 256
+        SAFDoNotAdviseSetFieldAttrEnum = 512
+        SAFDoNotAdviseExecuteFieldAttrEnum = 768
+    End Enum
+
+    Public Enum SAFMsgBoxStyle
+        vbQuestion = 32
+        vbYesNo = 4
+        vbDefaultButton2 = 256
+        vbInformation = 64
+        Exclamation = 48
+    End Enum
+
+    Public Enum SAFMsgBoxResult
+        vbNo = 7
+        vbYes = 6
+    End Enum
+
+    Public Enum ISAFAccessControl
+        SAFAdmin = 0
+    End Enum
+
+    ''' <summary>The values that the server reads, by their role.</summary>
+    Public Module SAFRoles
+        Public Const BooleanType As SAFDataType = 1, ByteType As SAFDataType = 2, ShortType As SAFDataType = 3, LongType As SAFDataType = 4
+        Public Const CurrencyType As SAFDataType = 5, DoubleType As SAFDataType = 7, DateType As SAFDataType = 8, TextType As SAFDataType = 10
+        Public Const MemoType As SAFDataType = 12, GuidType As SAFDataType = 15, DecimalType As SAFDataType = 20, LinkType As SAFDataType = 1000
+        ' The class's index list, its relation list (object, column that points here, flag), its
+        ' error text, the flag it raises before a dotted write, and the new-record and validity flags.
+        Public Const IndexList As ISAFObjectAttributeEnum = 1, Relations As ISAFObjectAttributeEnum = 2, ErrorText As ISAFObjectAttributeEnum = 37
+        Public Const DottedWrite As ISAFObjectAttributeEnum = 768, NewRecord As ISAFObjectAttributeEnum = 4, Valid As ISAFObjectAttributeEnum = 5
+    End Module
+
+End Namespace
