@@ -33,8 +33,8 @@ Public Module Program
 
     ''' <summary>The error text of an object whose save or delete failed.</summary>
     Public Function ErrorText(ByVal obj As ISAFObject) As String
-        If obj.IsValid AndAlso CStr(obj.Attributes(SAFRoles.ErrorText)) = "" Then Return "refused"
-        Return CStr(obj.Attributes(SAFRoles.ErrorText))
+        Dim text As String = SAFObjectImpl.ErrorOf(obj)
+        Return If(text = "", "refused", text)
     End Function
 
     Private Function Show(ByVal v As Object) As String
@@ -90,8 +90,16 @@ Public Module Program
             Return 2
         End If
         Dim server As SAFServer = Start(list(0), userID)
-        Dim rest As List(Of String) = list.Skip(2).ToList()
-        Select Case list(1)
+        Try
+            Return Run(server, list(1), list.Skip(2).ToList())
+        Catch ex As Exception
+            Console.WriteLine("error: " & ex.Message)
+            Return 1
+        End Try
+    End Function
+
+    Private Function Run(ByVal server As SAFServer, ByVal command As String, ByVal rest As List(Of String)) As Integer
+        Select Case command
             Case "add"
                 Dim obj As ISAFObject = server.InitObject(rest(0), , "0=1")
                 obj.AddNew()
@@ -128,7 +136,7 @@ Public Module Program
                     Console.WriteLine(server.Connection.ExecuteSQL(rest(0)) & " row(s)")
                 End If
             Case Else
-                Console.WriteLine("unknown command: " & list(1))
+                Console.WriteLine("unknown command: " & command)
                 Return 2
         End Select
         Return 0

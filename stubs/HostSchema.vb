@@ -26,7 +26,7 @@ Namespace Mellaria.SAF.Server
             "GDocument (" & Key & "IDGRProject INTEGER, IDGRCompany INTEGER, DocDate DATETIME, DealDate DATETIME, IDEREmployee INTEGER, IDSAFUser INTEGER, IDGRDocType INTEGER, IDGRDocSeries INTEGER, IDGRCurrency INTEGER, IDPartner INTEGER, PartnerName TEXT, PartnerAddr TEXT)",
             "DDStoreDRow (" & Key & "IDGDocument INTEGER, IDDoc INTEGER, SourceIDFirst INTEGER, IDFirst INTEGER, DocDate DATETIME, Name TEXT, ArticleType TEXT, IDGRArticle INTEGER, IDGRUnit INTEGER, Quantity REAL, BaseQuantity REAL, IDReceiverStore INTEGER, IDSenderStore INTEGER, IDGRCompany INTEGER)",
             "SDOrder (" & Key & "IDREF INTEGER)",
-            "SDOrderRow (" & Key & "IDGRProject INTEGER)",
+            "SDOrderRow (" & Key & "IDGRProject INTEGER, IDMRBOM INTEGER, IDMRROUTE INTEGER)",
             "EREmployee (" & Key & "Code TEXT, Name TEXT)",
             "GRUnit (" & Key & "Code TEXT, Name TEXT)",
             "DRStore (" & Key & "Code TEXT, Name TEXT)",
@@ -37,18 +37,11 @@ Namespace Mellaria.SAF.Server
         ''' <summary>Creates the host tables that are missing; SAFDay gets one row per day of 1990-2060.</summary>
         Public Sub Ensure(ByVal conn As SqliteConnection)
             For Each t As String In Tables
-                Exec(conn, "CREATE TABLE IF NOT EXISTS " & t)
+                SAFDatabase.RunPlain(conn, "CREATE TABLE IF NOT EXISTS " & t)
             Next
             ' One statement, so one transaction.
-            Exec(conn, "INSERT INTO SAFDay (SAFDate) WITH RECURSIVE D(X) AS (SELECT '1990-01-01' UNION ALL SELECT date(X, '+1 day') FROM D WHERE X < '2060-12-31')" &
+            SAFDatabase.RunPlain(conn, "INSERT INTO SAFDay (SAFDate) WITH RECURSIVE D(X) AS (SELECT '1990-01-01' UNION ALL SELECT date(X, '+1 day') FROM D WHERE X < '2060-12-31')" &
                 " SELECT X || ' 00:00:00' FROM D WHERE NOT EXISTS (SELECT 1 FROM SAFDay)")
-        End Sub
-
-        Private Sub Exec(ByVal conn As SqliteConnection, ByVal sql As String)
-            Using cmd As SqliteCommand = conn.CreateCommand()
-                cmd.CommandText = sql
-                cmd.ExecuteNonQuery()
-            End Using
         End Sub
 
     End Module

@@ -294,6 +294,13 @@ Namespace Mellaria.SAF.Server
             End Get
         End Property
 
+        ''' <summary>The error text of an object whose save or delete failed: the classes copy
+        ''' their engine's text in IsValid.</summary>
+        Public Shared Function ErrorOf(ByVal obj As ISAFObject) As String
+            Dim valid As Boolean = obj.IsValid
+            Return CStr(obj.Attributes(SAFRoles.ErrorText))
+        End Function
+
         Private Function Fail(ByVal message As String) As Boolean
             mError = message
             mValid = False
@@ -370,7 +377,7 @@ Namespace Mellaria.SAF.Server
             If CBool(If(Attributes(SAFRoles.DottedWrite), False)) Then
                 mAttributes.Remove(SAFRoles.DottedWrite)
                 For Each lnk In mLinks.Values
-                    If Not lnk.Update() Then Return Fail(CStr(lnk.Attributes(SAFRoles.ErrorText)))
+                    If Not lnk.Update() Then Return Fail(ErrorOf(lnk))
                 Next
             End If
             Return True
@@ -394,7 +401,7 @@ Namespace Mellaria.SAF.Server
                     If Not CBool(rel(r, 2)) Then
                         Dim owned As ISAFObject = mConnect.Parent.InitObject(CStr(rel(r, 0)), , CStr(rel(r, 1)) & " = " & CLng(id))
                         While Not owned.EOF
-                            If Not owned.Delete() Then Return Fail(CStr(owned.Attributes(SAFRoles.ErrorText)))
+                            If Not owned.Delete() Then Return Fail(ErrorOf(owned))
                         End While
                     End If
                 Next

@@ -295,7 +295,12 @@ Namespace Mellaria.SAF.Server
         End Sub
 
         Private Sub RunPlain(ByVal sql As String)
-            Using cmd As SqliteCommand = Connection.CreateCommand()
+            RunPlain(Connection, sql)
+        End Sub
+
+        ''' <summary>Runs SQLite SQL as it is.</summary>
+        Public Shared Sub RunPlain(ByVal conn As SqliteConnection, ByVal sql As String)
+            Using cmd As SqliteCommand = conn.CreateCommand()
                 cmd.CommandText = sql
                 cmd.ExecuteNonQuery()
             End Using
