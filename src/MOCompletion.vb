@@ -707,7 +707,7 @@ Public Class MOCompletion
         End Get
         Set(ByVal value As Object)
             ' Same split as in the Field setter: non-String references use the Set path, while
-            ' scalars and Strings use let_Attributes.
+            ' scalars and Strings use the Attributes setter.
             If IsReference(value) AndAlso Not TypeOf value Is String Then
                 mData.Attributes(index) = value
             Else

@@ -843,7 +843,7 @@ Imports System.Runtime.InteropServices
         End Get
         Set(ByVal Value As Object)
             ' Same split as the Field setter: object references are assigned by reference, and
-            ' strings and values go through let_Attributes.
+            ' strings and values go through the Attributes setter.
             If IsReference(Value) AndAlso Not TypeOf Value Is String Then
                 mData.Attributes(index) = Value
             Else

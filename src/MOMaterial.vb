@@ -314,7 +314,7 @@ Public Class MOMaterial
       End Get
       Set(ByVal Value As Object)
          ' Object references other than strings are assigned by reference. Strings and value types
-         ' go through let_Field.
+         ' go through the Field setter.
          If IsReference(Value) AndAlso Not TypeOf Value Is String Then
             mData.Field(pIndex) = Value
          Else

@@ -531,7 +531,7 @@ Imports Mellaria.SAF.ServFunctions
         End Get
         Set(ByVal value As Object)
             ' Non-string objects are assigned by reference and everything else by value through
-            ' let_Field. This keeps COM reference and value semantics apart; strings are
+            ' the Field setter. This keeps COM reference and value semantics apart; strings are
             ' references in .NET but values in COM.
             If IsReference(value) AndAlso Not TypeOf value Is String Then
                 mData.Field(pIndex) = value

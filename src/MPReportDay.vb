@@ -239,7 +239,7 @@ Public Class MPReportDay
 				lazyO = mData.Field(Left(pIndex, pt - 1))
 				lazyO.Field(Mid(pIndex, pt + 1)) = Value
 			Else
-				' Strings and value types go through let_Field, while non-string references take
+				' Strings and value types go through the Field setter, while non-string references take
 				' the Set-style branch above.
 				mData.Field(pIndex) = Value
 			End If
@@ -338,7 +338,7 @@ Public Class MPReportDay
 		End Get
 		Set(ByVal Value As Object)
 			' Non-string object references are assigned by reference, and everything else goes
-			' through let_Attributes.
+			' through the Attributes setter.
 			If IsReference(Value) AndAlso Not TypeOf Value Is String Then
 				'       Other objects
 				mData.Attributes(index) = Value

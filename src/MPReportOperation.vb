@@ -393,7 +393,7 @@ Public Class MPReportOperation
         End Get
         Set
             ' Object references other than strings are assigned through Field itself. Strings and
-            ' plain values go through let_Field. The dotted branch sends a value to a field of a
+            ' plain values go through the Field setter. The dotted branch sends a value to a field of a
             ' linked object.
             If IsReference(value) AndAlso Not(TypeOf value Is String) Then
                 mData.Field(pIndex) = value
@@ -557,7 +557,7 @@ Public Class MPReportOperation
         End Get
         Set(value As Object)
             ' The same split as in the Field setter: non-string object references are assigned
-            ' directly, and values go through let_Attributes.
+            ' directly, and values go through the Attributes setter.
             If IsReference(value) AndAlso Not(TypeOf value Is String) Then
                 mData.Attributes(index) = value
             Else

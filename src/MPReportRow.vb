@@ -340,7 +340,7 @@ Imports Mellaria.SAF.ServFunctions
         End Get
         Set(ByVal value As Object)
             ' Object values other than strings are assigned as references. Names containing a dot
-            ' are routed to a linked object. Every other value goes through let_Field on this
+            ' are routed to a linked object. Every other value goes through the Field setter on this
             ' object's own data.
             If IsReference(value) AndAlso Not TypeOf value Is String Then
                 mData.Field(pIndex) = value
@@ -475,7 +475,7 @@ Imports Mellaria.SAF.ServFunctions
         End Get
         Set(ByVal value As Object)
             ' Object values other than strings are assigned by reference, and everything else goes
-            ' through let_Attributes, as in the Field setter.
+            ' through the Attributes setter, as in the Field setter.
             If IsReference(value) AndAlso Not TypeOf value Is String Then
                 mData.Attributes(index) = value
             Else

@@ -258,7 +258,7 @@ Imports Mellaria.SAF.SAFTypeLibNET
         End Get
         Set(ByVal Value As Object)
             ' Objects other than strings go through the object assignment. Strings and value types
-            ' go through Let_Field. An object passed with a dotted name is not split.
+            ' go through the Field setter. An object passed with a dotted name is not split.
             If IsReference(Value) AndAlso Not TypeOf Value Is String Then
                 mData.Field(pIndex) = Value
             Else
@@ -375,7 +375,7 @@ Imports Mellaria.SAF.SAFTypeLibNET
         End Get
         Set(ByVal Value As Object)
             ' As in the Field setter, objects other than strings use object assignment, and
-            ' everything else uses Let_Attributes.
+            ' everything else uses the Attributes setter.
             If IsReference(Value) AndAlso Not TypeOf Value Is String Then
                 mData.Attributes(index) = Value
             Else

@@ -487,7 +487,7 @@ Public Class MROperation
 
     ''' <summary>
     ''' Object references other than strings are passed by reference assignment. Strings and plain
-    ''' values go through let_Field. A dotted name holding an object value takes the first branch,
+    ''' values go through the Field setter. A dotted name holding an object value takes the first branch,
     ''' not the linked path.
     ''' </summary>
     Private Property ISAFObject_Field(ByVal pIndex As String) As Object Implements ISAFObject.Field
@@ -579,7 +579,7 @@ Public Class MROperation
     Private Property ISAFObject_Attributes(ByVal index As ISAFObjectAttributeEnum) As Object Implements ISAFObject.Attributes
         Set(ByVal value As Object)
             ' Same split as Field: non-string object references are assigned by reference,
-            ' everything else through let_Attributes.
+            ' everything else through the Attributes setter.
             If IsReference(value) AndAlso TypeOf value IsNot String Then
                 mData.Attributes(index) = value
             Else

@@ -466,7 +466,7 @@ Imports Mellaria.SAF.SAFParamsTypeLib
       End Get
       Set(ByVal Value As Object)
         ' Object values other than strings are assigned by reference. Strings and plain values go
-        ' through let_Field.
+        ' through the Field setter.
         If IsReference(Value) AndAlso Not TypeOf Value Is String Then
           mData.Field(pIndex) = Value
         ElseIf InStr(1, pIndex, ".", CompareMethod.Binary) > 0 Then

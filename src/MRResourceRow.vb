@@ -368,7 +368,7 @@ Public Class MRResourceRow
         End Get
         Set(ByVal Value As Object)
             ' Objects other than strings go through the reference setter. Strings and value types
-            ' go through let_Field, so string values are never treated as objects.
+            ' go through the Field setter, so string values are never treated as objects.
             If IsReference(Value) AndAlso Not TypeOf Value Is String Then
                 mData.Field(pIndex) = Value
             Else
@@ -486,7 +486,7 @@ Public Class MRResourceRow
         End Get
         Set(ByVal Value As Object)
             ' Same split as Field: objects by reference, strings and values through
-            ' let_Attributes.
+            ' the Attributes setter.
             If IsReference(Value) AndAlso Not TypeOf Value Is String Then
                 mData.Attributes(index) = Value
             Else

@@ -354,7 +354,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             Dim mSAFObject As ISAFObject
 
             ' Object references other than strings are assigned as references. Strings and plain
-            ' values go through LetField or a subobject.
+            ' values go through the Field setter or a subobject.
             If IsReference(Value) AndAlso Not TypeOf Value Is String Then
                 mData.Field(pIndex) = Value
             Else
@@ -476,7 +476,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
         End Get
         Set(ByVal Value As Object)
             ' Same rule as the Field setter: non-string object references use reference
-            ' assignment, and values use LetAttributes.
+            ' assignment, and values use the Attributes setter.
             If IsReference(Value) AndAlso Not TypeOf Value Is String Then
                 mData.Attributes(index) = Value
             Else

@@ -277,7 +277,7 @@ Public Class MRRouteArtRel
 	    End Get
 	    Set(ByVal value As Object)
 	        ' Objects other than strings are passed by reference assignment. Strings and plain
-	        ' values go through let_Field.
+	        ' values go through the Field setter.
 	        If IsReference(value) AndAlso Not TypeOf value Is String Then
 	            mData.Field(pIndex) = value
 	        Else
@@ -401,7 +401,7 @@ Public Class MRRouteArtRel
 		End Get
 		Set(ByVal value As Object)
 			' This uses the same split as the Field setter: objects by reference assignment, other
-			' values through let_Attributes.
+			' values through the Attributes setter.
 			If IsReference(value) AndAlso Not TypeOf value Is String Then
 			  mData.Attributes(index) = value
 			Else

@@ -283,7 +283,7 @@ Imports Mellaria.SAF.ServFunctions
         End Get
         Set(ByVal value As Object)
             ' Objects other than strings are assigned by reference. Strings and other plain values
-            ' go through let_Field.
+            ' go through the Field setter.
             If IsReference(value) AndAlso TypeOf (value) IsNot String Then
                 mData.Field(pIndex) = value
             Else
