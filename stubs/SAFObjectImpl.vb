@@ -353,7 +353,7 @@ Namespace Mellaria.SAF.Server
                     If mIsNew Then
                         Dim marks = Enumerable.Range(0, names.Count).Select(Function(i) "@p" & i)
                         Db.Execute("INSERT INTO " & Table & " (" & String.Join(", ", names) & ") VALUES (" & String.Join(", ", marks) & ")", values.ToArray())
-                        id = Db.Scalar("SELECT last_insert_rowid()", New Object() {})
+                        id = Db.Scalar("SELECT last_insert_rowid()")
                     Else
                         id = mEdit("ID")
                         values.Add(id)
@@ -428,18 +428,26 @@ Namespace Mellaria.SAF.Server
             For Each f As ISAFField In mFields
                 If f.IsLink OrElse cols.ContainsKey(f.Name) Then Continue For
                 Dim def As String = If(f.Name.Equals("ID", StringComparison.OrdinalIgnoreCase), "ID INTEGER PRIMARY KEY AUTOINCREMENT", f.Name & " " & ColumnType(f.FType))
-                If cols.Count = 0 Then defs.Add(def) Else Db.Execute("ALTER TABLE " & Table & " ADD COLUMN " & def, New Object() {})
+                If cols.Count = 0 Then defs.Add(def) Else Db.Execute("ALTER TABLE " & Table & " ADD COLUMN " & def)
             Next
-            If cols.Count = 0 Then Db.Execute("CREATE TABLE " & Table & " (" & String.Join(", ", defs) & ")", New Object() {})
-            Dim list As SAFParams = TryCast(If(Parent Is Nothing, Nothing, Parent.Attributes(SAFRoles.IndexList)), SAFParams)
-            If list Is Nothing Then Return
-            For Each entry In list.Children
+            If cols.Count = 0 Then Db.Execute("CREATE TABLE " & Table & " (" & String.Join(", ", defs) & ")")
+            For Each entry In IndexEntries()
                 If Not (entry.Key.StartsWith("I_") OrElse entry.Key.StartsWith("U_")) Then Continue For
                 Dim unique As Boolean = entry.Key.StartsWith("U_") AndAlso entry.Value.Exists("Unique") AndAlso CBool(entry.Value.Children("Unique").Value)
-                Dim keys = entry.Value.Children.Where(Function(c) c.Key.StartsWith("Field_")).Select(Function(c) CStr(c.Value.Value))
-                Db.Execute("CREATE " & If(unique, "UNIQUE ", "") & "INDEX IF NOT EXISTS " & entry.Key & " ON " & Table & " (" & String.Join(", ", keys) & ")", New Object() {})
+                Db.Execute("CREATE " & If(unique, "UNIQUE ", "") & "INDEX IF NOT EXISTS " & entry.Key & " ON " & Table & " (" & String.Join(", ", IndexFields(entry.Value)) & ")")
             Next
         End Sub
+
+        ''' <summary>The entries of the class's index list; none without a class.</summary>
+        Private Function IndexEntries() As Dictionary(Of String, SAFParams)
+            Dim list As SAFParams = TryCast(If(Parent Is Nothing, Nothing, Parent.Attributes(SAFRoles.IndexList)), SAFParams)
+            Return If(list Is Nothing, New Dictionary(Of String, SAFParams), list.Children)
+        End Function
+
+        ''' <summary>The Field_1, Field_2... of an index entry.</summary>
+        Private Shared Function IndexFields(ByVal entry As SAFParams) As List(Of String)
+            Return entry.Children.Where(Function(c) c.Key.StartsWith("Field_")).Select(Function(c) CStr(c.Value.Value)).ToList()
+        End Function
 
         Private Shared Function ColumnType(ByVal t As SAFDataType) As String
             Select Case t
@@ -454,12 +462,10 @@ Namespace Mellaria.SAF.Server
         ''' <summary>For CheckUniqueFields: the fields of the first U_ entry whose values another row
         ''' holds too, as a message; "" when there is none.</summary>
         Public Function CheckUnique() As String
-            Dim list As SAFParams = TryCast(Parent.Attributes(SAFRoles.IndexList), SAFParams)
-            If list Is Nothing Then Return ""
             Dim row As Dictionary(Of String, Object) = If(mEdit, CurrentRow())
             Dim id As Object = If(row.ContainsKey("ID"), row("ID"), DBNull.Value)
-            For Each entry In list.Children.Where(Function(e) e.Key.StartsWith("U_"))
-                Dim keys = entry.Value.Children.Where(Function(c) c.Key.StartsWith("Field_")).Select(Function(c) CStr(c.Value.Value)).ToList()
+            For Each entry In IndexEntries().Where(Function(e) e.Key.StartsWith("U_"))
+                Dim keys As List(Of String) = IndexFields(entry.Value)
                 Dim args As New List(Of Object) From {id}
                 Dim where As New List(Of String)
                 For Each k In keys
