@@ -13,7 +13,7 @@ Public Module Program
     End Function
 
     ''' <summary>Opens the server on the file, runs ClearUp and UpdateTableStruc for each object,
-    ''' then installs the module's own view and function.</summary>
+    ''' then installs the module's own view and function and records the date of the change.</summary>
     Public Function Start(ByVal path As String, ByVal userID As Integer) As SAFServer
         Dim server As New SAFServer(path, userID)
         For Each name As String In ModuleTypes()
@@ -28,6 +28,11 @@ Public Module Program
                 If statement.Trim() <> "" Then server.Connection.ExecuteSQL(statement)
             Next
         End Using
+        ' The structure was updated today: the general option Database/LastStrucChange (an OLE date), one row.
+        Dim today As String = CStr(Date.Today.ToOADate())
+        If server.Database.Execute("UPDATE SAFOption SET OptValue = @p0 WHERE IFNULL(IDSAFUser, 0) = 0 AND Category = @p1 AND Name = @p2", today, "Database", "LastStrucChange") = 0 Then
+            server.Database.Execute("INSERT INTO SAFOption (IDSAFUser, Category, Name, OptValue) VALUES (0, @p1, @p2, @p0)", today, "Database", "LastStrucChange")
+        End If
         Return server
     End Function
 

@@ -331,10 +331,28 @@ Namespace Mellaria.SAF.Server
 
         ''' <summary>Asks the class's IsValid, then inserts or updates the row (the key from the
         ''' database). Once the class has raised its dotted-write flag, the linked objects it
-        ''' changed are saved too.</summary>
+        ''' changed are saved too. All in one transaction: a refusal writes nothing.</summary>
         Public Function Update() As Boolean Implements ISAFObject.Update
             mError = ""
             mValid = True
+            Return InTransaction(AddressOf Save)
+        End Function
+
+        ''' <summary>Runs a write in a transaction of the database: committed when it succeeds,
+        ''' else rolled back.</summary>
+        Private Function InTransaction(ByVal write As Func(Of Boolean)) As Boolean
+            Dim done As Boolean = False
+            Db.BeginTrans()
+            Try
+                done = write()
+            Finally
+                If done Then Db.CommitTrans() Else Db.Rollback()
+            End Try
+            Return done
+        End Function
+
+        Private Function Save() As Boolean
+            Dim id As Object = Nothing
             If mEdit IsNot Nothing Then
                 If Parent IsNot Nothing AndAlso Not Parent.IsValid Then
                     Return Fail(CStr(If(Parent.Attributes(SAFRoles.ErrorText), "")))
@@ -348,7 +366,6 @@ Namespace Mellaria.SAF.Server
                         values.Add(kv.Value)
                     End If
                 Next
-                Dim id As Object
                 Try
                     If mIsNew Then
                         Dim marks = Enumerable.Range(0, names.Count).Select(Function(i) "@p" & i)
@@ -363,6 +380,14 @@ Namespace Mellaria.SAF.Server
                 Catch ex As Microsoft.Data.Sqlite.SqliteException
                     Return Fail(ex.Message)
                 End Try
+            End If
+            If CBool(If(Attributes(SAFRoles.DottedWrite), False)) Then
+                mAttributes.Remove(SAFRoles.DottedWrite)
+                For Each lnk In mLinks.Values
+                    If Not lnk.Update() Then Return Fail(ErrorOf(lnk))
+                Next
+            End If
+            If id IsNot Nothing Then
                 Dim fresh As New SAFObjectImpl(mConnect) With {.mFields = mFields, .Query = Query, .Filter = "ID = " & CLng(id)}
                 fresh.Init()
                 If mIsNew Then
@@ -374,20 +399,19 @@ Namespace Mellaria.SAF.Server
                 mEdit = Nothing
                 mIsNew = False
             End If
-            If CBool(If(Attributes(SAFRoles.DottedWrite), False)) Then
-                mAttributes.Remove(SAFRoles.DottedWrite)
-                For Each lnk In mLinks.Values
-                    If Not lnk.Update() Then Return Fail(ErrorOf(lnk))
-                Next
-            End If
             Return True
         End Function
 
         ''' <summary>Follows the class's relation list (object, its column that points here,
         ''' flag): a row flagged True refuses the delete while a record points here; a row flagged
-        ''' False is owned and goes with this record.</summary>
+        ''' False is owned and goes with this record. All in one transaction: a refusal anywhere
+        ''' removes nothing.</summary>
         Public Function Delete() As Boolean Implements ISAFObject.Delete
             If EOF Then Return Fail("There is no current record")
+            Return InTransaction(AddressOf Remove)
+        End Function
+
+        Private Function Remove() As Boolean
             Dim id As Object = CurrentRow()("ID")
             Dim relations As Object = If(Parent Is Nothing, Nothing, Parent.Attributes(SAFRoles.Relations))
             Dim rel(,) As Object = TryCast(relations, Object(,))

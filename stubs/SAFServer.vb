@@ -288,8 +288,9 @@ Namespace Mellaria.SAF.Server
             RunPlain(If(mDepth = 0, "COMMIT", "RELEASE s" & mDepth))
         End Sub
 
+        ''' <summary>With no transaction open there is nothing to roll back.</summary>
         Public Sub Rollback()
-            If mDepth = 0 Then Throw New InvalidOperationException("No transaction is open")
+            If mDepth = 0 Then Return
             mDepth -= 1
             RunPlain(If(mDepth = 0, "ROLLBACK", "ROLLBACK TO s" & mDepth & "; RELEASE s" & mDepth))
         End Sub

@@ -109,6 +109,15 @@ Public Class CommandTests
         Assert.Equal("SourceDocNo=MO'-0042 SDLastNoNow=42", Lines(s, "SELECT W.SourceDocNo, S.SDLastNoNow FROM MOWorkOrder W, GRDocSeries S WHERE S.ID=1"), ignoreCase:=True)
     End Sub
 
+    <Fact>
+    Public Sub MOOrder_AfterUpdate_FailingBeforeItsNumber_EndsQuietly()
+        Dim s As SAFServer = NewServer()
+        MakeSeries(s)
+        Sql(s, "INSERT INTO MOOrder (SourceDocNo, IDGRDocSeries) VALUES ('', 1)")
+        Assert.Null(ReturnID(Exec(s, "MOOrder", "AfterUpdate", 1)))
+        Assert.Equal("", CStr(Value(s, "SELECT SourceDocNo FROM MOOrder")))
+    End Sub
+
 #End Region
 
 #Region "MOWorkOrder CreateWarehouseDoc"
@@ -313,11 +322,23 @@ Public Class CommandTests
         Dim s As SAFServer = NewServer()
         Add(s, "MOFillOrder", "NAME=a")
         Add(s, "MOFillOrder", "NAME=b")
-        Sql(s, "INSERT INTO SAFOption (IDSAFUser, Category, Name, OptValue) VALUES (0, 'Database', 'LastStrucChange', '" & lastChange & "')")
+        Sql(s, "UPDATE SAFOption SET OptValue = '" & lastChange & "' WHERE Category = 'Database' AND Name = 'LastStrucChange'")
         Exec(s, "MOFillOrder", "UpdateTableStruc", 0, more:="Action=" & action)
         Assert.Equal(CLng(rowsLeft), Value(s, "SELECT COUNT(*) FROM MOFillOrder"))
         ' Made again by the structure update: a new record saves.
         Add(s, "MOFillOrder", "NAME=c")
+    End Sub
+
+    <Fact>
+    Public Sub Start_RecordsItsStructureChange_SoAnOldDateDropsMOFillOrderOnce()
+        Dim s As SAFServer = NewServer()
+        Add(s, "MOFillOrder", "NAME=a")
+        Sql(s, "UPDATE SAFOption SET OptValue = '41000' WHERE Category = 'Database' AND Name = 'LastStrucChange'")
+        s = Start(s.Database.Connection.DataSource, 1)
+        Add(s, "MOFillOrder", "NAME=b")
+        s = Start(s.Database.Connection.DataSource, 1)
+        Assert.Equal("NAME=b", Lines(s, "SELECT Name FROM MOFillOrder"), ignoreCase:=True)
+        Assert.Equal("OptValue=" & Date.Today.ToOADate(), Lines(s, "SELECT OptValue FROM SAFOption WHERE Category = 'Database'"), ignoreCase:=True)
     End Sub
 
 #End Region

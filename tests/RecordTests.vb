@@ -179,6 +179,25 @@ Public Class RecordTests
     End Sub
 
     <Fact>
+    Public Sub RefusedSaveOrDelete_ChangesNothing()
+        Dim s As SAFServer = TestHost.NewServer()
+        Dim cap As Integer = TestHost.Add(s, "MRCapacity", "Code=CAP1")
+        Dim row As Integer = TestHost.Add(s, "MRCapacityRow", "IDMRCAPACITY=" & cap, "HourCount=11")
+        Assert.Equal("error: CodeErr_MustHaveAValue", SetFields(s, "MRCapacityRow", row, "HourCount=99", "MRCAPACITY.CODE="))
+        Assert.Equal(11, CInt(Open(s, "MRCapacityRow", row)("HOURCOUNT")))
+        Assert.Equal("error: CodeErr_MustHaveAValue", Example.Program.Save(s, NewRecord(s, "MRCapacityRow"), {"IDMRCAPACITY=" & cap, "MRCAPACITY.CODE="}))
+        Assert.Equal(1, Count(s, "MRCapacityRow"))
+        ' The second operation of the work centre is in use: its first and that one's time stay.
+        Dim wc As Integer = TestHost.Add(s, "MRWorkCentre", "Code=WC1")
+        Dim first As Integer = TestHost.Add(s, "MRWorkCentreOp", "Code=OP1", "IDMRWORKCENTRE=" & wc)
+        TestHost.Add(s, "MRWorkCentreTime", "Code=T1", "IDMRWORKCENTREOP=" & first)
+        Dim second As Integer = TestHost.Add(s, "MRWorkCentreOp", "Code=OP2", "IDMRWORKCENTRE=" & wc)
+        TestHost.Add(s, "MOFillOrder", "IDMRWORKCENTREOP=" & second)
+        Assert.Equal("Err_RecordInUse: MOFillOrder", Remove(s, "MRWorkCentre", wc))
+        Assert.Equal(4, Count(s, "MRWorkCentre") + Count(s, "MRWorkCentreOp") + Count(s, "MRWorkCentreTime"))
+    End Sub
+
+    <Fact>
     Public Sub UniqueCodes_AreRefused()
         Dim s As SAFServer = TestHost.NewServer()
         For Each t As String In {"MRCapacity", "MRResource", "MRRoute", "MRWorkCentre"}
