@@ -660,7 +660,7 @@ Public Class MOCompletion
 
     Private Property Attributes(ByVal index As SAFTypeLibNET.ISAFObjectAttributeEnum) As Object Implements SAFTypeLibNET.ISAFObject.Attributes
         Get
-            ' The cases below answer without asking mData; any other index falls through to
+            ' The cases below answer here; any other index falls through to
             ' mData.Attributes.
             Select Case index
 
@@ -693,13 +693,12 @@ Public Class MOCompletion
                 Case SAFTypeLibNET.ISAFObjectAttributeEnum.SAFOErrorDescription
                     Return mErrorDescription
 
-                ' This object always reports itself as neither dirty nor new, whatever state mData
-                ' is in.
+                ' Dirty and new are the state of mData.
                 Case SAFTypeLibNET.ISAFObjectAttributeEnum.SAFOIsDirty
-                    Return False
+                    Return mData.Attributes(index)
 
                 Case SAFTypeLibNET.ISAFObjectAttributeEnum.SAFOIsNew
-                    Return False
+                    Return mData.Attributes(index)
             End Select
 
             Return mData.Attributes(index)

@@ -829,11 +829,11 @@ Imports System.Runtime.InteropServices
                     Return params
                 Case SAFTypeLibNET.ISAFObjectAttributeEnum.oaErrorDescription
                     Return mErrorDescription
-                ' These two attributes always report False, whatever mData holds.
+                ' These two attributes report what mData holds.
                 Case SAFTypeLibNET.ISAFObjectAttributeEnum.oaIsDirty
-                    Return False
+                    Return mData.Attributes(index)
                 Case SAFTypeLibNET.ISAFObjectAttributeEnum.oaIsNew
-                    Return False
+                    Return mData.Attributes(index)
                 ' This is a fixed value and is not read from mData.
                 Case SAFTypeLibNET.ISAFObjectAttributeEnum.oaDate
                     Return 1069

@@ -33,8 +33,8 @@ Imports Mellaria.SAF.ServFunctions
             'if dataset is in EOF, then we return True because we already called IsValid and this routine isn't gonna add more lines to the object...
             If mData.EOF Then Return True
 
-            'validate MOOrder here 
-            If IsDBNull(mData.Field("SourceDocNo")) OrElse CStr(mData.Field("SourceDocNo")) = "" Then
+            'validate MOOrder here: a new order may come without a number, which AfterUpdate gives it from its series
+            If Not CBool(mData.Attributes(ISAFObjectAttributeEnum.SAF_oaNewRecord)) AndAlso (IsDBNull(mData.Field("SourceDocNo")) OrElse CStr(mData.Field("SourceDocNo")) = "") Then
                 mErrorDescription = mSAFConnect.Parent.Translate("SourceDocNo", SAFLanguageEnum.SAF_lgTranslate, SAFLanguageEnum.SAF_lgDefault) & mSAFConnect.Parent.Translate("Err_MustHaveAValue", SAFLanguageEnum.SAF_lgTranslate, SAFLanguageEnum.SAF_lgDefault)
                 Return False
             End If
@@ -52,8 +52,8 @@ Imports Mellaria.SAF.ServFunctions
         If Not CBool(mSAFConnect.Parent.Attributes(SAFServerAttributeEnum.SAF_saModuleManufacturing)) And _
           Not CBool(mSAFConnect.Parent.Attributes(SAFServerAttributeEnum.SAF_saModuleManufacturingAdvanced)) Then
 
-            ' Messages go to mData's attribute, not to mErrorDescription. When the series check
-            ' also fails, its message replaces this one.
+            ' Messages go to mData's attribute, and from there to mErrorDescription below. When the
+            ' series check also fails, its message replaces this one.
             mData.Attributes(ISAFObjectAttributeEnum.SAF_oaErrorDescription) = mSAFConnect.Parent.Translate("Mes_ManufacturingModuleDisabled", SAFLanguageEnum.SAF_lgTranslate, SAFLanguageEnum.SAF_lgDefault)
             varError = True
         End If
@@ -73,6 +73,7 @@ Imports Mellaria.SAF.ServFunctions
         ' On any error the pending edit is cancelled and the new-record flag cleared, so nothing
         ' is written and False is returned.
         If varError Then 'something went wrong
+            mErrorDescription = mData.Attributes(ISAFObjectAttributeEnum.SAF_oaErrorDescription)
             ISAFObject_CancelUpdate()
             mData.Attributes(ISAFObjectAttributeEnum.SAF_oaNewRecord) = False
             Update = False
@@ -83,11 +84,11 @@ Imports Mellaria.SAF.ServFunctions
 #End Region
 
     Public Function AfterUpdate(ByRef pParams As ISAFParams) As Object
-        ' Any error jumps to ExitSub, skipping the remaining steps. ExitSub runs on every exit,
-        ' including after a commit. Errors from Rollback there are ignored. No return value is
-        ' assigned, so callers receive Nothing.
+        ' Any error jumps to ExitSub, skipping the remaining steps. ExitSub runs on every exit and
+        ' rolls back only the nested transaction left open by an error. Errors from Rollback there
+        ' are ignored. No return value is assigned, so callers receive Nothing.
         On Error GoTo ExitSub
-        Dim varID As Integer
+        Dim varID As Integer, varInTrans As Boolean
         varID = CInt(SAFServFunctions.ParamsValue(pParams, "ID", "1"))
 
         ' An ID of zero means nothing is numbered and ReturnID is not set.
@@ -128,6 +129,7 @@ Imports Mellaria.SAF.ServFunctions
                             ' The nested transaction groups the counter increment with the write
                             ' of the order's number, so both are committed together.
                             mSAFConnect.BeginTrans(SAFTransactionType.SAF_transNestedTrans)
+                            varInTrans = True
                             ' A counter of 0 is set to BeginNum, or to 1 when BeginNum is also 0.
                             ' Any other value is incremented by one. The counter column name comes
                             ' from varDocNo, so only the three SDLastNo names chosen above ever
@@ -141,6 +143,7 @@ Imports Mellaria.SAF.ServFunctions
                             ' they stay inside the N'' literal.
                             mSAFConnect.ExecuteSQL("UPDATE MOOrder SET SourceDocNo=N'" & Replace(CStr(.Field("DocNoBegin")), "'", "''") & If(CInt(.Field(varDocNo)) > CInt(.Field("EndNum")), CStr(CInt(.Field(varDocNo)) + 1), Format(CInt(.Field(varDocNo)) + 1, New String("0"c, Len(CStr(.Field("EndNum")))))) & "' WHERE ID=" & varID, SQLExecuteEnum.SAF_sqlWithEvents)
                             mSAFConnect.CommitTrans(False)
+                            varInTrans = False
                         End If
                     End With
                     varSS = Nothing
@@ -169,7 +172,7 @@ Imports Mellaria.SAF.ServFunctions
         End If
 ExitSub:
         On Error Resume Next
-        mSAFConnect.Rollback()
+        If varInTrans Then mSAFConnect.Rollback()
     End Function
 #End Region
 

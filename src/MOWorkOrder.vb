@@ -33,11 +33,12 @@ Public Class MOWorkOrder
     ''' status gives '', and so does an order without completions.
     ''' </summary>
     Public Function AfterUpdate(ByRef pParams As ISAFParams)
-        ' Any failure jumps to ErrLabel, which rolls back, and ReturnID is then not set. ID 0
-        ' skips all work except that rollback.
+        ' Any failure jumps to ErrLabel, which rolls back the numbering transaction if it is open,
+        ' and ReturnID is then not set. ID 0 skips all work.
         On Error GoTo ErrLabel
 
 1:      Dim ID As Integer = ParamsValue(pParams, "ID", "1")
+        Dim InTrans As Boolean
 
 2:      If ID <> 0 Then
 
@@ -99,6 +100,7 @@ Public Class MOWorkOrder
 24:                         End If
 
 25:                         mSAFConnect.BeginTrans(SAFTransactionType.ttReadCommited)
+                            InTrans = True
 
 26:                         mSAFConnect.ExecuteSQL("UPDATE GRDocSeries SET " & Field &
                                 "=case when " & Field & "=0 then case when BeginNum=0 then 1 else BeginNum end else " & Field & "+1 end " &
@@ -109,6 +111,7 @@ Public Class MOWorkOrder
                                 "' WHERE ID=" & ID, 4)
 
 28:                         mSAFConnect.CommitTrans()
+                            InTrans = False
 29:                     End If
 30:                 End With
 31:                 oSeries = Nothing
@@ -120,12 +123,11 @@ Public Class MOWorkOrder
 35:         ParamsValue(pParams, "ReturnID") = ID
         End If
 
-' The success path reaches this label as well. After CommitTrans there is no open transaction, and
-' the Rollback error is ignored. A failure between BeginTrans and CommitTrans undoes the counter
-' increase.
+' The success path reaches this label as well. Only a failure between BeginTrans and CommitTrans
+' rolls back, undoing the counter increase; a Rollback error is ignored.
 ErrLabel:
         On Error Resume Next
-36:     mSAFConnect.Rollback()
+36:     If InTrans Then mSAFConnect.Rollback()
     End Function
 
     ''' <summary>

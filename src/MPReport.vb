@@ -33,7 +33,7 @@ Public Class MPReport
         If Not mCallBack Is Nothing Then mCallBack.Notify(1001, enuSAFNotifies.Analizing, , 7)
         Select Case ParamsCount(pParams, "ID")
             Case Is >= 1
-                mReport = mSAFConnect.Parent.InitObject("SELECT * FROM MPReport WHERE ID=" & ParamsValue(pParams, "ID", 1), , , , SAFRecordSetType.LoadRecordSet)
+                mReport = mSAFConnect.Parent.InitObject("SELECT * FROM MPReport WHERE ID=@p0", New Object() {ParamsValue(pParams, "ID", 1)}, , , SAFRecordSetType.LoadRecordSet)
                 vCriteria1 = "" : vCriteria2 = "" : vCriteria3 = "" : vCriteria4 = "" : vCriteria5 = "" : vCriteria6 = "" : vDimensions = "" : vGroup = "" : vWhere = ""
                 With mReport
                     If .EOF Then GoTo handle
@@ -41,6 +41,7 @@ Public Class MPReport
                     '' BORRAR MPReport
                     mSAFConnect.ExecuteSQL("DELETE FROM MPReportRow WHERE IDMPReport=" & .Field("ID"), SQLExecuteEnum.ieAdoExecute)
                     mSAFConnect.ExecuteSQL("DELETE FROM MPReportDay WHERE IDMPReport=" & .Field("ID"), SQLExecuteEnum.ieAdoExecute)
+                    mSAFConnect.ExecuteSQL("DELETE FROM MPReportOperation WHERE IDMPReport=" & .Field("ID"), SQLExecuteEnum.ieAdoExecute)
                     If Not mCallBack Is Nothing Then mCallBack.Notify(1001, enuSAFNotifies.Executing)
                     '' FECHA - BUILD CRITERIO1
                     If .Field("DateFilter") = "D" Then
@@ -190,7 +191,7 @@ handle:
 
     Public Function AfterUpdate(ByRef pParams As ISAFParams)
         Dim mData As ISAFObject
-        mData = mSAFConnect.Parent.InitObject(SAFType, , "ID=" & ParamsValue(pParams, "ID", 1), , SAFRecordSetType.UpdateRecordSet)
+        mData = mSAFConnect.Parent.InitObject(SAFType, New Object() {ParamsValue(pParams, "ID", 1)}, "ID=@p0", , SAFRecordSetType.UpdateRecordSet)
         If FillCodes(mData) Then ParamsValue(pParams, "ReturnID") = mData("ID")
         mData = Nothing
     End Function

@@ -176,7 +176,7 @@ Imports Mellaria.SAF.SAFTypeLibNET
     Private Function ISAFObject_Update() As Boolean Implements IsafObject.Update
         ' An empty DXCode is generated. A filled one is overwritten with Code only when the
         ' GDocument/UpdateRegisterXML user option is on, and otherwise left alone.
-        If (mData.Field("DXCode") = "") Then
+        If (IsDBNull(mData.Field("DXCode")) OrElse mData.Field("DXCode") = "") Then
             mData.Field("DXCode") = GetDXCode(mData, "")
         Else
             If CBool(mSAFConnect.GetUserOption(,
@@ -194,12 +194,13 @@ Imports Mellaria.SAF.SAFTypeLibNET
         Dim uniqueFieldsError As String
         ' The uniqueness check runs after DXCode and TS are filled, so a generated DXCode is
         ' checked too. On a clash the pending edit is cancelled, and the error is stored on mData,
-        ' where IsValid later reads it.
+        ' where IsValid later reads it, and in this object's ErrorDescription.
         uniqueFieldsError = CheckUniqueFields(mData)
         If (uniqueFieldsError <> "") Then
             ISAFObject_CancelUpdate()
             mData.Attributes(ISAFObjectAttributeEnum.SAFObjAttrIsValid) = False
             mData.Attributes(ISAFObjectAttributeEnum.SAFObjAttrErrorDescription) = uniqueFieldsError
+            mErrorDescription = uniqueFieldsError
             Return False
         End If
         ISAFObject_Update = mData.Update

@@ -386,7 +386,7 @@ Imports Mellaria.SAF.SAFParamsTypeLib
 
       ' An empty DXCode gets a generated code. A non-empty one is overwritten with Code only when
       ' the user option UpdateRegisterXML is on.
-      If CStr(mData.Field("DXCode")) = "" Then
+      If IsDBNull(mData.Field("DXCode")) OrElse CStr(mData.Field("DXCode")) = "" Then
         mData.Field("DXCode") = GetDXCode(mData)
       ElseIf CBool(mSAFConnect.GetUserOption(0, "GDocument", "UpdateRegisterXML", 0)) Then
         mData.Field("DXCode") = mData.Field("Code")
@@ -402,10 +402,12 @@ Imports Mellaria.SAF.SAFParamsTypeLib
       lStr = CheckUniqueFields(mData)
       If lStr <> "" Then
         ' CancelUpdate discards the pending edit, including the DXCode and TS set above. The error
-        ' goes onto mData after read-only is cleared, and mData.Update is never called.
+        ' goes onto mData after read-only is cleared, and into this object's ErrorDescription;
+        ' mData.Update is never called.
         ISAFObject_CancelUpdate()
         mData.Attributes(ISAFObjectAttributeEnum.SAFReadOnly) = False
         mData.Attributes(ISAFObjectAttributeEnum.SAFErrorDescription) = lStr
+        mErrorDescription = lStr
         Return False
       End If
 

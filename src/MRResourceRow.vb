@@ -227,8 +227,8 @@ Public Class MRResourceRow
                 .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
                 ' IDMRRESOURCE holds the key that the MRRESOURCE link below uses to find its
-                ' resource.
-                .Attributes(ISAFFieldAttributeEnum.SAFUnique) = True
+                ' resource; a resource has many rows, so the key is not unique.
+                .Attributes(ISAFFieldAttributeEnum.SAFUnique) = False
             End With
             .Add((lNewField))
 

@@ -255,7 +255,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
 
         ' An empty DXCode is generated. A non-empty one is overwritten with Code only when the
         ' user option is on, so Code must then also be unique under the DXCODE index.
-        If mData.Field("DXCode") = "" Then
+        If IsDBNull(mData.Field("DXCode")) OrElse mData.Field("DXCode") = "" Then
             mData.Field("DXCode") = GetDXCode(mData, "")
         Else
             If mSAFConnect.GetUserOption(SAFAdmin, "GDocument", "UpdateRegisterXML", 0, False) Then
@@ -277,6 +277,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             ISAFObject_CancelUpdate()
             mData.Attributes(Modified) = False
             mData.Attributes(ErrorDescription) = ret
+            mErrorDescription = ret
             ISAFObject_Update = False
         Else
             ISAFObject_Update = mData.Update

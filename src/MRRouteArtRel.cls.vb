@@ -387,13 +387,13 @@ Public Class MRRouteArtRel
 				Case ISAFObjectAttributeEnum.SAF_ObjectErrorDescription
 					ISAFObject_Attributes = mErrorDescription
 				  Exit Property
-				' For this object, IsNew and IsEmpty always read False, whatever the engine holds.
+				' IsNew and IsEmpty read what the engine holds.
 				' Attributes not listed here come from mData.
 				Case ISAFObjectAttributeEnum.SAF_ObjectIsNew
-					ISAFObject_Attributes = False
+					ISAFObject_Attributes = mData.Attributes(index)
 					Exit Property
 				Case ISAFObjectAttributeEnum.SAF_ObjectIsEmpty
-					ISAFObject_Attributes = False
+					ISAFObject_Attributes = mData.Attributes(index)
 					Exit Property
 			End Select
 			

@@ -413,7 +413,7 @@ Public Class MRWorkCentreOp
 
     Function ISAFObject_Update() As Boolean Implements ISAFObject.Update
         ' DXCode default value
-        If CStr(mData.Field("DXCode")) = "" Then
+        If IsDBNull(mData.Field("DXCode")) OrElse CStr(mData.Field("DXCode")) = "" Then
             ' When DXCode is empty, a generated value is filled in, so the option below is only
             ' consulted once a DXCode exists.
             mData.Field("DXCode") = SAFServFunctions.GetDXCode(mData, "")

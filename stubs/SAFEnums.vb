@@ -117,13 +117,13 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         SAFOErrorDescription = 37
         SAFOClassAttributes = 1
         SAFOReadCollectionNavigationPath = 2
-        SAFOIsDirty = 102
-        SAFOIsNew = 103
+        SAFOIsDirty = 7
+        SAFOIsNew = 4
         oaFullCheck_And_SetNullAndRead = 768
         oaErrorDescription = 37
         oaFilters = 1
-        oaIsDirty = 104
-        oaIsNew = 105
+        oaIsDirty = 7
+        oaIsNew = 4
         oaDate = 106
         ISAFObjectAttributeAllowExtFieldUpdate = 768
         ISAFObjectAttributeErrorDescription = 37
@@ -214,8 +214,8 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         SAF_ObjectCanExecute = 768
         SAF_ObjectErrorDescription = 37
         SAF_ObjectLocalQuery = 1
-        SAF_ObjectIsNew = 140
-        SAF_ObjectIsEmpty = 141
+        SAF_ObjectIsNew = 4
+        SAF_ObjectIsEmpty = 8
         SAF_ATTRIBUTE_ERRORDESCRIPTION = 37
         SAF_ATTRIBUTE_ROLLBACKSTARTED = 4
         SAF_ATTRIBUTE_FROMDESCENDANT = 768
@@ -582,9 +582,12 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         Public Const CurrencyType As SAFDataType = 5, DoubleType As SAFDataType = 7, DateType As SAFDataType = 8, TextType As SAFDataType = 10
         Public Const MemoType As SAFDataType = 12, GuidType As SAFDataType = 15, DecimalType As SAFDataType = 20, LinkType As SAFDataType = 1000
         ' The class's index list, its relation list (object, column that points here, flag), its
-        ' error text, the flag it raises before a dotted write, and the new-record and validity flags.
+        ' error text, the flag it raises before a dotted write, the new-record and validity flags,
+        ' the values of the query's @p0, @p1... (InitObject's params as an array), and the flags
+        ' for a pending edit and for a query without rows.
         Public Const IndexList As ISAFObjectAttributeEnum = 1, Relations As ISAFObjectAttributeEnum = 2, ErrorText As ISAFObjectAttributeEnum = 37
         Public Const DottedWrite As ISAFObjectAttributeEnum = 768, NewRecord As ISAFObjectAttributeEnum = 4, Valid As ISAFObjectAttributeEnum = 5
+        Public Const QueryArgs As ISAFObjectAttributeEnum = 6, Dirty As ISAFObjectAttributeEnum = 7, Empty As ISAFObjectAttributeEnum = 8
     End Module
 
 End Namespace

@@ -89,7 +89,7 @@ Namespace Mellaria.SAF.Server
             Dim sql As String = Query
             If Filter <> "" Then sql &= " WHERE " & Filter
             If Order <> "" Then sql &= " ORDER BY " & Order
-            mRows = Db.Query(sql)
+            mRows = Db.Query(sql, If(TryCast(Attributes(SAFRoles.QueryArgs), Object()), New Object() {}))
             If mFields.Count = 0 AndAlso mRows.Count > 0 Then
                 For Each name As String In mRows(0).Keys
                     Dim f As ISAFField = mFields.newField()
@@ -272,6 +272,8 @@ Namespace Mellaria.SAF.Server
                     Case SAFRoles.ErrorText : Return mError
                     Case SAFRoles.NewRecord : Return mIsNew
                     Case SAFRoles.Valid : Return mValid
+                    Case SAFRoles.Dirty : Return mEdit IsNot Nothing
+                    Case SAFRoles.Empty : Return mRows.Count = 0
                 End Select
                 Dim v As Object = Nothing
                 Return If(mAttributes.TryGetValue(index, v), v, Nothing)

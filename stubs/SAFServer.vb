@@ -31,6 +31,8 @@ Namespace Mellaria.SAF.Server
             Return If(text Is Nothing OrElse IsDBNull(text), key, CStr(text))
         End Function
 
+        ''' <summary>A query (SELECT...) or an object of a type with its filter and order; params
+        ''' given as an array are the values of the query's or the filter's @p0, @p1...</summary>
         Public Function InitObject(ByVal source As String, Optional ByVal params As Object = Nothing, Optional ByVal filter As String = "", Optional ByVal order As String = "", Optional ByVal rsType As SAFRecordSetType = 0) As ISAFObject Implements ISAFServer.InitObject
             Dim obj As ISAFObject
             If source.TrimStart().StartsWith("select", StringComparison.OrdinalIgnoreCase) Then
@@ -41,6 +43,7 @@ Namespace Mellaria.SAF.Server
                 obj.Filter = filter
                 obj.Order = order
             End If
+            If TypeOf params Is Object() Then obj.Attributes(SAFRoles.QueryArgs) = params
             obj.Init()
             Return obj
         End Function

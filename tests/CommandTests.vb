@@ -83,13 +83,19 @@ Public Class CommandTests
     End Sub
 
     <Fact>
-    Public Sub MOOrder_SavedWithANumber_KeepsIt()
+    Public Sub MOOrder_Saved_KeepsItsNumberOrGetsOneFromItsSeries()
         Dim s As SAFServer = NewServer(True)
         MakeSeries(s)
         Dim id As Integer = Add(s, "MOOrder", "SOURCEDOCNO=X-1", "IDGRDOCSERIES=1", "EXPECTEDDATE=2024-06-01", "QUANTITY=1")
+        ' Inside the caller's own transaction, which AfterUpdate leaves open.
+        s.Connection.BeginTrans()
+        Sql(s, "UPDATE MOOrder SET Quantity=2 WHERE ID=" & id)
         Assert.Equal(id, CInt(ReturnID(Exec(s, "MOOrder", "AfterUpdate", id))))
-        Assert.Equal("X-1", CStr(Value(s, "SELECT SourceDocNo FROM MOOrder WHERE ID=" & id)))
+        s.Connection.CommitTrans()
+        Assert.Equal("SourceDocNo=X-1 Quantity=2", Lines(s, "SELECT SourceDocNo, Quantity FROM MOOrder WHERE ID=" & id), ignoreCase:=True)
         Assert.Equal("SDLastNoPrev=5 SDLastNoNow=41 SDLastNoNext=100", Lines(s, "SELECT SDLastNoPrev, SDLastNoNow, SDLastNoNext FROM GRDocSeries WHERE ID=1"), ignoreCase:=True)
+        id = Add(s, "MOOrder", "IDGRDOCSERIES=1", "EXPECTEDDATE=2024-06-01", "QUANTITY=1")
+        Assert.Equal("MO'-0042", CStr(Value(s, "SELECT SourceDocNo FROM MOOrder WHERE ID=" & id)))
     End Sub
 
     <Fact>
@@ -106,6 +112,12 @@ Public Class CommandTests
             Assert.Equal(wo, CInt(ReturnID(Exec(s, "MOWorkOrder", "AfterUpdate", wo))))
             Assert.Equal(c(1), CStr(Value(s, "SELECT Status FROM MOWorkOrder")))
         Next
+        ' Inside the caller's own transaction, which AfterUpdate leaves open.
+        s.Connection.BeginTrans()
+        Sql(s, "DELETE FROM MOCompletion")
+        Assert.Equal(wo, CInt(ReturnID(Exec(s, "MOWorkOrder", "AfterUpdate", wo))))
+        s.Connection.CommitTrans()
+        Assert.Equal("", CStr(Value(s, "SELECT Status FROM MOWorkOrder")))
         Assert.Equal("SourceDocNo=MO'-0042 SDLastNoNow=42", Lines(s, "SELECT W.SourceDocNo, S.SDLastNoNow FROM MOWorkOrder W, GRDocSeries S WHERE S.ID=1"), ignoreCase:=True)
     End Sub
 
@@ -266,6 +278,11 @@ Public Class CommandTests
                      "ID=2 IDGRArticle=NULL IDMRWorkCentre=2 BeginPeriod=2024-06-04 EndPeriod=2024-06-06 MaterialQty=6 ResourceQty=25 ResourceTotal=40",
                      Lines(s, "SELECT ID, IDGRArticle, IDMRWorkCentre, BeginPeriod, EndPeriod, MaterialQty, ResourceQty, ResourceTotal FROM MPReportRow ORDER BY ID"), ignoreCase:=True)
 
+        ' A second run replaces the report's rows rather than adding to them.
+        Exec(s, "MPReport", "MakeReport", rep)
+        Assert.Equal("MaterialQty=4 ResourceQty=3" & vbLf & "MaterialQty=6 ResourceQty=25",
+                     Lines(s, "SELECT MaterialQty, ResourceQty FROM MPReportRow ORDER BY ID"), ignoreCase:=True)
+
         ' The article, work-centre and end-date (DateFilter D) filters keep only order 3.
         Dim filtered As Integer = Add(s, "MPReport", "GRARTICLEIDS=1", "WORKCENTREIDS=1", "DATEFILTER=D", "BEGINDATE=2024-07-19", "ENDDATE=2024-07-19")
         Exec(s, "MPReport", "MakeReport", filtered)
@@ -295,6 +312,16 @@ Public Class CommandTests
         Assert.Contains("Invalid identifier list: 1;DELETE FROM MOOrder", Assert.Single(cb.Messages))
         Assert.Equal(0L, Value(s, "SELECT COUNT(*) FROM MPReportOperation"))
         Assert.Equal(3L, Value(s, "SELECT COUNT(*) FROM MOOrder"))
+        ' A report's ID that is not a number finds no report.
+        For Each command As String In {"MakeReport", "AfterUpdate"}
+            Dim p As ISAFParams = s.newISAFParams()
+            ParamsValue(p, "ID", "1") = "R" & rep
+            cb = New TestCallback
+            ParamsValue(p, "CallBack") = cb
+            s.CreateObject("MPReport").Execute(command, p)
+            Assert.Null(ParamsValue(p, "ReturnID"))
+            Assert.Equal(If(command = "MakeReport", {"Mes_ReportError"}, {}), cb.Messages.ToArray())
+        Next
     End Sub
 
     <Fact>

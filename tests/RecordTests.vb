@@ -47,9 +47,10 @@ Public Class RecordTests
         Next
     End Sub
 
-    ''' <summary>The save rules of the coded master data: a DXCode is made and bit 256 of
-    ''' SYS_FLAGS is cleared, other bits kept.</summary>
+    ''' <summary>The save rules of the coded master data: a DXCode is made, also where SQL left
+    ''' it NULL, and bit 256 of SYS_FLAGS is cleared, other bits kept.</summary>
     Private Shared Sub CheckCodedSave(ByVal s As SAFServer, ByVal t As String, ByVal id As Integer)
+        s.Connection.ExecuteSQL("UPDATE " & t & " SET DXCODE=NULL WHERE ID=" & id)
         Assert.Equal(t & " ID=" & id, t & " " & SetFields(s, t, id, "SYS_FLAGS=257"))
         Dim obj As ISAFObject = Open(s, t, id)
         Assert.Equal(t & " 1", t & " " & CStr(obj("SYS_FLAGS")))
@@ -205,6 +206,11 @@ Public Class RecordTests
             Dim dx As String = CStr(Open(s, t, id)("DXCODE"))
             Assert.Equal(t & " error: CODE: Err_NotUnique", t & " " & Example.Program.Save(s, NewRecord(s, t), {"Code=C1"}))
             Assert.Equal(t & " error: DXCODE: Err_NotUnique", t & " " & Example.Program.Save(s, NewRecord(s, t), {"Code=C2", "DXCode=" & dx}))
+            ' The refused save's message is the object's own error text, before any IsValid.
+            Dim dup As ISAFObject = NewRecord(s, t)
+            dup("Code") = "C1"
+            Assert.False(dup.Update())
+            Assert.Equal(t & " CODE: Err_NotUnique", t & " " & CStr(dup.Attributes(SAFRoles.ErrorText)))
             Assert.Equal(1, Count(s, t))
         Next
         ' The unique index of the table refuses it too.
@@ -229,8 +235,9 @@ Public Class RecordTests
         Next
         Dim cap As Integer = TestHost.Add(s, "MRCapacity", "Code=CAP1")
         Assert.Equal("error: CodeErr_MustHaveAValue", SetFields(s, "MRCapacity", cap, "Code="))
-        Assert.Equal("error: SourceDocNoErr_MustHaveAValue", Example.Program.Save(s, NewRecord(s, "MOOrder"), {"Quantity=5"}))
-        Assert.Equal(0, Count(s, "MOOrder"))
+        Dim order As Integer = TestHost.Add(s, "MOOrder", "SourceDocNo=MO1")
+        Assert.Equal("error: SourceDocNoErr_MustHaveAValue", SetFields(s, "MOOrder", order, "SourceDocNo="))
+        Assert.Equal("MO1", CStr(Open(s, "MOOrder", order)("SourceDocNo")))
     End Sub
 
     <Fact>
@@ -239,6 +246,9 @@ Public Class RecordTests
         SeriesOption(s)
         Assert.Equal("error: Mes_ManufacturingModuleDisabled", Example.Program.Save(s, NewRecord(s, "MOOrder"), {"SourceDocNo=MO1"}))
         Assert.Equal(0, Count(s, "MOOrder"))
+        Dim refused As ISAFObject = NewRecord(s, "MOOrder")
+        Assert.False(refused.Update())
+        Assert.Equal("Mes_ManufacturingModuleDisabled", CStr(refused.Attributes(ISAFObjectAttributeEnum.SAF_oaErrorDescription)))
         s.Attributes(SAFServerAttributeEnum.SAF_saModuleManufacturingAdvanced) = True
         TestHost.Add(s, "MOOrder", "SourceDocNo=MO1")
     End Sub
@@ -250,6 +260,22 @@ Public Class RecordTests
         SeriesOption(s)
         Dim id As Integer = TestHost.Add(s, "MOOrder", "SourceDocNo=MO1")
         Assert.Equal(1, CInt(Open(s, "MOOrder", id)("IDGRDOCSERIES")))
+    End Sub
+
+    ''' <summary>New, changed and empty, as the classes that answer them read them: the engine's state.</summary>
+    <Fact>
+    Public Sub NewChangedAndEmpty_AreTheEnginesState()
+        Dim s As SAFServer = TestHost.NewServer()
+        Assert.True(CBool(NewRecord(s, "MOCompletion").Attributes(ISAFObjectAttributeEnum.SAFOIsNew)))
+        Assert.True(CBool(NewRecord(s, "MOFillOrder").Attributes(ISAFObjectAttributeEnum.oaIsNew)))
+        Assert.True(CBool(NewRecord(s, "MRRouteArtRel").Attributes(ISAFObjectAttributeEnum.SAF_ObjectIsNew)))
+        Assert.True(CBool(s.InitObject("MRRouteArtRel").Attributes(ISAFObjectAttributeEnum.SAF_ObjectIsEmpty)))
+        Dim done As ISAFObject = Open(s, "MOCompletion", TestHost.Add(s, "MOCompletion", "Quantity=2"))
+        Dim fill As ISAFObject = Open(s, "MOFillOrder", TestHost.Add(s, "MOFillOrder", "Quantity=3"))
+        Assert.False(CBool(done.Attributes(ISAFObjectAttributeEnum.SAFOIsDirty)) Or CBool(fill.Attributes(ISAFObjectAttributeEnum.oaIsDirty)))
+        done("Quantity") = 1
+        fill("Quantity") = 1
+        Assert.True(CBool(done.Attributes(ISAFObjectAttributeEnum.SAFOIsDirty)) And CBool(fill.Attributes(ISAFObjectAttributeEnum.oaIsDirty)))
     End Sub
 
 End Class
