@@ -76,9 +76,9 @@ Public Module Program
         Public Sub Notify(ByVal id As Integer, ByVal what As enuSAFNotifies, Optional ByVal text As String = "", Optional ByVal steps As Integer = 0) Implements ISAFCallback.Notify
             Console.WriteLine("notify: " & what.ToString())
         End Sub
-        Public Function MsgBox(ByVal id As Integer, ByVal text As String, ByVal style As SAFMsgBoxStyle) As SAFMsgBoxResult Implements ISAFCallback.MsgBox
+        Public Function MsgBox(ByVal id As Integer, ByVal text As String, ByVal style As MsgBoxStyle) As MsgBoxResult Implements ISAFCallback.MsgBox
             Console.WriteLine("message: " & text)
-            Return SAFMsgBoxResult.vbYes
+            Return MsgBoxResult.Yes
         End Function
     End Class
 

@@ -243,7 +243,7 @@ ErrLabel:
 34:     oDoc = mSAFConnect.Parent.InitObject("select count(*) as C from " & TableName & " where [Status]<>N'C'", "", "", "", SAFRecordSetType.SAFSnapshot)
 35:     If CInt(oDoc("C")) > 0 Then
 36:         If Not vCallBack Is Nothing Then
-37:             If vCallBack.MsgBox(IDSAFUser, mSAFConnect.Parent.Translate("Mes_ExistsUnfinshedOp", SAFLanguageEnum.SAFUserLanguage, SAFLanguageEnum.SAFSystemLanguage), SAFMsgBoxStyle.vbQuestion Or SAFMsgBoxStyle.vbYesNo Or SAFMsgBoxStyle.vbDefaultButton2) = SAFMsgBoxResult.vbNo Then
+37:             If vCallBack.MsgBox(IDSAFUser, mSAFConnect.Parent.Translate("Mes_ExistsUnfinshedOp", SAFLanguageEnum.SAFUserLanguage, SAFLanguageEnum.SAFSystemLanguage), MsgBoxStyle.Question Or MsgBoxStyle.YesNo Or MsgBoxStyle.DefaultButton2) = MsgBoxResult.No Then
 38:                 vOK = True
 39:                 GoTo ErrLabel
 40:             End If
@@ -430,7 +430,7 @@ ErrLabel:
 133:    If Not vCallBack Is Nothing Then
 134:        vCallBack.Notify(1001, enuSAFNotifies.enuSAFNotify2)
 135:        If vFailedMessage <> "" Then
-136:            vCallBack.MsgBox(1001, vFailedMessage, SAFMsgBoxStyle.vbInformation)
+136:            vCallBack.MsgBox(1001, vFailedMessage, MsgBoxStyle.Information)
 137:            ParamsValue(pParams, "FailedMessage", "1") = vFailedMessage
 138:        End If
 139:        vCallBack.Notify(1001, SAFTypeLibNET.enuSAFNotifies.enuSAFNotifyEnd)

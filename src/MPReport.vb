@@ -168,9 +168,9 @@ handle:
 
             If Not fInserted Then
                 If sError = "" Then
-                    mCallBack.MsgBox(1001, mSAFConnect.Parent.Translate("Mes_ReportError", SAFLanguageEnum.Español, SAFLanguageEnum.Catalan), SAFMsgBoxStyle.Exclamation)
+                    mCallBack.MsgBox(1001, mSAFConnect.Parent.Translate("Mes_ReportError", SAFLanguageEnum.Español, SAFLanguageEnum.Catalan), MsgBoxStyle.Exclamation)
                 Else
-                    mCallBack.MsgBox(1001, sError, SAFMsgBoxStyle.Exclamation)
+                    mCallBack.MsgBox(1001, sError, MsgBoxStyle.Exclamation)
                 End If
             End If
             mCallBack.Notify(1001, enuSAFNotifies.Executed)

@@ -559,19 +559,6 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         SAFDoNotAdviseExecuteFieldAttrEnum = 768
     End Enum
 
-    Public Enum SAFMsgBoxStyle
-        vbQuestion = 32
-        vbYesNo = 4
-        vbDefaultButton2 = 256
-        vbInformation = 64
-        Exclamation = 48
-    End Enum
-
-    Public Enum SAFMsgBoxResult
-        vbNo = 7
-        vbYes = 6
-    End Enum
-
     Public Enum ISAFAccessControl
         SAFAdmin = 0
     End Enum

@@ -72,7 +72,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
 
     Public Interface ISAFCallback
         Sub Notify(ByVal id As Integer, ByVal what As enuSAFNotifies, Optional ByVal text As String = "", Optional ByVal steps As Integer = 0)
-        Function MsgBox(ByVal id As Integer, ByVal text As String, ByVal style As SAFMsgBoxStyle) As SAFMsgBoxResult
+        Function MsgBox(ByVal id As Integer, ByVal text As String, ByVal style As MsgBoxStyle) As MsgBoxResult
     End Interface
 
     ''' <summary>A name and a value: a link field's LinkProperty names the field that fills its query.</summary>

@@ -7,13 +7,13 @@ Public Class TestCallback
     Implements ISAFCallback
     Public ReadOnly Notifies As New List(Of enuSAFNotifies)
     Public ReadOnly Messages As New List(Of String)
-    Public Answer As SAFMsgBoxResult = SAFMsgBoxResult.vbYes
+    Public Answer As MsgBoxResult = MsgBoxResult.Yes
 
     Public Sub Notify(ByVal id As Integer, ByVal what As enuSAFNotifies, Optional ByVal text As String = "", Optional ByVal steps As Integer = 0) Implements ISAFCallback.Notify
         Notifies.Add(what)
     End Sub
 
-    Public Function MsgBox(ByVal id As Integer, ByVal text As String, ByVal style As SAFMsgBoxStyle) As SAFMsgBoxResult Implements ISAFCallback.MsgBox
+    Public Function MsgBox(ByVal id As Integer, ByVal text As String, ByVal style As MsgBoxStyle) As MsgBoxResult Implements ISAFCallback.MsgBox
         Messages.Add(text)
         Return Answer
     End Function
@@ -211,7 +211,7 @@ Public Class CommandTests
     Public Sub CreateWarehouseDoc_Refuses(ByVal change As String, ByVal answer As String, ByVal messages As String, ByVal failed As String)
         Dim s As SAFServer = ProductionServer()
         Sql(s, change)
-        Dim cb As TestCallback = If(answer = "none", Nothing, New TestCallback With {.Answer = If(answer = "No", SAFMsgBoxResult.vbNo, SAFMsgBoxResult.vbYes)})
+        Dim cb As TestCallback = If(answer = "none", Nothing, New TestCallback With {.Answer = If(answer = "No", MsgBoxResult.No, MsgBoxResult.Yes)})
         Dim r = Exec(s, "MOWorkOrder", "CreateWarehouseDoc", 1, cb)
         Assert.NotEqual(True, r.Result)
         If cb IsNot Nothing Then Assert.Equal(messages, String.Join("|", cb.Messages))
