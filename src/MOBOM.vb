@@ -58,7 +58,7 @@ Imports Mellaria.SAF.ServFunctions
             vField = .newField
             With vField
                 .Name = "SYS_FLAGS"
-                .FType = SAFDataType.SAFInteger
+                .FType = SAFDataType.SAFShort
                 .Attributes(ISAFFieldAttributeEnum.AutoInc) = True
             End With
             .Add(vField)
@@ -86,7 +86,7 @@ Imports Mellaria.SAF.ServFunctions
             vField = .newField
             With vField
                 .Name = "DESCRIPTION"
-                .FType = SAFDataType.SAFText
+                .FType = SAFDataType.SAFMemo
                 .Attributes(ISAFFieldAttributeEnum.WasChanged) = True
             End With
             .Add(vField)
@@ -139,9 +139,7 @@ Imports Mellaria.SAF.ServFunctions
             vField = .newField
             With vField
                 .Name = "MOOPERATION"
-                ' The type is the sum of the two enum values. Both parts are needed for a field
-                ' that holds a linked parent object.
-                .FType = SAFDataType.SAFParent + SAFDataType.SAFIDispatch
+                .FType = SAFDataType.SAFLink
                 .LinkObject = "MOOPERATION"
                 ' The linked objects are marked transient, while this object reports Transient as
                 ' False in Attributes.
@@ -159,7 +157,7 @@ Imports Mellaria.SAF.ServFunctions
             vField = .newField
             With vField
                 .Name = "GRUNIT"
-                .FType = SAFDataType.SAFParent + SAFDataType.SAFIDispatch
+                .FType = SAFDataType.SAFLink
                 .LinkObject = "GRUNIT"
                 .LinkAttributes = LinkAttributeEnum.Transient
                 .LinkQuery = "ID=<?>"
@@ -172,7 +170,7 @@ Imports Mellaria.SAF.ServFunctions
             vField = .newField
             With vField
                 .Name = "GRARTICLECAT"
-                .FType = SAFDataType.SAFParent + SAFDataType.SAFIDispatch
+                .FType = SAFDataType.SAFLink
                 .LinkObject = "GRARTICLECAT"
                 .LinkAttributes = LinkAttributeEnum.Transient
                 .LinkQuery = "ID=<?>"
@@ -185,7 +183,7 @@ Imports Mellaria.SAF.ServFunctions
             vField = .newField
             With vField
                 .Name = "GRARTICLE"
-                .FType = SAFDataType.SAFParent + SAFDataType.SAFIDispatch
+                .FType = SAFDataType.SAFLink
                 .LinkObject = "GRARTICLE"
                 .LinkAttributes = LinkAttributeEnum.Transient
                 .LinkQuery = "ID=<?>"
@@ -198,7 +196,7 @@ Imports Mellaria.SAF.ServFunctions
             vField = .newField
             With vField
                 .Name = "DRSTORE"
-                .FType = SAFDataType.SAFParent + SAFDataType.SAFIDispatch
+                .FType = SAFDataType.SAFLink
                 .LinkObject = "DRSTORE"
                 .LinkAttributes = LinkAttributeEnum.Transient
                 .LinkQuery = "ID=<?>"

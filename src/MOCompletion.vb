@@ -60,7 +60,7 @@ Public Class MOCompletion
 
         With field
             .Name = "ID"
-            .FType = SAFTypeLibNET.SAFDataType.SAFInt
+            .FType = SAFTypeLibNET.SAFDataType.SAFLong
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFISAutoIncrement) = True
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsPrimaryKey) = True
             .IndexType = SAFTypeLibNET.IndexTypeEnum.SAFPrimary
@@ -71,7 +71,7 @@ Public Class MOCompletion
 
         With field
             .Name = "SYS_FLAGS"
-            .FType = SAFTypeLibNET.SAFDataType.SAFWord
+            .FType = SAFTypeLibNET.SAFDataType.SAFShort
             ' SAFIIsPrimaryKey is set on many fields, but only ID carries IndexType SAFPrimary and
             ' is named as Primary and Clustered in the class attributes.
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsPrimaryKey) = True
@@ -81,7 +81,7 @@ Public Class MOCompletion
         field = fieldList.newField
         With field
             .Name = "STATUS"
-            .FType = SAFTypeLibNET.SAFDataType.SAFChar
+            .FType = SAFTypeLibNET.SAFDataType.SAFText
             .Size = 1
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFINotNullable) = True
         End With
@@ -92,7 +92,7 @@ Public Class MOCompletion
         field = fieldList.newField
         With field
             .Name = "SORTNO"
-            .FType = SAFTypeLibNET.SAFDataType.SAFInt
+            .FType = SAFTypeLibNET.SAFDataType.SAFLong
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFINotNullable) = True
         End With
         fieldList.Add(field)
@@ -145,7 +145,7 @@ Public Class MOCompletion
         field = fieldList.newField
         With field
             .Name = "EXDOCTYPE"
-            .FType = SAFTypeLibNET.SAFDataType.SAFChar
+            .FType = SAFTypeLibNET.SAFDataType.SAFText
             .Size = 1
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFINotNullable) = True
         End With
@@ -155,7 +155,7 @@ Public Class MOCompletion
         field = fieldList.newField
         With field
             .Name = "ENDTIME"
-            .FType = SAFTypeLibNET.SAFDataType.SAFTimestamp
+            .FType = SAFTypeLibNET.SAFDataType.SAFDate
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFINotNullable) = True
         End With
         fieldList.Add(field)
@@ -164,7 +164,7 @@ Public Class MOCompletion
         field = fieldList.newField
         With field
             .Name = "ENDDATE"
-            .FType = SAFTypeLibNET.SAFDataType.SAFTimestamp
+            .FType = SAFTypeLibNET.SAFDataType.SAFDate
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFINotNullable) = True
         End With
         fieldList.Add(field)
@@ -173,7 +173,7 @@ Public Class MOCompletion
         field = fieldList.newField
         With field
             .Name = "DESCRIPTION"
-            .FType = SAFTypeLibNET.SAFDataType.SAFVarChar
+            .FType = SAFTypeLibNET.SAFDataType.SAFMemo
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFINotNullable) = True
         End With
         fieldList.Add(field)
@@ -181,7 +181,7 @@ Public Class MOCompletion
         field = fieldList.newField
         With field
             .Name = "BEGINTIME"
-            .FType = SAFTypeLibNET.SAFDataType.SAFTimestamp
+            .FType = SAFTypeLibNET.SAFDataType.SAFDate
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFINotNullable) = True
         End With
         fieldList.Add(field)
@@ -190,7 +190,7 @@ Public Class MOCompletion
         field = fieldList.newField
         With field
             .Name = "BEGINDATE"
-            .FType = SAFTypeLibNET.SAFDataType.SAFTimestamp
+            .FType = SAFTypeLibNET.SAFDataType.SAFDate
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFINotNullable) = True
         End With
         fieldList.Add(field)
@@ -198,7 +198,7 @@ Public Class MOCompletion
         field = fieldList.newField
         With field
             .Name = "IDMOOPERATION"
-            .FType = SAFTypeLibNET.SAFDataType.SAFInt
+            .FType = SAFTypeLibNET.SAFDataType.SAFLong
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsPrimaryKey) = True
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsRequired) = True
             ' Each field given IndexType SAFIndexed has a matching I_MOCompletion_ entry in the
@@ -212,7 +212,7 @@ Public Class MOCompletion
         field = fieldList.newField
         With field
             .Name = "IDMOWORKORDER"
-            .FType = SAFTypeLibNET.SAFDataType.SAFInt
+            .FType = SAFTypeLibNET.SAFDataType.SAFLong
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsPrimaryKey) = True
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsRequired) = True
             .IndexType = SAFTypeLibNET.IndexTypeEnum.SAFIndexed
@@ -223,7 +223,7 @@ Public Class MOCompletion
         field = fieldList.newField
         With field
             .Name = "IDWORKER"
-            .FType = SAFTypeLibNET.SAFDataType.SAFInt
+            .FType = SAFTypeLibNET.SAFDataType.SAFLong
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsPrimaryKey) = True
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsRequired) = True
             .IndexType = SAFTypeLibNET.IndexTypeEnum.SAFIndexed
@@ -234,7 +234,7 @@ Public Class MOCompletion
         field = fieldList.newField
         With field
             .Name = "IDWORKER2"
-            .FType = SAFTypeLibNET.SAFDataType.SAFInt
+            .FType = SAFTypeLibNET.SAFDataType.SAFLong
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsPrimaryKey) = True
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsRequired) = True
             .IndexType = SAFTypeLibNET.IndexTypeEnum.SAFIndexed
@@ -245,7 +245,7 @@ Public Class MOCompletion
         field = fieldList.newField
         With field
             .Name = "IDMRRESOURCE"
-            .FType = SAFTypeLibNET.SAFDataType.SAFInt
+            .FType = SAFTypeLibNET.SAFDataType.SAFLong
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsPrimaryKey) = True
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsRequired) = True
             .IndexType = SAFTypeLibNET.IndexTypeEnum.SAFIndexed
@@ -256,7 +256,7 @@ Public Class MOCompletion
         field = fieldList.newField
         With field
             .Name = "IDDDSTOREDROW"
-            .FType = SAFTypeLibNET.SAFDataType.SAFInt
+            .FType = SAFTypeLibNET.SAFDataType.SAFLong
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsPrimaryKey) = True
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsRequired) = True
             .IndexType = SAFTypeLibNET.IndexTypeEnum.SAFIndexed
@@ -267,7 +267,7 @@ Public Class MOCompletion
         field = fieldList.newField
         With field
             .Name = "IDGRARTICLE"
-            .FType = SAFTypeLibNET.SAFDataType.SAFInt
+            .FType = SAFTypeLibNET.SAFDataType.SAFLong
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsPrimaryKey) = True
             ' IDGRARTICLE and IDDRSTORE get no IndexType and no index entry in the class
             ' attributes.
@@ -279,7 +279,7 @@ Public Class MOCompletion
         field = fieldList.newField
         With field
             .Name = "IDDRSTORE"
-            .FType = SAFTypeLibNET.SAFDataType.SAFInt
+            .FType = SAFTypeLibNET.SAFDataType.SAFLong
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsPrimaryKey) = True
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsRequired) = True
         End With
@@ -288,7 +288,7 @@ Public Class MOCompletion
         field = fieldList.newField
         With field
             .Name = "MOOPERATION"
-            .FType = SAFTypeLibNET.SAFDataType.SAFObject
+            .FType = SAFTypeLibNET.SAFDataType.SAFLink
             ' LinkQuery "ID=<?>" is filled from the LinkProperty: the linked MOOPERATION record
             ' whose ID equals this record's IDMOOPERATION.
             .LinkObject = "MOOPERATION"
@@ -305,7 +305,7 @@ Public Class MOCompletion
         field = fieldList.newField
         With field
             .Name = "MOMATERIAL"
-            .FType = SAFTypeLibNET.SAFDataType.SAFObject
+            .FType = SAFTypeLibNET.SAFDataType.SAFLink
             .LinkObject = "MOMATERIAL"
             ' The flags are combined with +, which gives the same result as Or only while each
             ' flag is a distinct bit; adding a flag twice would produce a different value.
@@ -324,7 +324,7 @@ Public Class MOCompletion
         field = fieldList.newField
         With field
             .Name = "MOWORKORDER"
-            .FType = SAFTypeLibNET.SAFDataType.SAFObject
+            .FType = SAFTypeLibNET.SAFDataType.SAFLink
             .LinkObject = "MOWORKORDER"
             .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.SAFLMemberQuery
             .LinkQuery = "ID=<?>"
@@ -341,7 +341,7 @@ Public Class MOCompletion
             ' WORKER and WORKER2 both link to EREMPLOYEE, told apart only by the key field named
             ' in LinkProperty.Value.
             .Name = "WORKER"
-            .FType = SAFTypeLibNET.SAFDataType.SAFObject
+            .FType = SAFTypeLibNET.SAFDataType.SAFLink
             .LinkObject = "EREMPLOYEE"
             .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.SAFLMemberQuery
             .LinkQuery = "ID=<?>"
@@ -356,7 +356,7 @@ Public Class MOCompletion
         field = fieldList.newField
         With field
             .Name = "WORKER2"
-            .FType = SAFTypeLibNET.SAFDataType.SAFObject
+            .FType = SAFTypeLibNET.SAFDataType.SAFLink
             .LinkObject = "EREMPLOYEE"
             .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.SAFLMemberQuery
             .LinkQuery = "ID=<?>"
@@ -371,7 +371,7 @@ Public Class MOCompletion
         field = fieldList.newField
         With field
             .Name = "MRRESOURCE"
-            .FType = SAFTypeLibNET.SAFDataType.SAFObject
+            .FType = SAFTypeLibNET.SAFDataType.SAFLink
             .LinkObject = "MRRESOURCE"
             .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.SAFLMemberQuery
             .LinkQuery = "ID=<?>"
@@ -386,7 +386,7 @@ Public Class MOCompletion
         field = fieldList.newField
         With field
             .Name = "DDSTOREDROW"
-            .FType = SAFTypeLibNET.SAFDataType.SAFObject
+            .FType = SAFTypeLibNET.SAFDataType.SAFLink
             .LinkObject = "DDSTOREDROW"
             .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.SAFLMemberQuery
             .LinkQuery = "ID=<?>"
@@ -400,7 +400,7 @@ Public Class MOCompletion
         field = fieldList.newField
         With field
             .Name = "GRARTICLE"
-            .FType = SAFTypeLibNET.SAFDataType.SAFObject
+            .FType = SAFTypeLibNET.SAFDataType.SAFLink
             .LinkObject = "GRARTICLE"
             .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.SAFLMemberQuery
             .LinkQuery = "ID=<?>"
@@ -414,7 +414,7 @@ Public Class MOCompletion
         field = fieldList.newField
         With field
             .Name = "DRSTORE"
-            .FType = SAFTypeLibNET.SAFDataType.SAFObject
+            .FType = SAFTypeLibNET.SAFDataType.SAFLink
             .LinkObject = "DRSTORE"
             .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.SAFLMemberQuery
             .LinkQuery = "ID=<?>"

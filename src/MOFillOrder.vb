@@ -129,7 +129,7 @@ Imports System.Runtime.InteropServices
         newField = fields.newField
         With newField
             .Name = "ID"
-            .FType = SAFDataType.types_Long
+            .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.faKey) = True
             .Attributes(ISAFFieldAttributeEnum.faHidden) = True
             ' ID is the hidden unique key that the Clustered and Primary filters refer to.
@@ -140,7 +140,7 @@ Imports System.Runtime.InteropServices
         newField = fields.newField
         With newField
             .Name = "SYS_FLAGS"
-            .FType = SAFDataType.types_Integer
+            .FType = SAFDataType.SAFShort
             .Attributes(ISAFFieldAttributeEnum.faHidden) = True
         End With
         fields.Add(newField)
@@ -148,7 +148,7 @@ Imports System.Runtime.InteropServices
         newField = fields.newField
         With newField
             .Name = "SPECIFIC"
-            .FType = SAFDataType.types_Bool
+            .FType = SAFDataType.SAFBoolean
             .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
         End With
         fields.Add(newField)
@@ -156,7 +156,7 @@ Imports System.Runtime.InteropServices
         newField = fields.newField
         With newField
             .Name = "SHIFT"
-            .FType = SAFDataType.types_Long
+            .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
         End With
         fields.Add(newField)
@@ -164,7 +164,7 @@ Imports System.Runtime.InteropServices
         newField = fields.newField
         With newField
             .Name = "SETUPDURATIONSTR"
-            .FType = SAFDataType.types_String
+            .FType = SAFDataType.SAFText
             .Size = 127
             .Attributes(ISAFFieldAttributeEnum.faRepositoryHidden) = True
             .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
@@ -174,7 +174,7 @@ Imports System.Runtime.InteropServices
         newField = fields.newField
         With newField
             .Name = "SETUPDURATION"
-            .FType = SAFDataType.types_Long
+            .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
         End With
         fields.Add(newField)
@@ -182,7 +182,7 @@ Imports System.Runtime.InteropServices
         newField = fields.newField
         With newField
             .Name = "SAFETYLEADTIME"
-            .FType = SAFDataType.types_Long
+            .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
         End With
         fields.Add(newField)
@@ -190,7 +190,7 @@ Imports System.Runtime.InteropServices
         newField = fields.newField
         With newField
             .Name = "QUANTITY"
-            .FType = SAFDataType.types_Double
+            .FType = SAFDataType.SAFDouble
             .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
         End With
         fields.Add(newField)
@@ -198,7 +198,7 @@ Imports System.Runtime.InteropServices
         newField = fields.newField
         With newField
             .Name = "OPNO"
-            .FType = SAFDataType.types_Long
+            .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
         End With
         fields.Add(newField)
@@ -206,7 +206,7 @@ Imports System.Runtime.InteropServices
         newField = fields.newField
         With newField
             .Name = "NEXTOPNO"
-            .FType = SAFDataType.types_Long
+            .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
         End With
         fields.Add(newField)
@@ -214,7 +214,7 @@ Imports System.Runtime.InteropServices
         newField = fields.newField
         With newField
             .Name = "NAME"
-            .FType = SAFDataType.types_String
+            .FType = SAFDataType.SAFText
             .Size = 127
             .Attributes(ISAFFieldAttributeEnum.faRepositoryHidden) = True
             .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
@@ -224,7 +224,7 @@ Imports System.Runtime.InteropServices
         newField = fields.newField
         With newField
             .Name = "LOSSPERCENTAGE"
-            .FType = SAFDataType.types_Double
+            .FType = SAFDataType.SAFDouble
             .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
         End With
         fields.Add(newField)
@@ -232,7 +232,7 @@ Imports System.Runtime.InteropServices
         newField = fields.newField
         With newField
             .Name = "LEADTIME"
-            .FType = SAFDataType.types_Long
+            .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
         End With
         fields.Add(newField)
@@ -240,7 +240,7 @@ Imports System.Runtime.InteropServices
         newField = fields.newField
         With newField
             .Name = "FIXQUANTITY"
-            .FType = SAFDataType.types_Double
+            .FType = SAFDataType.SAFDouble
             .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
         End With
         fields.Add(newField)
@@ -248,7 +248,7 @@ Imports System.Runtime.InteropServices
         newField = fields.newField
         With newField
             .Name = "EXPECTEDEND"
-            .FType = SAFDataType.types_DateTime
+            .FType = SAFDataType.SAFDate
             .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
         End With
         fields.Add(newField)
@@ -256,7 +256,7 @@ Imports System.Runtime.InteropServices
         newField = fields.newField
         With newField
             .Name = "EXPECTEDBEGIN"
-            .FType = SAFDataType.types_DateTime
+            .FType = SAFDataType.SAFDate
             .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
         End With
         fields.Add(newField)
@@ -264,7 +264,7 @@ Imports System.Runtime.InteropServices
         newField = fields.newField
         With newField
             .Name = "DURATIONSTR"
-            .FType = SAFDataType.types_String
+            .FType = SAFDataType.SAFText
             .Size = 127
             .Attributes(ISAFFieldAttributeEnum.faRepositoryHidden) = True
             .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
@@ -274,7 +274,7 @@ Imports System.Runtime.InteropServices
         newField = fields.newField
         With newField
             .Name = "DURATION"
-            .FType = SAFDataType.types_Long
+            .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
         End With
         fields.Add(newField)
@@ -282,7 +282,7 @@ Imports System.Runtime.InteropServices
         newField = fields.newField
         With newField
             .Name = "DESCRIPTION2"
-            .FType = SAFDataType.types_Memo
+            .FType = SAFDataType.SAFMemo
             .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
         End With
         fields.Add(newField)
@@ -290,7 +290,7 @@ Imports System.Runtime.InteropServices
         newField = fields.newField
         With newField
             .Name = "DESCRIPTION"
-            .FType = SAFDataType.types_Memo
+            .FType = SAFDataType.SAFMemo
             .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
         End With
         fields.Add(newField)
@@ -298,7 +298,7 @@ Imports System.Runtime.InteropServices
         newField = fields.newField
         With newField
             .Name = "IDSAFUSER"
-            .FType = SAFDataType.types_Long
+            .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.faHidden) = True
             .Attributes(ISAFFieldAttributeEnum.faTrackChangesHidden) = True
         End With
@@ -307,7 +307,7 @@ Imports System.Runtime.InteropServices
         newField = fields.newField
         With newField
             .Name = "IDWORKER"
-            .FType = SAFDataType.types_Long
+            .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.faHidden) = True
             .Attributes(ISAFFieldAttributeEnum.faTrackChangesHidden) = True
             ' Only ID columns marked indexText get a named index in oaFilters. IDSAFUSER,
@@ -319,7 +319,7 @@ Imports System.Runtime.InteropServices
         newField = fields.newField
         With newField
             .Name = "IDPRODSTORE"
-            .FType = SAFDataType.types_Long
+            .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.faHidden) = True
             .Attributes(ISAFFieldAttributeEnum.faTrackChangesHidden) = True
         End With
@@ -328,7 +328,7 @@ Imports System.Runtime.InteropServices
         newField = fields.newField
         With newField
             .Name = "IDDRSTORE"
-            .FType = SAFDataType.types_Long
+            .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.faHidden) = True
             .Attributes(ISAFFieldAttributeEnum.faTrackChangesHidden) = True
         End With
@@ -337,7 +337,7 @@ Imports System.Runtime.InteropServices
         newField = fields.newField
         With newField
             .Name = "IDMRBOMROW"
-            .FType = SAFDataType.types_Long
+            .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.faHidden) = True
             .Attributes(ISAFFieldAttributeEnum.faTrackChangesHidden) = True
             .IndexType = IndexTypeEnum.indexText
@@ -347,7 +347,7 @@ Imports System.Runtime.InteropServices
         newField = fields.newField
         With newField
             .Name = "IDGRARTICLE"
-            .FType = SAFDataType.types_Long
+            .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.faHidden) = True
             .Attributes(ISAFFieldAttributeEnum.faTrackChangesHidden) = True
             .IndexType = IndexTypeEnum.indexText
@@ -357,7 +357,7 @@ Imports System.Runtime.InteropServices
         newField = fields.newField
         With newField
             .Name = "IDPRODARTICLE"
-            .FType = SAFDataType.types_Long
+            .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.faHidden) = True
             .Attributes(ISAFFieldAttributeEnum.faTrackChangesHidden) = True
             .IndexType = IndexTypeEnum.indexText
@@ -367,7 +367,7 @@ Imports System.Runtime.InteropServices
         newField = fields.newField
         With newField
             .Name = "IDMROPERATION"
-            .FType = SAFDataType.types_Long
+            .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.faHidden) = True
             .Attributes(ISAFFieldAttributeEnum.faTrackChangesHidden) = True
             .IndexType = IndexTypeEnum.indexText
@@ -377,7 +377,7 @@ Imports System.Runtime.InteropServices
         newField = fields.newField
         With newField
             .Name = "IDMRWORKCENTRE"
-            .FType = SAFDataType.types_Long
+            .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.faHidden) = True
             .Attributes(ISAFFieldAttributeEnum.faTrackChangesHidden) = True
             .IndexType = IndexTypeEnum.indexText
@@ -387,7 +387,7 @@ Imports System.Runtime.InteropServices
         newField = fields.newField
         With newField
             .Name = "IDMRWORKCENTREOP"
-            .FType = SAFDataType.types_Long
+            .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.faHidden) = True
             .Attributes(ISAFFieldAttributeEnum.faTrackChangesHidden) = True
             .IndexType = IndexTypeEnum.indexText
@@ -397,7 +397,7 @@ Imports System.Runtime.InteropServices
         newField = fields.newField
         With newField
             .Name = "IDGRUNIT"
-            .FType = SAFDataType.types_Long
+            .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.faHidden) = True
             .Attributes(ISAFFieldAttributeEnum.faTrackChangesHidden) = True
         End With
@@ -406,7 +406,7 @@ Imports System.Runtime.InteropServices
         newField = fields.newField
         With newField
             .Name = "IDSETUPUNIT"
-            .FType = SAFDataType.types_Long
+            .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.faHidden) = True
             .Attributes(ISAFFieldAttributeEnum.faTrackChangesHidden) = True
         End With
@@ -415,7 +415,7 @@ Imports System.Runtime.InteropServices
         newField = fields.newField
         With newField
             .Name = "IDSDORDERROW"
-            .FType = SAFDataType.types_Long
+            .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.faHidden) = True
             .Attributes(ISAFFieldAttributeEnum.faTrackChangesHidden) = True
             .IndexType = IndexTypeEnum.indexText
@@ -428,7 +428,7 @@ Imports System.Runtime.InteropServices
         newField = fields.newField
         With newField
             .Name = "SAFUSER"
-            .FType = SAFDataType.types_Object
+            .FType = SAFDataType.SAFLink
             .LinkObject = "SAFUSER"
             .LinkAttributes = LinkAttributeEnum.laLookup
             .LinkQuery = "ID=<?>"
@@ -442,7 +442,7 @@ Imports System.Runtime.InteropServices
         newField = fields.newField
         With newField
             .Name = "WORKER"
-            .FType = SAFDataType.types_Object
+            .FType = SAFDataType.SAFLink
             .LinkObject = "EREMPLOYEE"
             .LinkAttributes = LinkAttributeEnum.laLookup
             .LinkQuery = "ID=<?>"
@@ -459,7 +459,7 @@ Imports System.Runtime.InteropServices
             ' GRARTICLE, and GRUNIT and SETUPUNIT share GRUNIT, so LinkObject is not derived from
             ' the field name.
             .Name = "PRODSTORE"
-            .FType = SAFDataType.types_Object
+            .FType = SAFDataType.SAFLink
             .LinkObject = "DRSTORE"
             .LinkAttributes = LinkAttributeEnum.laLookup
             .LinkQuery = "ID=<?>"
@@ -473,7 +473,7 @@ Imports System.Runtime.InteropServices
         newField = fields.newField
         With newField
             .Name = "DRSTORE"
-            .FType = SAFDataType.types_Object
+            .FType = SAFDataType.SAFLink
             .LinkObject = "DRSTORE"
             .LinkAttributes = LinkAttributeEnum.laLookup
             .LinkQuery = "ID=<?>"
@@ -487,7 +487,7 @@ Imports System.Runtime.InteropServices
         newField = fields.newField
         With newField
             .Name = "MRBOMROW"
-            .FType = SAFDataType.types_Object
+            .FType = SAFDataType.SAFLink
             .LinkObject = "MRBOMROW"
             .LinkAttributes = LinkAttributeEnum.laLookup
             .LinkQuery = "ID=<?>"
@@ -501,7 +501,7 @@ Imports System.Runtime.InteropServices
         newField = fields.newField
         With newField
             .Name = "GRARTICLE"
-            .FType = SAFDataType.types_Object
+            .FType = SAFDataType.SAFLink
             .LinkObject = "GRARTICLE"
             .LinkAttributes = LinkAttributeEnum.laLookup
             .LinkQuery = "ID=<?>"
@@ -516,7 +516,7 @@ Imports System.Runtime.InteropServices
         newField = fields.newField
         With newField
             .Name = "PRODARTICLE"
-            .FType = SAFDataType.types_Object
+            .FType = SAFDataType.SAFLink
             .LinkObject = "GRARTICLE"
             .LinkAttributes = LinkAttributeEnum.laLookup
             .LinkQuery = "ID=<?>"
@@ -530,7 +530,7 @@ Imports System.Runtime.InteropServices
         newField = fields.newField
         With newField
             .Name = "MROPERATION"
-            .FType = SAFDataType.types_Object
+            .FType = SAFDataType.SAFLink
             .LinkObject = "MROPERATION"
             .LinkAttributes = LinkAttributeEnum.laLookup
             .LinkQuery = "ID=<?>"
@@ -544,7 +544,7 @@ Imports System.Runtime.InteropServices
         newField = fields.newField
         With newField
             .Name = "MRWORKCENTRE"
-            .FType = SAFDataType.types_Object
+            .FType = SAFDataType.SAFLink
             .LinkObject = "MRWORKCENTRE"
             .LinkAttributes = LinkAttributeEnum.laLookup
             .LinkQuery = "ID=<?>"
@@ -558,7 +558,7 @@ Imports System.Runtime.InteropServices
         newField = fields.newField
         With newField
             .Name = "MRWORKCENTREOP"
-            .FType = SAFDataType.types_Object
+            .FType = SAFDataType.SAFLink
             .LinkObject = "MRWORKCENTREOP"
             .LinkAttributes = LinkAttributeEnum.laLookup
             .LinkQuery = "ID=<?>"
@@ -572,7 +572,7 @@ Imports System.Runtime.InteropServices
         newField = fields.newField
         With newField
             .Name = "GRUNIT"
-            .FType = SAFDataType.types_Object
+            .FType = SAFDataType.SAFLink
             .LinkObject = "GRUNIT"
             .LinkAttributes = LinkAttributeEnum.laLookup
             .LinkQuery = "ID=<?>"
@@ -586,7 +586,7 @@ Imports System.Runtime.InteropServices
         newField = fields.newField
         With newField
             .Name = "SETUPUNIT"
-            .FType = SAFDataType.types_Object
+            .FType = SAFDataType.SAFLink
             .LinkObject = "GRUNIT"
             .LinkAttributes = LinkAttributeEnum.laLookup
             .LinkQuery = "ID=<?>"
@@ -600,7 +600,7 @@ Imports System.Runtime.InteropServices
         newField = fields.newField
         With newField
             .Name = "SDORDERROW"
-            .FType = SAFDataType.types_Object
+            .FType = SAFDataType.SAFLink
             .LinkObject = "SDORDERROW"
             .LinkAttributes = LinkAttributeEnum.laLookup
             .LinkQuery = "ID=<?>"

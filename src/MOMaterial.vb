@@ -54,7 +54,7 @@ Public Class MOMaterial
          newField = .newField
          With newField
             .Name = "ID"
-            .FType = SAFNumeric
+            .FType = SAFLong
             .Attributes(SAFFieldPrimaryKey) = True
             .Attributes(SAFFieldAutoIncrement) = True
             .IndexType = SAFSortedIndex
@@ -64,7 +64,7 @@ Public Class MOMaterial
          newField = .newField
          With newField
             .Name = "SYS_FLAGS"
-            .FType = SAFLong
+            .FType = SAFShort
             .Attributes(SAFFieldAutoIncrement) = True
          End With
          .Add(newField)
@@ -89,7 +89,7 @@ Public Class MOMaterial
          newField = .newField
          With newField
             .Name = "DESCRIPTION"
-            .FType = SAFString
+            .FType = SAFMemo
             .Attributes(SAFFieldSynthetic) = True
          End With
          .Add(newField)
@@ -99,7 +99,7 @@ Public Class MOMaterial
          newField = .newField
          With newField
             .Name = "IDMOCOMPLETION"
-            .FType = SAFNumeric
+            .FType = SAFLong
             .Attributes(SAFFieldAutoIncrement) = True
             .Attributes(SAFFieldReadOnly) = True
             .IndexType = SAFUnsortedIndex
@@ -109,7 +109,7 @@ Public Class MOMaterial
          newField = .newField
          With newField
             .Name = "IDGRUNIT"
-            .FType = SAFNumeric
+            .FType = SAFLong
             .Attributes(SAFFieldAutoIncrement) = True
             .Attributes(SAFFieldReadOnly) = True
          End With
@@ -118,7 +118,7 @@ Public Class MOMaterial
          newField = .newField
          With newField
             .Name = "IDDDSTOREDROW"
-            .FType = SAFNumeric
+            .FType = SAFLong
             .Attributes(SAFFieldAutoIncrement) = True
             .Attributes(SAFFieldReadOnly) = True
             .IndexType = SAFUnsortedIndex
@@ -128,7 +128,7 @@ Public Class MOMaterial
          newField = .newField
          With newField
             .Name = "IDGRARTICLE"
-            .FType = SAFNumeric
+            .FType = SAFLong
             .Attributes(SAFFieldAutoIncrement) = True
             .Attributes(SAFFieldReadOnly) = True
             .IndexType = SAFUnsortedIndex
@@ -138,7 +138,7 @@ Public Class MOMaterial
          newField = .newField
          With newField
             .Name = "IDDRSTORE"
-            .FType = SAFNumeric
+            .FType = SAFLong
             .Attributes(SAFFieldAutoIncrement) = True
             .Attributes(SAFFieldReadOnly) = True
          End With
@@ -149,7 +149,7 @@ Public Class MOMaterial
          newField = .newField
          With newField
             .Name = "MOCOMPLETION"
-            .FType = SAFObject
+            .FType = SAFLink
             .LinkObject = "MOCOMPLETION"
             .LinkAttributes = SAFLinkAsCommand
             .LinkQuery = "ID=<?>"
@@ -163,7 +163,7 @@ Public Class MOMaterial
          newField = .newField
          With newField
             .Name = "GRUNIT"
-            .FType = SAFObject
+            .FType = SAFLink
             .LinkObject = "GRUNIT"
             .LinkAttributes = SAFLinkAsCommand
             .LinkQuery = "ID=<?>"
@@ -177,7 +177,7 @@ Public Class MOMaterial
          newField = .newField
          With newField
             .Name = "DDSTOREDROW"
-            .FType = SAFObject
+            .FType = SAFLink
             .LinkObject = "DDSTOREDROW"
             .LinkAttributes = SAFLinkAsCommand
             .LinkQuery = "ID=<?>"
@@ -191,7 +191,7 @@ Public Class MOMaterial
          newField = .newField
          With newField
             .Name = "GRARTICLE"
-            .FType = SAFObject
+            .FType = SAFLink
             .LinkObject = "GRARTICLE"
             .LinkAttributes = SAFLinkAsCommand
             .LinkQuery = "ID=<?>"
@@ -205,7 +205,7 @@ Public Class MOMaterial
          newField = .newField
          With newField
             .Name = "DRSTORE"
-            .FType = SAFObject
+            .FType = SAFLink
             .LinkObject = "DRSTORE"
             .LinkAttributes = SAFLinkAsCommand
             .LinkQuery = "ID=<?>"

@@ -38,7 +38,7 @@ Imports Mellaria.SAF.ServFunctions
             lField = .newField
             With lField
                 .Name = "ID"
-                .FType = SAFDataType.FIXED_PRECISION
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeReadOnly) = True
                 .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeHidden) = True
                 ' ID is the only unique index, and the one-to-many child links join on it.
@@ -49,7 +49,7 @@ Imports Mellaria.SAF.ServFunctions
             lField = .newField
             With lField
                 .Name = "SYS_FLAGS"
-                .FType = SAFDataType.flags
+                .FType = SAFDataType.SAFShort
                 .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeHidden) = True
             End With
             .Add(lField)
@@ -57,7 +57,7 @@ Imports Mellaria.SAF.ServFunctions
             lField = .newField
             With lField
                 .Name = "STATUS"
-                .FType = SAFDataType.varchar
+                .FType = SAFDataType.SAFText
                 .Size = 1
                 .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
             End With
@@ -66,7 +66,7 @@ Imports Mellaria.SAF.ServFunctions
             lField = .newField
             With lField
                 .Name = "SHIFT"
-                .FType = SAFDataType.FIXED_PRECISION
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
             End With
             .Add(lField)
@@ -74,7 +74,7 @@ Imports Mellaria.SAF.ServFunctions
             lField = .newField
             With lField
                 .Name = "SETUPDURATION"
-                .FType = SAFDataType.FLOATING_POINT
+                .FType = SAFDataType.SAFDate
                 .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
             End With
             .Add(lField)
@@ -83,7 +83,7 @@ Imports Mellaria.SAF.ServFunctions
             lField = .newField
             With lField
                 .Name = "SAFETYLEADTIME"
-                .FType = SAFDataType.FIXED_PRECISION
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
             End With
             .Add(lField)
@@ -91,7 +91,7 @@ Imports Mellaria.SAF.ServFunctions
             lField = .newField
             With lField
                 .Name = "REALDURATION"
-                .FType = SAFDataType.FLOATING_POINT
+                .FType = SAFDataType.SAFDate
                 .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
             End With
             .Add(lField)
@@ -99,7 +99,7 @@ Imports Mellaria.SAF.ServFunctions
             lField = .newField
             With lField
                 .Name = "QUANTITY"
-                .FType = SAFDataType.CURRENCY
+                .FType = SAFDataType.SAFCurrency
                 .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
             End With
             .Add(lField)
@@ -107,7 +107,7 @@ Imports Mellaria.SAF.ServFunctions
             lField = .newField
             With lField
                 .Name = "OPNO"
-                .FType = SAFDataType.FIXED_PRECISION
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
                 .IndexType = IndexTypeEnum.NotUnique
             End With
@@ -116,7 +116,7 @@ Imports Mellaria.SAF.ServFunctions
             lField = .newField
             With lField
                 .Name = "NEXTOPNO"
-                .FType = SAFDataType.FIXED_PRECISION
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
             End With
             .Add(lField)
@@ -124,7 +124,7 @@ Imports Mellaria.SAF.ServFunctions
             lField = .newField
             With lField
                 .Name = "NAME"
-                .FType = SAFDataType.varchar
+                .FType = SAFDataType.SAFText
                 .Size = 127
                 .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeIndispensable) = True
                 .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
@@ -134,7 +134,7 @@ Imports Mellaria.SAF.ServFunctions
             lField = .newField
             With lField
                 .Name = "LOSSPERCENTAGE"
-                .FType = SAFDataType.CURRENCY
+                .FType = SAFDataType.SAFCurrency
                 .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
             End With
             .Add(lField)
@@ -142,7 +142,7 @@ Imports Mellaria.SAF.ServFunctions
             lField = .newField
             With lField
                 .Name = "LEADTIME"
-                .FType = SAFDataType.FIXED_PRECISION
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
             End With
             .Add(lField)
@@ -150,7 +150,7 @@ Imports Mellaria.SAF.ServFunctions
             lField = .newField
             With lField
                 .Name = "EXPECTEDEND"
-                .FType = SAFDataType.FLOATING_POINT
+                .FType = SAFDataType.SAFDate
                 .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
             End With
             .Add(lField)
@@ -158,7 +158,7 @@ Imports Mellaria.SAF.ServFunctions
             lField = .newField
             With lField
                 .Name = "EXPECTEDBEGIN"
-                .FType = SAFDataType.FLOATING_POINT
+                .FType = SAFDataType.SAFDate
                 .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
             End With
             .Add(lField)
@@ -166,7 +166,7 @@ Imports Mellaria.SAF.ServFunctions
             lField = .newField
             With lField
                 .Name = "EXDOCTYPE"
-                .FType = SAFDataType.varchar
+                .FType = SAFDataType.SAFText
                 .Size = 1
                 .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
             End With
@@ -175,21 +175,21 @@ Imports Mellaria.SAF.ServFunctions
             lField = .newField
             With lField
                 .Name = "DURATION"
-                .FType = SAFDataType.FLOATING_POINT
+                .FType = SAFDataType.SAFDate
                 .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
             End With
             .Add(lField)
             lField = .newField
             With lField
                 .Name = "DESCRIPTION"
-                .FType = SAFDataType.TEXT
+                .FType = SAFDataType.SAFMemo
                 .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
             End With
             .Add(lField)
             lField = .newField
             With lField
                 .Name = "IDSDORDER"
-                .FType = SAFDataType.FIXED_PRECISION
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeHidden) = True
                 .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeInternal) = True
                 .IndexType = IndexTypeEnum.NotUnique
@@ -199,7 +199,7 @@ Imports Mellaria.SAF.ServFunctions
             lField = .newField
             With lField
                 .Name = "IDMOORDER"
-                .FType = SAFDataType.FIXED_PRECISION
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeHidden) = True
                 .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeInternal) = True
                 .IndexType = IndexTypeEnum.NotUnique
@@ -209,7 +209,7 @@ Imports Mellaria.SAF.ServFunctions
             lField = .newField
             With lField
                 .Name = "IDMROPERATION"
-                .FType = SAFDataType.FIXED_PRECISION
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeHidden) = True
                 .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeInternal) = True
                 .IndexType = IndexTypeEnum.NotUnique
@@ -219,7 +219,7 @@ Imports Mellaria.SAF.ServFunctions
             lField = .newField
             With lField
                 .Name = "IDMRROUTE"
-                .FType = SAFDataType.FIXED_PRECISION
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeHidden) = True
                 .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeInternal) = True
                 .IndexType = IndexTypeEnum.NotUnique
@@ -229,7 +229,7 @@ Imports Mellaria.SAF.ServFunctions
             lField = .newField
             With lField
                 .Name = "IDMRWORKCENTRE"
-                .FType = SAFDataType.FIXED_PRECISION
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeHidden) = True
                 .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeInternal) = True
                 .IndexType = IndexTypeEnum.NotUnique
@@ -239,7 +239,7 @@ Imports Mellaria.SAF.ServFunctions
             lField = .newField
             With lField
                 .Name = "IDEREMPLOYEE"
-                .FType = SAFDataType.FIXED_PRECISION
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeHidden) = True
                 .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeInternal) = True
                 .IndexType = IndexTypeEnum.NotUnique
@@ -249,7 +249,7 @@ Imports Mellaria.SAF.ServFunctions
             lField = .newField
             With lField
                 .Name = "IDGRARTICLE"
-                .FType = SAFDataType.FIXED_PRECISION
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeHidden) = True
                 .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeInternal) = True
                 .IndexType = IndexTypeEnum.NotUnique
@@ -260,7 +260,7 @@ Imports Mellaria.SAF.ServFunctions
             lField = .newField
             With lField
                 .Name = "IDDRSTORE"
-                .FType = SAFDataType.FIXED_PRECISION
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeHidden) = True
                 .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeInternal) = True
             End With
@@ -269,7 +269,7 @@ Imports Mellaria.SAF.ServFunctions
             lField = .newField
             With lField
                 .Name = "IDMRWORKCENTREOP"
-                .FType = SAFDataType.FIXED_PRECISION
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeHidden) = True
                 .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeInternal) = True
                 .IndexType = IndexTypeEnum.NotUnique
@@ -279,7 +279,7 @@ Imports Mellaria.SAF.ServFunctions
             lField = .newField
             With lField
                 .Name = "SDORDER"
-                .FType = SAFDataType.PARENT
+                .FType = SAFDataType.SAFLink
                 .LinkObject = "SDORDER"
                 .LinkAttributes = LinkAttributeEnum.oneToOne
                 ' The sales order link matches IDREF on SDORDER, while every other parent link
@@ -296,7 +296,7 @@ Imports Mellaria.SAF.ServFunctions
             lField = .newField
             With lField
                 .Name = "MOORDER"
-                .FType = SAFDataType.parent
+                .FType = SAFDataType.SAFLink
                 .LinkObject = "MOORDER"
                 .LinkAttributes = LinkAttributeEnum.oneToOne
                 ' One-to-one parent link: the MOORDER record whose ID equals this record's
@@ -313,7 +313,7 @@ Imports Mellaria.SAF.ServFunctions
             lField = .newField
             With lField
                 .Name = "MROPERATION"
-                .FType = SAFDataType.parent
+                .FType = SAFDataType.SAFLink
                 .LinkObject = "MROPERATION"
                 .LinkAttributes = LinkAttributeEnum.oneToOne
                 .LinkQuery = "ID=<?>"
@@ -328,7 +328,7 @@ Imports Mellaria.SAF.ServFunctions
             lField = .newField
             With lField
                 .Name = "MRROUTE"
-                .FType = SAFDataType.parent
+                .FType = SAFDataType.SAFLink
                 .LinkObject = "MRROUTE"
                 .LinkAttributes = LinkAttributeEnum.oneToOne
                 .LinkQuery = "ID=<?>"
@@ -343,7 +343,7 @@ Imports Mellaria.SAF.ServFunctions
             lField = .newField
             With lField
                 .Name = "MRWORKCENTRE"
-                .FType = SAFDataType.parent
+                .FType = SAFDataType.SAFLink
                 .LinkObject = "MRWORKCENTRE"
                 .LinkAttributes = LinkAttributeEnum.oneToOne
                 .LinkQuery = "ID=<?>"
@@ -358,7 +358,7 @@ Imports Mellaria.SAF.ServFunctions
             lField = .newField
             With lField
                 .name = "MOCOMPLETION"
-                .FType = SAFDataType.parent
+                .FType = SAFDataType.SAFLink
                 .LinkObject = "MOCOMPLETION"
                 .LinkAttributes = LinkAttributeEnum.OneToMany
                 ' One-to-many child link, with the direction reversed: it selects every
@@ -374,7 +374,7 @@ Imports Mellaria.SAF.ServFunctions
             lField = .newField
             With lField
                 .name = "MOBOM"
-                .FType = SAFDataType.parent
+                .FType = SAFDataType.SAFLink
                 .LinkObject = "MOBOM"
                 .LinkAttributes = LinkAttributeEnum.onetomany
                 ' Same reversed pattern for the MOBOM child rows.
@@ -389,7 +389,7 @@ Imports Mellaria.SAF.ServFunctions
             lField = .newField
             With lField
                 .Name = "EREMPLOYEE"
-                .FType = SAFDataType.parent
+                .FType = SAFDataType.SAFLink
                 .LinkObject = "EREMPLOYEE"
                 .LinkAttributes = LinkAttributeEnum.oneToOne
                 .LinkQuery = "ID=<?>"
@@ -404,7 +404,7 @@ Imports Mellaria.SAF.ServFunctions
             lField = .newField
             With lField
                 .Name = "GRARTICLE"
-                .FType = SAFDataType.parent
+                .FType = SAFDataType.SAFLink
                 .LinkObject = "GRARTICLE"
                 .LinkAttributes = LinkAttributeEnum.oneToOne
                 .LinkQuery = "ID=<?>"
@@ -419,7 +419,7 @@ Imports Mellaria.SAF.ServFunctions
             lField = .newField
             With lField
                 .Name = "DRSTORE"
-                .FType = SAFDataType.parent
+                .FType = SAFDataType.SAFLink
                 .LinkObject = "DRSTORE"
                 .LinkAttributes = LinkAttributeEnum.oneToOne
                 .LinkQuery = "ID=<?>"
@@ -434,7 +434,7 @@ Imports Mellaria.SAF.ServFunctions
             lField = .newField
             With lField
                 .Name = "MRWORKCENTREOP"
-                .FType = SAFDataType.parent
+                .FType = SAFDataType.SAFLink
                 .LinkObject = "MRWORKCENTREOP"
                 .LinkAttributes = LinkAttributeEnum.oneToOne
                 .LinkQuery = "ID=<?>"

@@ -240,7 +240,7 @@ ExitSub:
 
         With varField
             .Name = "ID"
-            .FType = SAFDataType.SAF_dtLong
+            .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.SAF_fdClusteredIndex) = True
             .Attributes(ISAFFieldAttributeEnum.SAF_fdPrimaryKey) = True
             .IndexType = IndexTypeEnum.SAF_ixPrimaryKey
@@ -250,7 +250,7 @@ ExitSub:
         varField = varFields.newField
         With varField
             .Name = "SYS_FLAGS"
-            .FType = SAFDataType.SAF_dtByte
+            .FType = SAFDataType.SAFShort
             .Attributes(ISAFFieldAttributeEnum.SAF_fdPrimaryKey) = True
         End With
         varFields.Add(varField)
@@ -258,7 +258,7 @@ ExitSub:
         varField = varFields.newField
         With varField
             .Name = "TYPE"
-            .FType = SAFDataType.SAF_dtCharArr
+            .FType = SAFDataType.SAFText
             .Size = 127
             .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
             .Attributes(ISAFFieldAttributeEnum.SAF_fdNotNull) = True
@@ -268,7 +268,7 @@ ExitSub:
         varField = varFields.newField
         With varField
             .Name = "STATUS"
-            .FType = SAFDataType.SAF_dtCharArr
+            .FType = SAFDataType.SAFText
             .Size = 1
             .Attributes(ISAFFieldAttributeEnum.SAF_fdNotNull) = True
         End With
@@ -277,7 +277,7 @@ ExitSub:
         varField = varFields.newField
         With varField
             .Name = "SOURCEDOCNO"
-            .FType = SAFDataType.SAF_dtCharArr
+            .FType = SAFDataType.SAFText
             .Size = 127
             .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
             .Attributes(ISAFFieldAttributeEnum.SAF_fdNotNull) = True
@@ -287,7 +287,7 @@ ExitSub:
         varField = varFields.newField
         With varField
             .Name = "QUANTITY"
-            .FType = SAFDataType.SAF_dtDouble
+            .FType = SAFDataType.SAFDouble
             .Attributes(ISAFFieldAttributeEnum.SAF_fdNotNull) = True
         End With
         varFields.Add(varField)
@@ -295,7 +295,7 @@ ExitSub:
         varField = varFields.newField
         With varField
             .Name = "PRODUCTIONDATE"
-            .FType = SAFDataType.SAF_dtDate
+            .FType = SAFDataType.SAFDate
             .Attributes(ISAFFieldAttributeEnum.SAF_fdNotNull) = True
         End With
         varFields.Add(varField)
@@ -303,7 +303,7 @@ ExitSub:
         varField = varFields.newField
         With varField
             .Name = "EXPECTEDDATE"
-            .FType = SAFDataType.SAF_dtDate
+            .FType = SAFDataType.SAFDate
             .Attributes(ISAFFieldAttributeEnum.SAF_fdNotNull) = True
         End With
         varFields.Add(varField)
@@ -311,7 +311,7 @@ ExitSub:
         varField = varFields.newField
         With varField
             .Name = "EXDOCTYPE"
-            .FType = SAFDataType.SAF_dtCharArr
+            .FType = SAFDataType.SAFText
             .Size = 1
             .Attributes(ISAFFieldAttributeEnum.SAF_fdNotNull) = True
         End With
@@ -320,7 +320,7 @@ ExitSub:
         varField = varFields.newField
         With varField
             .Name = "DOCGUID"
-            .FType = SAFDataType.SAF_dtGUID
+            .FType = SAFDataType.SAFGUID
             .Attributes(ISAFFieldAttributeEnum.SAF_fdPrimaryKey) = True
             .IndexType = IndexTypeEnum.SAF_ixUnique
         End With
@@ -329,7 +329,7 @@ ExitSub:
         varField = varFields.newField
         With varField
             .Name = "DESCRIPTION"
-            .FType = SAFDataType.SAF_dtString
+            .FType = SAFDataType.SAFMemo
             .Attributes(ISAFFieldAttributeEnum.SAF_fdNotNull) = True
         End With
         varFields.Add(varField)
@@ -339,7 +339,7 @@ ExitSub:
         varField = varFields.newField
         With varField
             .Name = "IDSDORDER"
-            .FType = SAFDataType.SAF_dtLong
+            .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.SAF_fdPrimaryKey) = True
             .Attributes(ISAFFieldAttributeEnum.SAF_fdHidden) = True
             .IndexType = IndexTypeEnum.SAF_ixUnique
@@ -349,7 +349,7 @@ ExitSub:
         varField = varFields.newField
         With varField
             .Name = "IDDRSTORE"
-            .FType = SAFDataType.SAF_dtLong
+            .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.SAF_fdPrimaryKey) = True
             .Attributes(ISAFFieldAttributeEnum.SAF_fdHidden) = True
         End With
@@ -358,7 +358,7 @@ ExitSub:
         varField = varFields.newField
         With varField
             .Name = "IDSDORDERROW"
-            .FType = SAFDataType.SAF_dtLong
+            .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.SAF_fdPrimaryKey) = True
             .Attributes(ISAFFieldAttributeEnum.SAF_fdHidden) = True
             .IndexType = IndexTypeEnum.SAF_ixUnique
@@ -368,7 +368,7 @@ ExitSub:
         varField = varFields.newField
         With varField
             .Name = "IDGRDOCSERIES"
-            .FType = SAFDataType.SAF_dtLong
+            .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.SAF_fdPrimaryKey) = True
             .Attributes(ISAFFieldAttributeEnum.SAF_fdHidden) = True
             .IndexType = IndexTypeEnum.SAF_ixUnique
@@ -378,7 +378,7 @@ ExitSub:
         varField = varFields.newField
         With varField
             .Name = "IDGRARTICLE"
-            .FType = SAFDataType.SAF_dtLong
+            .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.SAF_fdPrimaryKey) = True
             .Attributes(ISAFFieldAttributeEnum.SAF_fdHidden) = True
             .IndexType = IndexTypeEnum.SAF_ixUnique
@@ -388,7 +388,7 @@ ExitSub:
         varField = varFields.newField
         With varField
             .Name = "IDMRROUTE"
-            .FType = SAFDataType.SAF_dtLong
+            .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.SAF_fdPrimaryKey) = True
             .Attributes(ISAFFieldAttributeEnum.SAF_fdHidden) = True
             .IndexType = IndexTypeEnum.SAF_ixUnique
@@ -403,7 +403,7 @@ ExitSub:
         ' LinkProperty.Value.
         With varField
             .Name = "SDORDER"
-            .FType = SAFDataType.SAF_dtReference
+            .FType = SAFDataType.SAFLink
             .LinkObject = "SDORDER"
             .LinkAttributes = LinkAttributeEnum.SAF_lnWhereSubst
             .LinkQuery = "IDREF=<?>"
@@ -419,7 +419,7 @@ ExitSub:
         varField = varFields.newField
         With varField
             .Name = "MOOPERATION"
-            .FType = SAFDataType.SAF_dtReference
+            .FType = SAFDataType.SAFLink
             .LinkObject = "MOOPERATION"
             .LinkAttributes = LinkAttributeEnum.SAF_lnDefault
             .LinkQuery = "IDMOORDER=<?>"
@@ -433,7 +433,7 @@ ExitSub:
         varField = varFields.newField
         With varField
             .Name = "DRSTORE"
-            .FType = SAFDataType.SAF_dtReference
+            .FType = SAFDataType.SAFLink
             .LinkObject = "DRSTORE"
             .LinkAttributes = LinkAttributeEnum.SAF_lnWhereSubst
             .LinkQuery = "ID=<?>"
@@ -447,7 +447,7 @@ ExitSub:
         varField = varFields.newField
         With varField
             .Name = "SDORDERROW"
-            .FType = SAFDataType.SAF_dtReference
+            .FType = SAFDataType.SAFLink
             .LinkObject = "SDORDERROW"
             .LinkAttributes = LinkAttributeEnum.SAF_lnWhereSubst
             .LinkQuery = "ID=<?>"
@@ -461,7 +461,7 @@ ExitSub:
         varField = varFields.newField
         With varField
             .Name = "GRDOCSERIES"
-            .FType = SAFDataType.SAF_dtReference
+            .FType = SAFDataType.SAFLink
             .LinkObject = "GRDOCSERIES"
             .LinkAttributes = LinkAttributeEnum.SAF_lnWhereSubst
             .LinkQuery = "ID=<?>"
@@ -475,7 +475,7 @@ ExitSub:
         varField = varFields.newField
         With varField
             .Name = "GRARTICLE"
-            .FType = SAFDataType.SAF_dtReference
+            .FType = SAFDataType.SAFLink
             .LinkObject = "GRARTICLE"
             .LinkAttributes = LinkAttributeEnum.SAF_lnWhereSubst
             .LinkQuery = "ID=<?>"
@@ -489,7 +489,7 @@ ExitSub:
         varField = varFields.newField
         With varField
             .Name = "MRROUTE"
-            .FType = SAFDataType.SAF_dtReference
+            .FType = SAFDataType.SAFLink
             .LinkObject = "MRROUTE"
             .LinkAttributes = LinkAttributeEnum.SAF_lnWhereSubst
             .LinkQuery = "ID=<?>"

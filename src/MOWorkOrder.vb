@@ -470,7 +470,7 @@ ErrLabel:
             f = .newField()
             With f
                 .Name = "ID"
-                .FType = SAFDataType.SAFInt4
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFKey) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFNotNull) = True
                 .IndexType = IndexTypeEnum.IndexUnique
@@ -480,7 +480,7 @@ ErrLabel:
             f = .newField()
             With f
                 .Name = "SYS_FLAGS"
-                .FType = SAFDataType.SAFInt2
+                .FType = SAFDataType.SAFShort
                 .Attributes(ISAFFieldAttributeEnum.SAFNotNull) = True
             End With
             .Add(f)
@@ -515,7 +515,7 @@ ErrLabel:
             f = .newField()
             With f
                 .Name = "EXPLANATION"
-                .FType = SAFDataType.SAFLongtext
+                .FType = SAFDataType.SAFMemo
                 .Attributes(ISAFFieldAttributeEnum.SAFSystem) = True
             End With
             .Add(f)
@@ -531,7 +531,7 @@ ErrLabel:
             f = .newField()
             With f
                 .Name = "IDGRDOCSERIES"
-                .FType = SAFDataType.SAFInt4
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFNotNull) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFRequired) = True
                 .IndexType = IndexTypeEnum.IndexNormal
@@ -541,7 +541,7 @@ ErrLabel:
             f = .newField()
             With f
                 .Name = "IDEREMPLOYEE"
-                .FType = SAFDataType.SAFInt4
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFNotNull) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFRequired) = True
             End With
@@ -550,7 +550,7 @@ ErrLabel:
             f = .newField()
             With f
                 .Name = "IDWORKER"
-                .FType = SAFDataType.SAFInt4
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFNotNull) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFRequired) = True
             End With
@@ -559,7 +559,7 @@ ErrLabel:
             f = .newField()
             With f
                 .Name = "IDMRRESOURCE"
-                .FType = SAFDataType.SAFInt4
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFNotNull) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFRequired) = True
                 .IndexType = IndexTypeEnum.IndexNormal
@@ -569,7 +569,7 @@ ErrLabel:
             f = .newField()
             With f
                 .Name = "IDMRWORKCENTRE"
-                .FType = SAFDataType.SAFInt4
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFNotNull) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFRequired) = True
                 .IndexType = IndexTypeEnum.IndexNormal
@@ -580,7 +580,7 @@ ErrLabel:
             With f
                 .Name = "GRDOCSERIES"
 
-                .FType = SAFDataType.SAFAnchorRecord
+                .FType = SAFDataType.SAFLink
                 .LinkObject = "GRDOCSERIES"
                 .LinkAttributes = 16384
 
@@ -598,7 +598,7 @@ ErrLabel:
             With f
                 .Name = "MOCOMPLETION"
 
-                .FType = SAFDataType.SAFAnchorRecord
+                .FType = SAFDataType.SAFLink
                 .LinkObject = "MOCOMPLETION"
                 .LinkAttributes = 8195
 
@@ -614,7 +614,7 @@ ErrLabel:
             With f
                 .Name = "EREMPLOYEE"
 
-                .FType = SAFDataType.SAFAnchorRecord
+                .FType = SAFDataType.SAFLink
                 .LinkObject = "EREMPLOYEE"
                 .LinkAttributes = 16384
 
@@ -630,7 +630,7 @@ ErrLabel:
             With f
                 .Name = "WORKER"
 
-                .FType = SAFDataType.SAFAnchorRecord
+                .FType = SAFDataType.SAFLink
                 .LinkObject = "EREMPLOYEE"
                 .LinkAttributes = 16384
 
@@ -646,7 +646,7 @@ ErrLabel:
             With f
                 .Name = "MRRESOURCE"
 
-                .FType = SAFDataType.SAFAnchorRecord
+                .FType = SAFDataType.SAFLink
                 .LinkObject = "MRRESOURCE"
                 .LinkAttributes = 16384
 
@@ -661,7 +661,7 @@ ErrLabel:
             f = .newField()
             With f
                 .Name = "MRWORKCENTRE"
-                .FType = SAFDataType.SAFAnchorRecord
+                .FType = SAFDataType.SAFLink
                 .LinkObject = "MRWORKCENTRE"
                 .LinkAttributes = 16384
 

@@ -244,7 +244,7 @@ handle:
             mField = .newField
             With mField
                 .Name = "ID"
-                .FType = 4
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.Indexed) = True
                 .Attributes(ISAFFieldAttributeEnum.SysField) = True
                 .IndexType = 2
@@ -253,42 +253,42 @@ handle:
             mField = .newField
             With mField
                 .Name = "SYS_FLAGS"
-                .FType = 3
+                .FType = SAFDataType.SAFShort
                 .Attributes(ISAFFieldAttributeEnum.SysField) = True
             End With
             .Add(mField)
             mField = .newField
             With mField
                 .Name = "WORKCENTREIDS"
-                .FType = 12
+                .FType = SAFDataType.SAFMemo
                 .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
             .Add(mField)
             mField = .newField
             With mField
                 .Name = "WORKCENTREGROUP"
-                .FType = 1
+                .FType = SAFDataType.SAFBoolean
                 .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
             .Add(mField)
             mField = .newField
             With mField
                 .Name = "WORKCENTRECODES"
-                .FType = 12
+                .FType = SAFDataType.SAFMemo
                 .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
             .Add(mField)
             mField = .newField
             With mField
                 .Name = "PROJECTCODES"
-                .FType = 12
+                .FType = SAFDataType.SAFMemo
                 .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
             .Add(mField)
             mField = .newField
             With mField
                 .Name = "PERIODNAME"
-                .FType = 10
+                .FType = SAFDataType.SAFText
                 .Size = 127
                 .Attributes(ISAFFieldAttributeEnum.NotNull) = True
                 .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
@@ -297,7 +297,7 @@ handle:
             mField = .newField
             With mField
                 .Name = "PERIODGROUP"
-                .FType = 10
+                .FType = SAFDataType.SAFText
                 .Size = 127
                 .Attributes(ISAFFieldAttributeEnum.NotNull) = True
                 .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
@@ -306,28 +306,28 @@ handle:
             mField = .newField
             With mField
                 .Name = "PERIODCOUNT"
-                .FType = 20
+                .FType = SAFDataType.SAFDecimal
                 .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
             .Add(mField)
             mField = .newField
             With mField
                 .Name = "MATERIALIDS"
-                .FType = 12
+                .FType = SAFDataType.SAFMemo
                 .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
             .Add(mField)
             mField = .newField
             With mField
                 .Name = "MATERIALGROUP"
-                .FType = 1
+                .FType = SAFDataType.SAFBoolean
                 .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
             .Add(mField)
             mField = .newField
             With mField
                 .Name = "MATERIALCTGR"
-                .FType = 10
+                .FType = SAFDataType.SAFText
                 .Size = 127
                 .Attributes(ISAFFieldAttributeEnum.NotNull) = True
                 .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
@@ -336,35 +336,35 @@ handle:
             mField = .newField
             With mField
                 .Name = "MATERIALCODES"
-                .FType = 12
+                .FType = SAFDataType.SAFMemo
                 .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
             .Add(mField)
             mField = .newField
             With mField
                 .Name = "MATERIALCATIDS"
-                .FType = 12
+                .FType = SAFDataType.SAFMemo
                 .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
             .Add(mField)
             mField = .newField
             With mField
                 .Name = "GRPROJECTIDS"
-                .FType = 12
+                .FType = SAFDataType.SAFMemo
                 .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
             .Add(mField)
             mField = .newField
             With mField
                 .Name = "GRPROJECTGROUP"
-                .FType = 1
+                .FType = SAFDataType.SAFBoolean
                 .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
             .Add(mField)
             mField = .newField
             With mField
                 .Name = "GRPROJECTCTGR"
-                .FType = 10
+                .FType = SAFDataType.SAFText
                 .Size = 127
                 .Attributes(ISAFFieldAttributeEnum.NotNull) = True
                 .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
@@ -373,28 +373,28 @@ handle:
             mField = .newField
             With mField
                 .Name = "GRPROJECTCATIDS"
-                .FType = 12
+                .FType = SAFDataType.SAFMemo
                 .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
             .Add(mField)
             mField = .newField
             With mField
                 .Name = "GRARTICLEIDS"
-                .FType = 12
+                .FType = SAFDataType.SAFMemo
                 .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
             .Add(mField)
             mField = .newField
             With mField
                 .Name = "GRARTICLEGROUP"
-                .FType = 1
+                .FType = SAFDataType.SAFBoolean
                 .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
             .Add(mField)
             mField = .newField
             With mField
                 .Name = "GRARTICLECTGR"
-                .FType = 10
+                .FType = SAFDataType.SAFText
                 .Size = 127
                 .Attributes(ISAFFieldAttributeEnum.NotNull) = True
                 .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
@@ -403,21 +403,21 @@ handle:
             mField = .newField
             With mField
                 .Name = "GRARTICLECATIDS"
-                .FType = 12
+                .FType = SAFDataType.SAFMemo
                 .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
             .Add(mField)
             mField = .newField
             With mField
                 .Name = "ENDDATE"
-                .FType = 8
+                .FType = SAFDataType.SAFDate
                 .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
             .Add(mField)
             mField = .newField
             With mField
                 .Name = "DATEFILTER"
-                .FType = 10
+                .FType = SAFDataType.SAFText
                 .Size = 127
                 .Attributes(ISAFFieldAttributeEnum.NotNull) = True
                 .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
@@ -426,28 +426,28 @@ handle:
             mField = .newField
             With mField
                 .Name = "COMPLETE"
-                .FType = 1
+                .FType = SAFDataType.SAFBoolean
                 .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
             .Add(mField)
             mField = .newField
             With mField
                 .Name = "BEGINDATE"
-                .FType = 8
+                .FType = SAFDataType.SAFDate
                 .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
             .Add(mField)
             mField = .newField
             With mField
                 .Name = "ARTICLECODES"
-                .FType = 12
+                .FType = SAFDataType.SAFMemo
                 .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
             .Add(mField)
             mField = .newField
             With mField
                 .Name = "IDSAFUSER"
-                .FType = 4
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SysField) = True
                 .Attributes(ISAFFieldAttributeEnum.ForeignKey) = True
             End With
@@ -455,7 +455,7 @@ handle:
             mField = .newField
             With mField
                 .Name = "IDSDORDERROW"
-                .FType = 4
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SysField) = True
                 .Attributes(ISAFFieldAttributeEnum.ForeignKey) = True
             End With
@@ -463,7 +463,7 @@ handle:
             mField = .newField
             With mField
                 .Name = "IDMOORDER"
-                .FType = 4
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SysField) = True
                 .Attributes(ISAFFieldAttributeEnum.ForeignKey) = True
             End With
@@ -471,7 +471,7 @@ handle:
             mField = .newField
             With mField
                 .Name = "IDSAFShortCut"
-                .FType = 4
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SysField) = True
                 .Attributes(ISAFFieldAttributeEnum.ForeignKey) = True
                 .IndexType = IndexTypeEnum.NoDuplicates
@@ -480,7 +480,7 @@ handle:
             mField = .newField
             With mField
                 .Name = "IDSAFForms"
-                .FType = 4
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SysField) = True
                 .Attributes(ISAFFieldAttributeEnum.ForeignKey) = True
                 .IndexType = IndexTypeEnum.NoDuplicates
@@ -489,7 +489,7 @@ handle:
             mField = .newField
             With mField
                 .Name = "CurrencyMode"
-                .FType = 10
+                .FType = SAFDataType.SAFText
                 .Size = 10
                 .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
@@ -497,7 +497,7 @@ handle:
             mField = .newField
             With mField
                 .Name = "MPREPORTROW"
-                .FType = 1000
+                .FType = SAFDataType.SAFLink
                 .LinkObject = "MPREPORTROW"
                 .LinkAttributes = LinkAttributeEnum.AUTOLINKGROUP Or LinkAttributeEnum.LINKEXCLUSIVE Or LinkAttributeEnum.AUTOLINKREFERENCE Or LinkAttributeEnum.LINKEXCLUSIVE
                 .LinkQuery = "IDMPREPORT=<?>"
@@ -510,7 +510,7 @@ handle:
             mField = .newField
             With mField
                 .Name = "MPREPORTDAY"
-                .FType = 1000
+                .FType = SAFDataType.SAFLink
                 .LinkObject = "MPREPORTDAY"
                 .LinkAttributes = LinkAttributeEnum.AUTOLINKGROUP Or LinkAttributeEnum.LINKEXCLUSIVE Or LinkAttributeEnum.AUTOLINKREFERENCE Or LinkAttributeEnum.LINKEXCLUSIVE
                 .LinkQuery = "IDMPREPORT=<?>"
@@ -523,7 +523,7 @@ handle:
             mField = .newField
             With mField
                 .Name = "SAFUSER"
-                .FType = 1000
+                .FType = SAFDataType.SAFLink
                 .LinkObject = "SAFUSER"
                 .LinkAttributes = LinkAttributeEnum.JOINLINK
                 .LinkQuery = "ID=<?>"
@@ -536,7 +536,7 @@ handle:
             mField = .newField
             With mField
                 .Name = "MPREPORTOPERATION"
-                .FType = 1000
+                .FType = SAFDataType.SAFLink
                 .LinkObject = "MPREPORTOPERATION"
                 .LinkAttributes = LinkAttributeEnum.AUTOLINKGROUP Or LinkAttributeEnum.LINKEXCLUSIVE Or LinkAttributeEnum.LINKEXCLUSIVE
                 .LinkQuery = "IDMPREPORT=<?>"
@@ -549,7 +549,7 @@ handle:
             mField = .newField
             With mField
                 .Name = "SDORDERROW"
-                .FType = 1000
+                .FType = SAFDataType.SAFLink
                 .LinkObject = "SDORDERROW"
                 .LinkAttributes = LinkAttributeEnum.JOINLINK
                 .LinkQuery = "ID=<?>"
@@ -562,7 +562,7 @@ handle:
             mField = .newField
             With mField
                 .Name = "MOORDER"
-                .FType = 1000
+                .FType = SAFDataType.SAFLink
                 .LinkObject = "MOORDER"
                 .LinkAttributes = LinkAttributeEnum.JOINLINK
                 .LinkQuery = "ID=<?>"

@@ -48,7 +48,7 @@ Public Class MPReportDay
         field = fs.newField()
         With field
             .Name = "ID"
-            .FType = SAFDataType.saInteger
+            .FType = SAFDataType.SAFLong
             ' ID is the key. Its ascending index matches the "Primary" and "Clustered" entries in
             ' saObjectParamsForAdding.
             .Attributes(ISAFFieldAttributeEnum.saFieldKey) = True
@@ -60,7 +60,7 @@ Public Class MPReportDay
         field = fs.newField()
         With field
             .Name = "SYS_FLAGS"
-            .FType = SAFDataType.saByte
+            .FType = SAFDataType.SAFShort
             .Attributes(ISAFFieldAttributeEnum.saFieldUpdatable) = True
         End With
         fs.Add(field)
@@ -68,7 +68,7 @@ Public Class MPReportDay
         field = fs.newField()
         With field
             .Name = "HOURCOUNT"
-            .FType = SAFDataType.saCurrency
+            .FType = SAFDataType.SAFCurrency
             .Attributes(ISAFFieldAttributeEnum.saFieldNondefault) = True
         End With
         fs.Add(field)
@@ -76,7 +76,7 @@ Public Class MPReportDay
         field = fs.newField()
         With field
             .Name = "CDAY"
-            .FType = SAFDataType.saDate
+            .FType = SAFDataType.SAFDate
             .Attributes(ISAFFieldAttributeEnum.saFieldNondefault) = True
         End With
         fs.Add(field)
@@ -84,7 +84,7 @@ Public Class MPReportDay
         field = fs.newField()
         With field
             .Name = "IDMPREPORT"
-            .FType = SAFDataType.saInteger
+            .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.saFieldUpdatable) = True
             .Attributes(ISAFFieldAttributeEnum.saFieldRequired) = True
             ' A duplicated index allows many day rows per report. It corresponds to
@@ -96,7 +96,7 @@ Public Class MPReportDay
         field = fs.newField()
         With field
             .Name = "IDMRWORKCENTRE"
-            .FType = SAFDataType.saInteger
+            .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.saFieldUpdatable) = True
             .Attributes(ISAFFieldAttributeEnum.saFieldRequired) = True
         End With
@@ -107,7 +107,7 @@ Public Class MPReportDay
         ol = fs.newField()
         With ol
             .Name = "MPREPORT"
-            .FType = SAFDataType.saObject
+            .FType = SAFDataType.SAFLink
             .LinkObject = "MPREPORT"
             .LinkAttributes = LinkAttributeEnum.saList
             .LinkQuery = "ID=<?>"
@@ -121,7 +121,7 @@ Public Class MPReportDay
         ol = fs.newField()
         With ol
             .Name = "MRWORKCENTRE"
-            .FType = SAFDataType.saObject
+            .FType = SAFDataType.SAFLink
             .LinkObject = "MRWORKCENTRE"
             .LinkAttributes = LinkAttributeEnum.saList
             .LinkQuery = "ID=<?>"

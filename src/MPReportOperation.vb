@@ -61,7 +61,7 @@ Public Class MPReportOperation
             ' ID is the only key field. It matches the "Clustered" and "Primary" entries returned
             ' for SAFAOBJECTPARAMS.
             .Name = "ID"
-            .FType = SAFDataType.SAFINTEGER
+            .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.SAFFIELDKEY) = True
             .Attributes(ISAFFieldAttributeEnum.SAFFIELDMANDATORY) = True
             .IndexType = IndexTypeEnum.SAFINDEX
@@ -71,7 +71,7 @@ Public Class MPReportOperation
         FField = FFields.newField()
         With FField
             .Name = "SYS_FLAGS"
-            .FType = SAFDataType.SAFSMALLINT
+            .FType = SAFDataType.SAFShort
             .Attributes(ISAFFieldAttributeEnum.SAFFIELDMANDATORY) = True
         End With
         FFields.Add(FField)
@@ -79,7 +79,7 @@ Public Class MPReportOperation
         FField = FFields.newField()
         With FField
             .Name = "TERM"
-            .FType = SAFDataType.SAFDOUBLE
+            .FType = SAFDataType.SAFDate
             .Attributes(ISAFFieldAttributeEnum.SAFFIELDSAVEHISTORY) = True
         End With
         FFields.Add(FField)
@@ -87,7 +87,7 @@ Public Class MPReportOperation
         FField = FFields.newField()
         With FField
             .Name = "RESOURCEQTY"
-            .FType = SAFDataType.SAFCURRENCY
+            .FType = SAFDataType.SAFCurrency
             .Attributes(ISAFFieldAttributeEnum.SAFFIELDSAVEHISTORY) = True
         End With
         FFields.Add(FField)
@@ -95,7 +95,7 @@ Public Class MPReportOperation
         FField = FFields.newField()
         With FField
             .Name = "MATERIALQTY"
-            .FType = SAFDataType.SAFCURRENCY
+            .FType = SAFDataType.SAFCurrency
             .Attributes(ISAFFieldAttributeEnum.SAFFIELDSAVEHISTORY) = True
         End With
         FFields.Add(FField)
@@ -103,7 +103,7 @@ Public Class MPReportOperation
         FField = FFields.newField()
         With FField
             .Name = "EXPECTEDBEGIN"
-            .FType = SAFDataType.SAFDOUBLE
+            .FType = SAFDataType.SAFDate
             .Attributes(ISAFFieldAttributeEnum.SAFFIELDSAVEHISTORY) = True
         End With
         FFields.Add(FField)
@@ -111,7 +111,7 @@ Public Class MPReportOperation
         FField = FFields.newField()
         With FField
             .Name = "IDMPREPORTROW"
-            .FType = SAFDataType.SAFINTEGER
+            .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.SAFFIELDMANDATORY) = True
             .Attributes(ISAFFieldAttributeEnum.SAFFIELDINDEXED) = True
             ' The duplicate-allowing secondary index is for the many operation rows that can share
@@ -124,7 +124,7 @@ Public Class MPReportOperation
         FField = FFields.newField()
         With FField
             .Name = "IDMATERIAL"
-            .FType = SAFDataType.SAFINTEGER
+            .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.SAFFIELDMANDATORY) = True
             .Attributes(ISAFFieldAttributeEnum.SAFFIELDINDEXED) = True
         End With
@@ -133,7 +133,7 @@ Public Class MPReportOperation
         FField = FFields.newField()
         With FField
             .Name = "IDMPREPORT"
-            .FType = SAFDataType.SAFINTEGER
+            .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.SAFFIELDMANDATORY) = True
             .Attributes(ISAFFieldAttributeEnum.SAFFIELDINDEXED) = True
             ' This index matches the I_MPReportOperation_IDMPREPORT entry in the init parameters.
@@ -145,7 +145,7 @@ Public Class MPReportOperation
         FField = FFields.newField()
         With FField
             .Name = "IDMRWORKCENTRE"
-            .FType = SAFDataType.SAFINTEGER
+            .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.SAFFIELDMANDATORY) = True
             .Attributes(ISAFFieldAttributeEnum.SAFFIELDINDEXED) = True
         End With
@@ -154,7 +154,7 @@ Public Class MPReportOperation
         FField = FFields.newField()
         With FField
             .Name = "IDMOORDER"
-            .FType = SAFDataType.SAFINTEGER
+            .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.SAFFIELDMANDATORY) = True
             .Attributes(ISAFFieldAttributeEnum.SAFFIELDINDEXED) = True
         End With
@@ -166,7 +166,7 @@ Public Class MPReportOperation
         FField = FFields.newField()
         With FField
             .Name = "MPREPORTROW"
-            .FType = SAFDataType.SAFLINKOBJECT
+            .FType = SAFDataType.SAFLink
             .LinkObject = "MPREPORTROW"
             .LinkAttributes = LinkAttributeEnum.SAFLINKOBJECTERROR
             .LinkQuery = "ID=<?>"
@@ -179,7 +179,7 @@ Public Class MPReportOperation
         FField = FFields.newField()
         With FField
             .Name = "MATERIAL"
-            .FType = SAFDataType.SAFLINKOBJECT
+            .FType = SAFDataType.SAFLink
             .LinkObject = "GRARTICLE"
             .LinkAttributes = LinkAttributeEnum.SAFLINKOBJECTERROR
             .LinkQuery = "ID=<?>"
@@ -192,7 +192,7 @@ Public Class MPReportOperation
         FField = FFields.newField()
         With FField
             .Name = "MPREPORT"
-            .FType = SAFDataType.SAFLINKOBJECT
+            .FType = SAFDataType.SAFLink
             .LinkObject = "MPREPORT"
             .LinkAttributes = LinkAttributeEnum.SAFLINKOBJECTERROR
             .LinkQuery = "ID=<?>"
@@ -205,7 +205,7 @@ Public Class MPReportOperation
         FField = FFields.newField()
         With FField
             .Name = "MRWORKCENTRE"
-            .FType = SAFDataType.SAFLINKOBJECT
+            .FType = SAFDataType.SAFLink
             .LinkObject = "MRWORKCENTRE"
             .LinkAttributes = LinkAttributeEnum.SAFLINKOBJECTERROR
             .LinkQuery = "ID=<?>"
@@ -218,7 +218,7 @@ Public Class MPReportOperation
         FField = FFields.newField()
         With FField
             .Name = "MOORDER"
-            .FType = SAFDataType.SAFLINKOBJECT
+            .FType = SAFDataType.SAFLink
             .LinkObject = "MOORDER"
             .LinkAttributes = LinkAttributeEnum.SAFLINKOBJECTERROR
             .LinkQuery = "ID=<?>"

@@ -41,7 +41,7 @@ Imports Mellaria.SAF.ServFunctions
         field = fields.newField()
         With field
             .Name = "ID"
-            .FType = SAFDataType.SAFInteger
+            .FType = SAFDataType.SAFLong
             ' ID is the key, is not editable, and carries the clustered unique index. It must stay
             ' in step with the Clustered and Primary entries in the Attributes getter.
             .Attributes(ISAFFieldAttributeEnum.SAFKeyFieldAttribute) = True
@@ -53,7 +53,7 @@ Imports Mellaria.SAF.ServFunctions
         field = fields.newField
         With field
             .Name = "SYS_FLAGS"
-            .FType = SAFDataType.SAFLong
+            .FType = SAFDataType.SAFShort
             .Attributes(ISAFFieldAttributeEnum.SAFNOTEDITABLEFieldAttribute) = True
         End With
         fields.Add(field)
@@ -63,7 +63,7 @@ Imports Mellaria.SAF.ServFunctions
             ' Fields marked not persistent hold their values on this object and are not written
             ' back with the row.
             .Name = "RESOURCETOTAL"
-            .FType = SAFDataType.SAFNumeric
+            .FType = SAFDataType.SAFDecimal
             .Attributes(ISAFFieldAttributeEnum.SAFFieldIsNotPersistent) = True
         End With
         fields.Add(field)
@@ -71,7 +71,7 @@ Imports Mellaria.SAF.ServFunctions
         field = fields.newField
         With field
             .Name = "RESOURCEQTY"
-            .FType = SAFDataType.SAFNumeric
+            .FType = SAFDataType.SAFDecimal
             .Attributes(ISAFFieldAttributeEnum.SAFFieldIsNotPersistent) = True
         End With
         fields.Add(field)
@@ -79,7 +79,7 @@ Imports Mellaria.SAF.ServFunctions
         field = fields.newField
         With field
             .Name = "MATERIALQTY"
-            .FType = SAFDataType.SAFNumeric
+            .FType = SAFDataType.SAFDecimal
             .Attributes(ISAFFieldAttributeEnum.SAFFieldIsNotPersistent) = True
         End With
         fields.Add(field)
@@ -87,7 +87,7 @@ Imports Mellaria.SAF.ServFunctions
         field = fields.newField
         With field
             .Name = "MATERIALBALANCE"
-            .FType = SAFDataType.SAFNumeric
+            .FType = SAFDataType.SAFDecimal
             .Attributes(ISAFFieldAttributeEnum.SAFFieldIsNotPersistent) = True
         End With
         fields.Add(field)
@@ -111,7 +111,7 @@ Imports Mellaria.SAF.ServFunctions
         field = fields.newField
         With field
             .Name = "IDMPREPORT"
-            .FType = SAFDataType.SAFInteger
+            .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.SAFNOTEDITABLEFieldAttribute) = True
             .Attributes(ISAFFieldAttributeEnum.SAFNOTNULLFieldAttribute) = True
             ' This index must stay in step with the I_MPReportRow_IDMPREPORT entry returned for
@@ -123,7 +123,7 @@ Imports Mellaria.SAF.ServFunctions
         field = fields.newField
         With field
             .Name = "IDGRPROJECT"
-            .FType = SAFDataType.SAFInteger
+            .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.SAFNOTEDITABLEFieldAttribute) = True
             ' The project, article, material and work centre IDs are required and fixed once set.
             ' Each one drives a one-to-one link defined below.
@@ -134,7 +134,7 @@ Imports Mellaria.SAF.ServFunctions
         field = fields.newField
         With field
             .Name = "IDGRARTICLE"
-            .FType = SAFDataType.SAFInteger
+            .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.SAFNOTEDITABLEFieldAttribute) = True
             .Attributes(ISAFFieldAttributeEnum.SAFNOTNULLFieldAttribute) = True
         End With
@@ -143,7 +143,7 @@ Imports Mellaria.SAF.ServFunctions
         field = fields.newField
         With field
             .Name = "IDMATERIAL"
-            .FType = SAFDataType.SAFInteger
+            .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.SAFNOTEDITABLEFieldAttribute) = True
             .Attributes(ISAFFieldAttributeEnum.SAFNOTNULLFieldAttribute) = True
         End With
@@ -152,7 +152,7 @@ Imports Mellaria.SAF.ServFunctions
         field = fields.newField
         With field
             .Name = "IDMRWORKCENTRE"
-            .FType = SAFDataType.SAFInteger
+            .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.SAFNOTEDITABLEFieldAttribute) = True
             .Attributes(ISAFFieldAttributeEnum.SAFNOTNULLFieldAttribute) = True
         End With
@@ -161,7 +161,7 @@ Imports Mellaria.SAF.ServFunctions
         field = fields.newField
         With field
             .Name = "MPREPORT"
-            .FType = SAFDataType.SAFObject
+            .FType = SAFDataType.SAFLink
             .LinkObject = "MPREPORT"
             .LinkAttributes = LinkAttributeEnum.SAFLinkFieldsNotNullImplyLeftJoin Or LinkAttributeEnum.SAFLinkIsOneToOne
             ' The <?> placeholder is filled from this row's field named in LinkProperty.Value,
@@ -177,7 +177,7 @@ Imports Mellaria.SAF.ServFunctions
         field = fields.newField
         With field
             .Name = "MPREPORTOPERATION"
-            .FType = SAFDataType.SAFObject
+            .FType = SAFDataType.SAFLink
             .LinkObject = "MPREPORTOPERATION"
             ' This link runs the other way, from the row's ID to IDMPREPORTROW on each operation.
             ' One row can therefore have many operations.
@@ -193,7 +193,7 @@ Imports Mellaria.SAF.ServFunctions
         field = fields.newField
         With field
             .Name = "GRPROJECT"
-            .FType = SAFDataType.SAFObject
+            .FType = SAFDataType.SAFLink
             .LinkObject = "GRPROJECT"
             .LinkAttributes = LinkAttributeEnum.SAFLinkFieldsNotNullImplyLeftJoin Or LinkAttributeEnum.SAFLinkIsOneToOne
             .LinkQuery = "ID=<?>"
@@ -207,7 +207,7 @@ Imports Mellaria.SAF.ServFunctions
         field = fields.newField
         With field
             .Name = "GRARTICLE"
-            .FType = SAFDataType.SAFObject
+            .FType = SAFDataType.SAFLink
             .LinkObject = "GRARTICLE"
             .LinkAttributes = LinkAttributeEnum.SAFLinkFieldsNotNullImplyLeftJoin Or LinkAttributeEnum.SAFLinkIsOneToOne
             .LinkQuery = "ID=<?>"
@@ -221,7 +221,7 @@ Imports Mellaria.SAF.ServFunctions
         field = fields.newField
         With field
             .Name = "MATERIAL"
-            .FType = SAFDataType.SAFObject
+            .FType = SAFDataType.SAFLink
             ' Material is read from the article object, keyed by IDMATERIAL rather than
             ' IDGRARTICLE.
             .LinkObject = "GRARTICLE"
@@ -237,7 +237,7 @@ Imports Mellaria.SAF.ServFunctions
         field = fields.newField
         With field
             .Name = "MRWORKCENTRE"
-            .FType = SAFDataType.SAFObject
+            .FType = SAFDataType.SAFLink
             .LinkObject = "MRWORKCENTRE"
             .LinkAttributes = LinkAttributeEnum.SAFLinkFieldsNotNullImplyLeftJoin Or LinkAttributeEnum.SAFLinkIsOneToOne
             .LinkQuery = "ID=<?>"

@@ -67,7 +67,7 @@ Public Class MRBOM
         field = fields.newField
         With field
             .Name = "ID"
-            .FType = SAFDataType.SAFLongType
+            .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.READ_ONLY) = True
             .Attributes(ISAFFieldAttributeEnum.NO_WRITE) = True
             .IndexType = IndexTypeEnum.PRIMARY
@@ -76,14 +76,14 @@ Public Class MRBOM
         field = fields.newField
         With field
             .Name = "SYS_FLAGS"
-            .FType = SAFDataType.SAFIntegerType
+            .FType = SAFDataType.SAFShort
             .Attributes(ISAFFieldAttributeEnum.NO_WRITE) = True
         End With
         fields.Add(field)
         field = fields.newField
         With field
             .Name = "DESCRIPTION"
-            .FType = SAFDataType.SAFStringType
+            .FType = SAFDataType.SAFText
             .Size = 127
             .Attributes(ISAFFieldAttributeEnum.NULL_VALUE) = True
             .Attributes(ISAFFieldAttributeEnum.COLUMN_EDITABLE) = True
@@ -92,7 +92,7 @@ Public Class MRBOM
         field = fields.newField
         With field
             .Name = "CODE"
-            .FType = SAFDataType.SAFStringType
+            .FType = SAFDataType.SAFText
             .Size = 127
             .Attributes(ISAFFieldAttributeEnum.NULL_VALUE) = True
             .Attributes(ISAFFieldAttributeEnum.COLUMN_EDITABLE) = True
@@ -102,7 +102,7 @@ Public Class MRBOM
         field = fields.newField
         With field
             .Name = "IDGRARTICLE"
-            .FType = SAFDataType.SAFLongType
+            .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.NO_WRITE) = True
 			.Attributes(ISAFFieldAttributeEnum.NOT_NULL) = True
             .IndexType = IndexTypeEnum.CLUSTERED
@@ -111,7 +111,7 @@ Public Class MRBOM
         field = fields.newField
         With field
             .Name = "IDMRROUTE"
-            .FType = SAFDataType.SAFLongType
+            .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.NO_WRITE) = True
 			.Attributes(ISAFFieldAttributeEnum.NOT_NULL) = True
 			.IndexType = IndexTypeEnum.CLUSTERED
@@ -120,7 +120,7 @@ Public Class MRBOM
         field = fields.newField
         With field
             .Name = "MRBOMROW"
-            .FType = SAFDataType.SAFObjectType
+            .FType = SAFDataType.SAFLink
             .LinkObject = "MRBOMROW"
 			.LinkAttributes = LinkAttributeEnum.LINK_FORWARD + LinkAttributeEnum.LINK_FIELD _
 			   + LinkAttributeEnum.LINK_NOMEMBERQUERY
@@ -133,7 +133,7 @@ Public Class MRBOM
 		field = fields.newField
 		With field
 			.Name = "GRARTICLE"
-			.FType = SAFDataType.SAFObjectType
+			.FType = SAFDataType.SAFLink
 			.LinkObject = "GRARTICLE"
 			.LinkAttributes = LinkAttributeEnum.LINK_AUTOMATIC + LinkAttributeEnum.LINK_FIELD
 			' The article is looked up by the value in IDGRARTICLE. Name and Value are the reverse
@@ -146,7 +146,7 @@ Public Class MRBOM
 		field = fields.newField
 		With field
 			.Name = "MRROUTE"
-			.FType = SAFDataType.SAFObjectType
+			.FType = SAFDataType.SAFLink
 			.LinkObject = "MRROUTE"
 			.LinkAttributes = LinkAttributeEnum.LINK_OPTIONAL + LinkAttributeEnum.LINK_FIELD
 			' The route is looked up by the value in IDMRROUTE.

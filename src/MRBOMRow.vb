@@ -74,7 +74,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             lField = .newField
             With lField
                 .Name = "ID"
-                .FType = SAFDataType.SAFLongInt
+                .FType = SAFDataType.SAFLong
                 ' ID is both the key and the cluster key and carries the primary index. The
                 ' Clustered and Primary entries returned for SAFQueryPars name the same field, so
                 ' change both together.
@@ -90,7 +90,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             lField = .newField
             With lField
                 .Name = "SYS_FLAGS"
-                .FType = SAFDataType.SAFLong
+                .FType = SAFDataType.SAFShort
                 .Attributes(ISAFFieldAttributeEnum.SAFClusterKeyField) = True
             End With
 
@@ -136,7 +136,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             lField = .newField
             With lField
                 .Name = "IDMRBOM"
-                .FType = SAFDataType.SAFLongInt
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFClusterKeyField) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
                 ' IDMRBOM is the only foreign-key column with a foreign index. IDGRARTICLE,
@@ -150,7 +150,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             lField = .newField
             With lField
                 .Name = "IDDRSTORE"
-                .FType = SAFDataType.SAFLongInt
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFClusterKeyField) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
             End With
@@ -158,7 +158,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             lField = .newField
             With lField
                 .Name = "IDGRARTICLE"
-                .FType = SAFDataType.SAFLongInt
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFClusterKeyField) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
                 .IndexType = IndexTypeEnum.IndexSecondary
@@ -167,7 +167,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             lField = .newField
             With lField
                 .Name = "IDMROPERATION"
-                .FType = SAFDataType.SAFLongInt
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFClusterKeyField) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
                 .IndexType = IndexTypeEnum.IndexSecondary
@@ -176,7 +176,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             lField = .newField
             With lField
                 .Name = "IDGRUNIT"
-                .FType = SAFDataType.SAFLongInt
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFClusterKeyField) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
             End With
@@ -184,7 +184,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             lField = .newField
             With lField
                 .Name = "IDGRARTICLECAT"
-                .FType = SAFDataType.SAFLongInt
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFClusterKeyField) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
                 .IndexType = IndexTypeEnum.IndexSecondary

@@ -57,7 +57,7 @@ Imports Mellaria.SAF.SAFTypeLibNET
         mField = mFields.NewField
         With mField
             .Name = "ID"
-            .FType = SAFDataType.SAFID
+            .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.SAFFldAttrPrimaryKey) = True
             .Attributes(ISAFFieldAttributeEnum.SAFFldAttrIndexed) = True
             .IndexType = IndexTypeEnum.SAFNoDuplicates
@@ -66,14 +66,14 @@ Imports Mellaria.SAF.SAFTypeLibNET
         mField = mFields.NewField
         With mField
             .Name = "SYS_FLAGS"
-            .FType = SAFDataType.SAFLong
+            .FType = SAFDataType.SAFShort
             .Attributes(ISAFFieldAttributeEnum.SAFFldAttrIndexed) = True
         End With
         mFields.Add(mField)
         mField = mFields.NewField
         With mField
             .Name = "RECORD_STATE"
-            .FType = SAFDataType.SAFString
+            .FType = SAFDataType.SAFText
             .Size = 1
             .Attributes(ISAFFieldAttributeEnum.SAFFldAttrProtectedOnInsert) = True
         End With
@@ -88,7 +88,7 @@ Imports Mellaria.SAF.SAFTypeLibNET
         mField = mFields.NewField
         With mField
             .Name = "NAME"
-            .FType = SAFDataType.SAFString
+            .FType = SAFDataType.SAFText
             .Size = 127
             .Attributes(ISAFFieldAttributeEnum.SAFFldAttrMustHaveValue) = True
             .Attributes(ISAFFieldAttributeEnum.SAFFldAttrProtectedOnInsert) = True
@@ -97,14 +97,14 @@ Imports Mellaria.SAF.SAFTypeLibNET
         mField = mFields.NewField
         With mField
             .Name = "HOLIDAYS"
-            .FType = SAFDataType.SAFInteger
+            .FType = SAFDataType.SAFShort
             .Attributes(ISAFFieldAttributeEnum.SAFFldAttrProtectedOnInsert) = True
         End With
         mFields.Add(mField)
         mField = mFields.NewField
         With mField
             .Name = "DXCODE"
-            .FType = SAFDataType.SAFString
+            .FType = SAFDataType.SAFText
             .Size = 127
             .Attributes(ISAFFieldAttributeEnum.SAFFldAttrMustHaveValue) = True
             .Attributes(ISAFFieldAttributeEnum.SAFFldAttrProtectedOnInsert) = True
@@ -116,14 +116,14 @@ Imports Mellaria.SAF.SAFTypeLibNET
         mField = mFields.NewField
         With mField
             .Name = "DESCRIPTION"
-            .FType = SAFDataType.SAFText
+            .FType = SAFDataType.SAFMemo
             .Attributes(ISAFFieldAttributeEnum.SAFFldAttrProtectedOnInsert) = True
         End With
         mFields.Add(mField)
         mField = mFields.NewField
         With mField
             .Name = "CODE"
-            .FType = SAFDataType.SAFString
+            .FType = SAFDataType.SAFText
             .Size = 127
             .Attributes(ISAFFieldAttributeEnum.SAFFldAttrMustHaveValue) = True
             .Attributes(ISAFFieldAttributeEnum.SAFFldAttrProtectedOnInsert) = True
@@ -135,7 +135,7 @@ Imports Mellaria.SAF.SAFTypeLibNET
         mField = mFields.NewField
         With mField
             .Name = "MRCAPACITYROW"
-            .FType = SAFDataType.SAFCollection
+            .FType = SAFDataType.SAFLink
             .LinkObject = "MRCAPACITYROW"
             ' The link property pairs the child column IDMRCAPACITY with this record's ID.
             .LinkAttributes = LinkAttributeEnum.SAFLinkAttrClustered + LinkAttributeEnum.SAFLinkAttrDirect + LinkAttributeEnum.SAFLinkAttrMasterDetail
@@ -149,7 +149,7 @@ Imports Mellaria.SAF.SAFTypeLibNET
         mField = mFields.NewField
         With mField
             .Name = "MRWORKCENTRE"
-            .FType = SAFDataType.SAFCollection
+            .FType = SAFDataType.SAFLink
             .LinkObject = "MRWORKCENTRE"
             .LinkAttributes = LinkAttributeEnum.SAFLinkAttrOwnDetail
             .LinkQuery = "IDMRCAPACITY=<?>"

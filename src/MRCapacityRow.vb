@@ -43,7 +43,7 @@ Public Class MRCapacityRow
             Dim field = .newField()
             With field
                 .Name = "ID"
-                .FType = SAFDataType.SAFInteger
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_ReadOnly) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_Clustered) = True
                 .IndexType = IndexTypeEnum.SAFIndex_Primary
@@ -196,7 +196,7 @@ Public Class MRCapacityRow
             field = .newField()
             With field
                 .Name = "IDMRCAPACITY"
-                .FType = SAFDataType.SAFInteger
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_Clustered) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_Queriable) = True
             End With
@@ -205,7 +205,7 @@ Public Class MRCapacityRow
             field = .newField()
             With field
                 .Name = "MRCAPACITY"
-                .FType = SAFDataType.SAFObjectLink
+                .FType = SAFDataType.SAFLink
                 .LinkObject = "MRCAPACITY"
                 .LinkAttributes = LinkAttributeEnum.SAFAttr_Lookup
                 .LinkQuery = "ID=<?>"

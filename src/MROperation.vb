@@ -55,7 +55,7 @@ Public Class MROperation
             f = .newField
             With f
                 .Name = "ID"
-                .FType = SAFDataType.DTInteger
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeProtected) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeInternal) = True
                 ' ID is the auto-increment primary key and is marked protected. MRBOMROW links
@@ -67,7 +67,7 @@ Public Class MROperation
             f = .newField
             With f
                 .Name = "SYS_FLAGS"
-                .FType = SAFDataType.DTFlags
+                .FType = SAFDataType.SAFShort
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeInternal) = True
             End With
             .Add(f)
@@ -75,7 +75,7 @@ Public Class MROperation
             f = .newField
             With f
                 .Name = "SETUPDURATIONSTR"
-                .FType = SAFDataType.DTTextVar
+                .FType = SAFDataType.SAFText
                 .Size = 127
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeCalculable) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeUpdatable) = True
@@ -85,7 +85,7 @@ Public Class MROperation
             f = .newField
             With f
                 .Name = "SETUPDURATION"
-                .FType = SAFDataType.DTInteger
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeUpdatable) = True
             End With
             .Add(f)
@@ -93,7 +93,7 @@ Public Class MROperation
             f = .newField
             With f
                 .Name = "SAFETYLEADTIME"
-                .FType = SAFDataType.DTInteger
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeUpdatable) = True
             End With
             .Add(f)
@@ -101,7 +101,7 @@ Public Class MROperation
             f = .newField
             With f
                 .Name = "OPNO"
-                .FType = SAFDataType.DTInteger
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeUpdatable) = True
             End With
             .Add(f)
@@ -109,7 +109,7 @@ Public Class MROperation
             f = .newField
             With f
                 .Name = "NEXTOPNO"
-                .FType = SAFDataType.DTInteger
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeUpdatable) = True
             End With
             .Add(f)
@@ -117,7 +117,7 @@ Public Class MROperation
             f = .newField
             With f
                 .Name = "NAME"
-                .FType = SAFDataType.DTTextVar
+                .FType = SAFDataType.SAFText
                 .Size = 127
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeCalculable) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeUpdatable) = True
@@ -127,7 +127,7 @@ Public Class MROperation
             f = .newField
             With f
                 .Name = "LOSSPERCENTAGE"
-                .FType = SAFDataType.DTReal
+                .FType = SAFDataType.SAFDouble
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeUpdatable) = True
             End With
             .Add(f)
@@ -135,7 +135,7 @@ Public Class MROperation
             f = .newField
             With f
                 .Name = "LEADTIME"
-                .FType = SAFDataType.DTInteger
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeUpdatable) = True
             End With
             .Add(f)
@@ -143,7 +143,7 @@ Public Class MROperation
             f = .newField
             With f
                 .Name = "EXDOCTYPE"
-                .FType = SAFDataType.DTTextVar
+                .FType = SAFDataType.SAFText
                 ' Holds a single character.
                 .Size = 1
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeUpdatable) = True
@@ -153,7 +153,7 @@ Public Class MROperation
             f = .newField
             With f
                 .Name = "DURATIONSTR"
-                .FType = SAFDataType.DTTextVar
+                .FType = SAFDataType.SAFText
                 .Size = 127
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeCalculable) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeUpdatable) = True
@@ -163,7 +163,7 @@ Public Class MROperation
             f = .newField
             With f
                 .Name = "DURATION"
-                .FType = SAFDataType.DTInteger
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeUpdatable) = True
             End With
             .Add(f)
@@ -171,7 +171,7 @@ Public Class MROperation
             f = .newField
             With f
                 .Name = "DESCRIPTION"
-                .FType = SAFDataType.DTMemo
+                .FType = SAFDataType.SAFMemo
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeUpdatable) = True
             End With
             .Add(f)
@@ -179,7 +179,7 @@ Public Class MROperation
             f = .newField
             With f
                 .Name = "CAPACITY"
-                .FType = SAFDataType.DTInteger
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeUpdatable) = True
             End With
             .Add(f)
@@ -189,7 +189,7 @@ Public Class MROperation
             f = .newField
             With f
                 .Name = "IDMRROUTE"
-                .FType = SAFDataType.DTInteger
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeInternal) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributePersistent) = True
                 .IndexType = IndexTypeEnum.SAFFieldIndexTypeLookupIndex
@@ -199,7 +199,7 @@ Public Class MROperation
             f = .newField
             With f
                 .Name = "IDDRSTORE"
-                .FType = SAFDataType.DTInteger
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeInternal) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributePersistent) = True
             End With
@@ -208,7 +208,7 @@ Public Class MROperation
             f = .newField
             With f
                 .Name = "IDFROMROUTE"
-                .FType = SAFDataType.DTInteger
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeInternal) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributePersistent) = True
                 .IndexType = IndexTypeEnum.SAFFieldIndexTypeLookupIndex
@@ -218,7 +218,7 @@ Public Class MROperation
             f = .newField
             With f
                 .Name = "IDMRWORKCENTRE"
-                .FType = SAFDataType.DTInteger
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeInternal) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributePersistent) = True
                 .IndexType = IndexTypeEnum.SAFFieldIndexTypeLookupIndex
@@ -228,7 +228,7 @@ Public Class MROperation
             f = .newField
             With f
                 .Name = "IDGRARTICLE"
-                .FType = SAFDataType.DTInteger
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeInternal) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributePersistent) = True
                 .IndexType = IndexTypeEnum.SAFFieldIndexTypeLookupIndex
@@ -238,7 +238,7 @@ Public Class MROperation
             f = .newField
             With f
                 .Name = "IDGRUNIT"
-                .FType = SAFDataType.DTInteger
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeInternal) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributePersistent) = True
             End With
@@ -247,7 +247,7 @@ Public Class MROperation
             f = .newField
             With f
                 .Name = "IDSETUPUNIT"
-                .FType = SAFDataType.DTInteger
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeInternal) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributePersistent) = True
             End With
@@ -256,7 +256,7 @@ Public Class MROperation
             f = .newField
             With f
                 .Name = "IDMRWORKCENTREOP"
-                .FType = SAFDataType.DTInteger
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeInternal) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributePersistent) = True
                 .IndexType = IndexTypeEnum.SAFFieldIndexTypeLookupIndex
@@ -266,7 +266,7 @@ Public Class MROperation
             f = .newField
             With f
                 .Name = "MRROUTE"
-                .FType = SAFDataType.DTObject
+                .FType = SAFDataType.SAFLink
                 .LinkObject = "MRROUTE"
                 ' Slave link: the linked MRROUTE row is the one whose ID equals this record's
                 ' IDMRROUTE.
@@ -282,7 +282,7 @@ Public Class MROperation
             f = .newField
             With f
                 .Name = "DRSTORE"
-                .FType = SAFDataType.DTObject
+                .FType = SAFDataType.SAFLink
                 .LinkObject = "DRSTORE"
                 .LinkAttributes = LinkAttributeEnum.SAFFieldLinkSLAVE
                 .LinkQuery = "ID=<?>"
@@ -296,7 +296,7 @@ Public Class MROperation
             f = .newField
             With f
                 .Name = "FROMROUTE"
-                .FType = SAFDataType.DTObject
+                .FType = SAFDataType.SAFLink
                 ' Same target object as MRROUTE. The two links differ only in the key field,
                 ' IDFROMROUTE here.
                 .LinkObject = "MRROUTE"
@@ -312,7 +312,7 @@ Public Class MROperation
             f = .newField
             With f
                 .Name = "MRWORKCENTRE"
-                .FType = SAFDataType.DTObject
+                .FType = SAFDataType.SAFLink
                 .LinkObject = "MRWORKCENTRE"
                 .LinkAttributes = LinkAttributeEnum.SAFFieldLinkSLAVE
                 .LinkQuery = "ID=<?>"
@@ -326,7 +326,7 @@ Public Class MROperation
             f = .newField
             With f
                 .Name = "MRBOMROW"
-                .FType = SAFDataType.DTObject
+                .FType = SAFDataType.SAFLink
                 .LinkObject = "MRBOMROW"
                 ' Master link: this field points the other way. It selects MRBOMROW rows whose
                 ' IDMROPERATION equals this record's ID.
@@ -342,7 +342,7 @@ Public Class MROperation
             f = .newField
             With f
                 .Name = "GRARTICLE"
-                .FType = SAFDataType.DTObject
+                .FType = SAFDataType.SAFLink
                 .LinkObject = "GRARTICLE"
                 .LinkAttributes = LinkAttributeEnum.SAFFieldLinkSLAVE
                 .LinkQuery = "ID=<?>"
@@ -356,7 +356,7 @@ Public Class MROperation
             f = .newField
             With f
                 .Name = "GRUNIT"
-                .FType = SAFDataType.DTObject
+                .FType = SAFDataType.SAFLink
                 .LinkObject = "GRUNIT"
                 .LinkAttributes = LinkAttributeEnum.SAFFieldLinkSLAVE
                 .LinkQuery = "ID=<?>"
@@ -370,7 +370,7 @@ Public Class MROperation
             f = .newField
             With f
                 .Name = "SETUPUNIT"
-                .FType = SAFDataType.DTObject
+                .FType = SAFDataType.SAFLink
                 ' Same target as GRUNIT, keyed by IDSETUPUNIT instead of IDGRUNIT.
                 .LinkObject = "GRUNIT"
                 .LinkAttributes = LinkAttributeEnum.SAFFieldLinkSLAVE
@@ -385,7 +385,7 @@ Public Class MROperation
             f = .newField
             With f
                 .Name = "MRWORKCENTREOP"
-                .FType = SAFDataType.DTObject
+                .FType = SAFDataType.SAFLink
                 .LinkObject = "MRWORKCENTREOP"
                 .LinkAttributes = LinkAttributeEnum.SAFFieldLinkSLAVE
                 .LinkQuery = "ID=<?>"

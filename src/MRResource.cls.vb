@@ -89,7 +89,7 @@ Imports Mellaria.SAF.SAFParamsTypeLib
       With lField
         .Name = "SYS_FLAGS"
 
-        .FType = SAFDataType.SAFByte
+        .FType = SAFDataType.SAFShort
 
         .Attributes( _
                      ISAFFieldAttributeEnum.SAFSys_Field) = True
@@ -100,7 +100,7 @@ Imports Mellaria.SAF.SAFParamsTypeLib
       With lField
         .Name = "RECORD_STATE"
 
-        .FType = SAFDataType.SAFString
+        .FType = SAFDataType.SAFText
         .Size = 1
 
         .Attributes( _
@@ -123,7 +123,7 @@ Imports Mellaria.SAF.SAFParamsTypeLib
       With lField
         .Name = "TS"
 
-        .FType = SAFDataType.SAFDateTime
+        .FType = SAFDataType.SAFDate
 
         .Attributes( _
                      ISAFFieldAttributeEnum.SAFSys_Field) = True
@@ -156,7 +156,7 @@ Imports Mellaria.SAF.SAFParamsTypeLib
       With lField
         .Name = "OPERATORS"
 
-        .FType = SAFDataType.SAFCollection
+        .FType = SAFDataType.SAFDouble
 
         .Attributes( _
                      ISAFFieldAttributeEnum.SAFMapped) = True
@@ -167,7 +167,7 @@ Imports Mellaria.SAF.SAFParamsTypeLib
       With lField
         .Name = "NAME"
 
-        .FType = SAFDataType.SAFString
+        .FType = SAFDataType.SAFText
         .Size = 127
 
         .Attributes( _
@@ -182,7 +182,7 @@ Imports Mellaria.SAF.SAFParamsTypeLib
       With lField
         .Name = "DXCODE"
 
-        .FType = SAFDataType.SAFString
+        .FType = SAFDataType.SAFText
         .Size = 127
 
         .Attributes( _
@@ -234,7 +234,7 @@ Imports Mellaria.SAF.SAFParamsTypeLib
       With lField
         .Name = "CODE"
 
-        .FType = SAFDataType.SAFString
+        .FType = SAFDataType.SAFText
 
         .Size = 127
 
@@ -297,7 +297,7 @@ Imports Mellaria.SAF.SAFParamsTypeLib
       With lField
         .Name = "MRRESOURCEROW"
 
-        .FType = SAFDataType.SAFObject
+        .FType = SAFDataType.SAFLink
 
         .LinkObject = "MRRESOURCEROW"
         .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.SAFLinkMember Or _
@@ -315,7 +315,7 @@ Imports Mellaria.SAF.SAFParamsTypeLib
       With lField
         .Name = "MRCAPACITY"
 
-        .FType = SAFDataType.SAFObject
+        .FType = SAFDataType.SAFLink
 
         .LinkObject = "MRCAPACITY"
         .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.SAFLinkMemberObject
@@ -332,7 +332,7 @@ Imports Mellaria.SAF.SAFParamsTypeLib
       With lField
         .Name = "WORKER"
 
-        .FType = SAFDataType.SAFObject
+        .FType = SAFDataType.SAFLink
 
         ' The field is named WORKER, but it links to EREMPLOYEE records through IDWORKER.
         .LinkObject = "EREMPLOYEE"
@@ -349,7 +349,7 @@ Imports Mellaria.SAF.SAFParamsTypeLib
       With lField
         .Name = "MRWORKCENTRE"
 
-        .FType = SAFDataType.SAFObject
+        .FType = SAFDataType.SAFLink
 
         .LinkObject = "MRWORKCENTRE"
         .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.SAFLinkMemberObject

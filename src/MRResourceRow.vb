@@ -62,7 +62,7 @@ Public Class MRResourceRow
             lNewField = .newField
             With lNewField
                 .Name = "SYS_FLAGS"
-                .FType = SAFDataType.SAFInteger
+                .FType = SAFDataType.SAFShort
                 .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
             End With
             .Add((lNewField))
@@ -135,7 +135,7 @@ Public Class MRResourceRow
             lNewField = .newField
             With lNewField
                 .Name = "TYPE"
-                .FType = SAFDataType.SAFString
+                .FType = SAFDataType.SAFText
                 .Size = 127
                 ' TYPE and SCHEDULE are both marked required and nullable. Changing either
                 ' attribute changes how the host validates a new row.
@@ -148,7 +148,7 @@ Public Class MRResourceRow
             lNewField = .newField
             With lNewField
                 .Name = "SCHEDULE"
-                .FType = SAFDataType.SAFString
+                .FType = SAFDataType.SAFText
                 .Size = 127
                 .Attributes(ISAFFieldAttributeEnum.SAFRequired) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFNullable) = True
@@ -159,7 +159,7 @@ Public Class MRResourceRow
             lNewField = .newField
             With lNewField
                 .Name = "HOURCOUNT"
-                .FType = SAFDataType.SAFInteger
+                .FType = SAFDataType.SAFShort
                 .Attributes(ISAFFieldAttributeEnum.SAFNullable) = True
             End With
             .Add((lNewField))
@@ -168,7 +168,7 @@ Public Class MRResourceRow
             lNewField = .newField
             With lNewField
                 .Name = "FREQUENCY"
-                .FType = SAFDataType.SAFInteger
+                .FType = SAFDataType.SAFShort
                 .Attributes(ISAFFieldAttributeEnum.SAFNullable) = True
             End With
             .Add((lNewField))
@@ -177,7 +177,7 @@ Public Class MRResourceRow
             lNewField = .newField
             With lNewField
                 .Name = "ENDDATE"
-                .FType = SAFDataType.SAFDatetime
+                .FType = SAFDataType.SAFDate
                 .Attributes(ISAFFieldAttributeEnum.SAFNullable) = True
             End With
             .Add((lNewField))
@@ -186,7 +186,7 @@ Public Class MRResourceRow
             lNewField = .newField
             With lNewField
                 .Name = "DESCRIPTION"
-                .FType = SAFDataType.SAFString
+                .FType = SAFDataType.SAFText
                 .Size = 255
                 .Attributes(ISAFFieldAttributeEnum.SAFNullable) = True
             End With
@@ -196,7 +196,7 @@ Public Class MRResourceRow
             lNewField = .newField
             With lNewField
                 .Name = "CMONTH"
-                .FType = SAFDataType.SAFInteger
+                .FType = SAFDataType.SAFShort
                 .Attributes(ISAFFieldAttributeEnum.SAFNullable) = True
             End With
             .Add((lNewField))
@@ -205,7 +205,7 @@ Public Class MRResourceRow
             lNewField = .newField
             With lNewField
                 .Name = "CDAY"
-                .FType = SAFDataType.SAFInteger
+                .FType = SAFDataType.SAFShort
                 .Attributes(ISAFFieldAttributeEnum.SAFNullable) = True
             End With
             .Add((lNewField))
@@ -214,7 +214,7 @@ Public Class MRResourceRow
             lNewField = .newField
             With lNewField
                 .Name = "BEGINDATE"
-                .FType = SAFDataType.SAFDatetime
+                .FType = SAFDataType.SAFDate
                 .Attributes(ISAFFieldAttributeEnum.SAFNullable) = True
             End With
             .Add((lNewField))
@@ -237,7 +237,7 @@ Public Class MRResourceRow
             lNewField = .newField
             With lNewField
                 .Name = "MRRESOURCE"
-                .FType = SAFDataType.SAFSAFObject
+                .FType = SAFDataType.SAFLink
                 .LinkObject = "MRRESOURCE"
                 .LinkAttributes = LinkAttributeEnum.SAFObjectType
                 ' The placeholder in "ID=<?>" takes the value of the field named in LinkProperty.

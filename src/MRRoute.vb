@@ -88,7 +88,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
         mField = mFields.newField
         With mField
             .Name = "ID"
-            .FType = DTLong
+            .FType = SAFLong
             .Attributes(DBKeyField) = True
             .Attributes(ReadOnlyField) = True
             .IndexType = IndexPrimary
@@ -98,7 +98,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
         mField = mFields.newField
         With mField
             .Name = "SYS_FLAGS"
-            .FType = DTShort
+            .FType = SAFShort
             .Attributes(ReadOnlyField) = True
         End With
         mFields.Add(mField)
@@ -106,7 +106,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
         mField = mFields.newField
         With mField
             .Name = "RECORD_STATE"
-            .FType = DTChar
+            .FType = SAFText
             .Size = 1
             .Attributes(ResourceField) = True
         End With
@@ -115,7 +115,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
         mField = mFields.newField
         With mField
             .Name = "TS"
-            .FType = DTDateTime
+            .FType = SAFDate
             .Attributes(ReadOnlyField) = True
         End With
         mFields.Add(mField)
@@ -123,7 +123,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
         mField = mFields.newField
         With mField
             .Name = "NAME"
-            .FType = DTChar
+            .FType = SAFText
             .Size = 127
             .Attributes(RequiredField) = True
             .Attributes(ResourceField) = True
@@ -133,7 +133,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
         mField = mFields.newField
         With mField
             .Name = "DXCODE"
-            .FType = DTChar
+            .FType = SAFText
             .Size = 127
             .Attributes(RequiredField) = True
             .Attributes(ResourceField) = True
@@ -145,7 +145,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
         mField = mFields.newField
         With mField
             .Name = "DURATIONEND"
-            .FType = DTDateTime
+            .FType = SAFDate
             .Attributes(ResourceField) = True
         End With
         mFields.Add(mField)
@@ -153,7 +153,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
         mField = mFields.newField
         With mField
             .Name = "DURATIONBEGIN"
-            .FType = DTDateTime
+            .FType = SAFDate
             .Attributes(ResourceField) = True
         End With
         mFields.Add(mField)
@@ -161,7 +161,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
         mField = mFields.newField
         With mField
             .Name = "DESCRIPTION"
-            .FType = DTText
+            .FType = SAFMemo
             .Attributes(ResourceField) = True
         End With
         mFields.Add(mField)
@@ -170,7 +170,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
         mField = mFields.newField
         With mField
             .Name = "CODE"
-            .FType = DTChar
+            .FType = SAFText
             .Size = 127
             .Attributes(RequiredField) = True
             .Attributes(ResourceField) = True
@@ -184,7 +184,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             ' Child rows whose IDMRROUTE equals this route's ID. The link is clustered, members
             ' and owned.
             .Name = "MROPERATION"
-            .FType = DTExpandlink
+            .FType = SAFLink
             .LinkObject = "MROPERATION"
             .LinkAttributes = LinkClustered + LinkMembers + LinkOwned
             .LinkQuery = "IDMRROUTE=<?>"
@@ -199,7 +199,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
         With mField
             ' Same link shape as MROPERATION.
             .Name = "MRROUTEARTREL"
-            .FType = DTExpandlink
+            .FType = SAFLink
             .LinkObject = "MRROUTEARTREL"
             .LinkAttributes = LinkClustered + LinkMembers + LinkOwned
             .LinkQuery = "IDMRROUTE=<?>"
@@ -214,7 +214,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
         mField = mFields.newField
         With mField
             .Name = "MRBOM"
-            .FType = DTExpandlink
+            .FType = SAFLink
             .LinkObject = "MRBOM"
             ' Unlike the two links above, only LinkMembers is set, without LinkClustered or
             ' LinkOwned.

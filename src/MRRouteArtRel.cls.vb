@@ -53,7 +53,7 @@ Public Class MRRouteArtRel
 		' ID
 		With NewField
 		    .Name = "ID"
-		    .FType = SAFDataType.SAF_INTEGER_FIELD
+		    .FType = SAFDataType.SAFLong
 		    .Attributes(ISAFFieldAttributeEnum.SAF_FieldIsClusterKey) = True
 		    .Attributes(ISAFFieldAttributeEnum.SAF_FieldIsSystem) = True
 		    .IndexType = IndexTypeEnum.SAF_ClusterIndex
@@ -63,7 +63,7 @@ Public Class MRRouteArtRel
 		' FLAGS
 		With NewField
 		    .Name = "SYS_FLAGS"
-		    .FType = SAFDataType.SAF_BYTE_FIELD
+		    .FType = SAFDataType.SAFShort
 		    .Attributes(ISAFFieldAttributeEnum.SAF_FieldIsSystem) = True
 		End With
 		pFields.Add(NewField)
@@ -71,7 +71,7 @@ Public Class MRRouteArtRel
 		' SAFETYLEADTIME
 		With NewField
 		    .Name = "SAFETYLEADTIME"
-		    .FType = SAFDataType.SAF_INTEGER_FIELD
+		    .FType = SAFDataType.SAFLong
 		    .Attributes(ISAFFieldAttributeEnum.SAF_FieldCanDisplay) = True
 		End With
 		pFields.Add(NewField)
@@ -79,7 +79,7 @@ Public Class MRRouteArtRel
 		' PRIORITY
 		With NewField
 		    .Name = "PRIORITY"
-		    .FType = SAFDataType.SAF_INTEGER_FIELD
+		    .FType = SAFDataType.SAFLong
 		    .Attributes(ISAFFieldAttributeEnum.SAF_FieldCanDisplay) = True
 		End With
 		pFields.Add(NewField)
@@ -87,7 +87,7 @@ Public Class MRRouteArtRel
 		' LEADTIME
 		With NewField
 		    .Name = "LEADTIME"
-		    .FType = SAFDataType.SAF_INTEGER_FIELD
+		    .FType = SAFDataType.SAFLong
 		    .Attributes(ISAFFieldAttributeEnum.SAF_FieldCanDisplay) = True
 		End With
 		pFields.Add(NewField)
@@ -96,7 +96,7 @@ Public Class MRRouteArtRel
 		With NewField
 		    .Name = "EXDOCTYPE"
 		    ' A single-character field.
-		    .FType = SAFDataType.SAF_CHAR_FIELD
+		    .FType = SAFDataType.SAFText
 		    .Size = 1
 		    .Attributes(ISAFFieldAttributeEnum.SAF_FieldCanDisplay) = True
 		End With
@@ -105,7 +105,7 @@ Public Class MRRouteArtRel
 		' DESCRIPTION
 		With NewField
 		    .Name = "DESCRIPTION"
-		    .FType = SAFDataType.SAF_CHAR_FIELD
+		    .FType = SAFDataType.SAFText
 		    .Size = 255
 		    .Attributes(ISAFFieldAttributeEnum.SAF_FieldCanDisplay) = True
 		End With
@@ -114,7 +114,7 @@ Public Class MRRouteArtRel
 		' IDGRARTICLE
 		With NewField
 		    .Name = "IDGRARTICLE"
-		    .FType = SAFDataType.SAF_INTEGER_FIELD
+		    .FType = SAFDataType.SAFLong
 		    .Attributes(ISAFFieldAttributeEnum.SAF_FieldIsSystem) = True
 		    .Attributes(ISAFFieldAttributeEnum.SAF_FieldIsRequired) = True
 		    ' This and IDMRROUTE get secondary indexes. They must match the index list returned
@@ -126,7 +126,7 @@ Public Class MRRouteArtRel
 		' IDMRROUTE
 		With NewField
 		    .Name = "IDMRROUTE"
-		    .FType = SAFDataType.SAF_INTEGER_FIELD
+		    .FType = SAFDataType.SAFLong
 		    .Attributes(ISAFFieldAttributeEnum.SAF_FieldIsSystem) = True
 		    .Attributes(ISAFFieldAttributeEnum.SAF_FieldIsRequired) = True
 		    .IndexType = IndexTypeEnum.SAF_SecondaryIndex
@@ -136,7 +136,7 @@ Public Class MRRouteArtRel
 		' IDDRSTORE
 		With NewField
 		    .Name = "IDDRSTORE"
-		    .FType = SAFDataType.SAF_INTEGER_FIELD
+		    .FType = SAFDataType.SAFLong
 		    .Attributes(ISAFFieldAttributeEnum.SAF_FieldIsSystem) = True
 		    .Attributes(ISAFFieldAttributeEnum.SAF_FieldIsRequired) = True
 		End With
@@ -145,7 +145,7 @@ Public Class MRRouteArtRel
 		' GRARTICLE
 		With NewField
 		    .Name = "GRARTICLE"
-		    .FType = SAFDataType.SAF_LINK_FIELD
+		    .FType = SAFDataType.SAFLink
 		    .LinkObject = "GRARTICLE"
 		    .LinkAttributes = LinkAttributeEnum.SAF_LinkToID + LinkAttributeEnum.SAF_LinkCanAssign
 		    ' Each link looks up the linked object by ID. The <?> is filled from the local key
@@ -161,7 +161,7 @@ Public Class MRRouteArtRel
 		' MRROUTE
 		With NewField
 		    .Name = "MRROUTE"
-		    .FType = SAFDataType.SAF_LINK_FIELD
+		    .FType = SAFDataType.SAFLink
 		    .LinkObject = "MRROUTE"
 		    .LinkAttributes = LinkAttributeEnum.SAF_LinkToID + LinkAttributeEnum.SAF_LinkCanAssign
 		    .LinkQuery = "ID=<?>"
@@ -175,7 +175,7 @@ Public Class MRRouteArtRel
 		' DRSTORE
 		With NewField
 		    .Name = "DRSTORE"
-		    .FType = SAFDataType.SAF_LINK_FIELD
+		    .FType = SAFDataType.SAFLink
 		    .LinkObject = "DRSTORE"
 		    .LinkAttributes = LinkAttributeEnum.SAF_LinkToID + LinkAttributeEnum.SAF_LinkCanAssign
 		    .LinkQuery = "ID=<?>"

@@ -88,7 +88,7 @@ Partial Public Class MRWorkCentre
             field = .newField()
             With field
                 .Name = "ID"
-                .FType = SAFDataType.DATATYPE_INTEGER
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_VISIBLE) = True
                 .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_UNIQUE) = True
                 .IndexType = IndexTypeEnum.SAF_INDEX_IDENTIFIER
@@ -98,7 +98,7 @@ Partial Public Class MRWorkCentre
             field = .newField()
             With field
                 .Name = "SYS_FLAGS"
-                .FType = SAFDataType.DATATYPE_NUMBER
+                .FType = SAFDataType.SAFShort
                 .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_UNIQUE) = True
             End With
             .Add(field)
@@ -106,7 +106,7 @@ Partial Public Class MRWorkCentre
             field = .newField()
             With field
                 .Name = "RECORD_STATE"
-                .FType = SAFDataType.DATATYPE_STRING
+                .FType = SAFDataType.SAFText
                 .Size = 1
                 .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_KERNELVIEW) = True
             End With
@@ -115,7 +115,7 @@ Partial Public Class MRWorkCentre
             field = .newField()
             With field
                 .Name = "TYPE"
-                .FType = SAFDataType.DATATYPE_STRING
+                .FType = SAFDataType.SAFText
                 .Size = 127
                 .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_REQUIRED) = True
                 .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_KERNELVIEW) = True
@@ -125,7 +125,7 @@ Partial Public Class MRWorkCentre
             field = .newField()
             With field
                 .Name = "TS"
-                .FType = SAFDataType.DATATYPE_TIMESTAMP
+                .FType = SAFDataType.SAFDate
                 .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_UNIQUE) = True
             End With
             .Add(field)
@@ -133,7 +133,7 @@ Partial Public Class MRWorkCentre
             field = .newField()
             With field
                 .Name = "SETUPCOSTREF"
-                .FType = SAFDataType.DATATYPE_MONEY
+                .FType = SAFDataType.SAFCurrency
                 .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_KERNELVIEW) = True
             End With
             .Add(field)
@@ -141,7 +141,7 @@ Partial Public Class MRWorkCentre
             field = .newField()
             With field
                 .Name = "SETUPCOST"
-                .FType = SAFDataType.DATATYPE_MONEY
+                .FType = SAFDataType.SAFCurrency
                 .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_KERNELVIEW) = True
             End With
             .Add(field)
@@ -149,7 +149,7 @@ Partial Public Class MRWorkCentre
             field = .newField()
             With field
                 .Name = "OPERATORS"
-                .FType = SAFDataType.DATATYPE_BOOLEAN
+                .FType = SAFDataType.SAFBoolean
                 .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_KERNELVIEW) = True
             End With
             .Add(field)
@@ -157,7 +157,7 @@ Partial Public Class MRWorkCentre
             field = .newField()
             With field
                 .Name = "NAME"
-                .FType = SAFDataType.DATATYPE_STRING
+                .FType = SAFDataType.SAFText
                 .Size = 127
                 .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_REQUIRED) = True
                 .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_KERNELVIEW) = True
@@ -167,7 +167,7 @@ Partial Public Class MRWorkCentre
             field = .newField()
             With field
                 .Name = "MODE"
-                .FType = SAFDataType.DATATYPE_STRING
+                .FType = SAFDataType.SAFText
                 .Size = 127
                 .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_REQUIRED) = True
                 .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_KERNELVIEW) = True
@@ -177,7 +177,7 @@ Partial Public Class MRWorkCentre
             field = .newField()
             With field
                 .Name = "DXCODE"
-                .FType = SAFDataType.DATATYPE_STRING
+                .FType = SAFDataType.SAFText
                 .Size = 127
                 .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_REQUIRED) = True
                 .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_KERNELVIEW) = True
@@ -188,7 +188,7 @@ Partial Public Class MRWorkCentre
             field = .newField()
             With field
                 .Name = "DESCRIPTION"
-                .FType = SAFDataType.DATATYPE_MEMO
+                .FType = SAFDataType.SAFMemo
                 .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_KERNELVIEW) = True
             End With
             .Add(field)
@@ -196,7 +196,7 @@ Partial Public Class MRWorkCentre
             field = .newField()
             With field
                 .Name = "COSTREF"
-                .FType = SAFDataType.DATATYPE_MONEY
+                .FType = SAFDataType.SAFCurrency
                 .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_KERNELVIEW) = True
             End With
             .Add(field)
@@ -204,7 +204,7 @@ Partial Public Class MRWorkCentre
             field = .newField()
             With field
                 .Name = "COST"
-                .FType = SAFDataType.DATATYPE_MONEY
+                .FType = SAFDataType.SAFCurrency
                 .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_KERNELVIEW) = True
             End With
             .Add(field)
@@ -212,7 +212,7 @@ Partial Public Class MRWorkCentre
             field = .newField()
             With field
                 .Name = "CODE"
-                .FType = SAFDataType.DATATYPE_STRING
+                .FType = SAFDataType.SAFText
                 .Size = 127
                 .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_REQUIRED) = True
                 .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_KERNELVIEW) = True
@@ -223,7 +223,7 @@ Partial Public Class MRWorkCentre
             field = .newField()
             With field
                 .Name = "IDMRCAPACITY"
-                .FType = SAFDataType.DATATYPE_INTEGER
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_UNIQUE) = True
                 .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_NOTNULL) = True
                 .IndexType = IndexTypeEnum.SAF_INDEX_ASC
@@ -235,7 +235,7 @@ Partial Public Class MRWorkCentre
                 .Name = "MRWORKCENTREOP"
                 ' Rows of MRWORKCENTREOP whose IDMRWORKCENTRE equals this record's ID. The link is
                 ' backward with cascade.
-                .FType = SAFDataType.DATATYPE_COLLECTION
+                .FType = SAFDataType.SAFLink
                 .LinkObject = "MRWORKCENTREOP"
                 .LinkAttributes = LinkAttributeEnum.SAF_OBJECTLINK_BACKWARD Or LinkAttributeEnum.SAF_OBJECTLINK_CASCADE
                 .LinkQuery = "IDMRWORKCENTRE=<?>"
@@ -252,7 +252,7 @@ Partial Public Class MRWorkCentre
                 .Name = "MRCAPACITY"
                 ' Forward link to the single MRCAPACITY row whose ID equals this record's
                 ' IDMRCAPACITY.
-                .FType = SAFDataType.DATATYPE_COLLECTION
+                .FType = SAFDataType.SAFLink
                 .LinkObject = "MRCAPACITY"
                 .LinkAttributes = LinkAttributeEnum.SAF_OBJECTLINK_FORWARD
                 .LinkQuery = "ID=<?>"
@@ -267,7 +267,7 @@ Partial Public Class MRWorkCentre
             With field
                 .Name = "MRRESOURCE"
                 ' Backward link like MRWORKCENTREOP, but without the cascade attribute.
-                .FType = SAFDataType.DATATYPE_COLLECTION
+                .FType = SAFDataType.SAFLink
                 .LinkObject = "MRRESOURCE"
                 .LinkAttributes = LinkAttributeEnum.SAF_OBJECTLINK_BACKWARD
                 .LinkQuery = "IDMRWORKCENTRE=<?>"

@@ -94,7 +94,7 @@ Public Class MRWorkCentreOp
             mField = .newField()
             With mField
                 .Name = "ID"
-                .FType = SAFDataType.dtLong
+                .FType = SAFDataType.SAFLong
                 .Attributes(isafFieldAttributeReadOnly) = True
                 .Attributes(isafFieldAttributeHidden) = True
                 ' This clustered index on ID matches the "Clustered" entry in the search fields
@@ -108,7 +108,7 @@ Public Class MRWorkCentreOp
             mField = .newField()
             With mField
                 .Name = "SYS_FLAGS"
-                .FType = SAFDataType.dtInteger
+                .FType = SAFDataType.SAFShort
                 .Attributes(isafFieldAttributeHidden) = True
 
             End With
@@ -118,7 +118,7 @@ Public Class MRWorkCentreOp
             mField = .newField()
             With mField
                 .Name = "TS"
-                .FType = SAFDataType.dtTimeStamp
+                .FType = SAFDataType.SAFDate
                 .Attributes(isafFieldAttributeHidden) = True
 
             End With
@@ -128,7 +128,7 @@ Public Class MRWorkCentreOp
             mField = .newField()
             With mField
                 .Name = "SETUPDURATIONSTR"
-                .FType = SAFDataType.dtNVarChar
+                .FType = SAFDataType.SAFText
                 .Size = 127
                 .Attributes(isafFieldAttributeDoNotSave) = True
                 .Attributes(isafFieldAttributeDoNotTranslate) = True
@@ -140,7 +140,7 @@ Public Class MRWorkCentreOp
             mField = .newField()
             With mField
                 .Name = "SETUPDURATION"
-                .FType = SAFDataType.dtLong
+                .FType = SAFDataType.SAFLong
                 .Attributes(isafFieldAttributeDoNotTranslate) = True
 
             End With
@@ -150,7 +150,7 @@ Public Class MRWorkCentreOp
             mField = .newField()
             With mField
                 .Name = "SAFETYLEADTIME"
-                .FType = SAFDataType.dtLong
+                .FType = SAFDataType.SAFLong
                 .Attributes(isafFieldAttributeDoNotTranslate) = True
 
             End With
@@ -160,7 +160,7 @@ Public Class MRWorkCentreOp
             mField = .newField()
             With mField
                 .Name = "OPERATORS"
-                .FType = SAFDataType.dtFloat
+                .FType = SAFDataType.SAFDouble
                 .Attributes(isafFieldAttributeDoNotTranslate) = True
 
             End With
@@ -170,7 +170,7 @@ Public Class MRWorkCentreOp
             mField = .newField()
             With mField
                 .Name = "NAME"
-                .FType = SAFDataType.dtNVarChar
+                .FType = SAFDataType.SAFText
                 .Size = 127
                 .Attributes(isafFieldAttributeDoNotSave) = True
                 .Attributes(isafFieldAttributeDoNotTranslate) = True
@@ -182,7 +182,7 @@ Public Class MRWorkCentreOp
             mField = .newField()
             With mField
                 .Name = "LOSSPERCENTAGE"
-                .FType = SAFDataType.dtFloat
+                .FType = SAFDataType.SAFDouble
                 .Attributes(isafFieldAttributeDoNotTranslate) = True
 
             End With
@@ -192,7 +192,7 @@ Public Class MRWorkCentreOp
             mField = .newField()
             With mField
                 .Name = "LEADTIME"
-                .FType = SAFDataType.dtLong
+                .FType = SAFDataType.SAFLong
                 .Attributes(isafFieldAttributeDoNotTranslate) = True
 
             End With
@@ -202,7 +202,7 @@ Public Class MRWorkCentreOp
             mField = .newField()
             With mField
                 .Name = "FORMULA"
-                .FType = SAFDataType.dtMemo
+                .FType = SAFDataType.SAFMemo
                 .Attributes(isafFieldAttributeDoNotTranslate) = True
 
             End With
@@ -212,7 +212,7 @@ Public Class MRWorkCentreOp
             mField = .newField()
             With mField
                 .Name = "DXCODE"
-                .FType = SAFDataType.dtNVarChar
+                .FType = SAFDataType.SAFText
                 .Size = 127
                 .Attributes(isafFieldAttributeDoNotSave) = True
                 .Attributes(isafFieldAttributeDoNotTranslate) = True
@@ -227,7 +227,7 @@ Public Class MRWorkCentreOp
             mField = .newField()
             With mField
                 .Name = "DURATIONSTR"
-                .FType = SAFDataType.dtNVarChar
+                .FType = SAFDataType.SAFText
                 .Size = 127
                 .Attributes(isafFieldAttributeDoNotSave) = True
                 .Attributes(isafFieldAttributeDoNotTranslate) = True
@@ -239,7 +239,7 @@ Public Class MRWorkCentreOp
             mField = .newField()
             With mField
                 .Name = "DURATION"
-                .FType = SAFDataType.dtLong
+                .FType = SAFDataType.SAFLong
                 .Attributes(isafFieldAttributeDoNotTranslate) = True
 
             End With
@@ -249,7 +249,7 @@ Public Class MRWorkCentreOp
             mField = .newField()
             With mField
                 .Name = "DESCRIPTION"
-                .FType = SAFDataType.dtMemo
+                .FType = SAFDataType.SAFMemo
                 .Attributes(isafFieldAttributeDoNotTranslate) = True
 
             End With
@@ -259,7 +259,7 @@ Public Class MRWorkCentreOp
             mField = .newField()
             With mField
                 .Name = "CODE"
-                .FType = SAFDataType.dtNVarChar
+                .FType = SAFDataType.SAFText
                 .Size = 127
                 .Attributes(isafFieldAttributeDoNotSave) = True
                 .Attributes(isafFieldAttributeDoNotTranslate) = True
@@ -274,7 +274,7 @@ Public Class MRWorkCentreOp
             mField = .newField()
             With mField
                 .Name = "CAPACITY"
-                .FType = SAFDataType.dtLong
+                .FType = SAFDataType.SAFLong
                 .Attributes(isafFieldAttributeDoNotTranslate) = True
 
             End With
@@ -286,7 +286,7 @@ Public Class MRWorkCentreOp
             mField = .newField()
             With mField
                 .Name = "IDMRWORKCENTRE"
-                .FType = SAFDataType.dtLong
+                .FType = SAFDataType.SAFLong
                 .Attributes(isafFieldAttributeHidden) = True
                 .Attributes(isafFieldAttributeKey) = True
                 ' This secondary index matches I_MRWorkCentreOp_IDMRWORKCENTRE in the search
@@ -300,7 +300,7 @@ Public Class MRWorkCentreOp
             mField = .newField()
             With mField
                 .Name = "IDGRUNIT"
-                .FType = SAFDataType.dtLong
+                .FType = SAFDataType.SAFLong
                 .Attributes(isafFieldAttributeHidden) = True
                 .Attributes(isafFieldAttributeKey) = True
 
@@ -311,7 +311,7 @@ Public Class MRWorkCentreOp
             mField = .newField()
             With mField
                 .Name = "IDSETUPUNIT"
-                .FType = SAFDataType.dtLong
+                .FType = SAFDataType.SAFLong
                 .Attributes(isafFieldAttributeHidden) = True
                 .Attributes(isafFieldAttributeKey) = True
 
@@ -323,7 +323,7 @@ Public Class MRWorkCentreOp
             With mField
                 ' The linked work centre's ID is matched against this record's IDMRWORKCENTRE.
                 .Name = "MRWORKCENTRE"
-                .FType = SAFDataType.dtUnknown
+                .FType = SAFDataType.SAFLink
                 .LinkObject = "MRWORKCENTRE"
                 .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.idlUserIdentity
                 .LinkQuery = "ID=<?>"
@@ -342,7 +342,7 @@ Public Class MRWorkCentreOp
                 ' This link runs the other way, loading every time record whose IDMRWORKCENTREOP
                 ' equals this record's ID, as a deep member.
                 .Name = "MRWORKCENTRETIME"
-                .FType = SAFDataType.dtUnknown
+                .FType = SAFDataType.SAFLink
                 .LinkObject = "MRWORKCENTRETIME"
                 .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.idlMember Or SAFTypeLibNET.LinkAttributeEnum.idlDeep Or SAFTypeLibNET.LinkAttributeEnum.idlUseIDString
                 .LinkQuery = "IDMRWORKCENTREOP=<?>"
@@ -359,7 +359,7 @@ Public Class MRWorkCentreOp
             mField = .newField()
             With mField
                 .Name = "GRUNIT"
-                .FType = SAFDataType.dtUnknown
+                .FType = SAFDataType.SAFLink
                 .LinkObject = "GRUNIT"
                 .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.idlUserIdentity
                 .LinkQuery = "ID=<?>"
@@ -378,7 +378,7 @@ Public Class MRWorkCentreOp
                 ' This link points at the same GRUNIT object as GRUNIT, but through IDSETUPUNIT,
                 ' so the two units can differ.
                 .Name = "SETUPUNIT"
-                .FType = SAFDataType.dtUnknown
+                .FType = SAFDataType.SAFLink
                 .LinkObject = "GRUNIT"
                 .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.idlUserIdentity
                 .LinkQuery = "ID=<?>"

@@ -81,7 +81,7 @@ Imports Mellaria.SAF.ServFunctions
             newField = .newField
             With newField
                 .Name = "ID"
-                .FType = SAFDataType.SAF_DT_COUNTER
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAF_FA_READONLY) = True
                 .Attributes(ISAFFieldAttributeEnum.SAF_FA_NODELETE) = True
                 .IndexType = SAFTypeLibNET.IndexTypeEnum.SAF_IT_CLUSTERED
@@ -90,14 +90,14 @@ Imports Mellaria.SAF.ServFunctions
             newField = .newField
             With newField
                 .Name = "SYS_FLAGS"
-                .FType = SAFDataType.SAF_DT_LONG
+                .FType = SAFDataType.SAFShort
                 .Attributes(ISAFFieldAttributeEnum.SAF_FA_NODELETE) = True
             End With
             Call .Add(newField)
             newField = .newField
             With newField
                 .Name = "SETUPDURATIONSTR"
-                .FType = SAFDataType.SAF_DT_STR
+                .FType = SAFDataType.SAFText
                 .Size = 127
                 .Attributes(ISAFFieldAttributeEnum.SAF_FA_CALCULATED) = True
                 .Attributes(ISAFFieldAttributeEnum.SAF_FA_SERVERCALC) = True
@@ -106,21 +106,21 @@ Imports Mellaria.SAF.ServFunctions
             newField = .newField
             With newField
                 .Name = "SETUPDURATION"
-                .FType = SAFDataType.SAF_DT_COUNTER
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAF_FA_SERVERCALC) = True
             End With
             Call .Add(newField)
             newField = .newField
             With newField
                 .Name = "OPERATORS"
-                .FType = SAFDataType.SAF_DT_LONG_DOUBLE
+                .FType = SAFDataType.SAFDouble
                 .Attributes(ISAFFieldAttributeEnum.SAF_FA_SERVERCALC) = True
             End With
             Call .Add(newField)
             newField = .newField
             With newField
                 .Name = "NAME"
-                .FType = SAFDataType.SAF_DT_STR
+                .FType = SAFDataType.SAFText
                 .Size = 127
                 .Attributes(ISAFFieldAttributeEnum.SAF_FA_CALCULATED) = True
                 .Attributes(ISAFFieldAttributeEnum.SAF_FA_SERVERCALC) = True
@@ -129,21 +129,21 @@ Imports Mellaria.SAF.ServFunctions
             newField = .newField
             With newField
                 .Name = "MINQUANTITY"
-                .FType = SAFDataType.SAF_DT_LONG_DOUBLE
+                .FType = SAFDataType.SAFDouble
                 .Attributes(ISAFFieldAttributeEnum.SAF_FA_SERVERCALC) = True
             End With
             Call .Add(newField)
             newField = .newField
             With newField
                 .Name = "MAXQUANTITY"
-                .FType = SAFDataType.SAF_DT_LONG_DOUBLE
+                .FType = SAFDataType.SAFDouble
                 .Attributes(ISAFFieldAttributeEnum.SAF_FA_SERVERCALC) = True
             End With
             Call .Add(newField)
             newField = .newField
             With newField
                 .Name = "DURATIONSTR"
-                .FType = SAFDataType.SAF_DT_STR
+                .FType = SAFDataType.SAFText
                 .Size = 127
                 .Attributes(ISAFFieldAttributeEnum.SAF_FA_CALCULATED) = True
                 .Attributes(ISAFFieldAttributeEnum.SAF_FA_SERVERCALC) = True
@@ -152,14 +152,14 @@ Imports Mellaria.SAF.ServFunctions
             newField = .newField
             With newField
                 .Name = "DURATION"
-                .FType = SAFDataType.SAF_DT_COUNTER
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAF_FA_SERVERCALC) = True
             End With
             Call .Add(newField)
             newField = .newField
             With newField
                 .Name = "CODE"
-                .FType = SAFDataType.SAF_DT_STR
+                .FType = SAFDataType.SAFText
                 .Size = 127
                 .Attributes(ISAFFieldAttributeEnum.SAF_FA_CALCULATED) = True
                 .Attributes(ISAFFieldAttributeEnum.SAF_FA_SERVERCALC) = True
@@ -171,7 +171,7 @@ Imports Mellaria.SAF.ServFunctions
                 ' Hidden key for the linked work-centre operation. Its simple index matches the
                 ' I_MRWorkCentreTime_IDMRWORKCENTREOP entry in the container parameters.
                 .Name = "IDMRWORKCENTREOP"
-                .FType = SAFDataType.SAF_DT_COUNTER
+                .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAF_FA_NODELETE) = True
                 .Attributes(ISAFFieldAttributeEnum.SAF_FA_HIDDEN) = True
                 .IndexType = SAFTypeLibNET.IndexTypeEnum.SAF_IT_SIMPLE
@@ -180,7 +180,7 @@ Imports Mellaria.SAF.ServFunctions
             newField = .newField
             With newField
                 .Name = "MRWORKCENTREOP"
-                .FType = SAFDataType.SAF_DT_LINKOBJECT
+                .FType = SAFDataType.SAFLink
                 .LinkObject = "MRWORKCENTREOP"
                 .LinkAttributes = LinkAttributeEnum.SAF_LC_FORCEIOIELSE
                 ' <?> is filled from LinkProperty, which names IDMRWORKCENTREOP as the source of

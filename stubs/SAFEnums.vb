@@ -1,109 +1,20 @@
-' Stand-in for the SAF framework's enums (Mellaria.SAF.SAFTypeLibNET): every name that a file of
-' the Manufacturing module uses, each file having its own words for the framework's values.
-' Names that stand for one value share it; the others only need to be declared.
+' Stand-in for the SAF framework's enums (Mellaria.SAF.SAFTypeLibNET): the members that the
+' Manufacturing module uses.
 Namespace Mellaria.SAF.SAFTypeLibNET
 
-    ' Field types. The numbers are those of the classic database engine (1 Boolean, 2 byte, 3 short, 4 long, 5 currency, 7 double, 8 date, 10 text, 12 memo, 15 GUID, 20 decimal); 1000 marks a link to other records.
+    ' Field types. The numbers are those of the classic database engine; 1000 marks a link to other records.
     Public Enum SAFDataType
-        SAFLong = 4
-        SAFInteger = 4
         SAFBoolean = 1
-        SAFCurrency = 5
-        SAFText = 10
-        SAFParent = 1000
-        SAFIDispatch = 0
-        SAFInt = 4
-        SAFWord = 3
-        SAFChar = 10
-        SAFTimestamp = 8
-        SAFVarChar = 10
-        SAFObject = 1000
-        types_Long = 4
-        types_Integer = 3
-        types_Bool = 1
-        types_String = 10
-        types_Double = 7
-        types_DateTime = 8
-        types_Memo = 12
-        types_Object = 1000
-        FIXED_PRECISION = 4
-        flags = 4
-        varchar = 10
-        FLOATING_POINT = 8
-        CURRENCY = 5
-        TEXT = 12
-        PARENT = 1000
-        SAF_dtLong = 4
-        SAF_dtByte = 2
-        SAF_dtCharArr = 10
-        SAF_dtDouble = 7
-        SAF_dtDate = 8
-        SAF_dtGUID = 15
-        SAF_dtString = 10
-        SAF_dtReference = 1000
-        SAFInt4 = 4
-        SAFInt2 = 3
-        SAFDate = 8
-        SAFLongtext = 12
-        SAFAnchorRecord = 1000
-        saInteger = 4
-        saByte = 2
-        saCurrency = 5
-        saDate = 8
-        saObject = 1000
-        SAFSMALLINT = 3
-        SAFDOUBLE = 7
-        SAFLINKOBJECT = 1000
-        SAFNumeric = 20
-        SAFLongType = 4
-        SAFIntegerType = 3
-        SAFStringType = 10
-        SAFObjectType = 1000
-        SAFLongInt = 4
-        SAFLink = 1000
-        SAFID = 4
-        SAFString = 10
-        SAFCollection = 1000
         SAFShort = 3
-        SAFObjectLink = 1000
-        DTInteger = 4
-        DTFlags = 4
-        DTTextVar = 10
-        DTReal = 7
-        DTMemo = 12
-        DTObject = 1000
-        SAFByte = 2
-        SAFDateTime = 8
+        SAFLong = 4
+        SAFCurrency = 5
+        SAFDouble = 7
+        SAFDate = 8
+        SAFText = 10
         SAFMemo = 12
-        SAFSAFObject = 1000
-        SAF_INTEGER_FIELD = 4
-        SAF_BYTE_FIELD = 2
-        SAF_CHAR_FIELD = 10
-        SAF_LINK_FIELD = 1000
-        DATATYPE_INTEGER = 4
-        DATATYPE_NUMBER = 4
-        DATATYPE_STRING = 10
-        DATATYPE_TIMESTAMP = 8
-        DATATYPE_MONEY = 5
-        DATATYPE_BOOLEAN = 1
-        DATATYPE_MEMO = 12
-        DATATYPE_COLLECTION = 1000
-        dtLong = 4
-        dtTimeStamp = 8
-        dtNVarChar = 10
-        dtFloat = 7
-        dtUnknown = 1000
-        SAF_DT_COUNTER = 4
-        SAF_DT_LONG = 4
-        SAF_DT_STR = 10
-        SAF_DT_LONG_DOUBLE = 7
-        SAF_DT_LINKOBJECT = 1000
+        SAFGUID = 15
         SAFDecimal = 20
-        DTShort = 3
-        DTChar = 10
-        DTDateTime = 8
-        DTText = 12
-        DTExpandlink = 1000
+        SAFLink = 1000
     End Enum
 
     ' Object attributes. The names that stand for one role share its value (see SAFRoles).
@@ -565,9 +476,6 @@ Namespace Mellaria.SAF.SAFTypeLibNET
 
     ''' <summary>The values that the server reads, by their role.</summary>
     Public Module SAFRoles
-        Public Const BooleanType As SAFDataType = 1, ByteType As SAFDataType = 2, ShortType As SAFDataType = 3, LongType As SAFDataType = 4
-        Public Const CurrencyType As SAFDataType = 5, DoubleType As SAFDataType = 7, DateType As SAFDataType = 8, TextType As SAFDataType = 10
-        Public Const MemoType As SAFDataType = 12, GuidType As SAFDataType = 15, DecimalType As SAFDataType = 20, LinkType As SAFDataType = 1000
         ' The class's index list, its relation list (object, column that points here, flag), its
         ' error text, the flag it raises before a dotted write, the new-record and validity flags,
         ' the values of the query's @p0, @p1... (InitObject's params as an array), and the flags

@@ -244,22 +244,22 @@ Namespace Mellaria.SAF.Server
         ''' <summary>A value as the field type holds it; the empty value of the type for Nothing.</summary>
         Private Shared Function Typed(ByVal v As Object, ByVal t As SAFDataType) As Object
             If v Is Nothing OrElse IsDBNull(v) Then Return DBNull.Value
-            If TypeOf v Is String AndAlso CStr(v) = "" AndAlso t <> SAFRoles.TextType AndAlso t <> SAFRoles.MemoType Then Return DBNull.Value
+            If TypeOf v Is String AndAlso CStr(v) = "" AndAlso t <> SAFDataType.SAFText AndAlso t <> SAFDataType.SAFMemo Then Return DBNull.Value
             Select Case t
-                Case SAFRoles.BooleanType : Return CBool(v)
-                Case SAFRoles.ByteType, SAFRoles.ShortType, SAFRoles.LongType : Return CInt(v)
-                Case SAFRoles.DateType : Return CDate(v)
-                Case SAFRoles.TextType, SAFRoles.MemoType, SAFRoles.GuidType : Return CStr(v)
-                Case SAFRoles.CurrencyType, SAFRoles.DoubleType, SAFRoles.DecimalType : Return CDbl(v)
+                Case SAFDataType.SAFBoolean : Return CBool(v)
+                Case SAFDataType.SAFShort, SAFDataType.SAFLong : Return CInt(v)
+                Case SAFDataType.SAFDate : Return CDate(v)
+                Case SAFDataType.SAFText, SAFDataType.SAFMemo, SAFDataType.SAFGUID : Return CStr(v)
+                Case SAFDataType.SAFCurrency, SAFDataType.SAFDouble, SAFDataType.SAFDecimal : Return CDbl(v)
             End Select
             Return v
         End Function
 
         Private Shared Function EmptyValue(ByVal t As SAFDataType) As Object
             Select Case t
-                Case SAFRoles.BooleanType : Return False
-                Case SAFRoles.DateType : Return #12/30/1899#
-                Case SAFRoles.TextType, SAFRoles.MemoType, SAFRoles.GuidType : Return ""
+                Case SAFDataType.SAFBoolean : Return False
+                Case SAFDataType.SAFDate : Return #12/30/1899#
+                Case SAFDataType.SAFText, SAFDataType.SAFMemo, SAFDataType.SAFGUID : Return ""
             End Select
             Return 0
         End Function
@@ -477,10 +477,10 @@ Namespace Mellaria.SAF.Server
 
         Private Shared Function ColumnType(ByVal t As SAFDataType) As String
             Select Case t
-                Case SAFRoles.BooleanType : Return "BOOLEAN"
-                Case SAFRoles.ByteType, SAFRoles.ShortType, SAFRoles.LongType : Return "INTEGER"
-                Case SAFRoles.DateType : Return "DATETIME"
-                Case SAFRoles.TextType, SAFRoles.MemoType, SAFRoles.GuidType : Return "TEXT"
+                Case SAFDataType.SAFBoolean : Return "BOOLEAN"
+                Case SAFDataType.SAFShort, SAFDataType.SAFLong : Return "INTEGER"
+                Case SAFDataType.SAFDate : Return "DATETIME"
+                Case SAFDataType.SAFText, SAFDataType.SAFMemo, SAFDataType.SAFGUID : Return "TEXT"
             End Select
             Return "REAL"
         End Function

@@ -246,11 +246,11 @@ Namespace Mellaria.SAF.Server
         ''' <summary>The field type of a declared column type.</summary>
         Public Shared Function TypeOfDecl(ByVal decl As String) As SAFDataType
             Select Case decl.ToUpperInvariant()
-                Case "DATETIME", "DATE" : Return SAFRoles.DateType
-                Case "BOOLEAN", "BIT" : Return SAFRoles.BooleanType
-                Case "INTEGER", "INT" : Return SAFRoles.LongType
-                Case "REAL", "NUMERIC" : Return SAFRoles.DoubleType
-                Case Else : Return SAFRoles.TextType
+                Case "DATETIME", "DATE" : Return SAFDataType.SAFDate
+                Case "BOOLEAN", "BIT" : Return SAFDataType.SAFBoolean
+                Case "INTEGER", "INT" : Return SAFDataType.SAFLong
+                Case "REAL", "NUMERIC" : Return SAFDataType.SAFDouble
+                Case Else : Return SAFDataType.SAFText
             End Select
         End Function
 
@@ -258,13 +258,13 @@ Namespace Mellaria.SAF.Server
         Public Shared Function FromDb(ByVal v As Object, ByVal ftype As SAFDataType) As Object
             If v Is Nothing OrElse IsDBNull(v) Then Return DBNull.Value
             Select Case ftype
-                Case SAFRoles.DateType
+                Case SAFDataType.SAFDate
                     If TypeOf v Is Date Then Return v
                     If TypeOf v Is String Then Return Date.Parse(CStr(v), Globalization.CultureInfo.InvariantCulture)
                     Return Date.FromOADate(CDbl(v) + 2)
-                Case SAFRoles.BooleanType
+                Case SAFDataType.SAFBoolean
                     Return CBool(v)
-                Case SAFRoles.ByteType, SAFRoles.ShortType, SAFRoles.LongType
+                Case SAFDataType.SAFShort, SAFDataType.SAFLong
                     If TypeOf v Is Long AndAlso CLng(v) >= Integer.MinValue AndAlso CLng(v) <= Integer.MaxValue Then Return CInt(v)
             End Select
             Return v
