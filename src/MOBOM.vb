@@ -291,7 +291,7 @@ Imports Mellaria.SAF.ServFunctions
                 If InStr(1, pIndex, ".") > 0 Then
                     ' WriteOnCascade is switched on before the linked write, and nothing here
                     ' switches it off again.
-                    mData.Attributes(ISAFObjectAttributeEnum.WriteOnCascade) = True
+                    mData.Attributes(ISAFObjectAttributeEnum.SAF_FORCE_LINK) = True
                     ' The field before the dot must hold an ISAFObject, or the cast throws.
                     With CType(mData.Field(Left(pIndex, InStr(1, pIndex, ".") - 1)), ISAFObject)
                         .Field(Mid(pIndex, InStr(1, pIndex, ".") + 1)) = value
@@ -344,7 +344,7 @@ Imports Mellaria.SAF.ServFunctions
         Get
             ISAFObject_IsValid = mData.IsValid
             If Not ISAFObject_IsValid Then
-                mErrorDescription = mData.Attributes(ISAFObjectAttributeEnum.ErrorDescription)
+                mErrorDescription = mData.Attributes(ISAFObjectAttributeEnum.SAFErrorDescription)
                 Exit Property
             End If
             If mData.EOF Then Exit Property
@@ -369,7 +369,7 @@ Imports Mellaria.SAF.ServFunctions
                 ' A new params object is built on every read. Its three secondary index entries
                 ' match the fields marked IndexTypeEnum.Secondary in InitFields. IDGRUNIT and
                 ' IDDRSTORE get no index entry.
-                Case ISAFObjectAttributeEnum.MinimumParams
+                Case ISAFObjectAttributeEnum.SAF_INDEXES
                     rules = mSAFConnect.Parent.newISAFParams()
                     SAFServFunctions.ParamsValue(rules, New String() {"Clustered"}) = "ID"
                     SAFServFunctions.ParamsValue(rules, New String() {"Primary"}) = "ID"
@@ -379,7 +379,7 @@ Imports Mellaria.SAF.ServFunctions
                     SAFServFunctions.ParamsValue(rules, New String() {"I_MOBOM_IDGRARTICLECAT", "Field_1"}) = "IDGRARTICLECAT"
                     SAFServFunctions.ParamsValue(rules, New String() {"I_MOBOM_IDGRARTICLE", "Field_1"}) = "IDGRARTICLE"
                     ISAFObject_Attributes = rules
-                Case ISAFObjectAttributeEnum.ErrorDescription
+                Case ISAFObjectAttributeEnum.SAFErrorDescription
                     ISAFObject_Attributes = mErrorDescription
                 Case ISAFObjectAttributeEnum.DeleteOnCascade
                     ISAFObject_Attributes = False

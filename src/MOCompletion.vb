@@ -574,7 +574,7 @@ Public Class MOCompletion
                 If InStr(1, pIndex, ".") > 0 Then
                     ' Navigation reading is switched on before the object field is read, and this
                     ' code never switches it back off.
-                    mData.Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.SAFOReadNavigation) = True
+                    mData.Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.SAF_FORCE_LINK) = True
                     ' For example, "MOOPERATION.CODE": pdot = 12, Left(…, 11) = "MOOPERATION",
                     ' Mid(…, 13) = "CODE". For "A.B.C" the sub-path "B.C" is passed on to A.
                     Dim pdot As Integer = InStr(1, pIndex, ".")
@@ -639,7 +639,7 @@ Public Class MOCompletion
             If Not result Then
                 ' The error text is copied here, and Attributes(SAFOErrorDescription) returns this
                 ' copy rather than mData's own attribute.
-                mErrorDescription = CStr(mData.Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.SAFOErrorDescription))
+                mErrorDescription = CStr(mData.Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.SAFErrorDescription))
                 Return False
             End If
             ' Reached only when mData.IsValid() returned True, so both paths return True.
@@ -664,7 +664,7 @@ Public Class MOCompletion
             ' mData.Attributes.
             Select Case index
 
-                Case SAFTypeLibNET.ISAFObjectAttributeEnum.SAFOClassAttributes
+                Case SAFTypeLibNET.ISAFObjectAttributeEnum.SAF_INDEXES
                     Dim params As SAFParamsTypeLib.ISAFParams
                     ' A new params object is built on every read, so changes a caller makes to it
                     ' are not kept.
@@ -680,7 +680,7 @@ Public Class MOCompletion
 
                     Return params
 
-                Case SAFTypeLibNET.ISAFObjectAttributeEnum.SAFOReadCollectionNavigationPath
+                Case SAFTypeLibNET.ISAFObjectAttributeEnum.SAFRelations
                     Dim obj As Object(,)
                     ' Bounds (0, 2) give one row and three columns: the collection object name,
                     ' its foreign key field back to this record, and a False flag.
@@ -690,7 +690,7 @@ Public Class MOCompletion
                     obj(0, 2) = False
                     Return obj
 
-                Case SAFTypeLibNET.ISAFObjectAttributeEnum.SAFOErrorDescription
+                Case SAFTypeLibNET.ISAFObjectAttributeEnum.SAFErrorDescription
                     Return mErrorDescription
 
                 ' Dirty and new are the state of mData.

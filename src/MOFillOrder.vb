@@ -717,7 +717,7 @@ Imports System.Runtime.InteropServices
             ElseIf InStr(1, pIndex, ".") > 0 Then
                 ' This attribute is set on mData before the link field is read and is left set
                 ' afterwards.
-                mData.Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.oaFullCheck_And_SetNullAndRead) = True
+                mData.Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.SAF_FORCE_LINK) = True
                 ' The name is split at its first dot. For "WORKER.NAME", Index is 7, the link
                 ' field is "WORKER" (Left 6) and the target is "NAME" (Mid from 8). For "A.B.C",
                 ' the remainder "B.C" is passed on to the linked object.
@@ -781,7 +781,7 @@ Imports System.Runtime.InteropServices
             If iRet = False Then
                 ' The engine's error text is copied so that oaErrorDescription can report it. A
                 ' later valid check does not clear it, so the text holds the last failure.
-                mErrorDescription = CStr(mData.Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.oaErrorDescription))
+                mErrorDescription = CStr(mData.Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.SAFErrorDescription))
                 Return False
             End If
 
@@ -810,7 +810,7 @@ Imports System.Runtime.InteropServices
                 ' Each index name is I_MOFillOrder_ followed by its column, and the columns listed
                 ' match those declared with indexText in InitFields, so the two lists must change
                 ' together.
-                Case SAFTypeLibNET.ISAFObjectAttributeEnum.oaFilters
+                Case SAFTypeLibNET.ISAFObjectAttributeEnum.SAF_INDEXES
                     'Return the custom validation template filters (if any)
                     'Each filter must be defined as a SAFParams item
                     Dim params As ISAFParams
@@ -827,12 +827,12 @@ Imports System.Runtime.InteropServices
                     ParamsValue(params, "I_MOFillOrder_IDMRWORKCENTREOP", "Field_1") = "IDMRWORKCENTREOP"
                     ParamsValue(params, "I_MOFillOrder_IDSDORDERROW", "Field_1") = "IDSDORDERROW"
                     Return params
-                Case SAFTypeLibNET.ISAFObjectAttributeEnum.oaErrorDescription
+                Case SAFTypeLibNET.ISAFObjectAttributeEnum.SAFErrorDescription
                     Return mErrorDescription
                 ' These two attributes report what mData holds.
-                Case SAFTypeLibNET.ISAFObjectAttributeEnum.oaIsDirty
+                Case SAFTypeLibNET.ISAFObjectAttributeEnum.SAFOIsDirty
                     Return mData.Attributes(index)
-                Case SAFTypeLibNET.ISAFObjectAttributeEnum.oaIsNew
+                Case SAFTypeLibNET.ISAFObjectAttributeEnum.SAFOIsNew
                     Return mData.Attributes(index)
                 ' This is a fixed value and is not read from mData.
                 Case SAFTypeLibNET.ISAFObjectAttributeEnum.oaDate

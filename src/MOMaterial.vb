@@ -323,7 +323,7 @@ Public Class MOMaterial
             ' "B.C" on to A. The part before the dot must hold an ISAFObject, or the cast fails.
             If InStr(1, pIndex, ".") > 0 Then
                'PR a sub-attribute
-               mData.Attributes(SAFFieldSavePreviousAttributes) = True
+               mData.Attributes(SAF_FORCE_LINK) = True
                Dim dotPos = InStr(1, pIndex, ".")
                Dim obj As ISAFObject = mData.Field(Left(pIndex, dotPos - 1))
                obj.Field(Mid(pIndex, dotPos + 1)) = Value
@@ -375,10 +375,10 @@ Public Class MOMaterial
 
    Private ReadOnly Property ISAFObject_IsValid() As Boolean Implements ISAFObject.IsValid
       Get
-         ' The last error is copied here so Attributes(SAFObjectLastError) can return it. The copy
+         ' The last error is copied here so Attributes(SAFErrorDescription) can return it. The copy
          ' is refreshed only on failure, so it keeps the old text after a later valid check.
          If Not mData.IsValid Then
-            mErrorDescription = mData.Attributes(SAFObjectLastError)
+            mErrorDescription = mData.Attributes(SAFErrorDescription)
             Return False
          Else
             ' A valid object positioned at EOF reports True without the second check below.
@@ -407,7 +407,7 @@ Public Class MOMaterial
             ' These index descriptions must match InitFields. Clustered and primary keys are on
             ' ID, and only the three link fields given an IndexType there get a named index.
             ' IDGRUNIT and IDDRSTORE have none.
-            Case SAFLinkParams
+            Case SAF_INDEXES
                pars = mSAFConnect.Parent.newISAFParams
                SAFServFunctions.ParamsValue(pars, "Clustered") = "ID"
                SAFServFunctions.ParamsValue(pars, "Primary") = "ID"
@@ -415,7 +415,7 @@ Public Class MOMaterial
                SAFServFunctions.ParamsValue(pars, "I_MOMaterial_IDDDSTOREDROW", "Field_1") = "IDDDSTOREDROW"
                SAFServFunctions.ParamsValue(pars, "I_MOMaterial_IDGRARTICLE", "Field_1") = "IDGRARTICLE"
                ISAFObject_Attributes = pars
-            Case SAFObjectLastError
+            Case SAFErrorDescription
                ISAFObject_Attributes = mErrorDescription
             ' EOF and BOF always read False through Attributes. The EOF and BOF properties ask the
             ' data object.

@@ -543,7 +543,7 @@ Imports Mellaria.SAF.ServFunctions
                 If InStr(1, pIndex, ".") > 0 Then
                     ' External field updates are switched on here and never switched off, so they
                     ' stay allowed on mData after the first dotted write.
-                    mData.Attributes(ISAFObjectAttributeEnum.ISAFObjectAttributeAllowExtFieldUpdate) = True
+                    mData.Attributes(ISAFObjectAttributeEnum.SAF_FORCE_LINK) = True
                     Dim i = InStr(1, pIndex, ".")
                     Dim obj As ISAFObject
                     obj = CType(mData.Field((Left(pIndex, i - 1))), ISAFObject)
@@ -597,7 +597,7 @@ Imports Mellaria.SAF.ServFunctions
                 ' The engine's description is copied only when validation fails, so
                 ' Attributes(ErrorDescription) reports validation failures that came through this
                 ' property.
-                mErrorDescription = mData.Attributes(ISAFObjectAttributeEnum.ISAFObjectAttributeErrorDescription)
+                mErrorDescription = mData.Attributes(ISAFObjectAttributeEnum.SAFErrorDescription)
                 Return False
             End If
             If mData.EOF Then
@@ -622,7 +622,7 @@ Imports Mellaria.SAF.ServFunctions
                 ' the ID and link columns defined in InitFields. The one composite index covers
                 ' IDMOOrder followed by NextOpNo, and IDDRSTORE has no index here, which matches
                 ' its field having no IndexType.
-                Case ISAFObjectAttributeEnum.ISAFObjectAttributeFindParams
+                Case ISAFObjectAttributeEnum.SAF_INDEXES
                     Dim params = mSAFConnect.Parent.newISAFParams()
                     SAFServFunctions.ParamsValue(params, "Clustered") = "ID"
                     SAFServFunctions.ParamsValue(params, "I_MOOperation_IDMOOrder_NextOpNo", "Field_1") = "IDMOOrder"
@@ -638,7 +638,7 @@ Imports Mellaria.SAF.ServFunctions
                     SAFServFunctions.ParamsValue(params, "I_MOOperation_IDGRARTICLE", "Field_1") = "IDGRARTICLE"
                     SAFServFunctions.ParamsValue(params, "I_MOOperation_IDMRWORKCENTREOP", "Field_1") = "IDMRWORKCENTREOP"
                     Return params
-                Case ISAFObjectAttributeEnum.ISAFObjectAttributeTopHandlers
+                Case ISAFObjectAttributeEnum.SAFRelations
                     ' The bounds (1, 2) give 2 rows and 3 columns. Each row holds a child object
                     ' type, that child's field that refers to this record's ID, and a flag that is
                     ' False for both. The rows mirror the one-to-many MOCOMPLETION and MOBOM
@@ -651,7 +651,7 @@ Imports Mellaria.SAF.ServFunctions
                     res(1, 1) = "IDMOOPERATION"
                     res(1, 2) = False
                     Return res
-                Case ISAFObjectAttributeEnum.ISAFObjectAttributeErrorDescription
+                Case ISAFObjectAttributeEnum.SAFErrorDescription
                     ' This returns the wrapper's own text and not mData's, so it is filled only
                     ' after IsValid has failed.
                     Return mErrorDescription

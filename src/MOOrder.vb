@@ -26,7 +26,7 @@ Imports Mellaria.SAF.ServFunctions
             ' The base validation runs first, and its message is copied so this object's
             ' ErrorDescription attribute reports it.
             If Not mData.IsValid Then
-                mErrorDescription = mData.Attributes(ISAFObjectAttributeEnum.SAF_oaErrorDescription)
+                mErrorDescription = mData.Attributes(ISAFObjectAttributeEnum.SAFErrorDescription)
                 Return False
             End If
 
@@ -34,7 +34,7 @@ Imports Mellaria.SAF.ServFunctions
             If mData.EOF Then Return True
 
             'validate MOOrder here: a new order may come without a number, which AfterUpdate gives it from its series
-            If Not CBool(mData.Attributes(ISAFObjectAttributeEnum.SAF_oaNewRecord)) AndAlso (IsDBNull(mData.Field("SourceDocNo")) OrElse CStr(mData.Field("SourceDocNo")) = "") Then
+            If Not CBool(mData.Attributes(ISAFObjectAttributeEnum.SAFOIsNew)) AndAlso (IsDBNull(mData.Field("SourceDocNo")) OrElse CStr(mData.Field("SourceDocNo")) = "") Then
                 mErrorDescription = mSAFConnect.Parent.Translate("SourceDocNo", SAFLanguageEnum.SAF_lgTranslate, SAFLanguageEnum.SAF_lgDefault) & mSAFConnect.Parent.Translate("Err_MustHaveAValue", SAFLanguageEnum.SAF_lgTranslate, SAFLanguageEnum.SAF_lgDefault)
                 Return False
             End If
@@ -54,7 +54,7 @@ Imports Mellaria.SAF.ServFunctions
 
             ' Messages go to mData's attribute, and from there to mErrorDescription below. When the
             ' series check also fails, its message replaces this one.
-            mData.Attributes(ISAFObjectAttributeEnum.SAF_oaErrorDescription) = mSAFConnect.Parent.Translate("Mes_ManufacturingModuleDisabled", SAFLanguageEnum.SAF_lgTranslate, SAFLanguageEnum.SAF_lgDefault)
+            mData.Attributes(ISAFObjectAttributeEnum.SAFErrorDescription) = mSAFConnect.Parent.Translate("Mes_ManufacturingModuleDisabled", SAFLanguageEnum.SAF_lgTranslate, SAFLanguageEnum.SAF_lgDefault)
             varError = True
         End If
 
@@ -63,7 +63,7 @@ Imports Mellaria.SAF.ServFunctions
         If CInt(mData.Field("IDGRDocSeries")) = 0 Then
             Dim varDocSeries As Integer = CInt(mSAFConnect.GetUserOption(mSAFConnect.UserID, "MOOrder", "GRDocSeries", 0, False))
             If varDocSeries = 0 Then
-                mData.Attributes(ISAFObjectAttributeEnum.SAF_oaErrorDescription) = mSAFConnect.Parent.Translate("MOOrder", SAFLanguageEnum.SAF_lgTranslate, SAFLanguageEnum.SAF_lgDefault) & " - " & mSAFConnect.Parent.Translate("Err_DocSeriesMissing", SAFLanguageEnum.SAF_lgTranslate, SAFLanguageEnum.SAF_lgDefault)
+                mData.Attributes(ISAFObjectAttributeEnum.SAFErrorDescription) = mSAFConnect.Parent.Translate("MOOrder", SAFLanguageEnum.SAF_lgTranslate, SAFLanguageEnum.SAF_lgDefault) & " - " & mSAFConnect.Parent.Translate("Err_DocSeriesMissing", SAFLanguageEnum.SAF_lgTranslate, SAFLanguageEnum.SAF_lgDefault)
                 varError = True
             Else
                 mData.Field("IDGRDocSeries") = varDocSeries
@@ -73,9 +73,9 @@ Imports Mellaria.SAF.ServFunctions
         ' On any error the pending edit is cancelled and the new-record flag cleared, so nothing
         ' is written and False is returned.
         If varError Then 'something went wrong
-            mErrorDescription = mData.Attributes(ISAFObjectAttributeEnum.SAF_oaErrorDescription)
+            mErrorDescription = mData.Attributes(ISAFObjectAttributeEnum.SAFErrorDescription)
             ISAFObject_CancelUpdate()
-            mData.Attributes(ISAFObjectAttributeEnum.SAF_oaNewRecord) = False
+            mData.Attributes(ISAFObjectAttributeEnum.SAFOIsNew) = False
             Update = False
         Else
             Update = mData.Update()
@@ -614,7 +614,7 @@ ExitSub:
                 mData.Field(pIndex) = Value
             Else
                 If InStr(1, pIndex, ".", CompareMethod.Binary) > 0 Then
-                    mData.Attributes(ISAFObjectAttributeEnum.SAF_oaSubst) = True
+                    mData.Attributes(ISAFObjectAttributeEnum.SAF_FORCE_LINK) = True
                     Dim varPos As Integer, varRS As ISAFObject
                     varPos = InStr(1, pIndex, ".", CompareMethod.Binary)
                     varRS = mData.Field(Left(pIndex, varPos - 1))
@@ -686,7 +686,7 @@ ExitSub:
             Select Case index
                 ' Each index name maps one field. These names and fields must match the fields
                 ' defined in InitFields.
-                Case ISAFObjectAttributeEnum.SAF_oaKeysDefault
+                Case ISAFObjectAttributeEnum.SAF_INDEXES
                     Dim varPar As ISAFParams
                     varPar = mSAFConnect.Parent.newISAFParams
                     SAFServFunctions.ParamsValue(varPar, "Clustered") = "ID"
@@ -699,7 +699,7 @@ ExitSub:
                     SAFServFunctions.ParamsValue(varPar, "I_MOOrder_IDMRROUTE", "Field_1") = "IDMRROUTE"
                     Attributes = varPar
 
-                Case ISAFObjectAttributeEnum.SAF_oaSearchCriterias
+                Case ISAFObjectAttributeEnum.SAFRelations
                     ' The table has three rows of table name, column referring to this order, and
                     ' flag.
                     Dim varSrch(2, 2)
@@ -707,7 +707,7 @@ ExitSub:
                     varSrch(1, 0) = "MPReport" : varSrch(1, 1) = "IDMOORDER" : varSrch(1, 2) = False
                     varSrch(2, 0) = "MPReportOperation" : varSrch(2, 1) = "IDMOORDER" : varSrch(2, 2) = False
                     Attributes = varSrch
-                Case ISAFObjectAttributeEnum.SAF_oaErrorDescription
+                Case ISAFObjectAttributeEnum.SAFErrorDescription
                     Attributes = mErrorDescription
 
 

@@ -322,7 +322,7 @@ ErrLabel:
 82:             .Update()
 
 83:             If Not .IsValid Then
-84:                 vFailedMessage = mSAFConnect.Parent.Translate("Err_CreateDoc", SAFLanguageEnum.SAFUserLanguage, SAFLanguageEnum.SAFSystemLanguage) & vbCrLf & CStr(.Attributes(ISAFObjectAttributeEnum.SAFLastError))
+84:                 vFailedMessage = mSAFConnect.Parent.Translate("Err_CreateDoc", SAFLanguageEnum.SAFUserLanguage, SAFLanguageEnum.SAFSystemLanguage) & vbCrLf & CStr(.Attributes(ISAFObjectAttributeEnum.SAFErrorDescription))
 85:                 .Execute("EnableLogging")
 
 86:                 vOK = True : GoTo ErrLabel
@@ -773,7 +773,7 @@ ErrLabel:
             If IsReference(value) AndAlso Not TypeOf value Is String Then
                 mData.Field(pIndex) = value
             ElseIf InStr(1, pIndex, ".") > 0 Then
-                mData.Attributes(ISAFObjectAttributeEnum.SAFLinkObjectSetValue) = True
+                mData.Attributes(ISAFObjectAttributeEnum.SAF_FORCE_LINK) = True
                 Dim i As Integer = InStr(1, pIndex, ".")
                 Dim p As ISAFObject = mData.Field(Left(pIndex, i - 1))
                 p.Field(Mid(pIndex, i + 1)) = value
@@ -829,7 +829,7 @@ ErrLabel:
         Get
             Dim retVal As Boolean = mData.IsValid
             If Not retVal Then
-                mErrorDescription = mData.Attributes(ISAFObjectAttributeEnum.SAFLastError)
+                mErrorDescription = mData.Attributes(ISAFObjectAttributeEnum.SAFErrorDescription)
                 Return False
             End If
             If mData.EOF Then Return True
@@ -855,7 +855,7 @@ ErrLabel:
             Dim params As ISAFParams
 
             Select Case Index
-                Case Is = ISAFObjectAttributeEnum.SAFInternalQueryOptions
+                Case Is = ISAFObjectAttributeEnum.SAF_INDEXES
                     params = mSAFConnect.Parent.newISAFParams()
                     ParamsValue(params, "Clustered") = "ID"
                     ParamsValue(params, "Primary") = "ID"
@@ -871,7 +871,7 @@ ErrLabel:
                     retArr(0, 1) = "IDMOWORKORDER"
                     retArr(0, 2) = False
                     Return retArr
-                Case Is = ISAFObjectAttributeEnum.SAFLastError
+                Case Is = ISAFObjectAttributeEnum.SAFErrorDescription
                     Return mErrorDescription
                 Case Is = ISAFObjectAttributeEnum.SAFDeleteReadOnly
                     Return False

@@ -659,7 +659,7 @@ handle:
             If IsReference(Value) AndAlso Not TypeOf (Value) Is String Then
                 mData.Field(pIndex) = Value
             ElseIf InStr(1, pIndex, ".", CompareMethod.Binary) > 0 Then
-                mData.Attributes(ISAFObjectAttributeEnum.ObjectAutoLink) = True
+                mData.Attributes(ISAFObjectAttributeEnum.SAF_FORCE_LINK) = True
                 Dim vIndex As Integer
                 vIndex = InStr(1, pIndex, ".", CompareMethod.Binary)
                 With CType(mData(Left(pIndex, vIndex - 1)), ISAFObject)
@@ -716,7 +716,7 @@ handle:
 
             bValid = mData.IsValid
             If Not bValid Then
-                mErrorDescription = mData.Attributes(ISAFObjectAttributeEnum.ObjectErrorDescription)
+                mErrorDescription = mData.Attributes(ISAFObjectAttributeEnum.SAFErrorDescription)
 
                 ISAFObject_IsValid = False
             Else
@@ -743,14 +743,14 @@ handle:
     Private Property ISAFObject_Attributes(ByVal index As ISAFObjectAttributeEnum) As Object Implements ISAFObject.Attributes
         Get
             Select Case index
-                Case ISAFObjectAttributeEnum.DefaultIndex
+                Case ISAFObjectAttributeEnum.SAF_INDEXES
                     Dim params As ISAFParams
                     params = mSAFConnect.Parent.newISAFParams
                     ParamsValue(params, "Clustered") = "ID"
                     ParamsValue(params, "Primary") = "ID"
                     ISAFObject_Attributes = params
 
-                Case ISAFObjectAttributeEnum.DetailLinks
+                Case ISAFObjectAttributeEnum.SAFRelations
                     Dim list(2, 2)
                     list(0, 0) = "MPReportRow"
                     list(0, 1) = "IDMPREPORT"
@@ -762,7 +762,7 @@ handle:
                     list(2, 1) = "IDMPREPORT"
                     list(2, 2) = False
                     ISAFObject_Attributes = list
-                Case ISAFObjectAttributeEnum.ObjectErrorDescription
+                Case ISAFObjectAttributeEnum.SAFErrorDescription
                     ISAFObject_Attributes = mErrorDescription
                 Case ISAFObjectAttributeEnum.ObjectIsModified
                     ISAFObject_Attributes = False

@@ -227,7 +227,7 @@ Public Class MPReportDay
 				mData.Field(pIndex) = Value
 			ElseIf InStr(1, pIndex, ".", CompareMethod.Binary) > 0 Then
 				'       Allow set graph field (Object.Field_1.Field_2)
-				mData.Attributes(ISAFObjectAttributeEnum.saObjectGraphUpdate) = True
+				mData.Attributes(ISAFObjectAttributeEnum.SAF_FORCE_LINK) = True
 				
 				' The path is split at the first dot only. For example, "MPREPORT.ID" reads the
 				' linked object from field "MPREPORT" and sets its field "ID". With "A.B.C", the
@@ -292,7 +292,7 @@ Public Class MPReportDay
 			' The error text is stored before the EOF check, so it can be filled even when True is
 			' returned.
 			ret = mData.IsValid
-			If Not ret Then mErrorDescription = mData.Attributes(ISAFObjectAttributeEnum.saObjectLastErrorDescription)
+			If Not ret Then mErrorDescription = mData.Attributes(ISAFObjectAttributeEnum.SAFErrorDescription)
 			' At EOF this always reports True, whatever mData.IsValid said.
 			If mData.EOF Then
 				Return True
@@ -317,14 +317,14 @@ Public Class MPReportDay
 			Select Case index
                 ' The index definitions used when the table is created must agree with the
                 ' IndexType settings in InitFields.
-                Case ISAFObjectAttributeEnum.saObjectParamsForAdding
+                Case ISAFObjectAttributeEnum.SAF_INDEXES
                     oParams = mSAFConnect.Parent.newISAFParams()
                     SAFServFunctions.ParamsValue(oParams, "Clustered") = "ID"
                     SAFServFunctions.ParamsValue(oParams, "Primary") = "ID"
                     SAFServFunctions.ParamsValue(oParams, "I_MPReportDay_IDMPREPORT", "Field_1") = "IDMPREPORT"
                     Return oParams
 
-                Case ISAFObjectAttributeEnum.saObjectLastErrorDescription
+                Case ISAFObjectAttributeEnum.SAFErrorDescription
 					Return mErrorDescription
 				' This object always reports itself as unmodified and not updatable. These two
 				' attributes are never taken from mData.

@@ -400,7 +400,7 @@ Public Class MPReportOperation
             ElseIf InStr(1, pIndex, ".") > 0 Then
                 ' Link handling is switched on before the link field is read, so that the read
                 ' below gets the linked object rather than a plain value.
-                mData.Attributes(ISAFObjectAttributeEnum.SAFAOBJECTLINK) = True
+                mData.Attributes(ISAFObjectAttributeEnum.SAF_FORCE_LINK) = True
                 Dim pointIndex As Integer = InStr(1, pIndex, ".")
                 Dim LObject As ISAFObject = mData.Field(Left(pIndex, pointIndex - 1))
                 LObject.Field(Mid(pIndex, pointIndex + 1)) = value
@@ -493,7 +493,7 @@ Public Class MPReportOperation
             If Not(ISAFObject_IsValid) Then
                 ' The error text is kept so that Attributes(SAFAOBJECTERRORDESCRIPTION) can return
                 ' it after IsValid has reported false.
-                mErrorDescription = mData.Attributes(ISAFObjectAttributeEnum.SAFAOBJECTERRORDESCRIPTION)
+                mErrorDescription = mData.Attributes(ISAFObjectAttributeEnum.SAFErrorDescription)
                 Exit Property
             End If
 
@@ -527,7 +527,7 @@ Public Class MPReportOperation
             Select Case index
 
                 '- This ones are mandatory -
-                Case ISAFObjectAttributeEnum.SAFAOBJECTPARAMS  'Init parameters
+                Case ISAFObjectAttributeEnum.SAF_INDEXES  'Init parameters
                     ' A new params object is built on every read, so changes a caller makes to it
                     ' do not carry over to the next read.
                     Dim pParams As ISAFParams = mSAFConnect.Parent.newISAFParams()
@@ -539,7 +539,7 @@ Public Class MPReportOperation
                     ParamsValue(pParams, "I_MPReportOperation_IDMPREPORT", "Field_1") = "IDMPREPORT"
                     Return pParams
 
-                Case ISAFObjectAttributeEnum.SAFAOBJECTERRORDESCRIPTION   'Error description for IIsValid
+                Case ISAFObjectAttributeEnum.SAFErrorDescription   'Error description for IIsValid
                     Return mErrorDescription
 
                 ' This object reports itself as writable and single-row-init whatever the generic

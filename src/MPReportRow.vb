@@ -347,7 +347,7 @@ Imports Mellaria.SAF.ServFunctions
             ElseIf InStr(1, pIndex, ".") > 0 Then
                 ' These flags are set on this object's data before the write is passed to the
                 ' linked object. They are not reset within this setter.
-                mData.Attributes(SAFConnectFieldAttrEnum.SAFDoNotAdviseGetFieldAttrEnum Or SAFConnectFieldAttrEnum.SAFDoNotAdviseSetFieldAttrEnum Or SAFConnectFieldAttrEnum.SAFDoNotAdviseExecuteFieldAttrEnum) = True
+                mData.Attributes(ISAFObjectAttributeEnum.SAF_FORCE_LINK) = True
                 ' Only the first dot splits the name. For example, "MPREPORT.ID" gives ind = 9, so
                 ' the link field is "MPREPORT" and "ID" is written on the linked object. Any
                 ' further dots stay in the part passed on.
@@ -411,7 +411,7 @@ Imports Mellaria.SAF.ServFunctions
             If Not temp Then
                 ' The error text is kept so a later read of SAFErrorDescriptionObjAttrEnum can
                 ' return it.
-                mErrorDescription = mData.Attributes(ISAFObjectAttributeEnum.SAFErrorDescriptionObjAttrEnum)
+                mErrorDescription = mData.Attributes(ISAFObjectAttributeEnum.SAFErrorDescription)
                 Return False
             End If
 
@@ -441,7 +441,7 @@ Imports Mellaria.SAF.ServFunctions
     Private Property ISAFObject_Attributes(ByVal index As ISAFObjectAttributeEnum) As Object Implements ISAFObject.Attributes
         Get
             Select Case index
-                Case ISAFObjectAttributeEnum.SAFClusteredIndexAttribute
+                Case ISAFObjectAttributeEnum.SAF_INDEXES
                     Dim params As SAFParamsTypeLib.ISAFParams
                     params = mSAFConnect.Parent.newISAFParams
                     ParamsValue(params, "Clustered") = "ID"
@@ -451,7 +451,7 @@ Imports Mellaria.SAF.ServFunctions
                     ParamsValue(params, "I_MPReportRow_IDMPREPORT", "Field_1") = "IDMPREPORT"
                     Return params
 
-                Case ISAFObjectAttributeEnum.SAFUseQueryFieldAttribute
+                Case ISAFObjectAttributeEnum.SAFRelations
                     ' The array has one row and three columns: the related object name, its field
                     ' that links back to this row, and a False flag.
                     Dim queryFields(0, 2) As Object
@@ -460,7 +460,7 @@ Imports Mellaria.SAF.ServFunctions
                     queryFields(0, 2) = False
                     Return queryFields
 
-                Case ISAFObjectAttributeEnum.SAFErrorDescriptionObjAttrEnum
+                Case ISAFObjectAttributeEnum.SAFErrorDescription
                     Return mErrorDescription
 
                 Case ISAFObjectAttributeEnum.SAFPrototypeObjAttrEnum

@@ -26,7 +26,7 @@ Public Class MRBOM
             If mData.IsValid = False Then
                 ' The data object's error is copied so that ERROR_DESCRIPTION reports it through
                 ' this wrapper.
-                mErrorDescription = mData.Attributes(ISAFObjectAttributeEnum.ERROR_DESCRIPTION)
+                mErrorDescription = mData.Attributes(ISAFObjectAttributeEnum.SAFErrorDescription)
                 Return False
             End If
             ' With no current record there is no code to check, so the object counts as valid.
@@ -306,10 +306,10 @@ Public Class MRBOM
                     ParamsValue(indexes, "I_MRBOM_IDGRARTICLE", "Field_1") = "IDGRARTICLE"
                     ParamsValue(indexes, "I_MRBOM_IDMRROUTE", "Field_1") = "IDMRROUTE"
                     Return indexes
-                Case ISAFObjectAttributeEnum.SAF_MEMBERS
+                Case ISAFObjectAttributeEnum.SAFRelations
                     ' Each row names a member object and its IDMRBOM key field.
                     Return New Object(,) {{"MRBOMRow", "IDMRBOM", False}, {"SDOrderRow", "IDMRBOM", True}}
-                Case ISAFObjectAttributeEnum.ERROR_DESCRIPTION
+                Case ISAFObjectAttributeEnum.SAFErrorDescription
                     Return mErrorDescription
                 ' Edit and insert in the editor are always reported as off.
                 Case ISAFObjectAttributeEnum.EDITOR_EDIT

@@ -574,7 +574,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
                 ' The link-resolved attribute is switched on before the linked object is read, and
                 ' nothing here switches it off again. From then on it stays set on the engine for
                 ' every later call.
-                mData.Attributes(ISAFObjectAttributeEnum.SAFLinkResolved) = True
+                mData.Attributes(ISAFObjectAttributeEnum.SAF_FORCE_LINK) = True
                 Dim aPos As Integer
                 ' The name is split at the first dot only. For example, "GRUNIT.CODE" gives aPos =
                 ' 7, so the link field is "GRUNIT" and "CODE" is set on the linked object. With
@@ -785,7 +785,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             '=========================================================================
 
             Select Case index
-                Case ISAFObjectAttributeEnum.SAFQueryPars
+                Case ISAFObjectAttributeEnum.SAF_INDEXES
                     Dim params As ISAFParams
                     ' A new params object is built on every read, so a caller that changes it does
                     ' not affect later reads.
@@ -799,7 +799,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
                     ParamsValue(params, "I_MRBOMRow_IDMROPERATION", "Field_1") = "IDMROPERATION"
                     ParamsValue(params, "I_MRBOMRow_IDGRARTICLECAT", "Field_1") = "IDGRARTICLECAT"
                     ISAFObject_Attributes = params
-                Case ISAFObjectAttributeEnum.SAFOrders
+                Case ISAFObjectAttributeEnum.SAFRelations
                     ' This is a 1 x 3 array holding one order: its name, a column name and a flag.
                     ' More orders need a larger first dimension, with the same three columns per
                     ' row.

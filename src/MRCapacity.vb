@@ -16,7 +16,7 @@ Imports Mellaria.SAF.SAFTypeLibNET
             ' The inner object's own validity is checked first, and its error text is copied so
             ' the ErrorDescription attribute can return it.
             If (Not mData.IsValid) Then
-                mErrorDescription = mData.Attributes(ISAFObjectAttributeEnum.SAFObjAttrErrorDescription)
+                mErrorDescription = mData.Attributes(ISAFObjectAttributeEnum.SAFErrorDescription)
                 Return False
             Else
                 ' With no current record there is nothing to check, so the object counts as valid.
@@ -199,7 +199,7 @@ Imports Mellaria.SAF.SAFTypeLibNET
         If (uniqueFieldsError <> "") Then
             ISAFObject_CancelUpdate()
             mData.Attributes(ISAFObjectAttributeEnum.SAFObjAttrIsValid) = False
-            mData.Attributes(ISAFObjectAttributeEnum.SAFObjAttrErrorDescription) = uniqueFieldsError
+            mData.Attributes(ISAFObjectAttributeEnum.SAFErrorDescription) = uniqueFieldsError
             mErrorDescription = uniqueFieldsError
             Return False
         End If
@@ -266,7 +266,7 @@ Imports Mellaria.SAF.SAFTypeLibNET
                 ' "Child.Field" is split at the first dot only. Auto-create is switched on so the
                 ' child object exists before its field is written, and it stays on afterwards.
                 If InStr(1, pIndex, ".", CompareMethod.Binary) > 0 Then
-                    mData.Attributes(ISAFObjectAttributeEnum.SAFObjAttrAutoCreateObject) = True
+                    mData.Attributes(ISAFObjectAttributeEnum.SAF_FORCE_LINK) = True
                     Dim Pos As Integer
                     Pos = InStr(1, pIndex, ".", CompareMethod.Binary)
                     Dim vChildObj As ISAFObject
@@ -331,7 +331,7 @@ Imports Mellaria.SAF.SAFTypeLibNET
         Get
             Dim mParams As SafParamsTypeLib.ISAFParams
             Select Case index
-                Case ISAFObjectAttributeEnum.SAFObjAttrPrimaryKey
+                Case ISAFObjectAttributeEnum.SAF_INDEXES
                     mParams = mSAFConnect.Parent.NewISAFParams
                     ParamsValue(mParams, {"Clustered"}) = "ID"
                     ParamsValue(mParams, {"Primary"}) = "ID"
@@ -343,7 +343,7 @@ Imports Mellaria.SAF.SAFTypeLibNET
                     ParamsValue(mParams, {"U_MRCapacity_CODE", "Unique"}) = True
                     ParamsValue(mParams, {"U_MRCapacity_CODE", "Field_1"}) = "CODE"
                     Return mParams
-                Case ISAFObjectAttributeEnum.SAFObjAttrDeleteChildren
+                Case ISAFObjectAttributeEnum.SAFRelations
                     ' The bounds (2, 2) give three rows of three columns. Each row holds the child
                     ' object name, the column that points back at this record, and a flag.
                     Dim mChildrenToDelete(2, 2) As Object
@@ -358,7 +358,7 @@ Imports Mellaria.SAF.SAFTypeLibNET
                     mChildrenToDelete(2, 1) = "IDMRCAPACITY"
                     mChildrenToDelete(2, 2) = True
                     Return mChildrenToDelete
-                Case ISAFObjectAttributeEnum.SAFObjAttrErrorDescription
+                Case ISAFObjectAttributeEnum.SAFErrorDescription
                     Return mErrorDescription
 
                 Case ISAFObjectAttributeEnum.SAFObjAttrMapGetByIndex

@@ -321,7 +321,7 @@ Public Class MRCapacityRow
                 If InStr(1, pIndex, ".") > 0 Then
                     ' Link following is switched on before the link field is read, and nothing
                     ' here switches it back off.
-                    mData.Attributes(ISAFObjectAttributeEnum.SAFObject_FollowLink) = True
+                    mData.Attributes(ISAFObjectAttributeEnum.SAF_FORCE_LINK) = True
                     Dim pos = InStr(1, pIndex, ".")
                     Dim iLink As ISAFObject = mData.Field(Left(pIndex, pos - 1))
                     iLink.Field(Mid(pIndex, pos + 1)) = value
@@ -378,7 +378,7 @@ Public Class MRCapacityRow
             ' The error text is copied only on failure and is never cleared. After a later
             ' success, the old message can still be read through the ErrorDescription attribute.
             If Not ret Then
-                mErrorDescription = mData.Attributes(ISAFObjectAttributeEnum.SAFObject_ErrorDescription)
+                mErrorDescription = mData.Attributes(ISAFObjectAttributeEnum.SAFErrorDescription)
                 Return False
             ElseIf mData.EOF Then
                 Return True
@@ -402,7 +402,7 @@ Public Class MRCapacityRow
             Select Case index
                 ' This case is answered here rather than by the inner object. It returns a fresh
                 ' params set naming IDMRCapacity as the clustered field and ID as the primary key.
-                Case ISAFObjectAttributeEnum.SAFObject_FieldAttributes 'Retorna atributos de campos del Row
+                Case ISAFObjectAttributeEnum.SAF_INDEXES 'Retorna atributos de campos del Row
                     Dim params As ISAFParams
                     params = mSAFConnect.Parent.newISAFParams()
                     ParamsValue(params, "Clustered") = "IDMRCapacity"
@@ -410,7 +410,7 @@ Public Class MRCapacityRow
                     Return params
                 ' Returns the text captured by the last failed IsValid, not the inner object's
                 ' current error.
-                Case ISAFObjectAttributeEnum.SAFObject_ErrorDescription
+                Case ISAFObjectAttributeEnum.SAFErrorDescription
                     Return mErrorDescription
                 ' Virtual and Cached are always False for this object, whatever the inner object
                 ' holds.

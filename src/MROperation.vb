@@ -498,7 +498,7 @@ Public Class MROperation
                 ' A name such as "GRARTICLE.CODE" splits at the first dot only. "GRARTICLE" is
                 ' read from this record as a linked object, and "CODE" is assigned on it. Any
                 ' further dots are left to that object's own Field.
-                mData.Attributes(ISAFObjectAttributeEnum.SAFOAMULTIPLELINKPATH) = True
+                mData.Attributes(ISAFObjectAttributeEnum.SAF_FORCE_LINK) = True
                 Dim p As Integer = InStr(1, pIndex, ".")
                 Dim bk As ISAFObject = CType(mData.Field(Left(pIndex, p - 1)), ISAFObject)
                 bk.Field(Mid(pIndex, p + 1)) = value
@@ -559,7 +559,7 @@ Public Class MROperation
         Get
             Dim ret_val As Boolean = mData.IsValid
             If ret_val = False Then
-                mErrorDescription = CStr(mData.Attributes(ISAFObjectAttributeEnum.SAFOAVALIDATIONERROR))
+                mErrorDescription = CStr(mData.Attributes(ISAFObjectAttributeEnum.SAFErrorDescription))
             ElseIf mData.EOF Then
                 Return True
             End If
@@ -594,7 +594,7 @@ Public Class MROperation
                 ' IDMRROUTE, IDFROMROUTE, IDMRWORKCENTRE, IDGRARTICLE and IDMRWORKCENTREOP. Adding
                 ' an index there means adding a line here too. IDDRSTORE, IDGRUNIT and IDSETUPUNIT
                 ' get no index.
-                Case ISAFObjectAttributeEnum.SAFOACLUSTERING
+                Case ISAFObjectAttributeEnum.SAF_INDEXES
                     Dim params As ISAFParams = mSAFConnect.Parent.newISAFParams
                     ' Clustered and primary are both on ID, the auto-increment key declared first
                     ' in InitFields.
@@ -606,7 +606,7 @@ Public Class MROperation
                     SAFServFunctions.ParamsValue(params, "I_MROperation_IDGRARTICLE", "Field_1") = "IDGRARTICLE"
                     SAFServFunctions.ParamsValue(params, "I_MROperation_IDMRWORKCENTREOP", "Field_1") = "IDMRWORKCENTREOP"
                     Return params
-                Case ISAFObjectAttributeEnum.SAFOAOBJECTSMAPPING
+                Case ISAFObjectAttributeEnum.SAFRelations
                     ' The bounds are inclusive, so this is 3 rows by 3 columns. Each row holds an
                     ' object type, the field in it that stores this record's ID, and a flag.
                     ' Adding a type means raising the first bound.
@@ -622,7 +622,7 @@ Public Class MROperation
                     p(2, 2) = True
                     Return p
 
-                Case ISAFObjectAttributeEnum.SAFOAVALIDATIONERROR
+                Case ISAFObjectAttributeEnum.SAFErrorDescription
                     Return mErrorDescription
                 ' SAFOAREJECTINDEX and SAFOADEFERREDUPDATE are fixed at False for this object,
                 ' whatever mData holds.

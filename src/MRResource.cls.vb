@@ -405,7 +405,7 @@ Imports Mellaria.SAF.SAFParamsTypeLib
         ' goes onto mData after read-only is cleared, and into this object's ErrorDescription;
         ' mData.Update is never called.
         ISAFObject_CancelUpdate()
-        mData.Attributes(ISAFObjectAttributeEnum.SAFReadOnly) = False
+        mData.Attributes(ISAFObjectAttributeEnum.SAFOIsNew) = False
         mData.Attributes(ISAFObjectAttributeEnum.SAFErrorDescription) = lStr
         mErrorDescription = lStr
         Return False
@@ -472,7 +472,7 @@ Imports Mellaria.SAF.SAFParamsTypeLib
         If IsReference(Value) AndAlso Not TypeOf Value Is String Then
           mData.Field(pIndex) = Value
         ElseIf InStr(1, pIndex, ".", CompareMethod.Binary) > 0 Then
-          mData.Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.SAFLevel) = True
+          mData.Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.SAF_FORCE_LINK) = True
           Dim p As Integer = InStr(1, pIndex, ".", CompareMethod.Binary)
           ' If the part before the dot is not an ISAFObject field, CType throws
           ' InvalidCastException.
@@ -536,7 +536,7 @@ Imports Mellaria.SAF.SAFParamsTypeLib
         Select Case index
           ' These index definitions must match the IndexType settings in InitFields. DXCODE and
           ' CODE are unique, and the three ID link columns have normal indexes.
-          Case ISAFObjectAttributeEnum.SAFSuitableForUnique
+          Case ISAFObjectAttributeEnum.SAF_INDEXES
             Dim pa As ISAFParams
             pa = mSAFConnect.Parent.newISAFParams
             ParamsValue(pa, "Clustered") = "ID"
@@ -550,7 +550,7 @@ Imports Mellaria.SAF.SAFParamsTypeLib
             ParamsValue(pa, "I_MRResource_IDMRWORKCENTRE", "Field_1") = "IDMRWORKCENTRE"
             Return pa
 
-          Case ISAFObjectAttributeEnum.SAFBlindChildren
+          Case ISAFObjectAttributeEnum.SAFRelations
             ' Bounds of 2 give a 3x3 zero-based array. Each row holds a child object name, its
             ' foreign key column to this resource, and a flag that is False only for
             ' MRResourceRow.

@@ -379,7 +379,7 @@ Public Class MRResourceRow
                 If InStr(1, pIndex, ".") > 0 Then
                     ' The own and sub-property attributes are set on mData before the linked
                     ' object is written.
-                    mData.Attributes(ISAFObjectAttributeEnum.SAFOwnProperty Or ISAFObjectAttributeEnum.SAFSubProperty) = True
+                    mData.Attributes(ISAFObjectAttributeEnum.SAF_FORCE_LINK) = True
                     Dim i As Integer = InStr(1, pIndex, ".")
                     Dim lRef As ISAFObject = mData.Field(Left(pIndex, i - 1))
                     lRef.Field(Mid(pIndex, i + 1)) = Value
@@ -466,7 +466,7 @@ Public Class MRResourceRow
             ' Four attributes are answered here and the rest come from mData. Writes through the
             ' setter still reach mData, but reading these four never shows them.
             Select Case index
-                Case ISAFObjectAttributeEnum.SAFOEnabledEvents
+                Case ISAFObjectAttributeEnum.SAF_INDEXES
                     ' Each call returns a new params object naming IDMRResource as the clustered
                     ' key and ID as the primary key.
                     Dim lResult As ISAFParams = mSAFConnect.Parent.newISAFParams

@@ -37,7 +37,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             ' The data layer's own validity wins, and its error text is kept as this object's
             ' message.
             If Not mData.IsValid Then
-                mErrorDescription = mData.Attributes(37)
+                mErrorDescription = mData.Attributes(SAFErrorDescription)
                 ISAFObject_IsValid = False
                 Exit Property
             End If
@@ -269,14 +269,14 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
         ' and 0x105 And 0x005 = 0x005. A value without the bit, such as 0x005, stays 0x005.
         mData.Field("SYS_FLAGS") = CInt(mData.Field("SYS_FLAGS")) And (CInt(mData.Field("SYS_FLAGS")) Xor &H100)
 
-        ' A non-empty result is the duplicate message. The pending edit is cancelled, Modified is
+        ' A non-empty result is the duplicate message. The pending edit is cancelled, the new-record flag is
         ' cleared and the message is stored, so the caller gets False and the user's changes are
         ' discarded.
         ret = CheckUniqueFields(mData)
         If ret <> "" Then
             ISAFObject_CancelUpdate()
-            mData.Attributes(Modified) = False
-            mData.Attributes(ErrorDescription) = ret
+            mData.Attributes(SAFOIsNew) = False
+            mData.Attributes(SAFErrorDescription) = ret
             mErrorDescription = ret
             ISAFObject_Update = False
         Else
@@ -363,7 +363,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
                 ' case-sensitive search. The owner flag is set before the subobject is fetched.
                 pos = InStr(1, pIndex, ".", CompareMethod.Binary)
                 If pos > 0 Then
-                    mData.Attributes(AddOwnerToSubobject) = True
+                    mData.Attributes(SAF_FORCE_LINK) = True
                     mSAFObject = mData.Field(Left$(pIndex, pos - 1))
                     mSAFObject.Field(Mid$(pIndex, pos + 1)) = Value
                 Else
@@ -429,7 +429,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             Select Case index
                 ' The primary and clustered key is ID. DXCODE and CODE each get a single-field
                 ' unique descriptor.
-                Case SAFDescriptors
+                Case SAF_INDEXES
                     retParams = mSAFConnect.Parent.newISAFParams
                     ParamsValue(retParams, "Clustered") = "ID"
                     ParamsValue(retParams, "Primary") = "ID"
@@ -442,7 +442,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
 
                     ISAFObject_Attributes = retParams
 
-                Case SAFLinksFromThis
+                Case SAFRelations
                     ' VB upper bounds, so this gives 7 rows of object, linking field and flag. Row
                     ' count and ReDim must change together. MROperation appears twice, through
                     ' IDMRROUTE and through IDFROMROUTE.
@@ -456,7 +456,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
                     strArr(6, 0) = "MOOrder" : strArr(6, 1) = "IDMRROUTE" : strArr(6, 2) = True
                     ISAFObject_Attributes = strArr
 
-                Case ErrorDescription
+                Case SAFErrorDescription
                     ISAFObject_Attributes = mErrorDescription
 
                 ' Always reported False here, whatever the data layer says. Update and Delete

@@ -286,7 +286,7 @@ Public Class MRRouteArtRel
 	            ' the first dot is passed on unchanged.
 	            If InStr(1, pIndex, ".") > 0 Then
 	                ' This attribute is set on mData before the link field is read.
-	                mData.Attributes(ISAFObjectAttributeEnum.SAF_ObjectCanExecute) = True
+	                mData.Attributes(ISAFObjectAttributeEnum.SAF_FORCE_LINK) = True
 	                Dim pPos As Integer
 	                pPos = InStr(1, pIndex, ".")
 	                Dim tSAF As ISAFObject
@@ -347,7 +347,7 @@ Public Class MRRouteArtRel
 			' On failure the engine's error text is copied here. It is not cleared on success, so
 			' it keeps the text of the last failed check.
 			If Not result Then
-			  mErrorDescription = CType(mData.Attributes(ISAFObjectAttributeEnum.SAF_ObjectErrorDescription), String)
+			  mErrorDescription = CType(mData.Attributes(ISAFObjectAttributeEnum.SAFErrorDescription), String)
 			  ISAFObject_IsValid = False
 			  Exit Property
 			End If
@@ -376,7 +376,7 @@ Public Class MRRouteArtRel
 			Select Case index
 				' This describes the indexes. ID is both the clustered and the primary key. Each
 				' secondary index has one field, matching the IndexType values set in InitFields.
-				Case ISAFObjectAttributeEnum.SAF_ObjectLocalQuery
+				Case ISAFObjectAttributeEnum.SAF_INDEXES
 					tParams = mSAFConnect.Parent.newISAFParams
 					SAFServFunctions.ParamsValue(tParams, "Clustered") = "ID"
 					SAFServFunctions.ParamsValue(tParams, "Primary") = "ID"
@@ -384,12 +384,12 @@ Public Class MRRouteArtRel
 					SAFServFunctions.ParamsValue(tParams, "I_MRRouteArtRel_IDMRROUTE", "Field_1") = "IDMRROUTE"
 					ISAFObject_Attributes = tParams
 					Exit Property
-				Case ISAFObjectAttributeEnum.SAF_ObjectErrorDescription
+				Case ISAFObjectAttributeEnum.SAFErrorDescription
 					ISAFObject_Attributes = mErrorDescription
 				  Exit Property
 				' IsNew and IsEmpty read what the engine holds.
 				' Attributes not listed here come from mData.
-				Case ISAFObjectAttributeEnum.SAF_ObjectIsNew
+				Case ISAFObjectAttributeEnum.SAFOIsNew
 					ISAFObject_Attributes = mData.Attributes(index)
 					Exit Property
 				Case ISAFObjectAttributeEnum.SAF_ObjectIsEmpty

@@ -31,7 +31,7 @@ Partial Public Class MRWorkCentre
             ' The underlying object's verdict comes first, and its error text is copied so that
             ' the ERRORDESCRIPTION attribute can return it.
             If Not mData.IsValid Then
-                mErrorDescription = CStr(mData.Attributes(ISAFObjectAttributeEnum.SAF_ATTRIBUTE_ERRORDESCRIPTION))
+                mErrorDescription = CStr(mData.Attributes(ISAFObjectAttributeEnum.SAFErrorDescription))
                 Return False
             End If
 
@@ -331,9 +331,9 @@ Partial Public Class MRWorkCentre
             ' The unique-field clash ends the update here. The rollback flag is then reset and the
             ' error text set.
             MellaRia_ISAFObject_CancelUpdate()
-            mData.Attributes(ISAFObjectAttributeEnum.SAF_ATTRIBUTE_ROLLBACKSTARTED) = False
+            mData.Attributes(ISAFObjectAttributeEnum.SAFOIsNew) = False
             ' The clashing field name is stored on mData and in mErrorDescription.
-            mData.Attributes(ISAFObjectAttributeEnum.SAF_ATTRIBUTE_ERRORDESCRIPTION) = fieldName
+            mData.Attributes(ISAFObjectAttributeEnum.SAFErrorDescription) = fieldName
             mErrorDescription = fieldName
             Return False
         End If
@@ -432,7 +432,7 @@ Partial Public Class MRWorkCentre
                 ' never take this path.
                 If InStr(1, pIndex, ".") > 0 Then
                     ' The descendant flag is set before the nested write happens.
-                    mData.Attributes(ISAFObjectAttributeEnum.SAF_ATTRIBUTE_FROMDESCENDANT) = True
+                    mData.Attributes(ISAFObjectAttributeEnum.SAF_FORCE_LINK) = True
                     Dim idx As Integer = InStr(1, pIndex, ".")
                     Dim nobj As ISAFObject = mData.Field(Left(pIndex, idx - 1))
                     nobj.Field(Mid(pIndex, idx + 1)) = value
@@ -506,7 +506,7 @@ Partial Public Class MRWorkCentre
                 ' get a unique index, and IDMRCAPACITY gets a plain index. A change to these index
                 ' names or fields must stay in line with the unique and index attributes given in
                 ' InitFields.
-                Case ISAFObjectAttributeEnum.SAF_ATTRIBUTE_REQUIRED
+                Case ISAFObjectAttributeEnum.SAF_INDEXES
                     Dim params As ISAFParams = mSAFConnect.Parent.newISAFParams()
 
                     ParamsValue(params, "Clustered") = "ID"
@@ -524,7 +524,7 @@ Partial Public Class MRWorkCentre
 
                 ' Each row lists a dependent object type, its column referring to this work
                 ' centre, and a Boolean flag.
-                Case ISAFObjectAttributeEnum.SAF_ATTRIBUTE_CHILDREN
+                Case ISAFObjectAttributeEnum.SAFRelations
                     Dim loc_Array(,) As Object = New Object(,) { _
                      {"MOFillOrder", "IDMRWORKCENTRE", True}, _
                      {"MROperation", "IDMRWORKCENTRE", True}, _
@@ -540,7 +540,7 @@ Partial Public Class MRWorkCentre
                     Return loc_Array
 
                 ' This is the text set by IsValid or by a refused Update.
-                Case ISAFObjectAttributeEnum.SAF_ATTRIBUTE_ERRORDESCRIPTION
+                Case ISAFObjectAttributeEnum.SAFErrorDescription
                     Return mErrorDescription
 
                 Case ISAFObjectAttributeEnum.SAF_ATTRIBUTE_SELECTALL

@@ -27,7 +27,7 @@ Public Class MRWorkCentreOp
  Private    mData As Mellaria.SAF.SAFTypeLibNET.ISAFObject
  Private mParent As Mellaria.SAF.SAFTypeLibNET.ISAFObject
  ''' <summary>
- ''' This holds the last message from IsValid, and callers read it through the erEMessageDescription
+ ''' This holds the last message from IsValid, and callers read it through the SAFErrorDescription
  ''' attribute.
  ''' </summary>
  Private mErrorDescription As String = ""
@@ -39,7 +39,7 @@ Public Class MRWorkCentreOp
             ' The underlying object is checked first, and its own message is copied so callers
             ' read one attribute either way.
             If Not mData.IsValid Then
-                mErrorDescription = mData.Attributes(Mellaria.SAF.SAFTypeLibNET.ISAFObjectAttributeEnum.erEMessageDescription)
+                mErrorDescription = mData.Attributes(Mellaria.SAF.SAFTypeLibNET.ISAFObjectAttributeEnum.SAFErrorDescription)
                 Return False
             ElseIf Not mData.EOF Then
 
@@ -510,7 +510,7 @@ Public Class MRWorkCentreOp
                 If InStr(1, pIndex, ".") > 0 Then
                     ' UseIDString is switched on for this object before the linked object is
                     ' written through.
-                    mData.Attributes(isafObjectAttributeUseIDString) = True
+                    mData.Attributes(SAF_FORCE_LINK) = True
                     ' The split happens at the first dot. "MRWORKCENTRE.CODE" sets CODE on the
                     ' MRWORKCENTRE link, and for "A.B.C" the linked object A receives "B.C".
                     Dim pPos As Int32 = InStr(1, pIndex, ".")
@@ -575,7 +575,7 @@ Public Class MRWorkCentreOp
         Get
             Select Case index
                 ' Primary fields for searching
-                Case Mellaria.SAF.SAFTypeLibNET.ISAFObjectAttributeEnum.isafObjectAttributeSearchFields
+                Case Mellaria.SAF.SAFTypeLibNET.ISAFObjectAttributeEnum.SAF_INDEXES
                     ' Each entry here mirrors an IndexType set in InitFields, so an index change
                     ' needs both places updated.
                     Dim pOutParams As ISAFParams
@@ -589,7 +589,7 @@ Public Class MRWorkCentreOp
                     SAFServFunctions.ParamsValue(pOutParams, "I_MRWorkCentreOp_IDMRWORKCENTRE", "Field_1") = "IDMRWORKCENTRE"
                     Return pOutParams
 
-                Case Mellaria.SAF.SAFTypeLibNET.ISAFObjectAttributeEnum.isafObjectAttributeMembers
+                Case Mellaria.SAF.SAFTypeLibNET.ISAFObjectAttributeEnum.SAFRelations
                     ' Foreign members, object name and foreign key name
                     Dim pOutArr(,) As Object
                     ' VB array bounds are inclusive, so this gives 4 rows of 3 columns. Adding a
@@ -605,7 +605,7 @@ Public Class MRWorkCentreOp
 
                     Return pOutArr
                     'TCK#0907-0019 
-                Case Mellaria.SAF.SAFTypeLibNET.ISAFObjectAttributeEnum.erEMessageDescription
+                Case Mellaria.SAF.SAFTypeLibNET.ISAFObjectAttributeEnum.SAFErrorDescription
                     Return mErrorDescription
                     '-------------
                 Case SAF.SAFTypeLibNET.ISAFObjectAttributeEnum.isafObjectAttributeAlwaysSeparate

@@ -39,7 +39,7 @@ Imports Mellaria.SAF.ServFunctions
             ' When the engine itself is invalid, its error text is copied here so that reading
             ' SAF_OA_ERRORTEXT returns it.
             If Not (mData.IsValid) Then
-                mErrorDescription = mData.Attributes(ISAFObjectAttributeEnum.SAF_OA_ERRORTEXT)
+                mErrorDescription = mData.Attributes(ISAFObjectAttributeEnum.SAFErrorDescription)
                 Return False
             End If
             ' At EOF there is no current record to check, so the object counts as valid.
@@ -291,7 +291,7 @@ Imports Mellaria.SAF.ServFunctions
                 If InStr(1, pIndex, ".") > 0 Then 'this is a property bag
                     ' This attribute is switched on before the bag is read and is not switched
                     ' back afterwards.
-                    mData.Attributes(ISAFObjectAttributeEnum.SAF_OA_BYREFERENCEFIELD_LEX) = True
+                    mData.Attributes(ISAFObjectAttributeEnum.SAF_FORCE_LINK) = True
                     ' The name is split at the first dot. For example, "Props.Colour" writes key
                     ' "Colour" in the bag held by field "Props". A dotted name with an object
                     ' value takes the by-reference branch and is not split.
@@ -356,7 +356,7 @@ Imports Mellaria.SAF.ServFunctions
     Private Property ISAFObject_Attributes(ByVal index As Mellaria.SAF.SAFTypeLibNET.ISAFObjectAttributeEnum) As Object Implements ISAFObject.Attributes
         Get
             Select Case index
-                Case ISAFObjectAttributeEnum.SAF_OA_CONTAINERPARAMETERS
+                Case ISAFObjectAttributeEnum.SAF_INDEXES
                     Dim params As ISAFParams
                     ' A new params object is built on every read, so changes a caller makes to it
                     ' are not kept.
@@ -369,7 +369,7 @@ Imports Mellaria.SAF.ServFunctions
                     SAFServFunctions.ParamsValue(params, New String() {"I_MRWorkCentreTime_CODE", "Field_1"}) = "CODE"
                     SAFServFunctions.ParamsValue(params, New String() {"I_MRWorkCentreTime_IDMRWORKCENTREOP", "Field_1"}) = "IDMRWORKCENTREOP"
                     Return params
-                Case ISAFObjectAttributeEnum.SAF_OA_ERRORTEXT
+                Case ISAFObjectAttributeEnum.SAFErrorDescription
                     ' This returns only this class's own validation text. A value set for
                     ' SAF_OA_ERRORTEXT goes to mData and is not returned here.
                     Return mErrorDescription

@@ -17,148 +17,66 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         SAFLink = 1000
     End Enum
 
-    ' Object attributes. The names that stand for one role share its value (see SAFRoles).
+    ' Object attributes: the ones the engine reads share their value across the files; the others each
+    ' class answers itself.
     Public Enum ISAFObjectAttributeEnum
-        WriteOnCascade = 768
-        ErrorDescription = 37
-        MinimumParams = 1
         DeleteOnCascade = 100
         Transient = 101
-        SAFOReadNavigation = 768
-        SAFOErrorDescription = 37
-        SAFOClassAttributes = 1
-        SAFOReadCollectionNavigationPath = 2
         SAFOIsDirty = 7
         SAFOIsNew = 4
-        oaFullCheck_And_SetNullAndRead = 768
-        oaErrorDescription = 37
-        oaFilters = 1
-        oaIsDirty = 7
-        oaIsNew = 4
         oaDate = 106
-        ISAFObjectAttributeAllowExtFieldUpdate = 768
-        ISAFObjectAttributeErrorDescription = 37
-        ISAFObjectAttributeFindParams = 1
-        ISAFObjectAttributeTopHandlers = 2
         ISAFObjectAttributeEnablePreviewGrid = 107
         ISAFObjectAttributeEnableModify = 108
         ISAFObjectAttributePreviewGridFormat = 109
-        SAF_oaErrorDescription = 37
-        SAF_oaNewRecord = 4
-        SAF_oaSubst = 768
-        SAF_oaKeysDefault = 1
-        SAF_oaSearchCriterias = 2
         SAF_oaCanSubst = 110
         SAF_oaCanLink = 111
-        SAFLastError = 37
-        SAFLinkObjectSetValue = 768
-        SAFInternalQueryOptions = 1
         SAFRelations = 2
         SAFDeleteReadOnly = 112
         SAFSecClassField = 113
         SAFStdForm = 114
-        ObjectAutoLink = 768
-        ObjectErrorDescription = 37
-        DefaultIndex = 1
-        DetailLinks = 2
         ObjectIsModified = 115
         ObjectCanBeEmpty = 116
         CheckQueries = 117
-        saObjectGraphUpdate = 768
-        saObjectLastErrorDescription = 37
-        saObjectParamsForAdding = 1
         saObjectModified = 118
         saObjectUpdatable = 119
-        SAFAOBJECTLINK = 768
-        SAFAOBJECTERRORDESCRIPTION = 37
-        SAFAOBJECTPARAMS = 1
         SAFAOBJECTREADONLY = 120
         SAFAOBJECTMULTIROWINIT = 121
-        SAFErrorDescriptionObjAttrEnum = 37
-        SAFClusteredIndexAttribute = 1
-        SAFUseQueryFieldAttribute = 2
         SAFPrototypeObjAttrEnum = 122
         SAFShowNewLoadedFieldsAttribute = 123
-        ERROR_DESCRIPTION = 37
         SAF_FORCE_LINK = 768
         SAF_INDEXES = 1
-        SAF_MEMBERS = 2
         EDITOR_EDIT = 124
         EDITOR_INSERT = 125
         EDITOR_FLAGS = 126
-        SAFLinkResolved = 768
         SAFErrorDescription = 37
-        SAFQueryPars = 1
-        SAFOrders = 2
         SAFObjAttFields = 127
         SAFObjAttTransactions = 128
-        SAFObjAttrErrorDescription = 37
         SAFObjAttrIsValid = 5
-        SAFObjAttrAutoCreateObject = 768
-        SAFObjAttrPrimaryKey = 1
-        SAFObjAttrDeleteChildren = 2
         SAFObjAttrMapGetByIndex = 129
         SAFObjAttrMapClearBeforeUpdate = 130
         SAFObjAttrTypeVersionNumber = 131
-        SAFObject_FollowLink = 768
-        SAFObject_ErrorDescription = 37
-        SAFObject_FieldAttributes = 1
         SAFObject_Virtual = 132
         SAFObject_Cached = 133
-        SAFOAMULTIPLELINKPATH = 768
-        SAFOAVALIDATIONERROR = 37
-        SAFOACLUSTERING = 1
-        SAFOAOBJECTSMAPPING = 2
         SAFOAREJECTINDEX = 134
         SAFOADEFERREDUPDATE = 135
-        SAFReadOnly = 4
-        SAFLevel = 768
-        SAFSuitableForUnique = 1
-        SAFBlindChildren = 2
         SAFNeedingChildRefreshed = 136
         SAFRowsConsistent = 137
-        SAFOwnProperty = 256
-        SAFSubProperty = 512
-        SAFOEnabledEvents = 1
         SAFUpdating = 138
         SAFExists = 139
-        SAF_ObjectCanExecute = 768
-        SAF_ObjectErrorDescription = 37
-        SAF_ObjectLocalQuery = 1
-        SAF_ObjectIsNew = 4
         SAF_ObjectIsEmpty = 8
-        SAF_ATTRIBUTE_ERRORDESCRIPTION = 37
-        SAF_ATTRIBUTE_ROLLBACKSTARTED = 4
-        SAF_ATTRIBUTE_FROMDESCENDANT = 768
-        SAF_ATTRIBUTE_REQUIRED = 1
-        SAF_ATTRIBUTE_CHILDREN = 2
         SAF_ATTRIBUTE_SELECTALL = 142
         SAF_ATTRIBUTE_ISDOCUMENT = 143
         SAF_ATTRIBUTE_HELPCONTEXTID = 144
-        erEMessageDescription = 37
-        isafObjectAttributeSearchFields = 1
-        isafObjectAttributeMembers = 2
         isafObjectAttributeAlwaysSeparate = 145
         isafObjectAttributePartialObject = 146
         isafObjectRegisterFlags = 147
-        SAF_OA_ERRORTEXT = 37
-        SAF_OA_BYREFERENCEFIELD_LEX = 768
-        SAF_OA_CONTAINERPARAMETERS = 1
         SAF_OA_SHOWNULLS = 148
         SAF_OA_SAVEONESPATH = 149
-        isafObjectAttributeUseIDString = 768
-        AddOwnerToSubobject = 768
         CanDelete = 150
         CanUpdate = 151
-        Modified = 4
-        SAFDescriptors = 1
-        SAFLinksFromThis = 2
         ShowMessage = 152
-        SAFFieldSavePreviousAttributes = 768
-        SAFLinkParams = 1
         SAFObjectBOF = 153
         SAFObjectEOF = 154
-        SAFObjectLastError = 37
     End Enum
 
     Public Enum ISAFFieldAttributeEnum
@@ -464,25 +382,13 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         ieAdoCommandNoWait = 103
     End Enum
 
-    Public Enum SAFConnectFieldAttrEnum
-        SAFDoNotAdviseGetFieldAttrEnum = 256
-        SAFDoNotAdviseSetFieldAttrEnum = 512
-        SAFDoNotAdviseExecuteFieldAttrEnum = 768
-    End Enum
-
     Public Enum ISAFAccessControl
         SAFAdmin = 0
     End Enum
 
-    ''' <summary>The values that the server reads, by their role.</summary>
+    ''' <summary>The stand-in's own attribute: the values of a query's @p0, @p1... (InitObject's params as an array).</summary>
     Public Module SAFRoles
-        ' The class's index list, its relation list (object, column that points here, flag), its
-        ' error text, the flag it raises before a dotted write, the new-record and validity flags,
-        ' the values of the query's @p0, @p1... (InitObject's params as an array), and the flags
-        ' for a pending edit and for a query without rows.
-        Public Const IndexList As ISAFObjectAttributeEnum = 1, Relations As ISAFObjectAttributeEnum = 2, ErrorText As ISAFObjectAttributeEnum = 37
-        Public Const DottedWrite As ISAFObjectAttributeEnum = 768, NewRecord As ISAFObjectAttributeEnum = 4, Valid As ISAFObjectAttributeEnum = 5
-        Public Const QueryArgs As ISAFObjectAttributeEnum = 6, Dirty As ISAFObjectAttributeEnum = 7, Empty As ISAFObjectAttributeEnum = 8
+        Public Const QueryArgs As ISAFObjectAttributeEnum = 6
     End Module
 
 End Namespace

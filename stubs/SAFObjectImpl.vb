@@ -269,22 +269,22 @@ Namespace Mellaria.SAF.Server
         Public Property Attributes(ByVal index As ISAFObjectAttributeEnum) As Object Implements ISAFObject.Attributes
             Get
                 Select Case index
-                    Case SAFRoles.ErrorText : Return mError
-                    Case SAFRoles.NewRecord : Return mIsNew
-                    Case SAFRoles.Valid : Return mValid
-                    Case SAFRoles.Dirty : Return mEdit IsNot Nothing
-                    Case SAFRoles.Empty : Return mRows.Count = 0
+                    Case ISAFObjectAttributeEnum.SAFErrorDescription : Return mError
+                    Case ISAFObjectAttributeEnum.SAFOIsNew : Return mIsNew
+                    Case ISAFObjectAttributeEnum.SAFObjAttrIsValid : Return mValid
+                    Case ISAFObjectAttributeEnum.SAFOIsDirty : Return mEdit IsNot Nothing
+                    Case ISAFObjectAttributeEnum.SAF_ObjectIsEmpty : Return mRows.Count = 0
                 End Select
                 Dim v As Object = Nothing
                 Return If(mAttributes.TryGetValue(index, v), v, Nothing)
             End Get
             Set(ByVal value As Object)
                 Select Case index
-                    Case SAFRoles.ErrorText
+                    Case ISAFObjectAttributeEnum.SAFErrorDescription
                         mError = CStr(If(value, ""))
                         mValid = mError = ""
-                    Case SAFRoles.NewRecord : mIsNew = CBool(value)
-                    Case SAFRoles.Valid : mValid = CBool(value)
+                    Case ISAFObjectAttributeEnum.SAFOIsNew : mIsNew = CBool(value)
+                    Case ISAFObjectAttributeEnum.SAFObjAttrIsValid : mValid = CBool(value)
                     Case Else : mAttributes(index) = value
                 End Select
             End Set
@@ -300,7 +300,7 @@ Namespace Mellaria.SAF.Server
         ''' their engine's text in IsValid.</summary>
         Public Shared Function ErrorOf(ByVal obj As ISAFObject) As String
             Dim valid As Boolean = obj.IsValid
-            Return CStr(obj.Attributes(SAFRoles.ErrorText))
+            Return CStr(obj.Attributes(ISAFObjectAttributeEnum.SAFErrorDescription))
         End Function
 
         Private Function Fail(ByVal message As String) As Boolean
@@ -357,7 +357,7 @@ Namespace Mellaria.SAF.Server
             Dim id As Object = Nothing
             If mEdit IsNot Nothing Then
                 If Parent IsNot Nothing AndAlso Not Parent.IsValid Then
-                    Return Fail(CStr(If(Parent.Attributes(SAFRoles.ErrorText), "")))
+                    Return Fail(CStr(If(Parent.Attributes(ISAFObjectAttributeEnum.SAFErrorDescription), "")))
                 End If
                 If Table Is Nothing Then Return Fail("The query can't be updated: " & Query)
                 Dim cols As Dictionary(Of String, String) = Db.TableColumns(Table)
@@ -383,8 +383,8 @@ Namespace Mellaria.SAF.Server
                     Return Fail(ex.Message)
                 End Try
             End If
-            If CBool(If(Attributes(SAFRoles.DottedWrite), False)) Then
-                mAttributes.Remove(SAFRoles.DottedWrite)
+            If CBool(If(Attributes(ISAFObjectAttributeEnum.SAF_FORCE_LINK), False)) Then
+                mAttributes.Remove(ISAFObjectAttributeEnum.SAF_FORCE_LINK)
                 For Each lnk In mLinks.Values
                     If Not lnk.Update() Then Return Fail(ErrorOf(lnk))
                 Next
@@ -415,7 +415,7 @@ Namespace Mellaria.SAF.Server
 
         Private Function Remove() As Boolean
             Dim id As Object = CurrentRow()("ID")
-            Dim relations As Object = If(Parent Is Nothing, Nothing, Parent.Attributes(SAFRoles.Relations))
+            Dim relations As Object = If(Parent Is Nothing, Nothing, Parent.Attributes(ISAFObjectAttributeEnum.SAFRelations))
             Dim rel(,) As Object = TryCast(relations, Object(,))
             If rel IsNot Nothing Then
                 For r As Integer = 0 To rel.GetUpperBound(0)
@@ -466,7 +466,7 @@ Namespace Mellaria.SAF.Server
 
         ''' <summary>The entries of the class's index list; none without a class.</summary>
         Private Function IndexEntries() As Dictionary(Of String, SAFParams)
-            Dim list As SAFParams = TryCast(If(Parent Is Nothing, Nothing, Parent.Attributes(SAFRoles.IndexList)), SAFParams)
+            Dim list As SAFParams = TryCast(If(Parent Is Nothing, Nothing, Parent.Attributes(ISAFObjectAttributeEnum.SAF_INDEXES)), SAFParams)
             Return If(list Is Nothing, New Dictionary(Of String, SAFParams), list.Children)
         End Function
 

@@ -210,7 +210,7 @@ Public Class RecordTests
             Dim dup As ISAFObject = NewRecord(s, t)
             dup("Code") = "C1"
             Assert.False(dup.Update())
-            Assert.Equal(t & " CODE: Err_NotUnique", t & " " & CStr(dup.Attributes(SAFRoles.ErrorText)))
+            Assert.Equal(t & " CODE: Err_NotUnique", t & " " & CStr(dup.Attributes(ISAFObjectAttributeEnum.SAFErrorDescription)))
             Assert.Equal(1, Count(s, t))
         Next
         ' The unique index of the table refuses it too.
@@ -248,7 +248,7 @@ Public Class RecordTests
         Assert.Equal(0, Count(s, "MOOrder"))
         Dim refused As ISAFObject = NewRecord(s, "MOOrder")
         Assert.False(refused.Update())
-        Assert.Equal("Mes_ManufacturingModuleDisabled", CStr(refused.Attributes(ISAFObjectAttributeEnum.SAF_oaErrorDescription)))
+        Assert.Equal("Mes_ManufacturingModuleDisabled", CStr(refused.Attributes(ISAFObjectAttributeEnum.SAFErrorDescription)))
         s.Attributes(SAFServerAttributeEnum.SAF_saModuleManufacturingAdvanced) = True
         TestHost.Add(s, "MOOrder", "SourceDocNo=MO1")
     End Sub
@@ -267,15 +267,15 @@ Public Class RecordTests
     Public Sub NewChangedAndEmpty_AreTheEnginesState()
         Dim s As SAFServer = TestHost.NewServer()
         Assert.True(CBool(NewRecord(s, "MOCompletion").Attributes(ISAFObjectAttributeEnum.SAFOIsNew)))
-        Assert.True(CBool(NewRecord(s, "MOFillOrder").Attributes(ISAFObjectAttributeEnum.oaIsNew)))
-        Assert.True(CBool(NewRecord(s, "MRRouteArtRel").Attributes(ISAFObjectAttributeEnum.SAF_ObjectIsNew)))
+        Assert.True(CBool(NewRecord(s, "MOFillOrder").Attributes(ISAFObjectAttributeEnum.SAFOIsNew)))
+        Assert.True(CBool(NewRecord(s, "MRRouteArtRel").Attributes(ISAFObjectAttributeEnum.SAFOIsNew)))
         Assert.True(CBool(s.InitObject("MRRouteArtRel").Attributes(ISAFObjectAttributeEnum.SAF_ObjectIsEmpty)))
         Dim done As ISAFObject = Open(s, "MOCompletion", TestHost.Add(s, "MOCompletion", "Quantity=2"))
         Dim fill As ISAFObject = Open(s, "MOFillOrder", TestHost.Add(s, "MOFillOrder", "Quantity=3"))
-        Assert.False(CBool(done.Attributes(ISAFObjectAttributeEnum.SAFOIsDirty)) Or CBool(fill.Attributes(ISAFObjectAttributeEnum.oaIsDirty)))
+        Assert.False(CBool(done.Attributes(ISAFObjectAttributeEnum.SAFOIsDirty)) Or CBool(fill.Attributes(ISAFObjectAttributeEnum.SAFOIsDirty)))
         done("Quantity") = 1
         fill("Quantity") = 1
-        Assert.True(CBool(done.Attributes(ISAFObjectAttributeEnum.SAFOIsDirty)) And CBool(fill.Attributes(ISAFObjectAttributeEnum.oaIsDirty)))
+        Assert.True(CBool(done.Attributes(ISAFObjectAttributeEnum.SAFOIsDirty)) And CBool(fill.Attributes(ISAFObjectAttributeEnum.SAFOIsDirty)))
     End Sub
 
 End Class
