@@ -48,10 +48,10 @@ Imports Mellaria.SAF.ServFunctions
             With vField
                 .Name = "ID"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.ReadOnly) = True
-                .Attributes(ISAFFieldAttributeEnum.AutoInc) = True
-                ' ID is the only primary key, and it is read-only and auto-incremented. The
-                ' "Clustered" and "Primary" entries in MinimumParams also name it.
+                .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                ' ID is the only primary key, and it is read-only and hidden. The
+                ' "Clustered" and "Primary" entries in SAF_INDEXES also name it.
                 .IndexType = IndexTypeEnum.Primary
             End With
             .Add(vField)
@@ -59,45 +59,44 @@ Imports Mellaria.SAF.ServFunctions
             With vField
                 .Name = "SYS_FLAGS"
                 .FType = SAFDataType.SAFShort
-                .Attributes(ISAFFieldAttributeEnum.AutoInc) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
             End With
             .Add(vField)
             vField = .newField
             With vField
                 .Name = "SPECIFIC"
                 .FType = SAFDataType.SAFBoolean
-                .Attributes(ISAFFieldAttributeEnum.WasChanged) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(vField)
             vField = .newField
             With vField
                 .Name = "QUANTITY"
                 .FType = SAFDataType.SAFCurrency
-                .Attributes(ISAFFieldAttributeEnum.WasChanged) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(vField)
             vField = .newField
             With vField
                 .Name = "FIXQUANTITY"
                 .FType = SAFDataType.SAFCurrency
-                .Attributes(ISAFFieldAttributeEnum.WasChanged) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(vField)
             vField = .newField
             With vField
                 .Name = "DESCRIPTION"
                 .FType = SAFDataType.SAFMemo
-                .Attributes(ISAFFieldAttributeEnum.WasChanged) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(vField)
             vField = .newField
-            ' The link IDs allow null, so a line may exist without an operation, unit, category,
-            ' article or store.
+            ' The link IDs are the keys of the operation, unit, category, article and store.
             With vField
                 .Name = "IDMOOPERATION"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.AutoInc) = True
-                .Attributes(ISAFFieldAttributeEnum.AllowNull) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
                 .IndexType = IndexTypeEnum.Secondary
             End With
             .Add(vField)
@@ -105,16 +104,16 @@ Imports Mellaria.SAF.ServFunctions
             With vField
                 .Name = "IDGRUNIT"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.AutoInc) = True
-                .Attributes(ISAFFieldAttributeEnum.AllowNull) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
             End With
             .Add(vField)
             vField = .newField
             With vField
                 .Name = "IDGRARTICLECAT"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.AutoInc) = True
-                .Attributes(ISAFFieldAttributeEnum.AllowNull) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
                 .IndexType = IndexTypeEnum.Secondary
             End With
             .Add(vField)
@@ -122,8 +121,8 @@ Imports Mellaria.SAF.ServFunctions
             With vField
                 .Name = "IDGRARTICLE"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.AutoInc) = True
-                .Attributes(ISAFFieldAttributeEnum.AllowNull) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
                 .IndexType = IndexTypeEnum.Secondary
             End With
             .Add(vField)
@@ -131,8 +130,8 @@ Imports Mellaria.SAF.ServFunctions
             With vField
                 .Name = "IDDRSTORE"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.AutoInc) = True
-                .Attributes(ISAFFieldAttributeEnum.AllowNull) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
             End With
             .Add(vField)
             '.newField :INIZIO CAMPI LOOKUP VERSO OGGETTI IN RELAZIONE O CHE HANNO DEI FIGLI
@@ -289,7 +288,7 @@ Imports Mellaria.SAF.ServFunctions
                 ' only. With "MOOPERATION.DESCRIPTION", InStr gives 12, Left(…, 11) gives
                 ' "MOOPERATION" and Mid(…, 13) gives "DESCRIPTION".
                 If InStr(1, pIndex, ".") > 0 Then
-                    ' WriteOnCascade is switched on before the linked write, and nothing here
+                    ' SAF_FORCE_LINK is switched on before the linked write, and nothing here
                     ' switches it off again.
                     mData.Attributes(ISAFObjectAttributeEnum.SAF_FORCE_LINK) = True
                     ' The field before the dot must hold an ISAFObject, or the cast throws.

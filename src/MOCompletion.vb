@@ -61,8 +61,8 @@ Public Class MOCompletion
         With field
             .Name = "ID"
             .FType = SAFTypeLibNET.SAFDataType.SAFLong
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFISAutoIncrement) = True
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsPrimaryKey) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFReadOnly) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFHidden) = True
             .IndexType = SAFTypeLibNET.IndexTypeEnum.SAFPrimary
         End With
         fieldList.Add(field)
@@ -72,9 +72,7 @@ Public Class MOCompletion
         With field
             .Name = "SYS_FLAGS"
             .FType = SAFTypeLibNET.SAFDataType.SAFShort
-            ' SAFIIsPrimaryKey is set on many fields, but only ID carries IndexType SAFPrimary and
-            ' is named as Primary and Clustered in the class attributes.
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsPrimaryKey) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFHidden) = True
         End With
         fieldList.Add(field)
 
@@ -83,7 +81,7 @@ Public Class MOCompletion
             .Name = "STATUS"
             .FType = SAFTypeLibNET.SAFDataType.SAFText
             .Size = 1
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFINotNullable) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         fieldList.Add(field)
 
@@ -93,7 +91,7 @@ Public Class MOCompletion
         With field
             .Name = "SORTNO"
             .FType = SAFTypeLibNET.SAFDataType.SAFLong
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFINotNullable) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         fieldList.Add(field)
 
@@ -102,7 +100,7 @@ Public Class MOCompletion
         With field
             .Name = "REALQUANTITY"
             .FType = SAFTypeLibNET.SAFDataType.SAFCurrency
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFINotNullable) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         fieldList.Add(field)
 
@@ -111,7 +109,7 @@ Public Class MOCompletion
         With field
             .Name = "REALPRODQUANTITY"
             .FType = SAFTypeLibNET.SAFDataType.SAFCurrency
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFINotNullable) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         fieldList.Add(field)
 
@@ -120,7 +118,7 @@ Public Class MOCompletion
         With field
             .Name = "QUANTITY"
             .FType = SAFTypeLibNET.SAFDataType.SAFCurrency
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFINotNullable) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         fieldList.Add(field)
 
@@ -129,7 +127,7 @@ Public Class MOCompletion
         With field
             .Name = "PRODQUANTITY"
             .FType = SAFTypeLibNET.SAFDataType.SAFCurrency
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFINotNullable) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         fieldList.Add(field)
 
@@ -138,7 +136,7 @@ Public Class MOCompletion
         With field
             .Name = "LOSSQUANTITY"
             .FType = SAFTypeLibNET.SAFDataType.SAFCurrency
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFINotNullable) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         fieldList.Add(field)
 
@@ -147,7 +145,7 @@ Public Class MOCompletion
             .Name = "EXDOCTYPE"
             .FType = SAFTypeLibNET.SAFDataType.SAFText
             .Size = 1
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFINotNullable) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         fieldList.Add(field)
 
@@ -156,7 +154,7 @@ Public Class MOCompletion
         With field
             .Name = "ENDTIME"
             .FType = SAFTypeLibNET.SAFDataType.SAFDate
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFINotNullable) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         fieldList.Add(field)
 
@@ -165,7 +163,7 @@ Public Class MOCompletion
         With field
             .Name = "ENDDATE"
             .FType = SAFTypeLibNET.SAFDataType.SAFDate
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFINotNullable) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         fieldList.Add(field)
 
@@ -174,7 +172,7 @@ Public Class MOCompletion
         With field
             .Name = "DESCRIPTION"
             .FType = SAFTypeLibNET.SAFDataType.SAFMemo
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFINotNullable) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         fieldList.Add(field)
 
@@ -182,7 +180,7 @@ Public Class MOCompletion
         With field
             .Name = "BEGINTIME"
             .FType = SAFTypeLibNET.SAFDataType.SAFDate
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFINotNullable) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         fieldList.Add(field)
 
@@ -191,7 +189,7 @@ Public Class MOCompletion
         With field
             .Name = "BEGINDATE"
             .FType = SAFTypeLibNET.SAFDataType.SAFDate
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFINotNullable) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         fieldList.Add(field)
 
@@ -199,10 +197,10 @@ Public Class MOCompletion
         With field
             .Name = "IDMOOPERATION"
             .FType = SAFTypeLibNET.SAFDataType.SAFLong
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsPrimaryKey) = True
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsRequired) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFForeignKeyField) = True
             ' Each field given IndexType SAFIndexed has a matching I_MOCompletion_ entry in the
-            ' SAFOClassAttributes params; keep the two lists in step when adding or removing an
+            ' SAF_INDEXES params; keep the two lists in step when adding or removing an
             ' index.
             .IndexType = SAFTypeLibNET.IndexTypeEnum.SAFIndexed
         End With
@@ -213,8 +211,8 @@ Public Class MOCompletion
         With field
             .Name = "IDMOWORKORDER"
             .FType = SAFTypeLibNET.SAFDataType.SAFLong
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsPrimaryKey) = True
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsRequired) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFForeignKeyField) = True
             .IndexType = SAFTypeLibNET.IndexTypeEnum.SAFIndexed
         End With
         fieldList.Add(field)
@@ -224,8 +222,8 @@ Public Class MOCompletion
         With field
             .Name = "IDWORKER"
             .FType = SAFTypeLibNET.SAFDataType.SAFLong
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsPrimaryKey) = True
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsRequired) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFForeignKeyField) = True
             .IndexType = SAFTypeLibNET.IndexTypeEnum.SAFIndexed
         End With
         fieldList.Add(field)
@@ -235,8 +233,8 @@ Public Class MOCompletion
         With field
             .Name = "IDWORKER2"
             .FType = SAFTypeLibNET.SAFDataType.SAFLong
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsPrimaryKey) = True
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsRequired) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFForeignKeyField) = True
             .IndexType = SAFTypeLibNET.IndexTypeEnum.SAFIndexed
         End With
         fieldList.Add(field)
@@ -246,8 +244,8 @@ Public Class MOCompletion
         With field
             .Name = "IDMRRESOURCE"
             .FType = SAFTypeLibNET.SAFDataType.SAFLong
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsPrimaryKey) = True
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsRequired) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFForeignKeyField) = True
             .IndexType = SAFTypeLibNET.IndexTypeEnum.SAFIndexed
         End With
         fieldList.Add(field)
@@ -257,8 +255,8 @@ Public Class MOCompletion
         With field
             .Name = "IDDDSTOREDROW"
             .FType = SAFTypeLibNET.SAFDataType.SAFLong
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsPrimaryKey) = True
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsRequired) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFForeignKeyField) = True
             .IndexType = SAFTypeLibNET.IndexTypeEnum.SAFIndexed
         End With
         fieldList.Add(field)
@@ -268,10 +266,10 @@ Public Class MOCompletion
         With field
             .Name = "IDGRARTICLE"
             .FType = SAFTypeLibNET.SAFDataType.SAFLong
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsPrimaryKey) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFHidden) = True
             ' IDGRARTICLE and IDDRSTORE get no IndexType and no index entry in the class
             ' attributes.
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsRequired) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFForeignKeyField) = True
         End With
         fieldList.Add(field)
 
@@ -280,8 +278,8 @@ Public Class MOCompletion
         With field
             .Name = "IDDRSTORE"
             .FType = SAFTypeLibNET.SAFDataType.SAFLong
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsPrimaryKey) = True
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsRequired) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFForeignKeyField) = True
         End With
         fieldList.Add(field)
 
@@ -637,7 +635,7 @@ Public Class MOCompletion
             Dim result As Boolean
             result = mData.IsValid()
             If Not result Then
-                ' The error text is copied here, and Attributes(SAFOErrorDescription) returns this
+                ' The error text is copied here, and Attributes(SAFErrorDescription) returns this
                 ' copy rather than mData's own attribute.
                 mErrorDescription = CStr(mData.Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.SAFErrorDescription))
                 Return False

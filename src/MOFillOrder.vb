@@ -130,9 +130,9 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "ID"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.faKey) = True
-            .Attributes(ISAFFieldAttributeEnum.faHidden) = True
-            ' ID is the hidden unique key that the Clustered and Primary filters refer to.
+            .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            ' ID is the hidden key that the Clustered and Primary entries of the index list refer to.
             .IndexType = IndexTypeEnum.indexUnique
         End With
         fields.Add(newField)
@@ -141,7 +141,7 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "SYS_FLAGS"
             .FType = SAFDataType.SAFShort
-            .Attributes(ISAFFieldAttributeEnum.faHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
         End With
         fields.Add(newField)
 
@@ -149,7 +149,7 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "SPECIFIC"
             .FType = SAFDataType.SAFBoolean
-            .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         fields.Add(newField)
 
@@ -157,7 +157,7 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "SHIFT"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         fields.Add(newField)
 
@@ -166,8 +166,8 @@ Imports System.Runtime.InteropServices
             .Name = "SETUPDURATIONSTR"
             .FType = SAFDataType.SAFText
             .Size = 127
-            .Attributes(ISAFFieldAttributeEnum.faRepositoryHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
+            .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         fields.Add(newField)
 
@@ -175,7 +175,7 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "SETUPDURATION"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         fields.Add(newField)
 
@@ -183,7 +183,7 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "SAFETYLEADTIME"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         fields.Add(newField)
 
@@ -191,7 +191,7 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "QUANTITY"
             .FType = SAFDataType.SAFDouble
-            .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         fields.Add(newField)
 
@@ -199,7 +199,7 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "OPNO"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         fields.Add(newField)
 
@@ -207,7 +207,7 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "NEXTOPNO"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         fields.Add(newField)
 
@@ -216,8 +216,8 @@ Imports System.Runtime.InteropServices
             .Name = "NAME"
             .FType = SAFDataType.SAFText
             .Size = 127
-            .Attributes(ISAFFieldAttributeEnum.faRepositoryHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
+            .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         fields.Add(newField)
 
@@ -225,7 +225,7 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "LOSSPERCENTAGE"
             .FType = SAFDataType.SAFDouble
-            .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         fields.Add(newField)
 
@@ -233,7 +233,7 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "LEADTIME"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         fields.Add(newField)
 
@@ -241,7 +241,7 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "FIXQUANTITY"
             .FType = SAFDataType.SAFDouble
-            .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         fields.Add(newField)
 
@@ -249,7 +249,7 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "EXPECTEDEND"
             .FType = SAFDataType.SAFDate
-            .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         fields.Add(newField)
 
@@ -257,7 +257,7 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "EXPECTEDBEGIN"
             .FType = SAFDataType.SAFDate
-            .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         fields.Add(newField)
 
@@ -266,8 +266,8 @@ Imports System.Runtime.InteropServices
             .Name = "DURATIONSTR"
             .FType = SAFDataType.SAFText
             .Size = 127
-            .Attributes(ISAFFieldAttributeEnum.faRepositoryHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
+            .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         fields.Add(newField)
 
@@ -275,7 +275,7 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "DURATION"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         fields.Add(newField)
 
@@ -283,7 +283,7 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "DESCRIPTION2"
             .FType = SAFDataType.SAFMemo
-            .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         fields.Add(newField)
 
@@ -291,7 +291,7 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "DESCRIPTION"
             .FType = SAFDataType.SAFMemo
-            .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         fields.Add(newField)
 
@@ -299,8 +299,8 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "IDSAFUSER"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.faHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.faTrackChangesHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
         End With
         fields.Add(newField)
 
@@ -308,9 +308,9 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "IDWORKER"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.faHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.faTrackChangesHidden) = True
-            ' Only ID columns marked indexText get a named index in oaFilters. IDSAFUSER,
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+            ' Only ID columns marked indexText get a named index in SAF_INDEXES. IDSAFUSER,
             ' IDPRODSTORE, IDDRSTORE, IDGRUNIT and IDSETUPUNIT have none.
             .IndexType = IndexTypeEnum.indexText
         End With
@@ -320,8 +320,8 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "IDPRODSTORE"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.faHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.faTrackChangesHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
         End With
         fields.Add(newField)
 
@@ -329,8 +329,8 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "IDDRSTORE"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.faHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.faTrackChangesHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
         End With
         fields.Add(newField)
 
@@ -338,8 +338,8 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "IDMRBOMROW"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.faHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.faTrackChangesHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
             .IndexType = IndexTypeEnum.indexText
         End With
         fields.Add(newField)
@@ -348,8 +348,8 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "IDGRARTICLE"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.faHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.faTrackChangesHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
             .IndexType = IndexTypeEnum.indexText
         End With
         fields.Add(newField)
@@ -358,8 +358,8 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "IDPRODARTICLE"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.faHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.faTrackChangesHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
             .IndexType = IndexTypeEnum.indexText
         End With
         fields.Add(newField)
@@ -368,8 +368,8 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "IDMROPERATION"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.faHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.faTrackChangesHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
             .IndexType = IndexTypeEnum.indexText
         End With
         fields.Add(newField)
@@ -378,8 +378,8 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "IDMRWORKCENTRE"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.faHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.faTrackChangesHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
             .IndexType = IndexTypeEnum.indexText
         End With
         fields.Add(newField)
@@ -388,8 +388,8 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "IDMRWORKCENTREOP"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.faHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.faTrackChangesHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
             .IndexType = IndexTypeEnum.indexText
         End With
         fields.Add(newField)
@@ -398,8 +398,8 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "IDGRUNIT"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.faHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.faTrackChangesHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
         End With
         fields.Add(newField)
 
@@ -407,8 +407,8 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "IDSETUPUNIT"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.faHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.faTrackChangesHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
         End With
         fields.Add(newField)
 
@@ -416,8 +416,8 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "IDSDORDERROW"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.faHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.faTrackChangesHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
             .IndexType = IndexTypeEnum.indexText
         End With
         fields.Add(newField)
@@ -779,7 +779,7 @@ Imports System.Runtime.InteropServices
             Dim iRet As Boolean = mData.IsValid
 
             If iRet = False Then
-                ' The engine's error text is copied so that oaErrorDescription can report it. A
+                ' The engine's error text is copied so that SAFErrorDescription can report it. A
                 ' later valid check does not clear it, so the text holds the last failure.
                 mErrorDescription = CStr(mData.Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.SAFErrorDescription))
                 Return False

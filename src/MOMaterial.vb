@@ -55,8 +55,8 @@ Public Class MOMaterial
          With newField
             .Name = "ID"
             .FType = SAFLong
-            .Attributes(SAFFieldPrimaryKey) = True
-            .Attributes(SAFFieldAutoIncrement) = True
+            .Attributes(SAFReadOnly) = True
+            .Attributes(SAFHidden) = True
             .IndexType = SAFSortedIndex
          End With
          .Add(newField)
@@ -65,16 +65,15 @@ Public Class MOMaterial
          With newField
             .Name = "SYS_FLAGS"
             .FType = SAFShort
-            .Attributes(SAFFieldAutoIncrement) = True
+            .Attributes(SAFHidden) = True
          End With
          .Add(newField)
 
-         ' REALQUANTITY, QUANTITY and DESCRIPTION are marked synthetic, unlike the ID columns.
          newField = .newField
          With newField
             .Name = "REALQUANTITY"
             .FType = SAFDecimal
-            .Attributes(SAFFieldSynthetic) = True
+            .Attributes(SAFUpdatableField) = True
          End With
          .Add(newField)
 
@@ -82,7 +81,7 @@ Public Class MOMaterial
          With newField
             .Name = "QUANTITY"
             .FType = SAFDecimal
-            .Attributes(SAFFieldSynthetic) = True
+            .Attributes(SAFUpdatableField) = True
          End With
          .Add(newField)
 
@@ -90,18 +89,18 @@ Public Class MOMaterial
          With newField
             .Name = "DESCRIPTION"
             .FType = SAFMemo
-            .Attributes(SAFFieldSynthetic) = True
+            .Attributes(SAFUpdatableField) = True
          End With
          .Add(newField)
 
-         ' Each ID column below is read-only and is the key source for one link field further
+         ' Each ID column below is a foreign key and the key source for one link field further
          ' down. Renaming one means renaming the matching LinkProperty.Value.
          newField = .newField
          With newField
             .Name = "IDMOCOMPLETION"
             .FType = SAFLong
-            .Attributes(SAFFieldAutoIncrement) = True
-            .Attributes(SAFFieldReadOnly) = True
+            .Attributes(SAFHidden) = True
+            .Attributes(SAFForeignKeyField) = True
             .IndexType = SAFUnsortedIndex
          End With
          .Add(newField)
@@ -110,8 +109,8 @@ Public Class MOMaterial
          With newField
             .Name = "IDGRUNIT"
             .FType = SAFLong
-            .Attributes(SAFFieldAutoIncrement) = True
-            .Attributes(SAFFieldReadOnly) = True
+            .Attributes(SAFHidden) = True
+            .Attributes(SAFForeignKeyField) = True
          End With
          .Add(newField)
 
@@ -119,8 +118,8 @@ Public Class MOMaterial
          With newField
             .Name = "IDDDSTOREDROW"
             .FType = SAFLong
-            .Attributes(SAFFieldAutoIncrement) = True
-            .Attributes(SAFFieldReadOnly) = True
+            .Attributes(SAFHidden) = True
+            .Attributes(SAFForeignKeyField) = True
             .IndexType = SAFUnsortedIndex
          End With
          .Add(newField)
@@ -129,8 +128,8 @@ Public Class MOMaterial
          With newField
             .Name = "IDGRARTICLE"
             .FType = SAFLong
-            .Attributes(SAFFieldAutoIncrement) = True
-            .Attributes(SAFFieldReadOnly) = True
+            .Attributes(SAFHidden) = True
+            .Attributes(SAFForeignKeyField) = True
             .IndexType = SAFUnsortedIndex
          End With
          .Add(newField)
@@ -139,8 +138,8 @@ Public Class MOMaterial
          With newField
             .Name = "IDDRSTORE"
             .FType = SAFLong
-            .Attributes(SAFFieldAutoIncrement) = True
-            .Attributes(SAFFieldReadOnly) = True
+            .Attributes(SAFHidden) = True
+            .Attributes(SAFForeignKeyField) = True
          End With
          .Add(newField)
 

@@ -39,8 +39,8 @@ Imports Mellaria.SAF.ServFunctions
             With lField
                 .Name = "ID"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeReadOnly) = True
-                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
                 ' ID is the only unique index, and the one-to-many child links join on it.
                 .IndexType = IndexTypeEnum.Unique
             End With
@@ -50,7 +50,7 @@ Imports Mellaria.SAF.ServFunctions
             With lField
                 .Name = "SYS_FLAGS"
                 .FType = SAFDataType.SAFShort
-                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
             End With
             .Add(lField)
 
@@ -59,7 +59,7 @@ Imports Mellaria.SAF.ServFunctions
                 .Name = "STATUS"
                 .FType = SAFDataType.SAFText
                 .Size = 1
-                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(lField)
 
@@ -67,7 +67,7 @@ Imports Mellaria.SAF.ServFunctions
             With lField
                 .Name = "SHIFT"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(lField)
 
@@ -75,7 +75,7 @@ Imports Mellaria.SAF.ServFunctions
             With lField
                 .Name = "SETUPDURATION"
                 .FType = SAFDataType.SAFDate
-                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(lField)
 
@@ -84,7 +84,7 @@ Imports Mellaria.SAF.ServFunctions
             With lField
                 .Name = "SAFETYLEADTIME"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(lField)
 
@@ -92,7 +92,7 @@ Imports Mellaria.SAF.ServFunctions
             With lField
                 .Name = "REALDURATION"
                 .FType = SAFDataType.SAFDate
-                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(lField)
 
@@ -100,7 +100,7 @@ Imports Mellaria.SAF.ServFunctions
             With lField
                 .Name = "QUANTITY"
                 .FType = SAFDataType.SAFCurrency
-                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(lField)
 
@@ -108,7 +108,7 @@ Imports Mellaria.SAF.ServFunctions
             With lField
                 .Name = "OPNO"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
                 .IndexType = IndexTypeEnum.NotUnique
             End With
             .Add(lField)
@@ -117,7 +117,7 @@ Imports Mellaria.SAF.ServFunctions
             With lField
                 .Name = "NEXTOPNO"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(lField)
 
@@ -126,8 +126,8 @@ Imports Mellaria.SAF.ServFunctions
                 .Name = "NAME"
                 .FType = SAFDataType.SAFText
                 .Size = 127
-                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeIndispensable) = True
-                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(lField)
 
@@ -135,7 +135,7 @@ Imports Mellaria.SAF.ServFunctions
             With lField
                 .Name = "LOSSPERCENTAGE"
                 .FType = SAFDataType.SAFCurrency
-                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(lField)
 
@@ -143,7 +143,7 @@ Imports Mellaria.SAF.ServFunctions
             With lField
                 .Name = "LEADTIME"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(lField)
 
@@ -151,7 +151,7 @@ Imports Mellaria.SAF.ServFunctions
             With lField
                 .Name = "EXPECTEDEND"
                 .FType = SAFDataType.SAFDate
-                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(lField)
 
@@ -159,7 +159,7 @@ Imports Mellaria.SAF.ServFunctions
             With lField
                 .Name = "EXPECTEDBEGIN"
                 .FType = SAFDataType.SAFDate
-                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(lField)
 
@@ -168,7 +168,7 @@ Imports Mellaria.SAF.ServFunctions
                 .Name = "EXDOCTYPE"
                 .FType = SAFDataType.SAFText
                 .Size = 1
-                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(lField)
 
@@ -176,22 +176,22 @@ Imports Mellaria.SAF.ServFunctions
             With lField
                 .Name = "DURATION"
                 .FType = SAFDataType.SAFDate
-                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(lField)
             lField = .newField
             With lField
                 .Name = "DESCRIPTION"
                 .FType = SAFDataType.SAFMemo
-                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(lField)
             lField = .newField
             With lField
                 .Name = "IDSDORDER"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeHidden) = True
-                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeInternal) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
                 .IndexType = IndexTypeEnum.NotUnique
             End With
             .Add(lField)
@@ -200,8 +200,8 @@ Imports Mellaria.SAF.ServFunctions
             With lField
                 .Name = "IDMOORDER"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeHidden) = True
-                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeInternal) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
                 .IndexType = IndexTypeEnum.NotUnique
             End With
             .Add(lField)
@@ -210,8 +210,8 @@ Imports Mellaria.SAF.ServFunctions
             With lField
                 .Name = "IDMROPERATION"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeHidden) = True
-                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeInternal) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
                 .IndexType = IndexTypeEnum.NotUnique
             End With
             .Add(lField)
@@ -220,8 +220,8 @@ Imports Mellaria.SAF.ServFunctions
             With lField
                 .Name = "IDMRROUTE"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeHidden) = True
-                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeInternal) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
                 .IndexType = IndexTypeEnum.NotUnique
             End With
             .Add(lField)
@@ -230,8 +230,8 @@ Imports Mellaria.SAF.ServFunctions
             With lField
                 .Name = "IDMRWORKCENTRE"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeHidden) = True
-                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeInternal) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
                 .IndexType = IndexTypeEnum.NotUnique
             End With
             .Add(lField)
@@ -240,8 +240,8 @@ Imports Mellaria.SAF.ServFunctions
             With lField
                 .Name = "IDEREMPLOYEE"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeHidden) = True
-                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeInternal) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
                 .IndexType = IndexTypeEnum.NotUnique
             End With
             .Add(lField)
@@ -250,8 +250,8 @@ Imports Mellaria.SAF.ServFunctions
             With lField
                 .Name = "IDGRARTICLE"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeHidden) = True
-                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeInternal) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
                 .IndexType = IndexTypeEnum.NotUnique
             End With
             .Add(lField)
@@ -261,8 +261,8 @@ Imports Mellaria.SAF.ServFunctions
             With lField
                 .Name = "IDDRSTORE"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeHidden) = True
-                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeInternal) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
             End With
             .Add(lField)
 
@@ -270,8 +270,8 @@ Imports Mellaria.SAF.ServFunctions
             With lField
                 .Name = "IDMRWORKCENTREOP"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeHidden) = True
-                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeInternal) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
                 .IndexType = IndexTypeEnum.NotUnique
             End With
             .Add(lField)

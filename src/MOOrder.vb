@@ -241,8 +241,8 @@ ExitSub:
         With varField
             .Name = "ID"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAF_fdClusteredIndex) = True
-            .Attributes(ISAFFieldAttributeEnum.SAF_fdPrimaryKey) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
             .IndexType = IndexTypeEnum.SAF_ixPrimaryKey
         End With
         varFields.Add(varField)
@@ -251,7 +251,7 @@ ExitSub:
         With varField
             .Name = "SYS_FLAGS"
             .FType = SAFDataType.SAFShort
-            .Attributes(ISAFFieldAttributeEnum.SAF_fdPrimaryKey) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
         End With
         varFields.Add(varField)
 
@@ -261,7 +261,7 @@ ExitSub:
             .FType = SAFDataType.SAFText
             .Size = 127
             .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
-            .Attributes(ISAFFieldAttributeEnum.SAF_fdNotNull) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         varFields.Add(varField)
 
@@ -270,7 +270,7 @@ ExitSub:
             .Name = "STATUS"
             .FType = SAFDataType.SAFText
             .Size = 1
-            .Attributes(ISAFFieldAttributeEnum.SAF_fdNotNull) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         varFields.Add(varField)
 
@@ -280,7 +280,7 @@ ExitSub:
             .FType = SAFDataType.SAFText
             .Size = 127
             .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
-            .Attributes(ISAFFieldAttributeEnum.SAF_fdNotNull) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         varFields.Add(varField)
 
@@ -288,7 +288,7 @@ ExitSub:
         With varField
             .Name = "QUANTITY"
             .FType = SAFDataType.SAFDouble
-            .Attributes(ISAFFieldAttributeEnum.SAF_fdNotNull) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         varFields.Add(varField)
 
@@ -296,7 +296,7 @@ ExitSub:
         With varField
             .Name = "PRODUCTIONDATE"
             .FType = SAFDataType.SAFDate
-            .Attributes(ISAFFieldAttributeEnum.SAF_fdNotNull) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         varFields.Add(varField)
 
@@ -304,7 +304,7 @@ ExitSub:
         With varField
             .Name = "EXPECTEDDATE"
             .FType = SAFDataType.SAFDate
-            .Attributes(ISAFFieldAttributeEnum.SAF_fdNotNull) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         varFields.Add(varField)
 
@@ -313,7 +313,7 @@ ExitSub:
             .Name = "EXDOCTYPE"
             .FType = SAFDataType.SAFText
             .Size = 1
-            .Attributes(ISAFFieldAttributeEnum.SAF_fdNotNull) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         varFields.Add(varField)
 
@@ -321,7 +321,7 @@ ExitSub:
         With varField
             .Name = "DOCGUID"
             .FType = SAFDataType.SAFGUID
-            .Attributes(ISAFFieldAttributeEnum.SAF_fdPrimaryKey) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
             .IndexType = IndexTypeEnum.SAF_ixUnique
         End With
         varFields.Add(varField)
@@ -330,7 +330,7 @@ ExitSub:
         With varField
             .Name = "DESCRIPTION"
             .FType = SAFDataType.SAFMemo
-            .Attributes(ISAFFieldAttributeEnum.SAF_fdNotNull) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         varFields.Add(varField)
         ''''''''''''''''''''''''''''''''
@@ -340,8 +340,8 @@ ExitSub:
         With varField
             .Name = "IDSDORDER"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAF_fdPrimaryKey) = True
-            .Attributes(ISAFFieldAttributeEnum.SAF_fdHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
             .IndexType = IndexTypeEnum.SAF_ixUnique
         End With
         varFields.Add(varField)
@@ -350,8 +350,8 @@ ExitSub:
         With varField
             .Name = "IDDRSTORE"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAF_fdPrimaryKey) = True
-            .Attributes(ISAFFieldAttributeEnum.SAF_fdHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
         End With
         varFields.Add(varField)
 
@@ -359,8 +359,8 @@ ExitSub:
         With varField
             .Name = "IDSDORDERROW"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAF_fdPrimaryKey) = True
-            .Attributes(ISAFFieldAttributeEnum.SAF_fdHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
             .IndexType = IndexTypeEnum.SAF_ixUnique
         End With
         varFields.Add(varField)
@@ -369,8 +369,8 @@ ExitSub:
         With varField
             .Name = "IDGRDOCSERIES"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAF_fdPrimaryKey) = True
-            .Attributes(ISAFFieldAttributeEnum.SAF_fdHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
             .IndexType = IndexTypeEnum.SAF_ixUnique
         End With
         varFields.Add(varField)
@@ -379,8 +379,8 @@ ExitSub:
         With varField
             .Name = "IDGRARTICLE"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAF_fdPrimaryKey) = True
-            .Attributes(ISAFFieldAttributeEnum.SAF_fdHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
             .IndexType = IndexTypeEnum.SAF_ixUnique
         End With
         varFields.Add(varField)
@@ -389,8 +389,8 @@ ExitSub:
         With varField
             .Name = "IDMRROUTE"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAF_fdPrimaryKey) = True
-            .Attributes(ISAFFieldAttributeEnum.SAF_fdHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
             .IndexType = IndexTypeEnum.SAF_ixUnique
         End With
         varFields.Add(varField)

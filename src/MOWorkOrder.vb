@@ -22,7 +22,7 @@ Public Class MOWorkOrder
     Private mData As ISAFObject
     Private mParent As ISAFObject
 	''' <summary>
-	''' Filled by IsValid and returned through Attributes(SAFLastError).
+	''' Filled by IsValid and returned through Attributes(SAFErrorDescription).
 	''' </summary>
 	Private mErrorDescription As String = ""
 
@@ -471,8 +471,8 @@ ErrLabel:
             With f
                 .Name = "ID"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFKey) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFNotNull) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
                 .IndexType = IndexTypeEnum.IndexUnique
             End With
             .Add(f)
@@ -481,7 +481,7 @@ ErrLabel:
             With f
                 .Name = "SYS_FLAGS"
                 .FType = SAFDataType.SAFShort
-                .Attributes(ISAFFieldAttributeEnum.SAFNotNull) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
             End With
             .Add(f)
 
@@ -489,7 +489,7 @@ ErrLabel:
             With f
                 .Name = "TS"
                 .FType = SAFDataType.SAFDate
-                .Attributes(ISAFFieldAttributeEnum.SAFSystem) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(f)
 
@@ -498,7 +498,7 @@ ErrLabel:
                 .Name = "STATUS"
                 .FType = SAFDataType.SAFText
                 .Size = 1
-                .Attributes(ISAFFieldAttributeEnum.SAFSystem) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(f)
 
@@ -507,8 +507,8 @@ ErrLabel:
                 .Name = "SOURCEDOCNO"
                 .FType = SAFDataType.SAFText
                 .Size = 127
-                .Attributes(ISAFFieldAttributeEnum.SAFSysLanguageDependence) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFSystem) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(f)
 
@@ -516,7 +516,7 @@ ErrLabel:
             With f
                 .Name = "EXPLANATION"
                 .FType = SAFDataType.SAFMemo
-                .Attributes(ISAFFieldAttributeEnum.SAFSystem) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(f)
 
@@ -524,7 +524,7 @@ ErrLabel:
             With f
                 .Name = "DOCDATE"
                 .FType = SAFDataType.SAFDate
-                .Attributes(ISAFFieldAttributeEnum.SAFSystem) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(f)
 
@@ -532,8 +532,8 @@ ErrLabel:
             With f
                 .Name = "IDGRDOCSERIES"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFNotNull) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFRequired) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
                 .IndexType = IndexTypeEnum.IndexNormal
             End With
             .Add(f)
@@ -542,8 +542,8 @@ ErrLabel:
             With f
                 .Name = "IDEREMPLOYEE"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFNotNull) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFRequired) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
             End With
             .Add(f)
 
@@ -551,8 +551,8 @@ ErrLabel:
             With f
                 .Name = "IDWORKER"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFNotNull) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFRequired) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
             End With
             .Add(f)
 
@@ -560,8 +560,8 @@ ErrLabel:
             With f
                 .Name = "IDMRRESOURCE"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFNotNull) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFRequired) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
                 .IndexType = IndexTypeEnum.IndexNormal
             End With
             .Add(f)
@@ -570,8 +570,8 @@ ErrLabel:
             With f
                 .Name = "IDMRWORKCENTRE"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFNotNull) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFRequired) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
                 .IndexType = IndexTypeEnum.IndexNormal
             End With
             .Add(f)
@@ -823,7 +823,7 @@ ErrLabel:
     End Property
 
     ''' <summary>
-    ''' A failed check keeps the last error so that Attributes(SAFLastError) can return it.
+    ''' A failed check keeps the last error so that Attributes(SAFErrorDescription) can return it.
     ''' </summary>
     Private ReadOnly Property ISAFObject_IsValid() As Boolean Implements SAFTypeLibNET.ISAFObject.IsValid
         Get
@@ -847,7 +847,7 @@ ErrLabel:
     End Property
 
     ''' <summary>
-    ''' SAFInternalQueryOptions names the clustered and primary key and one index per IndexNormal
+    ''' SAF_INDEXES names the clustered and primary key and one index per IndexNormal
     ''' field of InitFields. Keep both lists in step.
     ''' </summary>
     Private Property ISAFObject_RowAttrib(ByVal Index As ISAFObjectAttributeEnum) As Object Implements SAFTypeLibNET.ISAFObject.Attributes

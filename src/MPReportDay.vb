@@ -50,9 +50,9 @@ Public Class MPReportDay
             .Name = "ID"
             .FType = SAFDataType.SAFLong
             ' ID is the key. Its ascending index matches the "Primary" and "Clustered" entries in
-            ' saObjectParamsForAdding.
-            .Attributes(ISAFFieldAttributeEnum.saFieldKey) = True
-            .Attributes(ISAFFieldAttributeEnum.saFieldUpdatable) = True
+            ' SAF_INDEXES.
+            .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
             .IndexType = IndexTypeEnum.saIndexSimpleAscending
         End With
         fs.Add(field)
@@ -61,7 +61,7 @@ Public Class MPReportDay
         With field
             .Name = "SYS_FLAGS"
             .FType = SAFDataType.SAFShort
-            .Attributes(ISAFFieldAttributeEnum.saFieldUpdatable) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
         End With
         fs.Add(field)
 
@@ -69,7 +69,7 @@ Public Class MPReportDay
         With field
             .Name = "HOURCOUNT"
             .FType = SAFDataType.SAFCurrency
-            .Attributes(ISAFFieldAttributeEnum.saFieldNondefault) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         fs.Add(field)
 
@@ -77,7 +77,7 @@ Public Class MPReportDay
         With field
             .Name = "CDAY"
             .FType = SAFDataType.SAFDate
-            .Attributes(ISAFFieldAttributeEnum.saFieldNondefault) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         fs.Add(field)
 
@@ -85,10 +85,10 @@ Public Class MPReportDay
         With field
             .Name = "IDMPREPORT"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.saFieldUpdatable) = True
-            .Attributes(ISAFFieldAttributeEnum.saFieldRequired) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
             ' A duplicated index allows many day rows per report. It corresponds to
-            ' I_MPReportDay_IDMPREPORT in saObjectParamsForAdding, so the two must stay in step.
+            ' I_MPReportDay_IDMPREPORT in SAF_INDEXES, so the two must stay in step.
             .IndexType = IndexTypeEnum.saIndexDuplicated
         End With
         fs.Add(field)
@@ -97,8 +97,8 @@ Public Class MPReportDay
         With field
             .Name = "IDMRWORKCENTRE"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.saFieldUpdatable) = True
-            .Attributes(ISAFFieldAttributeEnum.saFieldRequired) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
         End With
         fs.Add(field)
 

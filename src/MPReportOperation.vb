@@ -59,11 +59,11 @@ Public Class MPReportOperation
         FField = FFields.newField()
         With FField
             ' ID is the only key field. It matches the "Clustered" and "Primary" entries returned
-            ' for SAFAOBJECTPARAMS.
+            ' for SAF_INDEXES.
             .Name = "ID"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFFIELDKEY) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFFIELDMANDATORY) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
             .IndexType = IndexTypeEnum.SAFINDEX
         End With
         FFields.Add(FField)
@@ -72,7 +72,7 @@ Public Class MPReportOperation
         With FField
             .Name = "SYS_FLAGS"
             .FType = SAFDataType.SAFShort
-            .Attributes(ISAFFieldAttributeEnum.SAFFIELDMANDATORY) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
         End With
         FFields.Add(FField)
 
@@ -80,7 +80,7 @@ Public Class MPReportOperation
         With FField
             .Name = "TERM"
             .FType = SAFDataType.SAFDate
-            .Attributes(ISAFFieldAttributeEnum.SAFFIELDSAVEHISTORY) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         FFields.Add(FField)
 
@@ -88,7 +88,7 @@ Public Class MPReportOperation
         With FField
             .Name = "RESOURCEQTY"
             .FType = SAFDataType.SAFCurrency
-            .Attributes(ISAFFieldAttributeEnum.SAFFIELDSAVEHISTORY) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         FFields.Add(FField)
 
@@ -96,7 +96,7 @@ Public Class MPReportOperation
         With FField
             .Name = "MATERIALQTY"
             .FType = SAFDataType.SAFCurrency
-            .Attributes(ISAFFieldAttributeEnum.SAFFIELDSAVEHISTORY) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         FFields.Add(FField)
 
@@ -104,7 +104,7 @@ Public Class MPReportOperation
         With FField
             .Name = "EXPECTEDBEGIN"
             .FType = SAFDataType.SAFDate
-            .Attributes(ISAFFieldAttributeEnum.SAFFIELDSAVEHISTORY) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         FFields.Add(FField)
 
@@ -112,8 +112,8 @@ Public Class MPReportOperation
         With FField
             .Name = "IDMPREPORTROW"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFFIELDMANDATORY) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFFIELDINDEXED) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
             ' The duplicate-allowing secondary index is for the many operation rows that can share
             ' one report row. It matches the I_MPReportOperation_IDMPREPORTROW entry in the init
             ' parameters.
@@ -125,8 +125,8 @@ Public Class MPReportOperation
         With FField
             .Name = "IDMATERIAL"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFFIELDMANDATORY) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFFIELDINDEXED) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
         End With
         FFields.Add(FField)
 
@@ -134,8 +134,8 @@ Public Class MPReportOperation
         With FField
             .Name = "IDMPREPORT"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFFIELDMANDATORY) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFFIELDINDEXED) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
             ' This index matches the I_MPReportOperation_IDMPREPORT entry in the init parameters.
             ' If a field or index name changes, both places must be changed.
             .IndexType = IndexTypeEnum.SAFSECDUPINDEX
@@ -146,8 +146,8 @@ Public Class MPReportOperation
         With FField
             .Name = "IDMRWORKCENTRE"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFFIELDMANDATORY) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFFIELDINDEXED) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
         End With
         FFields.Add(FField)
 
@@ -155,8 +155,8 @@ Public Class MPReportOperation
         With FField
             .Name = "IDMOORDER"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFFIELDMANDATORY) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFFIELDINDEXED) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
         End With
         FFields.Add(FField)
 
@@ -491,7 +491,7 @@ Public Class MPReportOperation
 
             'If no Error on Attributes, Leave!
             If Not(ISAFObject_IsValid) Then
-                ' The error text is kept so that Attributes(SAFAOBJECTERRORDESCRIPTION) can return
+                ' The error text is kept so that Attributes(SAFErrorDescription) can return
                 ' it after IsValid has reported false.
                 mErrorDescription = mData.Attributes(ISAFObjectAttributeEnum.SAFErrorDescription)
                 Exit Property

@@ -44,8 +44,8 @@ Imports Mellaria.SAF.ServFunctions
             .FType = SAFDataType.SAFLong
             ' ID is the key, is not editable, and carries the clustered unique index. It must stay
             ' in step with the Clustered and Primary entries in the Attributes getter.
-            .Attributes(ISAFFieldAttributeEnum.SAFKeyFieldAttribute) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFNOTEDITABLEFieldAttribute) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
             .IndexType = IndexTypeEnum.CLUSTERED_UNIQUE
         End With
         fields.Add(field)
@@ -54,17 +54,15 @@ Imports Mellaria.SAF.ServFunctions
         With field
             .Name = "SYS_FLAGS"
             .FType = SAFDataType.SAFShort
-            .Attributes(ISAFFieldAttributeEnum.SAFNOTEDITABLEFieldAttribute) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
         End With
         fields.Add(field)
 
         field = fields.newField
         With field
-            ' Fields marked not persistent hold their values on this object and are not written
-            ' back with the row.
             .Name = "RESOURCETOTAL"
             .FType = SAFDataType.SAFDecimal
-            .Attributes(ISAFFieldAttributeEnum.SAFFieldIsNotPersistent) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         fields.Add(field)
 
@@ -72,7 +70,7 @@ Imports Mellaria.SAF.ServFunctions
         With field
             .Name = "RESOURCEQTY"
             .FType = SAFDataType.SAFDecimal
-            .Attributes(ISAFFieldAttributeEnum.SAFFieldIsNotPersistent) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         fields.Add(field)
 
@@ -80,7 +78,7 @@ Imports Mellaria.SAF.ServFunctions
         With field
             .Name = "MATERIALQTY"
             .FType = SAFDataType.SAFDecimal
-            .Attributes(ISAFFieldAttributeEnum.SAFFieldIsNotPersistent) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         fields.Add(field)
 
@@ -88,7 +86,7 @@ Imports Mellaria.SAF.ServFunctions
         With field
             .Name = "MATERIALBALANCE"
             .FType = SAFDataType.SAFDecimal
-            .Attributes(ISAFFieldAttributeEnum.SAFFieldIsNotPersistent) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         fields.Add(field)
 
@@ -96,7 +94,7 @@ Imports Mellaria.SAF.ServFunctions
         With field
             .Name = "ENDPERIOD"
             .FType = SAFDataType.SAFDate
-            .Attributes(ISAFFieldAttributeEnum.SAFFieldIsNotPersistent) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         fields.Add(field)
 
@@ -104,7 +102,7 @@ Imports Mellaria.SAF.ServFunctions
         With field
             .Name = "BEGINPERIOD"
             .FType = SAFDataType.SAFDate
-            .Attributes(ISAFFieldAttributeEnum.SAFFieldIsNotPersistent) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         fields.Add(field)
 
@@ -112,10 +110,10 @@ Imports Mellaria.SAF.ServFunctions
         With field
             .Name = "IDMPREPORT"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFNOTEDITABLEFieldAttribute) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFNOTNULLFieldAttribute) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
             ' This index must stay in step with the I_MPReportRow_IDMPREPORT entry returned for
-            ' SAFClusteredIndexAttribute.
+            ' SAF_INDEXES.
             .IndexType = IndexTypeEnum.NOT_UNIQUE
         End With
         fields.Add(field)
@@ -124,10 +122,10 @@ Imports Mellaria.SAF.ServFunctions
         With field
             .Name = "IDGRPROJECT"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFNOTEDITABLEFieldAttribute) = True
-            ' The project, article, material and work centre IDs are required and fixed once set.
-            ' Each one drives a one-to-one link defined below.
-            .Attributes(ISAFFieldAttributeEnum.SAFNOTNULLFieldAttribute) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            ' The project, article, material and work centre IDs are foreign keys. Each one drives
+            ' a lookup link defined below.
+            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
         End With
         fields.Add(field)
 
@@ -135,8 +133,8 @@ Imports Mellaria.SAF.ServFunctions
         With field
             .Name = "IDGRARTICLE"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFNOTEDITABLEFieldAttribute) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFNOTNULLFieldAttribute) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
         End With
         fields.Add(field)
 
@@ -144,8 +142,8 @@ Imports Mellaria.SAF.ServFunctions
         With field
             .Name = "IDMATERIAL"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFNOTEDITABLEFieldAttribute) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFNOTNULLFieldAttribute) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
         End With
         fields.Add(field)
 
@@ -153,8 +151,8 @@ Imports Mellaria.SAF.ServFunctions
         With field
             .Name = "IDMRWORKCENTRE"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFNOTEDITABLEFieldAttribute) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFNOTNULLFieldAttribute) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
         End With
         fields.Add(field)
 
@@ -409,7 +407,7 @@ Imports Mellaria.SAF.ServFunctions
             temp = mData.IsValid()
 
             If Not temp Then
-                ' The error text is kept so a later read of SAFErrorDescriptionObjAttrEnum can
+                ' The error text is kept so a later read of SAFErrorDescription can
                 ' return it.
                 mErrorDescription = mData.Attributes(ISAFObjectAttributeEnum.SAFErrorDescription)
                 Return False

@@ -24,7 +24,7 @@ Public Class MRBOM
     Private ReadOnly Property ISAFObject_IsValid() As Boolean Implements ISAFObject.IsValid
         Get
             If mData.IsValid = False Then
-                ' The data object's error is copied so that ERROR_DESCRIPTION reports it through
+                ' The data object's error is copied so that SAFErrorDescription reports it through
                 ' this wrapper.
                 mErrorDescription = mData.Attributes(ISAFObjectAttributeEnum.SAFErrorDescription)
                 Return False
@@ -68,8 +68,8 @@ Public Class MRBOM
         With field
             .Name = "ID"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.READ_ONLY) = True
-            .Attributes(ISAFFieldAttributeEnum.NO_WRITE) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
             .IndexType = IndexTypeEnum.PRIMARY
         End With
         fields.Add(field)
@@ -77,7 +77,7 @@ Public Class MRBOM
         With field
             .Name = "SYS_FLAGS"
             .FType = SAFDataType.SAFShort
-            .Attributes(ISAFFieldAttributeEnum.NO_WRITE) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
         End With
         fields.Add(field)
         field = fields.newField
@@ -85,8 +85,8 @@ Public Class MRBOM
             .Name = "DESCRIPTION"
             .FType = SAFDataType.SAFText
             .Size = 127
-            .Attributes(ISAFFieldAttributeEnum.NULL_VALUE) = True
-            .Attributes(ISAFFieldAttributeEnum.COLUMN_EDITABLE) = True
+            .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
         End With
         fields.Add(field)
         field = fields.newField
@@ -94,8 +94,8 @@ Public Class MRBOM
             .Name = "CODE"
             .FType = SAFDataType.SAFText
             .Size = 127
-            .Attributes(ISAFFieldAttributeEnum.NULL_VALUE) = True
-            .Attributes(ISAFFieldAttributeEnum.COLUMN_EDITABLE) = True
+            .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             .IndexType = IndexTypeEnum.UNIQUE
         End With
         fields.Add(field)
@@ -103,8 +103,8 @@ Public Class MRBOM
         With field
             .Name = "IDGRARTICLE"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.NO_WRITE) = True
-			.Attributes(ISAFFieldAttributeEnum.NOT_NULL) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+			.Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
             .IndexType = IndexTypeEnum.CLUSTERED
 		End With
         fields.Add(field)
@@ -112,8 +112,8 @@ Public Class MRBOM
         With field
             .Name = "IDMRROUTE"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.NO_WRITE) = True
-			.Attributes(ISAFFieldAttributeEnum.NOT_NULL) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+			.Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
 			.IndexType = IndexTypeEnum.CLUSTERED
 		End With
         fields.Add(field)

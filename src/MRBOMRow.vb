@@ -75,11 +75,11 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             With lField
                 .Name = "ID"
                 .FType = SAFDataType.SAFLong
-                ' ID is both the key and the cluster key and carries the primary index. The
-                ' Clustered and Primary entries returned for SAFQueryPars name the same field, so
+                ' ID is read-only and hidden and carries the primary index. The
+                ' Clustered and Primary entries returned for SAF_INDEXES name the same field, so
                 ' change both together.
-                .Attributes(ISAFFieldAttributeEnum.SAFKeyField) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFClusterKeyField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
                 .IndexType = IndexTypeEnum.IndexPrimary
             End With
             .Add(lField)
@@ -91,7 +91,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             With lField
                 .Name = "SYS_FLAGS"
                 .FType = SAFDataType.SAFShort
-                .Attributes(ISAFFieldAttributeEnum.SAFClusterKeyField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
             End With
 
             '	Resto dei campi
@@ -126,10 +126,9 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             With lField
                 .Name = "DESCRIPTION"
                 .FType = SAFDataType.SAFText
-                ' DESCRIPTION holds at most 127 characters and is mandatory, so it must be filled
-                ' before a record is saved.
+                ' DESCRIPTION holds at most 127 characters.
                 .Size = 127
-                .Attributes(ISAFFieldAttributeEnum.SAFMandatoryField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(lField)
@@ -137,12 +136,12 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             With lField
                 .Name = "IDMRBOM"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFClusterKeyField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
                 ' IDMRBOM is the only foreign-key column with a foreign index. IDGRARTICLE,
                 ' IDMROPERATION and IDGRARTICLECAT get secondary indexes, and IDDRSTORE and
                 ' IDGRUNIT get none. The four indexed fields match the I_MRBOMRow_ entries in the
-                ' SAFQueryPars attribute, so an index added or dropped here must be changed there
+                ' SAF_INDEXES attribute, so an index added or dropped here must be changed there
                 ' too.
                 .IndexType = IndexTypeEnum.IndexForeign
             End With
@@ -151,7 +150,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             With lField
                 .Name = "IDDRSTORE"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFClusterKeyField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
             End With
             .Add(lField)
@@ -159,7 +158,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             With lField
                 .Name = "IDGRARTICLE"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFClusterKeyField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
                 .IndexType = IndexTypeEnum.IndexSecondary
             End With
@@ -168,7 +167,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             With lField
                 .Name = "IDMROPERATION"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFClusterKeyField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
                 .IndexType = IndexTypeEnum.IndexSecondary
             End With
@@ -177,7 +176,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             With lField
                 .Name = "IDGRUNIT"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFClusterKeyField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
             End With
             .Add(lField)
@@ -185,7 +184,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             With lField
                 .Name = "IDGRARTICLECAT"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFClusterKeyField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
                 .IndexType = IndexTypeEnum.IndexSecondary
             End With
@@ -895,7 +894,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
     End Property
 
     ''' <summary>
-    ''' Execute and the SAFQueryPars attribute also use this connection's parent to create params
+    ''' Execute and the SAF_INDEXES attribute also use this connection's parent to create params
     ''' objects.
     ''' </summary>
     Private mSAFConnect As ISAFConnect

@@ -44,8 +44,8 @@ Public Class MRCapacityRow
             With field
                 .Name = "ID"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_ReadOnly) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_Clustered) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
                 .IndexType = IndexTypeEnum.SAFIndex_Primary
             End With
             .Add(field)
@@ -54,7 +54,7 @@ Public Class MRCapacityRow
             With field
                 .Name = "SYS_FLAGS"
                 .FType = SAFDataType.SAFShort
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_Clustered) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
             End With
             .Add(field)
 
@@ -64,7 +64,7 @@ Public Class MRCapacityRow
                 ' the fields in the structure.
                 .Name = "WD7"
                 .FType = SAFDataType.SAFBoolean
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_UserField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(field)
 
@@ -72,7 +72,7 @@ Public Class MRCapacityRow
             With field
                 .Name = "WD6"
                 .FType = SAFDataType.SAFBoolean
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_UserField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(field)
 
@@ -80,21 +80,21 @@ Public Class MRCapacityRow
             With field
                 .Name = "WD5"
                 .FType = SAFDataType.SAFBoolean
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_UserField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(field)
             field = .newField()
             With field
                 .Name = "WD4"
                 .FType = SAFDataType.SAFBoolean
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_UserField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(field)
             field = .newField()
             With field
                 .Name = "WD3"
                 .FType = SAFDataType.SAFBoolean
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_UserField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(field)
 
@@ -102,7 +102,7 @@ Public Class MRCapacityRow
             With field
                 .Name = "WD2"
                 .FType = SAFDataType.SAFBoolean
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_UserField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(field)
 
@@ -110,7 +110,7 @@ Public Class MRCapacityRow
             With field
                 .Name = "WD1"
                 .FType = SAFDataType.SAFBoolean
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_UserField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(field)
 
@@ -120,8 +120,8 @@ Public Class MRCapacityRow
                 .Name = "TYPE"
                 .FType = SAFDataType.SAFText
                 .Size = 127
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_Concatenated) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_UserField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(field)
 
@@ -130,8 +130,8 @@ Public Class MRCapacityRow
                 .Name = "SCHEDULE"
                 .FType = SAFDataType.SAFText
                 .Size = 127
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_Concatenated) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_UserField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(field)
 
@@ -139,7 +139,7 @@ Public Class MRCapacityRow
             With field
                 .Name = "HOURCOUNT"
                 .FType = SAFDataType.SAFShort
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_UserField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(field)
 
@@ -147,7 +147,7 @@ Public Class MRCapacityRow
             With field
                 .Name = "FREQUENCY"
                 .FType = SAFDataType.SAFShort
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_UserField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(field)
 
@@ -155,7 +155,7 @@ Public Class MRCapacityRow
             With field
                 .Name = "ENDDATE"
                 .FType = SAFDataType.SAFDate
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_UserField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(field)
 
@@ -164,7 +164,7 @@ Public Class MRCapacityRow
                 .Name = "DESCRIPTION"
                 .FType = SAFDataType.SAFText
                 .Size = 255
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_UserField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(field)
 
@@ -172,7 +172,7 @@ Public Class MRCapacityRow
             With field
                 .Name = "CMONTH"
                 .FType = SAFDataType.SAFShort
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_UserField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(field)
 
@@ -180,7 +180,7 @@ Public Class MRCapacityRow
             With field
                 .Name = "CDAY"
                 .FType = SAFDataType.SAFShort
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_UserField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(field)
 
@@ -188,7 +188,7 @@ Public Class MRCapacityRow
             With field
                 .Name = "BEGINDATE"
                 .FType = SAFDataType.SAFDate
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_UserField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(field)
 
@@ -197,8 +197,8 @@ Public Class MRCapacityRow
             With field
                 .Name = "IDMRCAPACITY"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_Clustered) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_Queriable) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
             End With
             .Add(field)
 

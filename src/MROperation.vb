@@ -56,9 +56,9 @@ Public Class MROperation
             With f
                 .Name = "ID"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeProtected) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeInternal) = True
-                ' ID is the auto-increment primary key and is marked protected. MRBOMROW links
+                .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                ' ID is the auto-increment primary key and is read-only. MRBOMROW links
                 ' back to this record through it.
                 .IndexType = IndexTypeEnum.SAFFieldIndexTypePrimaryKeyAutoIncrement
             End With
@@ -68,7 +68,7 @@ Public Class MROperation
             With f
                 .Name = "SYS_FLAGS"
                 .FType = SAFDataType.SAFShort
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeInternal) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
             End With
             .Add(f)
 
@@ -77,8 +77,8 @@ Public Class MROperation
                 .Name = "SETUPDURATIONSTR"
                 .FType = SAFDataType.SAFText
                 .Size = 127
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeCalculable) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeUpdatable) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(f)
 
@@ -86,7 +86,7 @@ Public Class MROperation
             With f
                 .Name = "SETUPDURATION"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeUpdatable) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(f)
 
@@ -94,7 +94,7 @@ Public Class MROperation
             With f
                 .Name = "SAFETYLEADTIME"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeUpdatable) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(f)
 
@@ -102,7 +102,7 @@ Public Class MROperation
             With f
                 .Name = "OPNO"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeUpdatable) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(f)
 
@@ -110,7 +110,7 @@ Public Class MROperation
             With f
                 .Name = "NEXTOPNO"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeUpdatable) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(f)
 
@@ -119,8 +119,8 @@ Public Class MROperation
                 .Name = "NAME"
                 .FType = SAFDataType.SAFText
                 .Size = 127
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeCalculable) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeUpdatable) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(f)
 
@@ -128,7 +128,7 @@ Public Class MROperation
             With f
                 .Name = "LOSSPERCENTAGE"
                 .FType = SAFDataType.SAFDouble
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeUpdatable) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(f)
 
@@ -136,7 +136,7 @@ Public Class MROperation
             With f
                 .Name = "LEADTIME"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeUpdatable) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(f)
 
@@ -146,7 +146,7 @@ Public Class MROperation
                 .FType = SAFDataType.SAFText
                 ' Holds a single character.
                 .Size = 1
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeUpdatable) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(f)
 
@@ -155,8 +155,8 @@ Public Class MROperation
                 .Name = "DURATIONSTR"
                 .FType = SAFDataType.SAFText
                 .Size = 127
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeCalculable) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeUpdatable) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(f)
 
@@ -164,7 +164,7 @@ Public Class MROperation
             With f
                 .Name = "DURATION"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeUpdatable) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(f)
 
@@ -172,7 +172,7 @@ Public Class MROperation
             With f
                 .Name = "DESCRIPTION"
                 .FType = SAFDataType.SAFMemo
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeUpdatable) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(f)
 
@@ -180,18 +180,18 @@ Public Class MROperation
             With f
                 .Name = "CAPACITY"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeUpdatable) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(f)
 
-            ' The key fields are internal and persistent. Five of them carry a lookup index that
-            ' SAFOACLUSTERING reports by name.
+            ' The key fields are hidden foreign keys. Five of them carry an index that
+            ' SAF_INDEXES reports by name.
             f = .newField
             With f
                 .Name = "IDMRROUTE"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeInternal) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributePersistent) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
                 .IndexType = IndexTypeEnum.SAFFieldIndexTypeLookupIndex
             End With
             .Add(f)
@@ -200,8 +200,8 @@ Public Class MROperation
             With f
                 .Name = "IDDRSTORE"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeInternal) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributePersistent) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
             End With
             .Add(f)
 
@@ -209,8 +209,8 @@ Public Class MROperation
             With f
                 .Name = "IDFROMROUTE"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeInternal) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributePersistent) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
                 .IndexType = IndexTypeEnum.SAFFieldIndexTypeLookupIndex
             End With
             .Add(f)
@@ -219,8 +219,8 @@ Public Class MROperation
             With f
                 .Name = "IDMRWORKCENTRE"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeInternal) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributePersistent) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
                 .IndexType = IndexTypeEnum.SAFFieldIndexTypeLookupIndex
             End With
             .Add(f)
@@ -229,8 +229,8 @@ Public Class MROperation
             With f
                 .Name = "IDGRARTICLE"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeInternal) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributePersistent) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
                 .IndexType = IndexTypeEnum.SAFFieldIndexTypeLookupIndex
             End With
             .Add(f)
@@ -239,8 +239,8 @@ Public Class MROperation
             With f
                 .Name = "IDGRUNIT"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeInternal) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributePersistent) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
             End With
             .Add(f)
 
@@ -248,8 +248,8 @@ Public Class MROperation
             With f
                 .Name = "IDSETUPUNIT"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeInternal) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributePersistent) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
             End With
             .Add(f)
 
@@ -257,8 +257,8 @@ Public Class MROperation
             With f
                 .Name = "IDMRWORKCENTREOP"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeInternal) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributePersistent) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
                 .IndexType = IndexTypeEnum.SAFFieldIndexTypeLookupIndex
             End With
             .Add(f)
@@ -405,7 +405,7 @@ Public Class MROperation
     ' proprieta' e funzioni esposti per questo oggetto
     Private ReadOnly Property ISAFObject_SAFType() As String Implements ISAFObject.SAFType
         Get
-            ' The same name is used as the prefix of the index names in SAFOACLUSTERING.
+            ' The same name is used as the prefix of the index names in SAF_INDEXES.
             Return "MROperation"
         End Get
     End Property
@@ -553,7 +553,7 @@ Public Class MROperation
 
     ''' <summary>
     ''' mErrorDescription is written only when validation fails. After a later success,
-    ''' SAFOAVALIDATIONERROR still returns the last failure's text. Before any failure it holds "".
+    ''' SAFErrorDescription still returns the last failure's text. Before any failure it holds "".
     ''' </summary>
     Private ReadOnly Property ISAFObject_IsValid() As Boolean Implements ISAFObject.IsValid
         Get

@@ -89,8 +89,8 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
         With mField
             .Name = "ID"
             .FType = SAFLong
-            .Attributes(DBKeyField) = True
-            .Attributes(ReadOnlyField) = True
+            .Attributes(SAFReadOnly) = True
+            .Attributes(SAFHidden) = True
             .IndexType = IndexPrimary
         End With
         mFields.Add(mField)
@@ -99,7 +99,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
         With mField
             .Name = "SYS_FLAGS"
             .FType = SAFShort
-            .Attributes(ReadOnlyField) = True
+            .Attributes(SAFHidden) = True
         End With
         mFields.Add(mField)
 
@@ -108,7 +108,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             .Name = "RECORD_STATE"
             .FType = SAFText
             .Size = 1
-            .Attributes(ResourceField) = True
+            .Attributes(SAFUpdatableField) = True
         End With
         mFields.Add(mField)
 
@@ -116,7 +116,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
         With mField
             .Name = "TS"
             .FType = SAFDate
-            .Attributes(ReadOnlyField) = True
+            .Attributes(SAFHidden) = True
         End With
         mFields.Add(mField)
 
@@ -125,8 +125,8 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             .Name = "NAME"
             .FType = SAFText
             .Size = 127
-            .Attributes(RequiredField) = True
-            .Attributes(ResourceField) = True
+            .Attributes(SAF_fdSearched) = True
+            .Attributes(SAFUpdatableField) = True
         End With
         mFields.Add(mField)
 
@@ -135,8 +135,8 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             .Name = "DXCODE"
             .FType = SAFText
             .Size = 127
-            .Attributes(RequiredField) = True
-            .Attributes(ResourceField) = True
+            .Attributes(SAF_fdSearched) = True
+            .Attributes(SAFUpdatableField) = True
             ' Secondary index. Keep it matching the unique U_MRRoute_DXCODE descriptor.
             .IndexType = IndexSecondary
         End With
@@ -146,7 +146,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
         With mField
             .Name = "DURATIONEND"
             .FType = SAFDate
-            .Attributes(ResourceField) = True
+            .Attributes(SAFUpdatableField) = True
         End With
         mFields.Add(mField)
 
@@ -154,7 +154,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
         With mField
             .Name = "DURATIONBEGIN"
             .FType = SAFDate
-            .Attributes(ResourceField) = True
+            .Attributes(SAFUpdatableField) = True
         End With
         mFields.Add(mField)
 
@@ -162,7 +162,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
         With mField
             .Name = "DESCRIPTION"
             .FType = SAFMemo
-            .Attributes(ResourceField) = True
+            .Attributes(SAFUpdatableField) = True
         End With
         mFields.Add(mField)
 
@@ -172,8 +172,8 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             .Name = "CODE"
             .FType = SAFText
             .Size = 127
-            .Attributes(RequiredField) = True
-            .Attributes(ResourceField) = True
+            .Attributes(SAF_fdSearched) = True
+            .Attributes(SAFUpdatableField) = True
             ' Secondary index. Keep it matching the unique U_MRRoute_CODE descriptor.
             .IndexType = IndexSecondary
         End With

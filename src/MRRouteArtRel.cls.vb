@@ -54,8 +54,8 @@ Public Class MRRouteArtRel
 		With NewField
 		    .Name = "ID"
 		    .FType = SAFDataType.SAFLong
-		    .Attributes(ISAFFieldAttributeEnum.SAF_FieldIsClusterKey) = True
-		    .Attributes(ISAFFieldAttributeEnum.SAF_FieldIsSystem) = True
+		    .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
+		    .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
 		    .IndexType = IndexTypeEnum.SAF_ClusterIndex
 		End With
 		pFields.Add(NewField)
@@ -64,7 +64,7 @@ Public Class MRRouteArtRel
 		With NewField
 		    .Name = "SYS_FLAGS"
 		    .FType = SAFDataType.SAFShort
-		    .Attributes(ISAFFieldAttributeEnum.SAF_FieldIsSystem) = True
+		    .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
 		End With
 		pFields.Add(NewField)
 		NewField = pFields.newField()
@@ -72,7 +72,7 @@ Public Class MRRouteArtRel
 		With NewField
 		    .Name = "SAFETYLEADTIME"
 		    .FType = SAFDataType.SAFLong
-		    .Attributes(ISAFFieldAttributeEnum.SAF_FieldCanDisplay) = True
+		    .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
 		End With
 		pFields.Add(NewField)
 		NewField = pFields.newField()
@@ -80,7 +80,7 @@ Public Class MRRouteArtRel
 		With NewField
 		    .Name = "PRIORITY"
 		    .FType = SAFDataType.SAFLong
-		    .Attributes(ISAFFieldAttributeEnum.SAF_FieldCanDisplay) = True
+		    .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
 		End With
 		pFields.Add(NewField)
 		NewField = pFields.newField()
@@ -88,7 +88,7 @@ Public Class MRRouteArtRel
 		With NewField
 		    .Name = "LEADTIME"
 		    .FType = SAFDataType.SAFLong
-		    .Attributes(ISAFFieldAttributeEnum.SAF_FieldCanDisplay) = True
+		    .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
 		End With
 		pFields.Add(NewField)
 		NewField = pFields.newField()
@@ -98,7 +98,7 @@ Public Class MRRouteArtRel
 		    ' A single-character field.
 		    .FType = SAFDataType.SAFText
 		    .Size = 1
-		    .Attributes(ISAFFieldAttributeEnum.SAF_FieldCanDisplay) = True
+		    .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
 		End With
 		pFields.Add(NewField)
 		NewField = pFields.newField()
@@ -107,7 +107,7 @@ Public Class MRRouteArtRel
 		    .Name = "DESCRIPTION"
 		    .FType = SAFDataType.SAFText
 		    .Size = 255
-		    .Attributes(ISAFFieldAttributeEnum.SAF_FieldCanDisplay) = True
+		    .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
 		End With
 		pFields.Add(NewField)
 		NewField = pFields.newField()
@@ -115,10 +115,10 @@ Public Class MRRouteArtRel
 		With NewField
 		    .Name = "IDGRARTICLE"
 		    .FType = SAFDataType.SAFLong
-		    .Attributes(ISAFFieldAttributeEnum.SAF_FieldIsSystem) = True
-		    .Attributes(ISAFFieldAttributeEnum.SAF_FieldIsRequired) = True
+		    .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+		    .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
 		    ' This and IDMRROUTE get secondary indexes. They must match the index list returned
-		    ' for SAF_ObjectLocalQuery. IDDRSTORE has no index.
+		    ' for SAF_INDEXES. IDDRSTORE has no index.
 		    .IndexType = IndexTypeEnum.SAF_SecondaryIndex
 		End With
 		pFields.Add(NewField)
@@ -127,8 +127,8 @@ Public Class MRRouteArtRel
 		With NewField
 		    .Name = "IDMRROUTE"
 		    .FType = SAFDataType.SAFLong
-		    .Attributes(ISAFFieldAttributeEnum.SAF_FieldIsSystem) = True
-		    .Attributes(ISAFFieldAttributeEnum.SAF_FieldIsRequired) = True
+		    .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+		    .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
 		    .IndexType = IndexTypeEnum.SAF_SecondaryIndex
 		End With
 		pFields.Add(NewField)
@@ -137,8 +137,8 @@ Public Class MRRouteArtRel
 		With NewField
 		    .Name = "IDDRSTORE"
 		    .FType = SAFDataType.SAFLong
-		    .Attributes(ISAFFieldAttributeEnum.SAF_FieldIsSystem) = True
-		    .Attributes(ISAFFieldAttributeEnum.SAF_FieldIsRequired) = True
+		    .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+		    .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
 		End With
 		pFields.Add(NewField)
 		NewField = pFields.newField()

@@ -95,8 +95,8 @@ Public Class MRWorkCentreOp
             With mField
                 .Name = "ID"
                 .FType = SAFDataType.SAFLong
-                .Attributes(isafFieldAttributeReadOnly) = True
-                .Attributes(isafFieldAttributeHidden) = True
+                .Attributes(SAFReadOnly) = True
+                .Attributes(SAFHidden) = True
                 ' This clustered index on ID matches the "Clustered" entry in the search fields
                 ' attribute.
                 .IndexType = IndexTypeEnum.iclClustered
@@ -109,7 +109,7 @@ Public Class MRWorkCentreOp
             With mField
                 .Name = "SYS_FLAGS"
                 .FType = SAFDataType.SAFShort
-                .Attributes(isafFieldAttributeHidden) = True
+                .Attributes(SAFHidden) = True
 
             End With
             .Add(mField)
@@ -119,7 +119,7 @@ Public Class MRWorkCentreOp
             With mField
                 .Name = "TS"
                 .FType = SAFDataType.SAFDate
-                .Attributes(isafFieldAttributeHidden) = True
+                .Attributes(SAFHidden) = True
 
             End With
             .Add(mField)
@@ -130,8 +130,8 @@ Public Class MRWorkCentreOp
                 .Name = "SETUPDURATIONSTR"
                 .FType = SAFDataType.SAFText
                 .Size = 127
-                .Attributes(isafFieldAttributeDoNotSave) = True
-                .Attributes(isafFieldAttributeDoNotTranslate) = True
+                .Attributes(SAF_fdSearched) = True
+                .Attributes(SAFUpdatableField) = True
 
             End With
             .Add(mField)
@@ -141,7 +141,7 @@ Public Class MRWorkCentreOp
             With mField
                 .Name = "SETUPDURATION"
                 .FType = SAFDataType.SAFLong
-                .Attributes(isafFieldAttributeDoNotTranslate) = True
+                .Attributes(SAFUpdatableField) = True
 
             End With
             .Add(mField)
@@ -151,7 +151,7 @@ Public Class MRWorkCentreOp
             With mField
                 .Name = "SAFETYLEADTIME"
                 .FType = SAFDataType.SAFLong
-                .Attributes(isafFieldAttributeDoNotTranslate) = True
+                .Attributes(SAFUpdatableField) = True
 
             End With
             .Add(mField)
@@ -161,7 +161,7 @@ Public Class MRWorkCentreOp
             With mField
                 .Name = "OPERATORS"
                 .FType = SAFDataType.SAFDouble
-                .Attributes(isafFieldAttributeDoNotTranslate) = True
+                .Attributes(SAFUpdatableField) = True
 
             End With
             .Add(mField)
@@ -172,8 +172,8 @@ Public Class MRWorkCentreOp
                 .Name = "NAME"
                 .FType = SAFDataType.SAFText
                 .Size = 127
-                .Attributes(isafFieldAttributeDoNotSave) = True
-                .Attributes(isafFieldAttributeDoNotTranslate) = True
+                .Attributes(SAF_fdSearched) = True
+                .Attributes(SAFUpdatableField) = True
 
             End With
             .Add(mField)
@@ -183,7 +183,7 @@ Public Class MRWorkCentreOp
             With mField
                 .Name = "LOSSPERCENTAGE"
                 .FType = SAFDataType.SAFDouble
-                .Attributes(isafFieldAttributeDoNotTranslate) = True
+                .Attributes(SAFUpdatableField) = True
 
             End With
             .Add(mField)
@@ -193,7 +193,7 @@ Public Class MRWorkCentreOp
             With mField
                 .Name = "LEADTIME"
                 .FType = SAFDataType.SAFLong
-                .Attributes(isafFieldAttributeDoNotTranslate) = True
+                .Attributes(SAFUpdatableField) = True
 
             End With
             .Add(mField)
@@ -203,7 +203,7 @@ Public Class MRWorkCentreOp
             With mField
                 .Name = "FORMULA"
                 .FType = SAFDataType.SAFMemo
-                .Attributes(isafFieldAttributeDoNotTranslate) = True
+                .Attributes(SAFUpdatableField) = True
 
             End With
             .Add(mField)
@@ -214,8 +214,8 @@ Public Class MRWorkCentreOp
                 .Name = "DXCODE"
                 .FType = SAFDataType.SAFText
                 .Size = 127
-                .Attributes(isafFieldAttributeDoNotSave) = True
-                .Attributes(isafFieldAttributeDoNotTranslate) = True
+                .Attributes(SAF_fdSearched) = True
+                .Attributes(SAFUpdatableField) = True
                 ' This unique index matches U_MRWorkCentreOp_DXCODE in the search fields
                 ' attribute, so the two must change together.
                 .IndexType = IndexTypeEnum.iclUnique
@@ -229,8 +229,8 @@ Public Class MRWorkCentreOp
                 .Name = "DURATIONSTR"
                 .FType = SAFDataType.SAFText
                 .Size = 127
-                .Attributes(isafFieldAttributeDoNotSave) = True
-                .Attributes(isafFieldAttributeDoNotTranslate) = True
+                .Attributes(SAF_fdSearched) = True
+                .Attributes(SAFUpdatableField) = True
 
             End With
             .Add(mField)
@@ -240,7 +240,7 @@ Public Class MRWorkCentreOp
             With mField
                 .Name = "DURATION"
                 .FType = SAFDataType.SAFLong
-                .Attributes(isafFieldAttributeDoNotTranslate) = True
+                .Attributes(SAFUpdatableField) = True
 
             End With
             .Add(mField)
@@ -250,7 +250,7 @@ Public Class MRWorkCentreOp
             With mField
                 .Name = "DESCRIPTION"
                 .FType = SAFDataType.SAFMemo
-                .Attributes(isafFieldAttributeDoNotTranslate) = True
+                .Attributes(SAFUpdatableField) = True
 
             End With
             .Add(mField)
@@ -261,8 +261,8 @@ Public Class MRWorkCentreOp
                 .Name = "CODE"
                 .FType = SAFDataType.SAFText
                 .Size = 127
-                .Attributes(isafFieldAttributeDoNotSave) = True
-                .Attributes(isafFieldAttributeDoNotTranslate) = True
+                .Attributes(SAF_fdSearched) = True
+                .Attributes(SAFUpdatableField) = True
                 ' This unique index matches U_MRWorkCentreOp_CODE in the search fields attribute,
                 ' so the two must change together.
                 .IndexType = IndexTypeEnum.iclUnique
@@ -275,7 +275,7 @@ Public Class MRWorkCentreOp
             With mField
                 .Name = "CAPACITY"
                 .FType = SAFDataType.SAFLong
-                .Attributes(isafFieldAttributeDoNotTranslate) = True
+                .Attributes(SAFUpdatableField) = True
 
             End With
             .Add(mField)
@@ -287,8 +287,8 @@ Public Class MRWorkCentreOp
             With mField
                 .Name = "IDMRWORKCENTRE"
                 .FType = SAFDataType.SAFLong
-                .Attributes(isafFieldAttributeHidden) = True
-                .Attributes(isafFieldAttributeKey) = True
+                .Attributes(SAFHidden) = True
+                .Attributes(SAFForeignKeyField) = True
                 ' This secondary index matches I_MRWorkCentreOp_IDMRWORKCENTRE in the search
                 ' fields attribute.
                 .IndexType = IndexTypeEnum.iclSecondary
@@ -301,8 +301,8 @@ Public Class MRWorkCentreOp
             With mField
                 .Name = "IDGRUNIT"
                 .FType = SAFDataType.SAFLong
-                .Attributes(isafFieldAttributeHidden) = True
-                .Attributes(isafFieldAttributeKey) = True
+                .Attributes(SAFHidden) = True
+                .Attributes(SAFForeignKeyField) = True
 
             End With
             .Add(mField)
@@ -312,8 +312,8 @@ Public Class MRWorkCentreOp
             With mField
                 .Name = "IDSETUPUNIT"
                 .FType = SAFDataType.SAFLong
-                .Attributes(isafFieldAttributeHidden) = True
-                .Attributes(isafFieldAttributeKey) = True
+                .Attributes(SAFHidden) = True
+                .Attributes(SAFForeignKeyField) = True
 
             End With
             .Add(mField)

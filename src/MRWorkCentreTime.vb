@@ -37,7 +37,7 @@ Imports Mellaria.SAF.ServFunctions
     Private ReadOnly Property ISAFObject_IsValid() As Boolean Implements ISAFObject.IsValid
         Get
             ' When the engine itself is invalid, its error text is copied here so that reading
-            ' SAF_OA_ERRORTEXT returns it.
+            ' SAFErrorDescription returns it.
             If Not (mData.IsValid) Then
                 mErrorDescription = mData.Attributes(ISAFObjectAttributeEnum.SAFErrorDescription)
                 Return False
@@ -82,8 +82,8 @@ Imports Mellaria.SAF.ServFunctions
             With newField
                 .Name = "ID"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAF_FA_READONLY) = True
-                .Attributes(ISAFFieldAttributeEnum.SAF_FA_NODELETE) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
                 .IndexType = SAFTypeLibNET.IndexTypeEnum.SAF_IT_CLUSTERED
             End With
             Call .Add(newField)
@@ -91,7 +91,7 @@ Imports Mellaria.SAF.ServFunctions
             With newField
                 .Name = "SYS_FLAGS"
                 .FType = SAFDataType.SAFShort
-                .Attributes(ISAFFieldAttributeEnum.SAF_FA_NODELETE) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
             End With
             Call .Add(newField)
             newField = .newField
@@ -99,22 +99,22 @@ Imports Mellaria.SAF.ServFunctions
                 .Name = "SETUPDURATIONSTR"
                 .FType = SAFDataType.SAFText
                 .Size = 127
-                .Attributes(ISAFFieldAttributeEnum.SAF_FA_CALCULATED) = True
-                .Attributes(ISAFFieldAttributeEnum.SAF_FA_SERVERCALC) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             Call .Add(newField)
             newField = .newField
             With newField
                 .Name = "SETUPDURATION"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAF_FA_SERVERCALC) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             Call .Add(newField)
             newField = .newField
             With newField
                 .Name = "OPERATORS"
                 .FType = SAFDataType.SAFDouble
-                .Attributes(ISAFFieldAttributeEnum.SAF_FA_SERVERCALC) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             Call .Add(newField)
             newField = .newField
@@ -122,22 +122,22 @@ Imports Mellaria.SAF.ServFunctions
                 .Name = "NAME"
                 .FType = SAFDataType.SAFText
                 .Size = 127
-                .Attributes(ISAFFieldAttributeEnum.SAF_FA_CALCULATED) = True
-                .Attributes(ISAFFieldAttributeEnum.SAF_FA_SERVERCALC) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             Call .Add(newField)
             newField = .newField
             With newField
                 .Name = "MINQUANTITY"
                 .FType = SAFDataType.SAFDouble
-                .Attributes(ISAFFieldAttributeEnum.SAF_FA_SERVERCALC) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             Call .Add(newField)
             newField = .newField
             With newField
                 .Name = "MAXQUANTITY"
                 .FType = SAFDataType.SAFDouble
-                .Attributes(ISAFFieldAttributeEnum.SAF_FA_SERVERCALC) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             Call .Add(newField)
             newField = .newField
@@ -145,15 +145,15 @@ Imports Mellaria.SAF.ServFunctions
                 .Name = "DURATIONSTR"
                 .FType = SAFDataType.SAFText
                 .Size = 127
-                .Attributes(ISAFFieldAttributeEnum.SAF_FA_CALCULATED) = True
-                .Attributes(ISAFFieldAttributeEnum.SAF_FA_SERVERCALC) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             Call .Add(newField)
             newField = .newField
             With newField
                 .Name = "DURATION"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAF_FA_SERVERCALC) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             Call .Add(newField)
             newField = .newField
@@ -161,8 +161,8 @@ Imports Mellaria.SAF.ServFunctions
                 .Name = "CODE"
                 .FType = SAFDataType.SAFText
                 .Size = 127
-                .Attributes(ISAFFieldAttributeEnum.SAF_FA_CALCULATED) = True
-                .Attributes(ISAFFieldAttributeEnum.SAF_FA_SERVERCALC) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
                 .IndexType = SAFTypeLibNET.IndexTypeEnum.SAF_IT_SIMPLE
             End With
             Call .Add(newField)
@@ -172,8 +172,8 @@ Imports Mellaria.SAF.ServFunctions
                 ' I_MRWorkCentreTime_IDMRWORKCENTREOP entry in the container parameters.
                 .Name = "IDMRWORKCENTREOP"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAF_FA_NODELETE) = True
-                .Attributes(ISAFFieldAttributeEnum.SAF_FA_HIDDEN) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
                 .IndexType = SAFTypeLibNET.IndexTypeEnum.SAF_IT_SIMPLE
             End With
             Call .Add(newField)
@@ -371,7 +371,7 @@ Imports Mellaria.SAF.ServFunctions
                     Return params
                 Case ISAFObjectAttributeEnum.SAFErrorDescription
                     ' This returns only this class's own validation text. A value set for
-                    ' SAF_OA_ERRORTEXT goes to mData and is not returned here.
+                    ' SAFErrorDescription goes to mData and is not returned here.
                     Return mErrorDescription
                 Case ISAFObjectAttributeEnum.SAF_OA_SHOWNULLS
                     ' These are fixed at False for this type. Setting them reaches mData, but
