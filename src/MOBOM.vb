@@ -52,7 +52,7 @@ Imports Mellaria.SAF.ServFunctions
                 .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
                 ' ID is the only primary key, and it is read-only and hidden. The
                 ' "Clustered" and "Primary" entries in SAF_INDEXES also name it.
-                .IndexType = IndexTypeEnum.Primary
+                .IndexType = IndexTypeEnum.SAFPrimaryIndex
             End With
             .Add(vField)
             vField = .newField
@@ -97,7 +97,7 @@ Imports Mellaria.SAF.ServFunctions
                 .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-                .IndexType = IndexTypeEnum.Secondary
+                .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(vField)
             vField = .newField
@@ -114,7 +114,7 @@ Imports Mellaria.SAF.ServFunctions
                 .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-                .IndexType = IndexTypeEnum.Secondary
+                .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(vField)
             vField = .newField
@@ -123,7 +123,7 @@ Imports Mellaria.SAF.ServFunctions
                 .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-                .IndexType = IndexTypeEnum.Secondary
+                .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(vField)
             vField = .newField
@@ -366,7 +366,7 @@ Imports Mellaria.SAF.ServFunctions
             Dim rules As ISAFParams
             Select Case index
                 ' A new params object is built on every read. Its three secondary index entries
-                ' match the fields marked IndexTypeEnum.Secondary in InitFields. IDGRUNIT and
+                ' match the fields marked IndexTypeEnum.SAFNormalIndex in InitFields. IDGRUNIT and
                 ' IDDRSTORE get no index entry.
                 Case ISAFObjectAttributeEnum.SAF_INDEXES
                     rules = mSAFConnect.Parent.newISAFParams()

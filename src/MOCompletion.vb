@@ -63,7 +63,7 @@ Public Class MOCompletion
             .FType = SAFTypeLibNET.SAFDataType.SAFLong
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFReadOnly) = True
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFHidden) = True
-            .IndexType = SAFTypeLibNET.IndexTypeEnum.SAFPrimary
+            .IndexType = SAFTypeLibNET.IndexTypeEnum.SAFPrimaryIndex
         End With
         fieldList.Add(field)
 
@@ -199,10 +199,10 @@ Public Class MOCompletion
             .FType = SAFTypeLibNET.SAFDataType.SAFLong
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFHidden) = True
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-            ' Each field given IndexType SAFIndexed has a matching I_MOCompletion_ entry in the
+            ' Each field given IndexType SAFNormalIndex has a matching I_MOCompletion_ entry in the
             ' SAF_INDEXES params; keep the two lists in step when adding or removing an
             ' index.
-            .IndexType = SAFTypeLibNET.IndexTypeEnum.SAFIndexed
+            .IndexType = SAFTypeLibNET.IndexTypeEnum.SAFNormalIndex
         End With
         fieldList.Add(field)
 
@@ -213,7 +213,7 @@ Public Class MOCompletion
             .FType = SAFTypeLibNET.SAFDataType.SAFLong
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFHidden) = True
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-            .IndexType = SAFTypeLibNET.IndexTypeEnum.SAFIndexed
+            .IndexType = SAFTypeLibNET.IndexTypeEnum.SAFNormalIndex
         End With
         fieldList.Add(field)
 
@@ -224,7 +224,7 @@ Public Class MOCompletion
             .FType = SAFTypeLibNET.SAFDataType.SAFLong
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFHidden) = True
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-            .IndexType = SAFTypeLibNET.IndexTypeEnum.SAFIndexed
+            .IndexType = SAFTypeLibNET.IndexTypeEnum.SAFNormalIndex
         End With
         fieldList.Add(field)
 
@@ -235,7 +235,7 @@ Public Class MOCompletion
             .FType = SAFTypeLibNET.SAFDataType.SAFLong
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFHidden) = True
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-            .IndexType = SAFTypeLibNET.IndexTypeEnum.SAFIndexed
+            .IndexType = SAFTypeLibNET.IndexTypeEnum.SAFNormalIndex
         End With
         fieldList.Add(field)
 
@@ -246,7 +246,7 @@ Public Class MOCompletion
             .FType = SAFTypeLibNET.SAFDataType.SAFLong
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFHidden) = True
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-            .IndexType = SAFTypeLibNET.IndexTypeEnum.SAFIndexed
+            .IndexType = SAFTypeLibNET.IndexTypeEnum.SAFNormalIndex
         End With
         fieldList.Add(field)
 
@@ -257,7 +257,7 @@ Public Class MOCompletion
             .FType = SAFTypeLibNET.SAFDataType.SAFLong
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFHidden) = True
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-            .IndexType = SAFTypeLibNET.IndexTypeEnum.SAFIndexed
+            .IndexType = SAFTypeLibNET.IndexTypeEnum.SAFNormalIndex
         End With
         fieldList.Add(field)
 

@@ -133,7 +133,7 @@ Imports System.Runtime.InteropServices
             .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
             .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
             ' ID is the hidden key that the Clustered and Primary entries of the index list refer to.
-            .IndexType = IndexTypeEnum.indexUnique
+            .IndexType = IndexTypeEnum.SAFPrimaryIndex
         End With
         fields.Add(newField)
 
@@ -310,9 +310,9 @@ Imports System.Runtime.InteropServices
             .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
             .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-            ' Only ID columns marked indexText get a named index in SAF_INDEXES. IDSAFUSER,
+            ' Only ID columns marked SAFNormalIndex get a named index in SAF_INDEXES. IDSAFUSER,
             ' IDPRODSTORE, IDDRSTORE, IDGRUNIT and IDSETUPUNIT have none.
-            .IndexType = IndexTypeEnum.indexText
+            .IndexType = IndexTypeEnum.SAFNormalIndex
         End With
         fields.Add(newField)
 
@@ -340,7 +340,7 @@ Imports System.Runtime.InteropServices
             .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
             .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-            .IndexType = IndexTypeEnum.indexText
+            .IndexType = IndexTypeEnum.SAFNormalIndex
         End With
         fields.Add(newField)
 
@@ -350,7 +350,7 @@ Imports System.Runtime.InteropServices
             .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
             .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-            .IndexType = IndexTypeEnum.indexText
+            .IndexType = IndexTypeEnum.SAFNormalIndex
         End With
         fields.Add(newField)
 
@@ -360,7 +360,7 @@ Imports System.Runtime.InteropServices
             .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
             .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-            .IndexType = IndexTypeEnum.indexText
+            .IndexType = IndexTypeEnum.SAFNormalIndex
         End With
         fields.Add(newField)
 
@@ -370,7 +370,7 @@ Imports System.Runtime.InteropServices
             .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
             .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-            .IndexType = IndexTypeEnum.indexText
+            .IndexType = IndexTypeEnum.SAFNormalIndex
         End With
         fields.Add(newField)
 
@@ -380,7 +380,7 @@ Imports System.Runtime.InteropServices
             .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
             .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-            .IndexType = IndexTypeEnum.indexText
+            .IndexType = IndexTypeEnum.SAFNormalIndex
         End With
         fields.Add(newField)
 
@@ -390,7 +390,7 @@ Imports System.Runtime.InteropServices
             .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
             .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-            .IndexType = IndexTypeEnum.indexText
+            .IndexType = IndexTypeEnum.SAFNormalIndex
         End With
         fields.Add(newField)
 
@@ -418,7 +418,7 @@ Imports System.Runtime.InteropServices
             .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
             .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-            .IndexType = IndexTypeEnum.indexText
+            .IndexType = IndexTypeEnum.SAFNormalIndex
         End With
         fields.Add(newField)
 
@@ -808,7 +808,7 @@ Imports System.Runtime.InteropServices
             Select Case index
                 ' A fresh params object is built on every read. Both Clustered and Primary use ID.
                 ' Each index name is I_MOFillOrder_ followed by its column, and the columns listed
-                ' match those declared with indexText in InitFields, so the two lists must change
+                ' match those declared with SAFNormalIndex in InitFields, so the two lists must change
                 ' together.
                 Case SAFTypeLibNET.ISAFObjectAttributeEnum.SAF_INDEXES
                     'Return the custom validation template filters (if any)

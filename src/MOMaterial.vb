@@ -57,7 +57,7 @@ Public Class MOMaterial
             .FType = SAFLong
             .Attributes(SAFReadOnly) = True
             .Attributes(SAFHidden) = True
-            .IndexType = SAFSortedIndex
+            .IndexType = SAFPrimaryIndex
          End With
          .Add(newField)
 
@@ -101,7 +101,7 @@ Public Class MOMaterial
             .FType = SAFLong
             .Attributes(SAFHidden) = True
             .Attributes(SAFForeignKeyField) = True
-            .IndexType = SAFUnsortedIndex
+            .IndexType = SAFNormalIndex
          End With
          .Add(newField)
 
@@ -120,7 +120,7 @@ Public Class MOMaterial
             .FType = SAFLong
             .Attributes(SAFHidden) = True
             .Attributes(SAFForeignKeyField) = True
-            .IndexType = SAFUnsortedIndex
+            .IndexType = SAFNormalIndex
          End With
          .Add(newField)
 
@@ -130,7 +130,7 @@ Public Class MOMaterial
             .FType = SAFLong
             .Attributes(SAFHidden) = True
             .Attributes(SAFForeignKeyField) = True
-            .IndexType = SAFUnsortedIndex
+            .IndexType = SAFNormalIndex
          End With
          .Add(newField)
 

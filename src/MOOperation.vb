@@ -42,7 +42,7 @@ Imports Mellaria.SAF.ServFunctions
                 .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
                 ' ID is the only unique index, and the one-to-many child links join on it.
-                .IndexType = IndexTypeEnum.Unique
+                .IndexType = IndexTypeEnum.SAFPrimaryIndex
             End With
             .Add(lField)
 
@@ -109,7 +109,7 @@ Imports Mellaria.SAF.ServFunctions
                 .Name = "OPNO"
                 .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
-                .IndexType = IndexTypeEnum.NotUnique
+                .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(lField)
 
@@ -192,7 +192,7 @@ Imports Mellaria.SAF.ServFunctions
                 .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-                .IndexType = IndexTypeEnum.NotUnique
+                .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(lField)
 
@@ -202,7 +202,7 @@ Imports Mellaria.SAF.ServFunctions
                 .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-                .IndexType = IndexTypeEnum.NotUnique
+                .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(lField)
 
@@ -212,7 +212,7 @@ Imports Mellaria.SAF.ServFunctions
                 .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-                .IndexType = IndexTypeEnum.NotUnique
+                .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(lField)
 
@@ -222,7 +222,7 @@ Imports Mellaria.SAF.ServFunctions
                 .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-                .IndexType = IndexTypeEnum.NotUnique
+                .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(lField)
 
@@ -232,7 +232,7 @@ Imports Mellaria.SAF.ServFunctions
                 .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-                .IndexType = IndexTypeEnum.NotUnique
+                .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(lField)
 
@@ -242,7 +242,7 @@ Imports Mellaria.SAF.ServFunctions
                 .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-                .IndexType = IndexTypeEnum.NotUnique
+                .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(lField)
 
@@ -252,7 +252,7 @@ Imports Mellaria.SAF.ServFunctions
                 .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-                .IndexType = IndexTypeEnum.NotUnique
+                .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(lField)
 
@@ -272,7 +272,7 @@ Imports Mellaria.SAF.ServFunctions
                 .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-                .IndexType = IndexTypeEnum.NotUnique
+                .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(lField)
 

@@ -243,7 +243,7 @@ ExitSub:
             .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
             .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-            .IndexType = IndexTypeEnum.SAF_ixPrimaryKey
+            .IndexType = IndexTypeEnum.SAFPrimaryIndex
         End With
         varFields.Add(varField)
 
@@ -322,7 +322,7 @@ ExitSub:
             .Name = "DOCGUID"
             .FType = SAFDataType.SAFGUID
             .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-            .IndexType = IndexTypeEnum.SAF_ixUnique
+            .IndexType = IndexTypeEnum.SAFNormalIndex
         End With
         varFields.Add(varField)
 
@@ -342,7 +342,7 @@ ExitSub:
             .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
             .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-            .IndexType = IndexTypeEnum.SAF_ixUnique
+            .IndexType = IndexTypeEnum.SAFNormalIndex
         End With
         varFields.Add(varField)
 
@@ -361,7 +361,7 @@ ExitSub:
             .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
             .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-            .IndexType = IndexTypeEnum.SAF_ixUnique
+            .IndexType = IndexTypeEnum.SAFNormalIndex
         End With
         varFields.Add(varField)
 
@@ -371,7 +371,7 @@ ExitSub:
             .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
             .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-            .IndexType = IndexTypeEnum.SAF_ixUnique
+            .IndexType = IndexTypeEnum.SAFNormalIndex
         End With
         varFields.Add(varField)
 
@@ -381,7 +381,7 @@ ExitSub:
             .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
             .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-            .IndexType = IndexTypeEnum.SAF_ixUnique
+            .IndexType = IndexTypeEnum.SAFNormalIndex
         End With
         varFields.Add(varField)
 
@@ -391,7 +391,7 @@ ExitSub:
             .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
             .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-            .IndexType = IndexTypeEnum.SAF_ixUnique
+            .IndexType = IndexTypeEnum.SAFNormalIndex
         End With
         varFields.Add(varField)
 

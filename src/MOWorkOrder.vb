@@ -473,7 +473,7 @@ ErrLabel:
                 .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-                .IndexType = IndexTypeEnum.IndexUnique
+                .IndexType = IndexTypeEnum.SAFPrimaryIndex
             End With
             .Add(f)
 
@@ -534,7 +534,7 @@ ErrLabel:
                 .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-                .IndexType = IndexTypeEnum.IndexNormal
+                .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(f)
 
@@ -562,7 +562,7 @@ ErrLabel:
                 .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-                .IndexType = IndexTypeEnum.IndexNormal
+                .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(f)
 
@@ -572,7 +572,7 @@ ErrLabel:
                 .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-                .IndexType = IndexTypeEnum.IndexNormal
+                .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(f)
 
@@ -847,7 +847,7 @@ ErrLabel:
     End Property
 
     ''' <summary>
-    ''' SAF_INDEXES names the clustered and primary key and one index per IndexNormal
+    ''' SAF_INDEXES names the clustered and primary key and one index per SAFNormalIndex
     ''' field of InitFields. Keep both lists in step.
     ''' </summary>
     Private Property ISAFObject_RowAttrib(ByVal Index As ISAFObjectAttributeEnum) As Object Implements SAFTypeLibNET.ISAFObject.Attributes

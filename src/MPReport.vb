@@ -247,7 +247,7 @@ handle:
                 .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-                .IndexType = 2
+                .IndexType = IndexTypeEnum.SAFPrimaryIndex
             End With
             .Add(mField)
             mField = .newField
@@ -474,7 +474,7 @@ handle:
                 .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-                .IndexType = IndexTypeEnum.NoDuplicates
+                .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(mField)
             mField = .newField
@@ -483,7 +483,7 @@ handle:
                 .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-                .IndexType = IndexTypeEnum.NoDuplicates
+                .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(mField)
             mField = .newField

@@ -49,11 +49,11 @@ Public Class MPReportDay
         With field
             .Name = "ID"
             .FType = SAFDataType.SAFLong
-            ' ID is the key. Its ascending index matches the "Primary" and "Clustered" entries in
+            ' ID is the key. Its index matches the "Primary" and "Clustered" entries in
             ' SAF_INDEXES.
             .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
             .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-            .IndexType = IndexTypeEnum.saIndexSimpleAscending
+            .IndexType = IndexTypeEnum.SAFPrimaryIndex
         End With
         fs.Add(field)
 
@@ -89,7 +89,7 @@ Public Class MPReportDay
             .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
             ' A duplicated index allows many day rows per report. It corresponds to
             ' I_MPReportDay_IDMPREPORT in SAF_INDEXES, so the two must stay in step.
-            .IndexType = IndexTypeEnum.saIndexDuplicated
+            .IndexType = IndexTypeEnum.SAFNormalIndex
         End With
         fs.Add(field)
 

@@ -64,7 +64,7 @@ Public Class MPReportOperation
             .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
             .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-            .IndexType = IndexTypeEnum.SAFINDEX
+            .IndexType = IndexTypeEnum.SAFPrimaryIndex
         End With
         FFields.Add(FField)
 
@@ -117,7 +117,7 @@ Public Class MPReportOperation
             ' The duplicate-allowing secondary index is for the many operation rows that can share
             ' one report row. It matches the I_MPReportOperation_IDMPREPORTROW entry in the init
             ' parameters.
-            .IndexType = IndexTypeEnum.SAFSECDUPINDEX
+            .IndexType = IndexTypeEnum.SAFNormalIndex
         End With
         FFields.Add(FField)
 
@@ -138,7 +138,7 @@ Public Class MPReportOperation
             .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
             ' This index matches the I_MPReportOperation_IDMPREPORT entry in the init parameters.
             ' If a field or index name changes, both places must be changed.
-            .IndexType = IndexTypeEnum.SAFSECDUPINDEX
+            .IndexType = IndexTypeEnum.SAFNormalIndex
         End With
         FFields.Add(FField)
 

@@ -46,7 +46,7 @@ Imports Mellaria.SAF.ServFunctions
             ' in step with the Clustered and Primary entries in the Attributes getter.
             .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
             .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-            .IndexType = IndexTypeEnum.CLUSTERED_UNIQUE
+            .IndexType = IndexTypeEnum.SAFPrimaryIndex
         End With
         fields.Add(field)
 
@@ -114,7 +114,7 @@ Imports Mellaria.SAF.ServFunctions
             .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
             ' This index must stay in step with the I_MPReportRow_IDMPREPORT entry returned for
             ' SAF_INDEXES.
-            .IndexType = IndexTypeEnum.NOT_UNIQUE
+            .IndexType = IndexTypeEnum.SAFNormalIndex
         End With
         fields.Add(field)
 

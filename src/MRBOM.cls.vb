@@ -70,7 +70,7 @@ Public Class MRBOM
             .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
             .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-            .IndexType = IndexTypeEnum.PRIMARY
+            .IndexType = IndexTypeEnum.SAFPrimaryIndex
         End With
         fields.Add(field)
         field = fields.newField
@@ -96,7 +96,7 @@ Public Class MRBOM
             .Size = 127
             .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
             .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
-            .IndexType = IndexTypeEnum.UNIQUE
+            .IndexType = IndexTypeEnum.SAFUniqueIndex
         End With
         fields.Add(field)
         field = fields.newField
@@ -105,7 +105,7 @@ Public Class MRBOM
             .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
 			.Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-            .IndexType = IndexTypeEnum.CLUSTERED
+            .IndexType = IndexTypeEnum.SAFNormalIndex
 		End With
         fields.Add(field)
         field = fields.newField
@@ -114,7 +114,7 @@ Public Class MRBOM
             .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
 			.Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-			.IndexType = IndexTypeEnum.CLUSTERED
+			.IndexType = IndexTypeEnum.SAFNormalIndex
 		End With
         fields.Add(field)
         field = fields.newField

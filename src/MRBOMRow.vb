@@ -80,7 +80,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
                 ' change both together.
                 .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-                .IndexType = IndexTypeEnum.IndexPrimary
+                .IndexType = IndexTypeEnum.SAFPrimaryIndex
             End With
             .Add(lField)
 
@@ -143,7 +143,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
                 ' IDGRUNIT get none. The four indexed fields match the I_MRBOMRow_ entries in the
                 ' SAF_INDEXES attribute, so an index added or dropped here must be changed there
                 ' too.
-                .IndexType = IndexTypeEnum.IndexForeign
+                .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(lField)
             lField = .newField
@@ -160,7 +160,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
                 .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-                .IndexType = IndexTypeEnum.IndexSecondary
+                .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(lField)
             lField = .newField
@@ -169,7 +169,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
                 .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-                .IndexType = IndexTypeEnum.IndexSecondary
+                .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(lField)
             lField = .newField
@@ -186,7 +186,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
                 .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-                .IndexType = IndexTypeEnum.IndexSecondary
+                .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(lField)
             lField = .newField

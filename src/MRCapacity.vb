@@ -60,7 +60,7 @@ Imports Mellaria.SAF.SAFTypeLibNET
             .FType = SAFDataType.SAFLong
             .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
             .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-            .IndexType = IndexTypeEnum.SAFNoDuplicates
+            .IndexType = IndexTypeEnum.SAFPrimaryIndex
         End With
         mFields.Add(mField)
         mField = mFields.NewField
@@ -110,7 +110,7 @@ Imports Mellaria.SAF.SAFTypeLibNET
             .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             ' Duplicates are allowed at the index level. Uniqueness comes from the
             ' U_MRCapacity_DXCODE constraint and from CheckUniqueFields on update.
-            .IndexType = IndexTypeEnum.SAFDuplicatesNotSorted
+            .IndexType = IndexTypeEnum.SAFUniqueIndex
         End With
         mFields.Add(mField)
         mField = mFields.NewField
@@ -129,7 +129,7 @@ Imports Mellaria.SAF.SAFTypeLibNET
             .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             ' Same as DXCODE: the index allows duplicates, and uniqueness is enforced by the
             ' constraint and on update.
-            .IndexType = IndexTypeEnum.SAFDuplicatesNotSorted
+            .IndexType = IndexTypeEnum.SAFUniqueIndex
         End With
         mFields.Add(mField)
         mField = mFields.NewField

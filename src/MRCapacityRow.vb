@@ -46,7 +46,7 @@ Public Class MRCapacityRow
                 .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-                .IndexType = IndexTypeEnum.SAFIndex_Primary
+                .IndexType = IndexTypeEnum.SAFPrimaryIndex
             End With
             .Add(field)
 

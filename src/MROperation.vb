@@ -60,7 +60,7 @@ Public Class MROperation
                 .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
                 ' ID is the auto-increment primary key and is read-only. MRBOMROW links
                 ' back to this record through it.
-                .IndexType = IndexTypeEnum.SAFFieldIndexTypePrimaryKeyAutoIncrement
+                .IndexType = IndexTypeEnum.SAFPrimaryIndex
             End With
             .Add(f)
 
@@ -192,7 +192,7 @@ Public Class MROperation
                 .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-                .IndexType = IndexTypeEnum.SAFFieldIndexTypeLookupIndex
+                .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(f)
 
@@ -211,7 +211,7 @@ Public Class MROperation
                 .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-                .IndexType = IndexTypeEnum.SAFFieldIndexTypeLookupIndex
+                .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(f)
 
@@ -221,7 +221,7 @@ Public Class MROperation
                 .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-                .IndexType = IndexTypeEnum.SAFFieldIndexTypeLookupIndex
+                .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(f)
 
@@ -231,7 +231,7 @@ Public Class MROperation
                 .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-                .IndexType = IndexTypeEnum.SAFFieldIndexTypeLookupIndex
+                .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(f)
 
@@ -259,7 +259,7 @@ Public Class MROperation
                 .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-                .IndexType = IndexTypeEnum.SAFFieldIndexTypeLookupIndex
+                .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(f)
 

@@ -53,7 +53,7 @@ Public Class MRResourceRow
                 ' ID is numbered automatically and hidden, so callers do not supply it on AddNew.
                 .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-                .IndexType = IndexTypeEnum.SAFMultipleAllowed
+                .IndexType = IndexTypeEnum.SAFPrimaryIndex
             End With
             ' The extra parentheses pass lNewField by value, so Add cannot replace the local
             ' reference before it is reused for the next field.

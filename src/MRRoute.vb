@@ -91,7 +91,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             .FType = SAFLong
             .Attributes(SAFReadOnly) = True
             .Attributes(SAFHidden) = True
-            .IndexType = IndexPrimary
+            .IndexType = SAFPrimaryIndex
         End With
         mFields.Add(mField)
 
@@ -137,8 +137,8 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             .Size = 127
             .Attributes(SAF_fdSearched) = True
             .Attributes(SAFUpdatableField) = True
-            ' Secondary index. Keep it matching the unique U_MRRoute_DXCODE descriptor.
-            .IndexType = IndexSecondary
+            ' Unique index. Keep it matching the unique U_MRRoute_DXCODE descriptor.
+            .IndexType = SAFUniqueIndex
         End With
         mFields.Add(mField)
 
@@ -174,8 +174,8 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             .Size = 127
             .Attributes(SAF_fdSearched) = True
             .Attributes(SAFUpdatableField) = True
-            ' Secondary index. Keep it matching the unique U_MRRoute_CODE descriptor.
-            .IndexType = IndexSecondary
+            ' Unique index. Keep it matching the unique U_MRRoute_CODE descriptor.
+            .IndexType = SAFUniqueIndex
         End With
         mFields.Add(mField)
 

@@ -56,7 +56,7 @@ Public Class MRRouteArtRel
 		    .FType = SAFDataType.SAFLong
 		    .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
 		    .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-		    .IndexType = IndexTypeEnum.SAF_ClusterIndex
+		    .IndexType = IndexTypeEnum.SAFPrimaryIndex
 		End With
 		pFields.Add(NewField)
 		NewField = pFields.newField()
@@ -119,7 +119,7 @@ Public Class MRRouteArtRel
 		    .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
 		    ' This and IDMRROUTE get secondary indexes. They must match the index list returned
 		    ' for SAF_INDEXES. IDDRSTORE has no index.
-		    .IndexType = IndexTypeEnum.SAF_SecondaryIndex
+		    .IndexType = IndexTypeEnum.SAFNormalIndex
 		End With
 		pFields.Add(NewField)
 		NewField = pFields.newField()
@@ -129,7 +129,7 @@ Public Class MRRouteArtRel
 		    .FType = SAFDataType.SAFLong
 		    .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
 		    .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-		    .IndexType = IndexTypeEnum.SAF_SecondaryIndex
+		    .IndexType = IndexTypeEnum.SAFNormalIndex
 		End With
 		pFields.Add(NewField)
 		NewField = pFields.newField()

@@ -91,7 +91,7 @@ Partial Public Class MRWorkCentre
                 .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-                .IndexType = IndexTypeEnum.SAF_INDEX_IDENTIFIER
+                .IndexType = IndexTypeEnum.SAFPrimaryIndex
             End With
             .Add(field)
 
@@ -181,7 +181,7 @@ Partial Public Class MRWorkCentre
                 .Size = 127
                 .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
-                .IndexType = IndexTypeEnum.SAF_INDEX_DESC
+                .IndexType = IndexTypeEnum.SAFUniqueIndex
             End With
             .Add(field)
 
@@ -216,7 +216,7 @@ Partial Public Class MRWorkCentre
                 .Size = 127
                 .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
-                .IndexType = IndexTypeEnum.SAF_INDEX_DESC
+                .IndexType = IndexTypeEnum.SAFUniqueIndex
             End With
             .Add(field)
 
@@ -226,7 +226,7 @@ Partial Public Class MRWorkCentre
                 .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-                .IndexType = IndexTypeEnum.SAF_INDEX_ASC
+                .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(field)
 

@@ -99,7 +99,7 @@ Public Class MRWorkCentreOp
                 .Attributes(SAFHidden) = True
                 ' This clustered index on ID matches the "Clustered" entry in the search fields
                 ' attribute.
-                .IndexType = IndexTypeEnum.iclClustered
+                .IndexType = IndexTypeEnum.SAFPrimaryIndex
 
             End With
             .Add(mField)
@@ -218,7 +218,7 @@ Public Class MRWorkCentreOp
                 .Attributes(SAFUpdatableField) = True
                 ' This unique index matches U_MRWorkCentreOp_DXCODE in the search fields
                 ' attribute, so the two must change together.
-                .IndexType = IndexTypeEnum.iclUnique
+                .IndexType = IndexTypeEnum.SAFUniqueIndex
 
             End With
             .Add(mField)
@@ -265,7 +265,7 @@ Public Class MRWorkCentreOp
                 .Attributes(SAFUpdatableField) = True
                 ' This unique index matches U_MRWorkCentreOp_CODE in the search fields attribute,
                 ' so the two must change together.
-                .IndexType = IndexTypeEnum.iclUnique
+                .IndexType = IndexTypeEnum.SAFUniqueIndex
 
             End With
             .Add(mField)
@@ -291,7 +291,7 @@ Public Class MRWorkCentreOp
                 .Attributes(SAFForeignKeyField) = True
                 ' This secondary index matches I_MRWorkCentreOp_IDMRWORKCENTRE in the search
                 ' fields attribute.
-                .IndexType = IndexTypeEnum.iclSecondary
+                .IndexType = IndexTypeEnum.SAFNormalIndex
 
             End With
             .Add(mField)

@@ -84,7 +84,7 @@ Imports Mellaria.SAF.ServFunctions
                 .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-                .IndexType = SAFTypeLibNET.IndexTypeEnum.SAF_IT_CLUSTERED
+                .IndexType = SAFTypeLibNET.IndexTypeEnum.SAFPrimaryIndex
             End With
             Call .Add(newField)
             newField = .newField
@@ -163,7 +163,7 @@ Imports Mellaria.SAF.ServFunctions
                 .Size = 127
                 .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
-                .IndexType = SAFTypeLibNET.IndexTypeEnum.SAF_IT_SIMPLE
+                .IndexType = SAFTypeLibNET.IndexTypeEnum.SAFNormalIndex
             End With
             Call .Add(newField)
             newField = .newField
@@ -174,7 +174,7 @@ Imports Mellaria.SAF.ServFunctions
                 .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
-                .IndexType = SAFTypeLibNET.IndexTypeEnum.SAF_IT_SIMPLE
+                .IndexType = SAFTypeLibNET.IndexTypeEnum.SAFNormalIndex
             End With
             Call .Add(newField)
             newField = .newField

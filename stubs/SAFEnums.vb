@@ -88,49 +88,9 @@ Namespace Mellaria.SAF.SAFTypeLibNET
     End Enum
 
     Public Enum IndexTypeEnum
-        Primary = 2
-        Secondary = 100
-        SAFPrimary = 2
-        SAFIndexed = 101
-        indexUnique = 2
-        indexText = 102
-        Unique = 2
-        NotUnique = 103
-        SAF_ixPrimaryKey = 2
-        SAF_ixUnique = 104
-        IndexNormal = 105
-        NoDuplicates = 106
-        saIndexSimpleAscending = 2
-        saIndexDuplicated = 107
-        SAFINDEX = 2
-        SAFSECDUPINDEX = 108
-        CLUSTERED_UNIQUE = 2
-        NOT_UNIQUE = 109
-        CLUSTERED = 110
-        IndexPrimary = 2
-        IndexForeign = 111
-        IndexSecondary = 112
-        SAFNoDuplicates = 2
-        SAFDuplicatesNotSorted = 113
-        SAFIndex_Primary = 2
-        SAFFieldIndexTypePrimaryKeyAutoIncrement = 2
-        SAFFieldIndexTypeLookupIndex = 114
         SAFPrimaryIndex = 2
         SAFUniqueIndex = 115
         SAFNormalIndex = 116
-        SAFMultipleAllowed = 2
-        SAF_ClusterIndex = 2
-        SAF_SecondaryIndex = 117
-        SAF_INDEX_IDENTIFIER = 2
-        SAF_INDEX_DESC = 118
-        SAF_INDEX_ASC = 119
-        iclClustered = 2
-        iclUnique = 120
-        iclSecondary = 121
-        SAF_IT_CLUSTERED = 2
-        SAF_IT_SIMPLE = 122
-        SAFSortedIndex = 2
-        SAFUnsortedIndex = 123
     End Enum
 
     Public Enum LinkAttributeEnum
