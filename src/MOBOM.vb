@@ -140,9 +140,7 @@ Imports Mellaria.SAF.ServFunctions
                 .Name = "MOOPERATION"
                 .FType = SAFDataType.SAFLink
                 .LinkObject = "MOOPERATION"
-                ' The linked objects are marked transient, while this object reports Transient as
-                ' False in Attributes.
-                .LinkAttributes = LinkAttributeEnum.Transient
+                .LinkAttributes = LinkAttributeEnum.laLookup
                 ' "<?>" is matched against the linked object's ID. The pairing comes from
                 ' LinkProperty, whose Name is "ID" and whose Value names this object's own ID
                 ' field.
@@ -158,7 +156,7 @@ Imports Mellaria.SAF.ServFunctions
                 .Name = "GRUNIT"
                 .FType = SAFDataType.SAFLink
                 .LinkObject = "GRUNIT"
-                .LinkAttributes = LinkAttributeEnum.Transient
+                .LinkAttributes = LinkAttributeEnum.laLookup
                 .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
@@ -171,7 +169,7 @@ Imports Mellaria.SAF.ServFunctions
                 .Name = "GRARTICLECAT"
                 .FType = SAFDataType.SAFLink
                 .LinkObject = "GRARTICLECAT"
-                .LinkAttributes = LinkAttributeEnum.Transient
+                .LinkAttributes = LinkAttributeEnum.laLookup
                 .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
@@ -184,7 +182,7 @@ Imports Mellaria.SAF.ServFunctions
                 .Name = "GRARTICLE"
                 .FType = SAFDataType.SAFLink
                 .LinkObject = "GRARTICLE"
-                .LinkAttributes = LinkAttributeEnum.Transient
+                .LinkAttributes = LinkAttributeEnum.laLookup
                 .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
@@ -197,7 +195,7 @@ Imports Mellaria.SAF.ServFunctions
                 .Name = "DRSTORE"
                 .FType = SAFDataType.SAFLink
                 .LinkObject = "DRSTORE"
-                .LinkAttributes = LinkAttributeEnum.Transient
+                .LinkAttributes = LinkAttributeEnum.laLookup
                 .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"

@@ -290,7 +290,7 @@ Public Class MOCompletion
             ' LinkQuery "ID=<?>" is filled from the LinkProperty: the linked MOOPERATION record
             ' whose ID equals this record's IDMOOPERATION.
             .LinkObject = "MOOPERATION"
-            .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.SAFLMemberQuery
+            .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.laLookup
             .LinkQuery = "ID=<?>"
             With .LinkProperty
                 .Name = "ID"
@@ -307,7 +307,7 @@ Public Class MOCompletion
             .LinkObject = "MOMATERIAL"
             ' The flags are combined with +, which gives the same result as Or only while each
             ' flag is a distinct bit; adding a flag twice would produce a different value.
-            .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.SAFLOutput + SAFTypeLibNET.LinkAttributeEnum.SAFLUpdate + SAFTypeLibNET.LinkAttributeEnum.SAFLLocalQuery
+            .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.LinkClustered Or SAFTypeLibNET.LinkAttributeEnum.LinkMembers Or SAFTypeLibNET.LinkAttributeEnum.LinkOwned
             ' Reverse direction from the other links: MOMATERIAL rows whose IDMOCOMPLETION equals
             ' this record's ID.
             .LinkQuery = "IDMOCOMPLETION=<?>"
@@ -324,7 +324,7 @@ Public Class MOCompletion
             .Name = "MOWORKORDER"
             .FType = SAFTypeLibNET.SAFDataType.SAFLink
             .LinkObject = "MOWORKORDER"
-            .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.SAFLMemberQuery
+            .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.laLookup
             .LinkQuery = "ID=<?>"
             With .LinkProperty
                 .Name = "ID"
@@ -341,7 +341,7 @@ Public Class MOCompletion
             .Name = "WORKER"
             .FType = SAFTypeLibNET.SAFDataType.SAFLink
             .LinkObject = "EREMPLOYEE"
-            .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.SAFLMemberQuery
+            .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.laLookup
             .LinkQuery = "ID=<?>"
             With .LinkProperty
                 .Name = "ID"
@@ -356,7 +356,7 @@ Public Class MOCompletion
             .Name = "WORKER2"
             .FType = SAFTypeLibNET.SAFDataType.SAFLink
             .LinkObject = "EREMPLOYEE"
-            .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.SAFLMemberQuery
+            .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.laLookup
             .LinkQuery = "ID=<?>"
             With .LinkProperty
                 .Name = "ID"
@@ -371,7 +371,7 @@ Public Class MOCompletion
             .Name = "MRRESOURCE"
             .FType = SAFTypeLibNET.SAFDataType.SAFLink
             .LinkObject = "MRRESOURCE"
-            .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.SAFLMemberQuery
+            .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.laLookup
             .LinkQuery = "ID=<?>"
             With .LinkProperty
                 .Name = "ID"
@@ -386,7 +386,7 @@ Public Class MOCompletion
             .Name = "DDSTOREDROW"
             .FType = SAFTypeLibNET.SAFDataType.SAFLink
             .LinkObject = "DDSTOREDROW"
-            .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.SAFLMemberQuery
+            .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.laLookup
             .LinkQuery = "ID=<?>"
             With .LinkProperty
                 .Name = "ID"
@@ -400,7 +400,7 @@ Public Class MOCompletion
             .Name = "GRARTICLE"
             .FType = SAFTypeLibNET.SAFDataType.SAFLink
             .LinkObject = "GRARTICLE"
-            .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.SAFLMemberQuery
+            .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.laLookup
             .LinkQuery = "ID=<?>"
             With .LinkProperty
                 .Name = "ID"
@@ -414,7 +414,7 @@ Public Class MOCompletion
             .Name = "DRSTORE"
             .FType = SAFTypeLibNET.SAFDataType.SAFLink
             .LinkObject = "DRSTORE"
-            .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.SAFLMemberQuery
+            .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.laLookup
             .LinkQuery = "ID=<?>"
             With .LinkProperty
                 .Name = "ID"

@@ -150,7 +150,7 @@ Public Class MOMaterial
             .Name = "MOCOMPLETION"
             .FType = SAFLink
             .LinkObject = "MOCOMPLETION"
-            .LinkAttributes = SAFLinkAsCommand
+            .LinkAttributes = laLookup
             .LinkQuery = "ID=<?>"
             With .LinkProperty
                .Name = "ID"
@@ -164,7 +164,7 @@ Public Class MOMaterial
             .Name = "GRUNIT"
             .FType = SAFLink
             .LinkObject = "GRUNIT"
-            .LinkAttributes = SAFLinkAsCommand
+            .LinkAttributes = laLookup
             .LinkQuery = "ID=<?>"
             With .LinkProperty
                .Name = "ID"
@@ -178,7 +178,7 @@ Public Class MOMaterial
             .Name = "DDSTOREDROW"
             .FType = SAFLink
             .LinkObject = "DDSTOREDROW"
-            .LinkAttributes = SAFLinkAsCommand
+            .LinkAttributes = laLookup
             .LinkQuery = "ID=<?>"
             With .LinkProperty
                .Name = "ID"
@@ -192,7 +192,7 @@ Public Class MOMaterial
             .Name = "GRARTICLE"
             .FType = SAFLink
             .LinkObject = "GRARTICLE"
-            .LinkAttributes = SAFLinkAsCommand
+            .LinkAttributes = laLookup
             .LinkQuery = "ID=<?>"
             With .LinkProperty
                .Name = "ID"
@@ -206,7 +206,7 @@ Public Class MOMaterial
             .Name = "DRSTORE"
             .FType = SAFLink
             .LinkObject = "DRSTORE"
-            .LinkAttributes = SAFLinkAsCommand
+            .LinkAttributes = laLookup
             .LinkQuery = "ID=<?>"
             With .LinkProperty
                .Name = "ID"

@@ -281,7 +281,7 @@ Imports Mellaria.SAF.ServFunctions
                 .Name = "SDORDER"
                 .FType = SAFDataType.SAFLink
                 .LinkObject = "SDORDER"
-                .LinkAttributes = LinkAttributeEnum.oneToOne
+                .LinkAttributes = LinkAttributeEnum.laLookup
                 ' The sales order link matches IDREF on SDORDER, while every other parent link
                 ' matches ID. LinkProperty.Name is the field on the linked object and Value is
                 ' this object's field that supplies its value.
@@ -298,7 +298,7 @@ Imports Mellaria.SAF.ServFunctions
                 .Name = "MOORDER"
                 .FType = SAFDataType.SAFLink
                 .LinkObject = "MOORDER"
-                .LinkAttributes = LinkAttributeEnum.oneToOne
+                .LinkAttributes = LinkAttributeEnum.laLookup
                 ' One-to-one parent link: the MOORDER record whose ID equals this record's
                 ' IDMOORDER. The links that follow use the same pattern.
                 .LinkQuery = "ID=<?>"
@@ -315,7 +315,7 @@ Imports Mellaria.SAF.ServFunctions
                 .Name = "MROPERATION"
                 .FType = SAFDataType.SAFLink
                 .LinkObject = "MROPERATION"
-                .LinkAttributes = LinkAttributeEnum.oneToOne
+                .LinkAttributes = LinkAttributeEnum.laLookup
                 .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
@@ -330,7 +330,7 @@ Imports Mellaria.SAF.ServFunctions
                 .Name = "MRROUTE"
                 .FType = SAFDataType.SAFLink
                 .LinkObject = "MRROUTE"
-                .LinkAttributes = LinkAttributeEnum.oneToOne
+                .LinkAttributes = LinkAttributeEnum.laLookup
                 .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
@@ -345,7 +345,7 @@ Imports Mellaria.SAF.ServFunctions
                 .Name = "MRWORKCENTRE"
                 .FType = SAFDataType.SAFLink
                 .LinkObject = "MRWORKCENTRE"
-                .LinkAttributes = LinkAttributeEnum.oneToOne
+                .LinkAttributes = LinkAttributeEnum.laLookup
                 .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
@@ -360,7 +360,7 @@ Imports Mellaria.SAF.ServFunctions
                 .name = "MOCOMPLETION"
                 .FType = SAFDataType.SAFLink
                 .LinkObject = "MOCOMPLETION"
-                .LinkAttributes = LinkAttributeEnum.OneToMany
+                .LinkAttributes = LinkAttributeEnum.LinkClustered Or LinkAttributeEnum.LinkMembers Or LinkAttributeEnum.LinkOwned
                 ' One-to-many child link, with the direction reversed: it selects every
                 ' MOCOMPLETION whose IDMOOPERATION equals this record's ID.
                 .LinkQuery = "IDMOOPERATION=<?>"
@@ -376,7 +376,7 @@ Imports Mellaria.SAF.ServFunctions
                 .name = "MOBOM"
                 .FType = SAFDataType.SAFLink
                 .LinkObject = "MOBOM"
-                .LinkAttributes = LinkAttributeEnum.onetomany
+                .LinkAttributes = LinkAttributeEnum.LinkClustered Or LinkAttributeEnum.LinkMembers Or LinkAttributeEnum.LinkOwned
                 ' Same reversed pattern for the MOBOM child rows.
                 .LinkQuery = "IDMOOPERATION=<?>"
                 With .LinkProperty
@@ -391,7 +391,7 @@ Imports Mellaria.SAF.ServFunctions
                 .Name = "EREMPLOYEE"
                 .FType = SAFDataType.SAFLink
                 .LinkObject = "EREMPLOYEE"
-                .LinkAttributes = LinkAttributeEnum.oneToOne
+                .LinkAttributes = LinkAttributeEnum.laLookup
                 .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
@@ -406,7 +406,7 @@ Imports Mellaria.SAF.ServFunctions
                 .Name = "GRARTICLE"
                 .FType = SAFDataType.SAFLink
                 .LinkObject = "GRARTICLE"
-                .LinkAttributes = LinkAttributeEnum.oneToOne
+                .LinkAttributes = LinkAttributeEnum.laLookup
                 .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
@@ -421,7 +421,7 @@ Imports Mellaria.SAF.ServFunctions
                 .Name = "DRSTORE"
                 .FType = SAFDataType.SAFLink
                 .LinkObject = "DRSTORE"
-                .LinkAttributes = LinkAttributeEnum.oneToOne
+                .LinkAttributes = LinkAttributeEnum.laLookup
                 .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
@@ -436,7 +436,7 @@ Imports Mellaria.SAF.ServFunctions
                 .Name = "MRWORKCENTREOP"
                 .FType = SAFDataType.SAFLink
                 .LinkObject = "MRWORKCENTREOP"
-                .LinkAttributes = LinkAttributeEnum.oneToOne
+                .LinkAttributes = LinkAttributeEnum.laLookup
                 .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"

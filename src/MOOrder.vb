@@ -405,7 +405,7 @@ ExitSub:
             .Name = "SDORDER"
             .FType = SAFDataType.SAFLink
             .LinkObject = "SDORDER"
-            .LinkAttributes = LinkAttributeEnum.SAF_lnWhereSubst
+            .LinkAttributes = LinkAttributeEnum.laLookup
             .LinkQuery = "IDREF=<?>"
             With .LinkProperty
                 .Name = "IDREF"
@@ -421,7 +421,7 @@ ExitSub:
             .Name = "MOOPERATION"
             .FType = SAFDataType.SAFLink
             .LinkObject = "MOOPERATION"
-            .LinkAttributes = LinkAttributeEnum.SAF_lnDefault
+            .LinkAttributes = LinkAttributeEnum.LinkClustered Or LinkAttributeEnum.LinkMembers Or LinkAttributeEnum.LinkOwned
             .LinkQuery = "IDMOORDER=<?>"
             With .LinkProperty
                 .Name = "IDMOORDER"
@@ -435,7 +435,7 @@ ExitSub:
             .Name = "DRSTORE"
             .FType = SAFDataType.SAFLink
             .LinkObject = "DRSTORE"
-            .LinkAttributes = LinkAttributeEnum.SAF_lnWhereSubst
+            .LinkAttributes = LinkAttributeEnum.laLookup
             .LinkQuery = "ID=<?>"
             With .LinkProperty
                 .Name = "ID"
@@ -449,7 +449,7 @@ ExitSub:
             .Name = "SDORDERROW"
             .FType = SAFDataType.SAFLink
             .LinkObject = "SDORDERROW"
-            .LinkAttributes = LinkAttributeEnum.SAF_lnWhereSubst
+            .LinkAttributes = LinkAttributeEnum.laLookup
             .LinkQuery = "ID=<?>"
             With .LinkProperty
                 .Name = "ID"
@@ -463,7 +463,7 @@ ExitSub:
             .Name = "GRDOCSERIES"
             .FType = SAFDataType.SAFLink
             .LinkObject = "GRDOCSERIES"
-            .LinkAttributes = LinkAttributeEnum.SAF_lnWhereSubst
+            .LinkAttributes = LinkAttributeEnum.laLookup
             .LinkQuery = "ID=<?>"
             With .LinkProperty
                 .Name = "ID"
@@ -477,7 +477,7 @@ ExitSub:
             .Name = "GRARTICLE"
             .FType = SAFDataType.SAFLink
             .LinkObject = "GRARTICLE"
-            .LinkAttributes = LinkAttributeEnum.SAF_lnWhereSubst
+            .LinkAttributes = LinkAttributeEnum.laLookup
             .LinkQuery = "ID=<?>"
             With .LinkProperty
                 .Name = "ID"
@@ -491,7 +491,7 @@ ExitSub:
             .Name = "MRROUTE"
             .FType = SAFDataType.SAFLink
             .LinkObject = "MRROUTE"
-            .LinkAttributes = LinkAttributeEnum.SAF_lnWhereSubst
+            .LinkAttributes = LinkAttributeEnum.laLookup
             .LinkQuery = "ID=<?>"
             With .LinkProperty
                 .Name = "ID"

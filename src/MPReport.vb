@@ -499,7 +499,7 @@ handle:
                 .Name = "MPREPORTROW"
                 .FType = SAFDataType.SAFLink
                 .LinkObject = "MPREPORTROW"
-                .LinkAttributes = LinkAttributeEnum.AUTOLINKGROUP Or LinkAttributeEnum.LINKEXCLUSIVE Or LinkAttributeEnum.AUTOLINKREFERENCE Or LinkAttributeEnum.LINKEXCLUSIVE
+                .LinkAttributes = LinkAttributeEnum.LinkClustered Or LinkAttributeEnum.LinkMembers Or LinkAttributeEnum.LinkOwned
                 .LinkQuery = "IDMPREPORT=<?>"
                 With .LinkProperty
                     .Name = "IDMPREPORT"
@@ -512,7 +512,7 @@ handle:
                 .Name = "MPREPORTDAY"
                 .FType = SAFDataType.SAFLink
                 .LinkObject = "MPREPORTDAY"
-                .LinkAttributes = LinkAttributeEnum.AUTOLINKGROUP Or LinkAttributeEnum.LINKEXCLUSIVE Or LinkAttributeEnum.AUTOLINKREFERENCE Or LinkAttributeEnum.LINKEXCLUSIVE
+                .LinkAttributes = LinkAttributeEnum.LinkClustered Or LinkAttributeEnum.LinkMembers Or LinkAttributeEnum.LinkOwned
                 .LinkQuery = "IDMPREPORT=<?>"
                 With .LinkProperty
                     .Name = "IDMPREPORT"
@@ -525,7 +525,7 @@ handle:
                 .Name = "SAFUSER"
                 .FType = SAFDataType.SAFLink
                 .LinkObject = "SAFUSER"
-                .LinkAttributes = LinkAttributeEnum.JOINLINK
+                .LinkAttributes = LinkAttributeEnum.laLookup
                 .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
@@ -538,7 +538,7 @@ handle:
                 .Name = "MPREPORTOPERATION"
                 .FType = SAFDataType.SAFLink
                 .LinkObject = "MPREPORTOPERATION"
-                .LinkAttributes = LinkAttributeEnum.AUTOLINKGROUP Or LinkAttributeEnum.LINKEXCLUSIVE Or LinkAttributeEnum.LINKEXCLUSIVE
+                .LinkAttributes = LinkAttributeEnum.LinkClustered Or LinkAttributeEnum.LinkMembers Or LinkAttributeEnum.LinkOwned
                 .LinkQuery = "IDMPREPORT=<?>"
                 With .LinkProperty
                     .Name = "IDMPREPORT"
@@ -551,7 +551,7 @@ handle:
                 .Name = "SDORDERROW"
                 .FType = SAFDataType.SAFLink
                 .LinkObject = "SDORDERROW"
-                .LinkAttributes = LinkAttributeEnum.JOINLINK
+                .LinkAttributes = LinkAttributeEnum.laLookup
                 .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
@@ -564,7 +564,7 @@ handle:
                 .Name = "MOORDER"
                 .FType = SAFDataType.SAFLink
                 .LinkObject = "MOORDER"
-                .LinkAttributes = LinkAttributeEnum.JOINLINK
+                .LinkAttributes = LinkAttributeEnum.laLookup
                 .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"

@@ -109,7 +109,7 @@ Public Class MPReportDay
             .Name = "MPREPORT"
             .FType = SAFDataType.SAFLink
             .LinkObject = "MPREPORT"
-            .LinkAttributes = LinkAttributeEnum.saList
+            .LinkAttributes = LinkAttributeEnum.laLookup
             .LinkQuery = "ID=<?>"
             p = .LinkProperty
             p.Name = "ID"
@@ -123,7 +123,7 @@ Public Class MPReportDay
             .Name = "MRWORKCENTRE"
             .FType = SAFDataType.SAFLink
             .LinkObject = "MRWORKCENTRE"
-            .LinkAttributes = LinkAttributeEnum.saList
+            .LinkAttributes = LinkAttributeEnum.laLookup
             .LinkQuery = "ID=<?>"
             p = .LinkProperty
             p.Name = "ID"

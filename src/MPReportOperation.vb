@@ -168,7 +168,7 @@ Public Class MPReportOperation
             .Name = "MPREPORTROW"
             .FType = SAFDataType.SAFLink
             .LinkObject = "MPREPORTROW"
-            .LinkAttributes = LinkAttributeEnum.SAFLINKOBJECTERROR
+            .LinkAttributes = LinkAttributeEnum.laLookup
             .LinkQuery = "ID=<?>"
             FProp = .LinkProperty
             FProp.Name = "ID"
@@ -181,7 +181,7 @@ Public Class MPReportOperation
             .Name = "MATERIAL"
             .FType = SAFDataType.SAFLink
             .LinkObject = "GRARTICLE"
-            .LinkAttributes = LinkAttributeEnum.SAFLINKOBJECTERROR
+            .LinkAttributes = LinkAttributeEnum.laLookup
             .LinkQuery = "ID=<?>"
             FProp = .LinkProperty
             FProp.Name = "ID"
@@ -194,7 +194,7 @@ Public Class MPReportOperation
             .Name = "MPREPORT"
             .FType = SAFDataType.SAFLink
             .LinkObject = "MPREPORT"
-            .LinkAttributes = LinkAttributeEnum.SAFLINKOBJECTERROR
+            .LinkAttributes = LinkAttributeEnum.laLookup
             .LinkQuery = "ID=<?>"
             FProp = .LinkProperty
             FProp.Name = "ID"
@@ -207,7 +207,7 @@ Public Class MPReportOperation
             .Name = "MRWORKCENTRE"
             .FType = SAFDataType.SAFLink
             .LinkObject = "MRWORKCENTRE"
-            .LinkAttributes = LinkAttributeEnum.SAFLINKOBJECTERROR
+            .LinkAttributes = LinkAttributeEnum.laLookup
             .LinkQuery = "ID=<?>"
             FProp = .LinkProperty
             FProp.Name = "ID"
@@ -220,7 +220,7 @@ Public Class MPReportOperation
             .Name = "MOORDER"
             .FType = SAFDataType.SAFLink
             .LinkObject = "MOORDER"
-            .LinkAttributes = LinkAttributeEnum.SAFLINKOBJECTERROR
+            .LinkAttributes = LinkAttributeEnum.laLookup
             .LinkQuery = "ID=<?>"
             FProp = .LinkProperty
             FProp.Name = "ID"

@@ -161,7 +161,7 @@ Imports Mellaria.SAF.ServFunctions
             .Name = "MPREPORT"
             .FType = SAFDataType.SAFLink
             .LinkObject = "MPREPORT"
-            .LinkAttributes = LinkAttributeEnum.SAFLinkFieldsNotNullImplyLeftJoin Or LinkAttributeEnum.SAFLinkIsOneToOne
+            .LinkAttributes = LinkAttributeEnum.laLookup
             ' The <?> placeholder is filled from this row's field named in LinkProperty.Value,
             ' which here is IDMPREPORT. That value is matched against the linked object's ID.
             .LinkQuery = "ID=<?>"
@@ -179,7 +179,7 @@ Imports Mellaria.SAF.ServFunctions
             .LinkObject = "MPREPORTOPERATION"
             ' This link runs the other way, from the row's ID to IDMPREPORTROW on each operation.
             ' One row can therefore have many operations.
-            .LinkAttributes = LinkAttributeEnum.SAFLinkAutoJoin + LinkAttributeEnum.SAFLinkIsOneToMany
+            .LinkAttributes = LinkAttributeEnum.LinkClustered Or LinkAttributeEnum.LinkMembers Or LinkAttributeEnum.LinkOwned
             .LinkQuery = "IDMPREPORTROW=<?>"
             With .LinkProperty
                 .Name = "IDMPREPORTROW"
@@ -193,7 +193,7 @@ Imports Mellaria.SAF.ServFunctions
             .Name = "GRPROJECT"
             .FType = SAFDataType.SAFLink
             .LinkObject = "GRPROJECT"
-            .LinkAttributes = LinkAttributeEnum.SAFLinkFieldsNotNullImplyLeftJoin Or LinkAttributeEnum.SAFLinkIsOneToOne
+            .LinkAttributes = LinkAttributeEnum.laLookup
             .LinkQuery = "ID=<?>"
             With .LinkProperty
                 .Name = "ID"
@@ -207,7 +207,7 @@ Imports Mellaria.SAF.ServFunctions
             .Name = "GRARTICLE"
             .FType = SAFDataType.SAFLink
             .LinkObject = "GRARTICLE"
-            .LinkAttributes = LinkAttributeEnum.SAFLinkFieldsNotNullImplyLeftJoin Or LinkAttributeEnum.SAFLinkIsOneToOne
+            .LinkAttributes = LinkAttributeEnum.laLookup
             .LinkQuery = "ID=<?>"
             With .LinkProperty
                 .Name = "ID"
@@ -223,7 +223,7 @@ Imports Mellaria.SAF.ServFunctions
             ' Material is read from the article object, keyed by IDMATERIAL rather than
             ' IDGRARTICLE.
             .LinkObject = "GRARTICLE"
-            .LinkAttributes = LinkAttributeEnum.SAFLinkFieldsNotNullImplyLeftJoin Or LinkAttributeEnum.SAFLinkIsOneToOne
+            .LinkAttributes = LinkAttributeEnum.laLookup
             .LinkQuery = "ID=<?>"
             With .LinkProperty
                 .Name = "ID"
@@ -237,7 +237,7 @@ Imports Mellaria.SAF.ServFunctions
             .Name = "MRWORKCENTRE"
             .FType = SAFDataType.SAFLink
             .LinkObject = "MRWORKCENTRE"
-            .LinkAttributes = LinkAttributeEnum.SAFLinkFieldsNotNullImplyLeftJoin Or LinkAttributeEnum.SAFLinkIsOneToOne
+            .LinkAttributes = LinkAttributeEnum.laLookup
             .LinkQuery = "ID=<?>"
             With .LinkProperty
                 .Name = "ID"

@@ -122,9 +122,8 @@ Public Class MRBOM
             .Name = "MRBOMROW"
             .FType = SAFDataType.SAFLink
             .LinkObject = "MRBOMROW"
-			.LinkAttributes = LinkAttributeEnum.LINK_FORWARD + LinkAttributeEnum.LINK_FIELD _
-			   + LinkAttributeEnum.LINK_NOMEMBERQUERY
-            ' Forward link: rows whose IDMRBOM equals this record's ID.
+			.LinkAttributes = LinkAttributeEnum.LinkClustered Or LinkAttributeEnum.LinkMembers Or LinkAttributeEnum.LinkOwned
+            ' Owned member link: rows whose IDMRBOM equals this record's ID.
             .LinkQuery = "IDMRBOM=<?>"
 			.LinkProperty.Name = "IDMRBOM"
 			.LinkProperty.Value = "ID"
@@ -135,9 +134,9 @@ Public Class MRBOM
 			.Name = "GRARTICLE"
 			.FType = SAFDataType.SAFLink
 			.LinkObject = "GRARTICLE"
-			.LinkAttributes = LinkAttributeEnum.LINK_AUTOMATIC + LinkAttributeEnum.LINK_FIELD
+			.LinkAttributes = LinkAttributeEnum.laLookup
 			' The article is looked up by the value in IDGRARTICLE. Name and Value are the reverse
-			' of the forward link above.
+			' of the member link above.
 			.LinkQuery = "ID=<?>"
 			.LinkProperty.Name = "ID"
 			.LinkProperty.Value = "IDGRARTICLE"
@@ -148,7 +147,7 @@ Public Class MRBOM
 			.Name = "MRROUTE"
 			.FType = SAFDataType.SAFLink
 			.LinkObject = "MRROUTE"
-			.LinkAttributes = LinkAttributeEnum.LINK_OPTIONAL + LinkAttributeEnum.LINK_FIELD
+			.LinkAttributes = LinkAttributeEnum.laLookup
 			' The route is looked up by the value in IDMRROUTE.
 			.LinkQuery = "ID=<?>"
 			.LinkProperty.Name = "ID"

@@ -197,7 +197,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
                 ' from LinkProperty, whose Value must be the exact name of a column declared
                 ' above, here IDMRBOM. A renamed column must be renamed in its link as well.
                 .LinkObject = "MRBOM"
-                .LinkAttributes = LinkAttributeEnum.SAFLinkSecondary
+                .LinkAttributes = LinkAttributeEnum.laLookup
                 .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
@@ -210,7 +210,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
                 .Name = "DRSTORE"
                 .FType = SAFDataType.SAFLink
                 .LinkObject = "DRSTORE"
-                .LinkAttributes = LinkAttributeEnum.SAFLinkSecondary
+                .LinkAttributes = LinkAttributeEnum.laLookup
                 .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
@@ -223,7 +223,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
                 .Name = "GRARTICLE"
                 .FType = SAFDataType.SAFLink
                 .LinkObject = "GRARTICLE"
-                .LinkAttributes = LinkAttributeEnum.SAFLinkSecondary
+                .LinkAttributes = LinkAttributeEnum.laLookup
                 .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
@@ -236,7 +236,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
                 .Name = "MROPERATION"
                 .FType = SAFDataType.SAFLink
                 .LinkObject = "MROPERATION"
-                .LinkAttributes = LinkAttributeEnum.SAFLinkSecondary
+                .LinkAttributes = LinkAttributeEnum.laLookup
                 .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
@@ -249,7 +249,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
                 .Name = "GRUNIT"
                 .FType = SAFDataType.SAFLink
                 .LinkObject = "GRUNIT"
-                .LinkAttributes = LinkAttributeEnum.SAFLinkSecondary
+                .LinkAttributes = LinkAttributeEnum.laLookup
                 .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
@@ -262,7 +262,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
                 .Name = "GRARTICLECAT"
                 .FType = SAFDataType.SAFLink
                 .LinkObject = "GRARTICLECAT"
-                .LinkAttributes = LinkAttributeEnum.SAFLinkSecondary
+                .LinkAttributes = LinkAttributeEnum.laLookup
                 .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"

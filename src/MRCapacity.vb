@@ -138,7 +138,7 @@ Imports Mellaria.SAF.SAFTypeLibNET
             .FType = SAFDataType.SAFLink
             .LinkObject = "MRCAPACITYROW"
             ' The link property pairs the child column IDMRCAPACITY with this record's ID.
-            .LinkAttributes = LinkAttributeEnum.SAFLinkAttrClustered + LinkAttributeEnum.SAFLinkAttrDirect + LinkAttributeEnum.SAFLinkAttrMasterDetail
+            .LinkAttributes = LinkAttributeEnum.LinkClustered Or LinkAttributeEnum.LinkMembers Or LinkAttributeEnum.LinkOwned
             .LinkQuery = "IDMRCAPACITY=<?>"
             With mField.LinkProperty
                 .Name = "IDMRCAPACITY"
@@ -151,7 +151,7 @@ Imports Mellaria.SAF.SAFTypeLibNET
             .Name = "MRWORKCENTRE"
             .FType = SAFDataType.SAFLink
             .LinkObject = "MRWORKCENTRE"
-            .LinkAttributes = LinkAttributeEnum.SAFLinkAttrOwnDetail
+            .LinkAttributes = LinkAttributeEnum.LinkMembers
             .LinkQuery = "IDMRCAPACITY=<?>"
             With mField.LinkProperty
                 .Name = "IDMRCAPACITY"

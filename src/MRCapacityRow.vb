@@ -207,7 +207,7 @@ Public Class MRCapacityRow
                 .Name = "MRCAPACITY"
                 .FType = SAFDataType.SAFLink
                 .LinkObject = "MRCAPACITY"
-                .LinkAttributes = LinkAttributeEnum.SAFAttr_Lookup
+                .LinkAttributes = LinkAttributeEnum.laLookup
                 .LinkQuery = "ID=<?>"
                 ' The link property pairs the linked object's ID with this row's IDMRCAPACITY
                 ' field, which is the value the "ID=<?>" lookup compares against.

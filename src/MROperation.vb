@@ -268,9 +268,9 @@ Public Class MROperation
                 .Name = "MRROUTE"
                 .FType = SAFDataType.SAFLink
                 .LinkObject = "MRROUTE"
-                ' Slave link: the linked MRROUTE row is the one whose ID equals this record's
+                ' Lookup link: the linked MRROUTE row is the one whose ID equals this record's
                 ' IDMRROUTE.
-                .LinkAttributes = LinkAttributeEnum.SAFFieldLinkSLAVE
+                .LinkAttributes = LinkAttributeEnum.laLookup
                 .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
@@ -284,7 +284,7 @@ Public Class MROperation
                 .Name = "DRSTORE"
                 .FType = SAFDataType.SAFLink
                 .LinkObject = "DRSTORE"
-                .LinkAttributes = LinkAttributeEnum.SAFFieldLinkSLAVE
+                .LinkAttributes = LinkAttributeEnum.laLookup
                 .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
@@ -300,7 +300,7 @@ Public Class MROperation
                 ' Same target object as MRROUTE. The two links differ only in the key field,
                 ' IDFROMROUTE here.
                 .LinkObject = "MRROUTE"
-                .LinkAttributes = LinkAttributeEnum.SAFFieldLinkSLAVE
+                .LinkAttributes = LinkAttributeEnum.laLookup
                 .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
@@ -314,7 +314,7 @@ Public Class MROperation
                 .Name = "MRWORKCENTRE"
                 .FType = SAFDataType.SAFLink
                 .LinkObject = "MRWORKCENTRE"
-                .LinkAttributes = LinkAttributeEnum.SAFFieldLinkSLAVE
+                .LinkAttributes = LinkAttributeEnum.laLookup
                 .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
@@ -328,9 +328,9 @@ Public Class MROperation
                 .Name = "MRBOMROW"
                 .FType = SAFDataType.SAFLink
                 .LinkObject = "MRBOMROW"
-                ' Master link: this field points the other way. It selects MRBOMROW rows whose
+                ' Member link: this field points the other way. It selects MRBOMROW rows whose
                 ' IDMROPERATION equals this record's ID.
-                .LinkAttributes = LinkAttributeEnum.SAFFieldLinkMASTER
+                .LinkAttributes = LinkAttributeEnum.LinkMembers
                 .LinkQuery = "IDMROPERATION=<?>"
                 With .LinkProperty
                     .Name = "IDMROPERATION"
@@ -344,7 +344,7 @@ Public Class MROperation
                 .Name = "GRARTICLE"
                 .FType = SAFDataType.SAFLink
                 .LinkObject = "GRARTICLE"
-                .LinkAttributes = LinkAttributeEnum.SAFFieldLinkSLAVE
+                .LinkAttributes = LinkAttributeEnum.laLookup
                 .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
@@ -358,7 +358,7 @@ Public Class MROperation
                 .Name = "GRUNIT"
                 .FType = SAFDataType.SAFLink
                 .LinkObject = "GRUNIT"
-                .LinkAttributes = LinkAttributeEnum.SAFFieldLinkSLAVE
+                .LinkAttributes = LinkAttributeEnum.laLookup
                 .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
@@ -373,7 +373,7 @@ Public Class MROperation
                 .FType = SAFDataType.SAFLink
                 ' Same target as GRUNIT, keyed by IDSETUPUNIT instead of IDGRUNIT.
                 .LinkObject = "GRUNIT"
-                .LinkAttributes = LinkAttributeEnum.SAFFieldLinkSLAVE
+                .LinkAttributes = LinkAttributeEnum.laLookup
                 .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
@@ -387,7 +387,7 @@ Public Class MROperation
                 .Name = "MRWORKCENTREOP"
                 .FType = SAFDataType.SAFLink
                 .LinkObject = "MRWORKCENTREOP"
-                .LinkAttributes = LinkAttributeEnum.SAFFieldLinkSLAVE
+                .LinkAttributes = LinkAttributeEnum.laLookup
                 .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"

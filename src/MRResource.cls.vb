@@ -300,8 +300,7 @@ Imports Mellaria.SAF.SAFParamsTypeLib
         .FType = SAFDataType.SAFLink
 
         .LinkObject = "MRRESOURCEROW"
-        .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.SAFLinkMember Or _
-                          SAFTypeLibNET.LinkAttributeEnum.SAFLinkQuery
+        .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.LinkClustered Or SAFTypeLibNET.LinkAttributeEnum.LinkMembers Or SAFTypeLibNET.LinkAttributeEnum.LinkOwned
         ' Member rows are the MRRESOURCEROW records whose IDMRRESOURCE equals this record's ID.
         .LinkQuery = "IDMRRESOURCE=<?>"
         With .LinkProperty
@@ -318,7 +317,7 @@ Imports Mellaria.SAF.SAFParamsTypeLib
         .FType = SAFDataType.SAFLink
 
         .LinkObject = "MRCAPACITY"
-        .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.SAFLinkMemberObject
+        .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.laLookup
         ' Loads the single MRCAPACITY record whose ID equals this record's IDMRCAPACITY.
         .LinkQuery = "ID=<?>"
         With .LinkProperty
@@ -336,7 +335,7 @@ Imports Mellaria.SAF.SAFParamsTypeLib
 
         ' The field is named WORKER, but it links to EREMPLOYEE records through IDWORKER.
         .LinkObject = "EREMPLOYEE"
-        .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.SAFLinkMemberObject
+        .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.laLookup
         .LinkQuery = "ID=<?>"
         With .LinkProperty
           .Name = "ID"
@@ -352,7 +351,7 @@ Imports Mellaria.SAF.SAFParamsTypeLib
         .FType = SAFDataType.SAFLink
 
         .LinkObject = "MRWORKCENTRE"
-        .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.SAFLinkMemberObject
+        .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.laLookup
         .LinkQuery = "ID=<?>"
         With .LinkProperty
           .Name = "ID"

@@ -237,7 +237,7 @@ Public Class MRResourceRow
                 .Name = "MRRESOURCE"
                 .FType = SAFDataType.SAFLink
                 .LinkObject = "MRRESOURCE"
-                .LinkAttributes = LinkAttributeEnum.SAFObjectType
+                .LinkAttributes = LinkAttributeEnum.laLookup
                 ' The placeholder in "ID=<?>" takes the value of the field named in LinkProperty.
                 ' So a row with IDMRRESOURCE 12 loads the MRRESOURCE whose ID is 12.
                 .LinkQuery = "ID=<?>"

@@ -186,7 +186,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             .Name = "MROPERATION"
             .FType = SAFLink
             .LinkObject = "MROPERATION"
-            .LinkAttributes = LinkClustered + LinkMembers + LinkOwned
+            .LinkAttributes = LinkClustered Or LinkMembers Or LinkOwned
             .LinkQuery = "IDMRROUTE=<?>"
             With .LinkProperty
                 .Name = "IDMRROUTE"
@@ -201,7 +201,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             .Name = "MRROUTEARTREL"
             .FType = SAFLink
             .LinkObject = "MRROUTEARTREL"
-            .LinkAttributes = LinkClustered + LinkMembers + LinkOwned
+            .LinkAttributes = LinkClustered Or LinkMembers Or LinkOwned
             .LinkQuery = "IDMRROUTE=<?>"
             With .LinkProperty
                 .Name = "IDMRROUTE"

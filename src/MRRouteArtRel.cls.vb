@@ -147,7 +147,7 @@ Public Class MRRouteArtRel
 		    .Name = "GRARTICLE"
 		    .FType = SAFDataType.SAFLink
 		    .LinkObject = "GRARTICLE"
-		    .LinkAttributes = LinkAttributeEnum.SAF_LinkToID + LinkAttributeEnum.SAF_LinkCanAssign
+		    .LinkAttributes = LinkAttributeEnum.laLookup
 		    ' Each link looks up the linked object by ID. The <?> is filled from the local key
 		    ' field named in LinkProperty.Value, for example IDGRARTICLE for GRARTICLE.
 		    .LinkQuery = "ID=<?>"
@@ -163,7 +163,7 @@ Public Class MRRouteArtRel
 		    .Name = "MRROUTE"
 		    .FType = SAFDataType.SAFLink
 		    .LinkObject = "MRROUTE"
-		    .LinkAttributes = LinkAttributeEnum.SAF_LinkToID + LinkAttributeEnum.SAF_LinkCanAssign
+		    .LinkAttributes = LinkAttributeEnum.laLookup
 		    .LinkQuery = "ID=<?>"
 		    With .LinkProperty
 		        .Name = "ID"
@@ -177,7 +177,7 @@ Public Class MRRouteArtRel
 		    .Name = "DRSTORE"
 		    .FType = SAFDataType.SAFLink
 		    .LinkObject = "DRSTORE"
-		    .LinkAttributes = LinkAttributeEnum.SAF_LinkToID + LinkAttributeEnum.SAF_LinkCanAssign
+		    .LinkAttributes = LinkAttributeEnum.laLookup
 		    .LinkQuery = "ID=<?>"
 		    With .LinkProperty
 		        .Name = "ID"

@@ -233,11 +233,11 @@ Partial Public Class MRWorkCentre
             field = .newField()
             With field
                 .Name = "MRWORKCENTREOP"
-                ' Rows of MRWORKCENTREOP whose IDMRWORKCENTRE equals this record's ID. The link is
-                ' backward with cascade.
+                ' Rows of MRWORKCENTREOP whose IDMRWORKCENTRE equals this record's ID, owned by
+                ' this record.
                 .FType = SAFDataType.SAFLink
                 .LinkObject = "MRWORKCENTREOP"
-                .LinkAttributes = LinkAttributeEnum.SAF_OBJECTLINK_BACKWARD Or LinkAttributeEnum.SAF_OBJECTLINK_CASCADE
+                .LinkAttributes = LinkAttributeEnum.LinkClustered Or LinkAttributeEnum.LinkMembers Or LinkAttributeEnum.LinkOwned
                 .LinkQuery = "IDMRWORKCENTRE=<?>"
                 With .LinkProperty()
                     .Name = "IDMRWORKCENTRE"
@@ -250,11 +250,11 @@ Partial Public Class MRWorkCentre
             field = .newField()
             With field
                 .Name = "MRCAPACITY"
-                ' Forward link to the single MRCAPACITY row whose ID equals this record's
+                ' Lookup link to the single MRCAPACITY row whose ID equals this record's
                 ' IDMRCAPACITY.
                 .FType = SAFDataType.SAFLink
                 .LinkObject = "MRCAPACITY"
-                .LinkAttributes = LinkAttributeEnum.SAF_OBJECTLINK_FORWARD
+                .LinkAttributes = LinkAttributeEnum.laLookup
                 .LinkQuery = "ID=<?>"
                 With .LinkProperty()
                     .Name = "ID"
@@ -266,10 +266,10 @@ Partial Public Class MRWorkCentre
             field = .newField()
             With field
                 .Name = "MRRESOURCE"
-                ' Backward link like MRWORKCENTREOP, but without the cascade attribute.
+                ' Member link like MRWORKCENTREOP, but not owned.
                 .FType = SAFDataType.SAFLink
                 .LinkObject = "MRRESOURCE"
-                .LinkAttributes = LinkAttributeEnum.SAF_OBJECTLINK_BACKWARD
+                .LinkAttributes = LinkAttributeEnum.LinkMembers
                 .LinkQuery = "IDMRWORKCENTRE=<?>"
                 With .LinkProperty()
                     .Name = "IDMRWORKCENTRE"

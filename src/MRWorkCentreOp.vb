@@ -325,7 +325,7 @@ Public Class MRWorkCentreOp
                 .Name = "MRWORKCENTRE"
                 .FType = SAFDataType.SAFLink
                 .LinkObject = "MRWORKCENTRE"
-                .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.idlUserIdentity
+                .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.laLookup
                 .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
@@ -344,7 +344,7 @@ Public Class MRWorkCentreOp
                 .Name = "MRWORKCENTRETIME"
                 .FType = SAFDataType.SAFLink
                 .LinkObject = "MRWORKCENTRETIME"
-                .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.idlMember Or SAFTypeLibNET.LinkAttributeEnum.idlDeep Or SAFTypeLibNET.LinkAttributeEnum.idlUseIDString
+                .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.LinkClustered Or SAFTypeLibNET.LinkAttributeEnum.LinkMembers Or SAFTypeLibNET.LinkAttributeEnum.LinkOwned
                 .LinkQuery = "IDMRWORKCENTREOP=<?>"
                 With .LinkProperty
                     .Name = "IDMRWORKCENTREOP"
@@ -361,7 +361,7 @@ Public Class MRWorkCentreOp
                 .Name = "GRUNIT"
                 .FType = SAFDataType.SAFLink
                 .LinkObject = "GRUNIT"
-                .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.idlUserIdentity
+                .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.laLookup
                 .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
@@ -380,7 +380,7 @@ Public Class MRWorkCentreOp
                 .Name = "SETUPUNIT"
                 .FType = SAFDataType.SAFLink
                 .LinkObject = "GRUNIT"
-                .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.idlUserIdentity
+                .LinkAttributes = SAFTypeLibNET.LinkAttributeEnum.laLookup
                 .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"

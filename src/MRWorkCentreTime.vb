@@ -182,7 +182,7 @@ Imports Mellaria.SAF.ServFunctions
                 .Name = "MRWORKCENTREOP"
                 .FType = SAFDataType.SAFLink
                 .LinkObject = "MRWORKCENTREOP"
-                .LinkAttributes = LinkAttributeEnum.SAF_LC_FORCEIOIELSE
+                .LinkAttributes = LinkAttributeEnum.laLookup
                 ' <?> is filled from LinkProperty, which names IDMRWORKCENTREOP as the source of
                 ' the ID. Renaming that field requires changing this Value as well.
                 .LinkQuery = "ID=<?>"

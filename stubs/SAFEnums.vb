@@ -94,57 +94,10 @@ Namespace Mellaria.SAF.SAFTypeLibNET
     End Enum
 
     Public Enum LinkAttributeEnum
-        Transient = 100
-        SAFLMemberQuery = 101
-        SAFLOutput = 102
-        SAFLUpdate = 103
-        SAFLLocalQuery = 104
         laLookup = 105
-        oneToOne = 106
-        OneToMany = 107
-        SAF_lnWhereSubst = 108
-        SAF_lnDefault = 109
-        AUTOLINKGROUP = 110
-        LINKEXCLUSIVE = 111
-        AUTOLINKREFERENCE = 112
-        JOINLINK = 113
-        saList = 114
-        SAFLINKOBJECTERROR = 115
-        SAFLinkFieldsNotNullImplyLeftJoin = 116
-        SAFLinkIsOneToOne = 117
-        SAFLinkAutoJoin = 118
-        SAFLinkIsOneToMany = 119
-        LINK_FORWARD = 120
-        LINK_FIELD = 121
-        LINK_NOMEMBERQUERY = 122
-        LINK_AUTOMATIC = 123
-        LINK_OPTIONAL = 124
-        SAFLinkSecondary = 125
-        SAFLinkAttrClustered = 126
-        SAFLinkAttrDirect = 127
-        SAFLinkAttrMasterDetail = 128
-        SAFLinkAttrOwnDetail = 129
-        SAFAttr_Lookup = 130
-        SAFFieldLinkSLAVE = 131
-        SAFFieldLinkMASTER = 132
-        SAFLinkMember = 133
-        SAFLinkQuery = 134
-        SAFLinkMemberObject = 135
-        SAFObjectType = 136
-        SAF_LinkToID = 137
-        SAF_LinkCanAssign = 138
-        SAF_OBJECTLINK_BACKWARD = 139
-        SAF_OBJECTLINK_CASCADE = 140
-        SAF_OBJECTLINK_FORWARD = 141
-        idlUserIdentity = 142
-        idlMember = 143
-        idlDeep = 144
-        idlUseIDString = 145
-        SAF_LC_FORCEIOIELSE = 146
         LinkClustered = 147
         LinkMembers = 148
         LinkOwned = 149
-        SAFLinkAsCommand = 150
     End Enum
 
     Public Enum SAFFindDirectionEnum
