@@ -679,7 +679,7 @@ Imports System.Runtime.InteropServices
         Return mData.Requery(memberQuery, deep, localQuery)
     End Function
 
-    Private Function Find(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = SAFFindDirectionEnum.findForward) As Boolean Implements SAFTypeLibNET.ISAFObject.Find
+    Private Function Find(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = SAFFindDirectionEnum.SAFFindForward) As Boolean Implements SAFTypeLibNET.ISAFObject.Find
         Return mData.Find(vFind, direction)
     End Function
 

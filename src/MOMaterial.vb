@@ -283,7 +283,7 @@ Public Class MOMaterial
       ISAFObject_Requery = mData.Requery(memberQuery, deep, localQuery)
    End Function
 
-   Private Function ISAFObject_Find(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = SAFSearchFromTop) As Boolean Implements ISAFObject.Find
+   Private Function ISAFObject_Find(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = SAFFindForward) As Boolean Implements ISAFObject.Find
       ISAFObject_Find = mData.Find(vFind, direction)
    End Function
 

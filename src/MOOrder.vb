@@ -35,7 +35,7 @@ Imports Mellaria.SAF.ServFunctions
 
             'validate MOOrder here: a new order may come without a number, which AfterUpdate gives it from its series
             If Not CBool(mData.Attributes(ISAFObjectAttributeEnum.SAFOIsNew)) AndAlso (IsDBNull(mData.Field("SourceDocNo")) OrElse CStr(mData.Field("SourceDocNo")) = "") Then
-                mErrorDescription = mSAFConnect.Parent.Translate("SourceDocNo", SAFLanguageEnum.SAF_lgTranslate, SAFLanguageEnum.SAF_lgDefault) & mSAFConnect.Parent.Translate("Err_MustHaveAValue", SAFLanguageEnum.SAF_lgTranslate, SAFLanguageEnum.SAF_lgDefault)
+                mErrorDescription = mSAFConnect.Parent.Translate("SourceDocNo", SAFLanguageEnum.SAFUserLanguage, SAFLanguageEnum.SAFSystemLanguage) & mSAFConnect.Parent.Translate("Err_MustHaveAValue", SAFLanguageEnum.SAFUserLanguage, SAFLanguageEnum.SAFSystemLanguage)
                 Return False
             End If
 
@@ -54,7 +54,7 @@ Imports Mellaria.SAF.ServFunctions
 
             ' Messages go to mData's attribute, and from there to mErrorDescription below. When the
             ' series check also fails, its message replaces this one.
-            mData.Attributes(ISAFObjectAttributeEnum.SAFErrorDescription) = mSAFConnect.Parent.Translate("Mes_ManufacturingModuleDisabled", SAFLanguageEnum.SAF_lgTranslate, SAFLanguageEnum.SAF_lgDefault)
+            mData.Attributes(ISAFObjectAttributeEnum.SAFErrorDescription) = mSAFConnect.Parent.Translate("Mes_ManufacturingModuleDisabled", SAFLanguageEnum.SAFUserLanguage, SAFLanguageEnum.SAFSystemLanguage)
             varError = True
         End If
 
@@ -63,7 +63,7 @@ Imports Mellaria.SAF.ServFunctions
         If CInt(mData.Field("IDGRDocSeries")) = 0 Then
             Dim varDocSeries As Integer = CInt(mSAFConnect.GetUserOption(mSAFConnect.UserID, "MOOrder", "GRDocSeries", 0, False))
             If varDocSeries = 0 Then
-                mData.Attributes(ISAFObjectAttributeEnum.SAFErrorDescription) = mSAFConnect.Parent.Translate("MOOrder", SAFLanguageEnum.SAF_lgTranslate, SAFLanguageEnum.SAF_lgDefault) & " - " & mSAFConnect.Parent.Translate("Err_DocSeriesMissing", SAFLanguageEnum.SAF_lgTranslate, SAFLanguageEnum.SAF_lgDefault)
+                mData.Attributes(ISAFObjectAttributeEnum.SAFErrorDescription) = mSAFConnect.Parent.Translate("MOOrder", SAFLanguageEnum.SAFUserLanguage, SAFLanguageEnum.SAFSystemLanguage) & " - " & mSAFConnect.Parent.Translate("Err_DocSeriesMissing", SAFLanguageEnum.SAFUserLanguage, SAFLanguageEnum.SAFSystemLanguage)
                 varError = True
             Else
                 mData.Field("IDGRDocSeries") = varDocSeries
@@ -94,13 +94,13 @@ Imports Mellaria.SAF.ServFunctions
         ' An ID of zero means nothing is numbered and ReturnID is not set.
         If varID Then
             Dim varRS As ISAFObject, varSS As ISAFObject
-            varRS = mSAFConnect.Parent.InitObject("SELECT SourceDocNo, IDGRDocSeries, ExpectedDate FROM MOOrder WHERE ID=" & varID, "", "", "", SAFRecordSetType.SAF_rsDynamic)
+            varRS = mSAFConnect.Parent.InitObject("SELECT SourceDocNo, IDGRDocSeries, ExpectedDate FROM MOOrder WHERE ID=" & varID, "", "", "", SAFRecordSetType.SAFForwardRecordSet)
             If Not varRS.EOF Then
                 Dim varIDDocSeries As Integer = CInt(varRS.Field("IDGRDocSeries"))
                 ' Numbering happens only for an order saved with an empty SourceDocNo and a
                 ' non-zero series. An order that already has a number keeps it.
                 If CStr(varRS.Field("SourceDocNo")) = "" And varIDDocSeries <> 0 Then
-                    varSS = mSAFConnect.Parent.InitObject("SELECT BeginPeriod, EndPeriod, EndNum, SDLastNoPrev, SDLastNoNow, SDLastNoNext, DocNoBegin FROM GRDocSeries WHERE ID=" & varIDDocSeries, "", "", "", SAFRecordSetType.SAF_rsDynamic)
+                    varSS = mSAFConnect.Parent.InitObject("SELECT BeginPeriod, EndPeriod, EndNum, SDLastNoPrev, SDLastNoNow, SDLastNoNext, DocNoBegin FROM GRDocSeries WHERE ID=" & varIDDocSeries, "", "", "", SAFRecordSetType.SAFForwardRecordSet)
                     With varSS
                         Dim dDateBegin As Date, dDateEnd As Date, varDocNo As String
                         If Not .EOF Then
@@ -141,7 +141,7 @@ Imports Mellaria.SAF.ServFunctions
                             ' "0042". Once the counter is already above EndNum, the number is
                             ' written without padding. Single quotes in the prefix are doubled so
                             ' they stay inside the N'' literal.
-                            mSAFConnect.ExecuteSQL("UPDATE MOOrder SET SourceDocNo=N'" & Replace(CStr(.Field("DocNoBegin")), "'", "''") & If(CInt(.Field(varDocNo)) > CInt(.Field("EndNum")), CStr(CInt(.Field(varDocNo)) + 1), Format(CInt(.Field(varDocNo)) + 1, New String("0"c, Len(CStr(.Field("EndNum")))))) & "' WHERE ID=" & varID, SQLExecuteEnum.SAF_sqlWithEvents)
+                            mSAFConnect.ExecuteSQL("UPDATE MOOrder SET SourceDocNo=N'" & Replace(CStr(.Field("DocNoBegin")), "'", "''") & If(CInt(.Field(varDocNo)) > CInt(.Field("EndNum")), CStr(CInt(.Field(varDocNo)) + 1), Format(CInt(.Field(varDocNo)) + 1, New String("0"c, Len(CStr(.Field("EndNum")))))) & "' WHERE ID=" & varID, SQLExecuteEnum.sqlExecuteNoRecords)
                             mSAFConnect.CommitTrans(False)
                             varInTrans = False
                         End If
@@ -185,7 +185,7 @@ ExitSub:
     Private Sub GetFiscalDates(ByRef dDateBegin As Date, ByRef dDateEnd As Date)
         Dim varBR As ISAFObject
         dDateBegin = #12/30/1899# : dDateEnd = #12/30/1899#
-        varBR = mSAFConnect.Parent.InitObject("SELECT AccYearBegin FROM BRAccountingYear ORDER BY AccYearBegin DESC", "", "", "", SAFRecordSetType.SAF_rsKeySet)
+        varBR = mSAFConnect.Parent.InitObject("SELECT AccYearBegin FROM BRAccountingYear ORDER BY AccYearBegin DESC", "", "", "", SAFRecordSetType.SAFDynaset)
         With varBR
             If Not .EOF Then
                 dDateEnd = CDate(.Field("AccYearBegin"))
@@ -573,7 +573,7 @@ ExitSub:
     End Function
 
 
-    Private Function Find(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = SAFFindDirectionEnum.SAF_frFirst) As Boolean Implements ISAFObject.Find
+    Private Function Find(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = SAFFindDirectionEnum.SAFFindForward) As Boolean Implements ISAFObject.Find
         Find = mData.Find(vFind, direction)
     End Function
 

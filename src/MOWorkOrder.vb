@@ -99,16 +99,16 @@ Public Class MOWorkOrder
 23:                             Field = "SDLastNoNow"
 24:                         End If
 
-25:                         mSAFConnect.BeginTrans(SAFTransactionType.ttReadCommited)
+25:                         mSAFConnect.BeginTrans(SAFTransactionType.SAF_transNestedTrans)
                             InTrans = True
 
 26:                         mSAFConnect.ExecuteSQL("UPDATE GRDocSeries SET " & Field &
                                 "=case when " & Field & "=0 then case when BeginNum=0 then 1 else BeginNum end else " & Field & "+1 end " &
-                                " WHERE ID=" & IDGRDocSeries, 0)
+                                " WHERE ID=" & IDGRDocSeries, SQLExecuteEnum.SAF_sqlDefault)
 
 27:                         mSAFConnect.ExecuteSQL("UPDATE MOWorkOrder SET SourceDocNo=N'" & Replace(CStr(.Field("DocNoBegin")), "'", "''") &
                                 If(CInt(.Field(Field)) > CInt(.Field("EndNum")), CStr(CInt(.Field(Field)) + 1), Format(CInt(.Field(Field)) + 1, New String("0"c, Len(CStr(.Field("EndNum")))))) &
-                                "' WHERE ID=" & ID, 4)
+                                "' WHERE ID=" & ID, SQLExecuteEnum.sqlExecuteNoRecords)
 
 28:                         mSAFConnect.CommitTrans()
                             InTrans = False
@@ -170,8 +170,8 @@ ErrLabel:
 3:      End If
 
 4:      If Not vCallBack Is Nothing Then
-5:          vCallBack.Notify(1001, enuSAFNotifies.enuSAFNotify1, , 7)
-6:          vCallBack.Notify(1001, enuSAFNotifies.enuSAFNotify2)
+5:          vCallBack.Notify(1001, enuSAFNotifies.Analyzing, , 7)
+6:          vCallBack.Notify(1001, enuSAFNotifies.Executing)
 7:      End If
 
         ' i numbers the cycles of the temporary table. Cycle 1 holds the completed operations of
@@ -213,13 +213,13 @@ ErrLabel:
 
         ' A table left from an earlier run is dropped, and an error here is ignored.
         On Error Resume Next
-22:     mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'" & TableName & "', N'U') IS NOT NULL DROP TABLE " & TableName, 4)
+22:     mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'" & TableName & "', N'U') IS NOT NULL DROP TABLE " & TableName, SQLExecuteEnum.sqlExecuteNoRecords)
         On Error GoTo ErrLabel
 
 23:     mSAFConnect.ExecuteSQL("CREATE TABLE " & TableName & " (ID int identity, cycle int, IDMOCompletion int NULL, IDMOMaterial int NULL, IDMOWorkOrder int NULL, [Status] nvarchar(1) NULL, ExDocType nvarchar(1) NULL, EndDate datetime NULL, Quantity decimal(19, 5) NULL, IDGRArticle int NULL, IDDRStore int NULL, IDGRUnit int NULL, IDGRDocType int NULL, IDGRDocSeries int NULL, IDMOOperation int NULL, IDMOOrder int NULL, OpNo int NULL, NextOpNo int NULL, DocID int NULL, IDMOCompletion2 int NULL)", SQLExecuteEnum.SQLInsUpdDelExec)
 
 24:     If Not vCallBack Is Nothing Then
-25:         vCallBack.Notify(1001, enuSAFNotifies.enuSAFNotify2)
+25:         vCallBack.Notify(1001, enuSAFNotifies.Executing)
 26:     End If
 
 27:     mSAFConnect.ExecuteSQL("insert into " & TableName & " (cycle, IDMOCompletion, IDMOMaterial, IDMOWorkOrder, [Status], ExDocType, EndDate, IDGRArticle, IDDRStore, IDGRUnit, Quantity, IDGRDocType, IDGRDocSeries, IDMOOperation, IDMOOrder, OpNo, NextOpNo, IDMOCompletion2)" & vbCrLf &
@@ -237,7 +237,7 @@ ErrLabel:
             "where T.cycle=" & i, SQLExecuteEnum.SQLInterconnectionExec)
 30:     Next
 31:     If Not vCallBack Is Nothing Then
-32:         vCallBack.Notify(1001, enuSAFNotifies.enuSAFNotify2)
+32:         vCallBack.Notify(1001, enuSAFNotifies.Executing)
 33:     End If
 
 34:     oDoc = mSAFConnect.Parent.InitObject("select count(*) as C from " & TableName & " where [Status]<>N'C'", "", "", "", SAFRecordSetType.SAFSnapshot)
@@ -265,7 +265,7 @@ ErrLabel:
 55:     End If
 
 56:     If Not vCallBack Is Nothing Then
-57:         vCallBack.Notify(1001, enuSAFNotifies.enuSAFNotify2)
+57:         vCallBack.Notify(1001, enuSAFNotifies.Executing)
 58:     End If
 
 59:     oDoc = mSAFConnect.Parent.InitObject("select T.EndDate, T.IDGRDocType, T.IDGRDocSeries, DT.SAFType, DT.DocName, C.ID as IDGRCompany, C.Name, C.LocationAddr" & vbCrLf &
@@ -386,8 +386,8 @@ ErrLabel:
 111:    oDoc = Nothing
 
 112:    If Not vCallBack Is Nothing Then
-113:        vCallBack.Notify(1001, enuSAFNotifies.enuSAFNotify2)
-114:        vCallBack.Notify(1001, enuSAFNotifies.enuSAFNotify2)
+113:        vCallBack.Notify(1001, enuSAFNotifies.Executing)
+114:        vCallBack.Notify(1001, enuSAFNotifies.Executing)
 115:    End If
 
 116:    mSAFConnect.ExecuteSQL("update O" & vbCrLf &
@@ -397,11 +397,11 @@ ErrLabel:
         " and not exists(select * from MOCompletion C with (nolock) where O.ID=C.IDMOWorkOrder and C.[Status]<>N'D')", SQLExecuteEnum.SQLInsUpdDelExec)
 
 117:    If Not vCallBack Is Nothing Then
-118:        vCallBack.Notify(1001, enuSAFNotifies.enuSAFNotify2)
+118:        vCallBack.Notify(1001, enuSAFNotifies.Executing)
 119:    End If
 
 120:    If Trim(TableName) <> "" Then
-121:        mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'" & TableName & "', N'U') IS NOT NULL DROP TABLE " & TableName, 4)
+121:        mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'" & TableName & "', N'U') IS NOT NULL DROP TABLE " & TableName, SQLExecuteEnum.sqlExecuteNoRecords)
 122:    End If
 
 123:    CreateWarehouseDoc = True
@@ -428,12 +428,12 @@ ErrLabel:
 132:    ParamsValue(pParams, "ReturnID") = ParamsValue(pParams, "ID", "1")
 
 133:    If Not vCallBack Is Nothing Then
-134:        vCallBack.Notify(1001, enuSAFNotifies.enuSAFNotify2)
+134:        vCallBack.Notify(1001, enuSAFNotifies.Executing)
 135:        If vFailedMessage <> "" Then
 136:            vCallBack.MsgBox(1001, vFailedMessage, MsgBoxStyle.Information)
 137:            ParamsValue(pParams, "FailedMessage", "1") = vFailedMessage
 138:        End If
-139:        vCallBack.Notify(1001, SAFTypeLibNET.enuSAFNotifies.enuSAFNotifyEnd)
+139:        vCallBack.Notify(1001, SAFTypeLibNET.enuSAFNotifies.Executed)
 140:    End If
     End Function
 
@@ -737,7 +737,7 @@ ErrLabel:
         ISAFObject_Requery = mData.Requery(memberQuery, deep, localQuery)
     End Function
 
-    Private Function ISAFObject_Find(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = 0) As Boolean Implements SAFTypeLibNET.ISAFObject.Find
+    Private Function ISAFObject_Find(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = SAFFindDirectionEnum.SAFFindForward) As Boolean Implements SAFTypeLibNET.ISAFObject.Find
         ISAFObject_Find = mData.Find(vFind, direction)
     End Function
 

@@ -30,10 +30,10 @@ Public Class MPReport
         Dim sError As String = ""
         On Error GoTo handle
         If pParams.Exists("CallBack") Then mCallBack = ParamsValue(pParams, "CallBack")
-        If Not mCallBack Is Nothing Then mCallBack.Notify(1001, enuSAFNotifies.Analizing, , 7)
+        If Not mCallBack Is Nothing Then mCallBack.Notify(1001, enuSAFNotifies.Analyzing, , 7)
         Select Case ParamsCount(pParams, "ID")
             Case Is >= 1
-                mReport = mSAFConnect.Parent.InitObject("SELECT * FROM MPReport WHERE ID=@p0", New Object() {ParamsValue(pParams, "ID", 1)}, , , SAFRecordSetType.LoadRecordSet)
+                mReport = mSAFConnect.Parent.InitObject("SELECT * FROM MPReport WHERE ID=@p0", New Object() {ParamsValue(pParams, "ID", 1)}, , , SAFRecordSetType.SAFSnapshot)
                 vCriteria1 = "" : vCriteria2 = "" : vCriteria3 = "" : vCriteria4 = "" : vCriteria5 = "" : vCriteria6 = "" : vDimensions = "" : vGroup = "" : vWhere = ""
                 With mReport
                     If .EOF Then GoTo handle
@@ -168,7 +168,7 @@ handle:
 
             If Not fInserted Then
                 If sError = "" Then
-                    mCallBack.MsgBox(1001, mSAFConnect.Parent.Translate("Mes_ReportError", SAFLanguageEnum.Español, SAFLanguageEnum.Catalan), MsgBoxStyle.Exclamation)
+                    mCallBack.MsgBox(1001, mSAFConnect.Parent.Translate("Mes_ReportError", SAFLanguageEnum.SAFUserLanguage, SAFLanguageEnum.SAFSystemLanguage), MsgBoxStyle.Exclamation)
                 Else
                     mCallBack.MsgBox(1001, sError, MsgBoxStyle.Exclamation)
                 End If
@@ -191,7 +191,7 @@ handle:
 
     Public Function AfterUpdate(ByRef pParams As ISAFParams)
         Dim mData As ISAFObject
-        mData = mSAFConnect.Parent.InitObject(SAFType, New Object() {ParamsValue(pParams, "ID", 1)}, "ID=@p0", , SAFRecordSetType.UpdateRecordSet)
+        mData = mSAFConnect.Parent.InitObject(SAFType, New Object() {ParamsValue(pParams, "ID", 1)}, "ID=@p0", , SAFRecordSetType.SAFDynaset)
         If FillCodes(mData) Then ParamsValue(pParams, "ReturnID") = mData("ID")
         mData = Nothing
     End Function
@@ -212,7 +212,7 @@ handle:
     Private Function CodeList(ByVal pTable As String, ByVal pIDs As Object) As String
         Dim vCodes As New List(Of String)
         If Trim(pIDs & "") = "" Then Return ""
-        Dim vRS As ISAFObject = mSAFConnect.Parent.InitObject("SELECT ID, Code FROM " & pTable, , , , SAFRecordSetType.LoadRecordSet)
+        Dim vRS As ISAFObject = mSAFConnect.Parent.InitObject("SELECT ID, Code FROM " & pTable, , , , SAFRecordSetType.SAFSnapshot)
         For Each vID As String In Split(IDList(Trim(pIDs)), ",")
             If vRS.Find("ID=" & vID) Then vCodes.Add(vRS("Code"))
         Next
@@ -628,7 +628,7 @@ handle:
     Private Function ISAFObject_Requery(Optional ByVal memberQuery As Boolean = True, Optional ByVal deep As Boolean = False, Optional ByVal localQuery As Boolean = False) As Boolean Implements ISAFObject.Requery
         ISAFObject_Requery = mData.Requery(memberQuery, deep, localQuery)
     End Function
-    Private Function ISAFObject_Find(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = SAFFindDirectionEnum.NoDirection) As Boolean Implements ISAFObject.Find
+    Private Function ISAFObject_Find(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = SAFFindDirectionEnum.SAFFindForward) As Boolean Implements ISAFObject.Find
         ISAFObject_Find = mData.Find(vFind, direction)
     End Function
     Private Function ISAFObject_ChangeStructure(ByVal newFields As ISAFFields) As Boolean Implements ISAFObject.ChangeStructure

@@ -192,7 +192,7 @@ Public Class MPReportDay
 		Requery = mData.Requery(memberQuery, deep, localQuery)
 	End Function
 	
-	Private Function Find(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = 0) As Boolean Implements ISAFObject.Find
+	Private Function Find(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = SAFFindDirectionEnum.SAFFindForward) As Boolean Implements ISAFObject.Find
         Find = mData.Find(vFind, direction)
     End Function
 

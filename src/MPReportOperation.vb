@@ -336,7 +336,7 @@ Public Class MPReportOperation
 
     End Function
 
-    Private Function ISAFObject_Find(vFind As String, Optional direction As SAFFindDirectionEnum = SAFFindDirectionEnum.SAFflFindFirst) As Boolean _
+    Private Function ISAFObject_Find(vFind As String, Optional direction As SAFFindDirectionEnum = SAFFindDirectionEnum.SAFFindForward) As Boolean _
         Implements ISAFObject.Find
 
         ISAFObject_Find = mData.Find(vFind, direction)

@@ -37,7 +37,7 @@ Public Class MRBOM
             If IsDBNull(mData.Field("Code")) OrElse CStr(mData.Field("Code")) = "" Then
                 ' The message is the translated field name followed directly by the translated
                 ' error text, with nothing between them.
-                mErrorDescription = mSAFConnect.Parent.Translate("Code", SAFLanguageEnum.SLNGCurrentLanguage, SAFLanguageEnum.SLNGEditorialLanguage) & mSAFConnect.Parent.Translate("Err_MustHaveAValue", SAFLanguageEnum.SLNGCurrentLanguage, SAFLanguageEnum.SLNGEditorialLanguage)
+                mErrorDescription = mSAFConnect.Parent.Translate("Code", SAFLanguageEnum.SAFUserLanguage, SAFLanguageEnum.SAFSystemLanguage) & mSAFConnect.Parent.Translate("Err_MustHaveAValue", SAFLanguageEnum.SAFUserLanguage, SAFLanguageEnum.SAFSystemLanguage)
                 Return False
             End If
             Return True
@@ -203,7 +203,7 @@ Public Class MRBOM
     Private Function ISAFObject_Requery(Optional memberQuery As Boolean = True, Optional deep As Boolean = False, Optional localQuery As Boolean = False) As Boolean Implements ISAFObject.Requery
         Return mData.Requery(memberQuery, deep, localQuery)
     End Function
-    Private Function ISAFObject_Find(vFind As String, Optional direction As SAFFindDirectionEnum = SAFFindDirectionEnum.NEXT) As Boolean Implements ISAFObject.Find
+    Private Function ISAFObject_Find(vFind As String, Optional direction As SAFFindDirectionEnum = SAFFindDirectionEnum.SAFFindForward) As Boolean Implements ISAFObject.Find
         Return mData.Find(vFind, direction)
     End Function
     Private Function ISAFObject_ChangeStructure(newFields As ISAFFields) As Boolean Implements ISAFObject.ChangeStructure

@@ -473,7 +473,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
     '   Ricerca record (stringa)
     '   Search record (string)
     '----------------------------------------------------------------------------------
-    Private Function Find(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = SAFFindDirectionEnum.SAFFindNext) As Boolean Implements SAFTypeLibNET.ISAFObject.Find
+    Private Function Find(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = SAFFindDirectionEnum.SAFFindForward) As Boolean Implements SAFTypeLibNET.ISAFObject.Find
         '=========================================================================
         '
         '   Codice di Find

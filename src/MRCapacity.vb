@@ -24,7 +24,7 @@ Imports Mellaria.SAF.SAFTypeLibNET
                 ' Both a DB null and an empty string count as a missing code. The message joins
                 ' the translated field label and the translated error text.
                 If (IsDBNull(mData.Field("Code")) OrElse mData.Field("Code") = "") Then
-                    mErrorDescription = mSAFConnect.Parent.Translate("Code", SAFLanguageEnum.SAFTR_ITEM, SAFLanguageEnum.SAFTR_ATTRIBUTE) + mSAFConnect.Parent.Translate("Err_MustHaveAValue", SAFLanguageEnum.SAFTR_ITEM, SAFLanguageEnum.SAFTR_ATTRIBUTE)
+                    mErrorDescription = mSAFConnect.Parent.Translate("Code", SAFLanguageEnum.SAFUserLanguage, SAFLanguageEnum.SAFSystemLanguage) + mSAFConnect.Parent.Translate("Err_MustHaveAValue", SAFLanguageEnum.SAFUserLanguage, SAFLanguageEnum.SAFSystemLanguage)
                     Return False
                 Else
                     Return True
@@ -234,7 +234,7 @@ Imports Mellaria.SAF.SAFTypeLibNET
     Private Function ISAFObject_Requery(Optional ByVal memberQuery As Boolean = True, Optional ByVal deep As Boolean = False, Optional ByVal localQuery As Boolean = False) As Boolean Implements IsafObject.Requery
         ISAFObject_Requery = mData.Requery(memberQuery, deep, localQuery)
     End Function
-    Private Function ISAFObject_Find(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = SAFFindDirectionEnum.SAFFindDown) As Boolean Implements IsafObject.Find
+    Private Function ISAFObject_Find(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = SAFFindDirectionEnum.SAFFindForward) As Boolean Implements IsafObject.Find
         ISAFObject_Find = mData.Find(vFind, direction)
     End Function
     Private Function ISAFObject_ChangeStructure(ByVal newFields As ISAFFields) As Boolean Implements IsafObject.ChangeStructure

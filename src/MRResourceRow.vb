@@ -328,7 +328,7 @@ Public Class MRResourceRow
         mRequery = mData.Requery(memberQuery, deep, localQuery)
     End Function
 
-    Private Function mFind(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = SAFFindDirectionEnum.SAFFindNext) As Boolean Implements ISAFObject.Find
+    Private Function mFind(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = SAFFindDirectionEnum.SAFFindForward) As Boolean Implements ISAFObject.Find
         mFind = mData.Find(vFind, direction)
     End Function
 

@@ -51,7 +51,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             ' Code must be neither DBNull nor empty. The message is the translated field name
             ' followed by the translated error text.
             If IsDBNull(mData.Field("Code")) OrElse mData.Field("Code") = "" Then
-                mErrorDescription = mSAFConnect.Parent.Translate("Code", SAFLanguageEnum.SAFCurrentLanguage, SAFLanguageEnum.SAFMasterLanguage) & mSAFConnect.Parent.Translate("Err_MustHaveAValue", SAFLanguageEnum.SAFCurrentLanguage, SAFLanguageEnum.SAFMasterLanguage)
+                mErrorDescription = mSAFConnect.Parent.Translate("Code", SAFLanguageEnum.SAFUserLanguage, SAFLanguageEnum.SAFSystemLanguage) & mSAFConnect.Parent.Translate("Err_MustHaveAValue", SAFLanguageEnum.SAFUserLanguage, SAFLanguageEnum.SAFSystemLanguage)
                 ISAFObject_IsValid = False
                 Exit Property
             End If
@@ -322,7 +322,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
         ISAFObject_Requery = mData.Requery(memberQuery, deep, localQuery)
     End Function
 
-    Private Function ISAFObject_Find(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = SAFFindDirectionEnum.SAFBackward) As Boolean Implements ISAFObject.Find
+    Private Function ISAFObject_Find(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = SAFFindDirectionEnum.SAFFindForward) As Boolean Implements ISAFObject.Find
         ISAFObject_Find = mData.Find(vFind, direction)
     End Function
 

@@ -247,7 +247,7 @@ Public Class MRRouteArtRel
 		ISAFObject_Requery = mData.Requery(memberQuery, deep, localQuery)
 	End Function
 	
-	Private Function ISAFObject_Find(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = 0) As Boolean Implements ISAFObject.Find
+	Private Function ISAFObject_Find(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = SAFFindDirectionEnum.SAFFindForward) As Boolean Implements ISAFObject.Find
            ISAFObject_Find = mData.Find(vFind, direction)
 	End Function
 	

@@ -44,7 +44,7 @@ Partial Public Class MRWorkCentre
             If (IsDBNull(mData.Field("Code")) OrElse CStr(mData.Field("Code")) = "") Then
                 ' The message is the translated field label followed directly by the translated
                 ' error text, with no separator added.
-                mErrorDescription = mSAFConnect.Parent.Translate("Code", SAFLanguageEnum.SAFLANGUAGE_SYSTEM_MESSAGES, SAFLanguageEnum.SAFLANGUAGE_CURRENT) & mSAFConnect.Parent.Translate("Err_MustHaveAValue", SAFLanguageEnum.SAFLANGUAGE_SYSTEM_MESSAGES, SAFLanguageEnum.SAFLANGUAGE_CURRENT)
+                mErrorDescription = mSAFConnect.Parent.Translate("Code", SAFLanguageEnum.SAFUserLanguage, SAFLanguageEnum.SAFSystemLanguage) & mSAFConnect.Parent.Translate("Err_MustHaveAValue", SAFLanguageEnum.SAFUserLanguage, SAFLanguageEnum.SAFSystemLanguage)
                 Return False
             End If
 
@@ -389,7 +389,7 @@ Partial Public Class MRWorkCentre
         Return mData.Requery(memberQuery, deep, localQuery)
     End Function
 
-    Private Function MellaRia_ISAFObject_Find(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = SAFTypeLibNET.SAFFindDirectionEnum.SAF_FINDFIRST) As Boolean _
+    Private Function MellaRia_ISAFObject_Find(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = SAFTypeLibNET.SAFFindDirectionEnum.SAFFindForward) As Boolean _
      Implements Mellaria.SAF.SAFTypeLibNET.ISAFObject.Find
         Return mData.Find(vFind, direction)
     End Function

@@ -472,7 +472,7 @@ Public Class MRWorkCentreOp
         Return mData.Requery(memberQuery, deep, localQuery)
     End Function
 
-    Function ISAFObject_Find(ByVal vFind As String, Optional ByVal direction As Mellaria.SAF.SAFTypeLibNET.SAFFindDirectionEnum = 0) As Boolean Implements ISAFObject.Find
+    Function ISAFObject_Find(ByVal vFind As String, Optional ByVal direction As Mellaria.SAF.SAFTypeLibNET.SAFFindDirectionEnum = SAFFindDirectionEnum.SAFFindForward) As Boolean Implements ISAFObject.Find
         Return mData.Find(vFind, direction)
     End Function
 

@@ -48,11 +48,11 @@ Imports Mellaria.SAF.ServFunctions
             If IsDBNull(mData.Field("Code")) OrElse mData.Field("Code") = "" Then
                 ' The message is the translated field name followed directly by the translated
                 ' suffix, with no separator added here.
-                mErrorDescription = mSAFConnect.Parent.Translate("Code", SAFLanguageEnum.SAF_SL_ENGLISH, SAFLanguageEnum.SAF_SL_NATIVE) & mSAFConnect.Parent.Translate("Err_MustHaveAValue", SAFLanguageEnum.SAF_SL_ENGLISH, SAFLanguageEnum.SAF_SL_NATIVE)
+                mErrorDescription = mSAFConnect.Parent.Translate("Code", SAFLanguageEnum.SAFUserLanguage, SAFLanguageEnum.SAFSystemLanguage) & mSAFConnect.Parent.Translate("Err_MustHaveAValue", SAFLanguageEnum.SAFUserLanguage, SAFLanguageEnum.SAFSystemLanguage)
                 Return False
             End If
             If IsDBNull(mData.Field("Code")) OrElse mData.Field("Code") = "" Then
-                mErrorDescription = mSAFConnect.Parent.Translate("Code", SAFLanguageEnum.SAF_SL_ENGLISH, SAFLanguageEnum.SAF_SL_NATIVE) & mSAFConnect.Parent.Translate("Err_MustHaveAValue", SAFLanguageEnum.SAF_SL_ENGLISH, SAFLanguageEnum.SAF_SL_NATIVE)
+                mErrorDescription = mSAFConnect.Parent.Translate("Code", SAFLanguageEnum.SAFUserLanguage, SAFLanguageEnum.SAFSystemLanguage) & mSAFConnect.Parent.Translate("Err_MustHaveAValue", SAFLanguageEnum.SAFUserLanguage, SAFLanguageEnum.SAFSystemLanguage)
                 Return False
             End If
             Return True
@@ -253,7 +253,7 @@ Imports Mellaria.SAF.ServFunctions
         Return mData.Requery(memberQuery, deep, localQuery)
     End Function
 
-    Private Function ISAFObject_Find(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = 0) As Boolean Implements ISAFObject.Find
+    Private Function ISAFObject_Find(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = SAFFindDirectionEnum.SAFFindForward) As Boolean Implements ISAFObject.Find
         Return mData.Find(vFind, direction)
     End Function
 

@@ -101,33 +101,17 @@ Namespace Mellaria.SAF.SAFTypeLibNET
     End Enum
 
     Public Enum SAFFindDirectionEnum
-        findForward = 0
-        SAFFindNext = 0
-        SAF_frFirst = 0
-        NoDirection = 0
-        SAFflFindFirst = 0
         SAFFindForward = 0
-        [NEXT] = 0
-        SAFFindDown = 0
-        SAFFindFirst = 0
-        SAFBackward = 0
-        SAF_FINDFIRST = 0
-        SAFSearchFromTop = 0
     End Enum
 
     Public Enum SAFRecordSetType
-        SAF_rsDynamic = 100
-        SAF_rsKeySet = 101
         SAFForwardRecordSet = 102
         SAFDynaset = 103
         SAFSnapshot = 104
-        LoadRecordSet = 105
-        UpdateRecordSet = 106
     End Enum
 
     Public Enum SAFTransactionType
         SAF_transNestedTrans = 100
-        ttReadCommited = 101
     End Enum
 
     Public Enum SAFServerAttributeEnum
@@ -140,22 +124,8 @@ Namespace Mellaria.SAF.SAFTypeLibNET
     End Enum
 
     Public Enum SAFLanguageEnum
-        SAF_lgTranslate = 100
-        SAF_lgDefault = 101
         SAFUserLanguage = 102
         SAFSystemLanguage = 103
-        Español = 104
-        Catalan = 105
-        SLNGCurrentLanguage = 106
-        SLNGEditorialLanguage = 107
-        SAFTR_ITEM = 108
-        SAFTR_ATTRIBUTE = 109
-        SAFCurrentLanguage = 110
-        SAFMasterLanguage = 111
-        SAFLANGUAGE_SYSTEM_MESSAGES = 112
-        SAFLANGUAGE_CURRENT = 113
-        SAF_SL_ENGLISH = 114
-        SAF_SL_NATIVE = 115
     End Enum
 
     Public Enum DBTypeEnum
@@ -180,10 +150,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
     End Enum
 
     Public Enum enuSAFNotifies
-        enuSAFNotify1 = 100
-        enuSAFNotify2 = 101
-        enuSAFNotifyEnd = 102
-        Analizing = 103
+        Analyzing = 103
         Executing = 104
         Executed = 105
     End Enum
@@ -191,7 +158,6 @@ Namespace Mellaria.SAF.SAFTypeLibNET
     Public Enum SQLExecuteEnum
         sqlExecuteNoRecords = 4
         SAF_sqlDefault = 0
-        SAF_sqlWithEvents = 4
         SQLInsUpdDelExec = 100
         SQLInterconnectionExec = 101
         ieAdoExecute = 102

@@ -170,7 +170,7 @@ Namespace Mellaria.SAF.Server
 
         ''' <summary>Criteria "Field=Value" (Value may be quoted), searched from the first row, or
         ''' from the row after the current one for a direction other than 0.</summary>
-        Public Function Find(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = 0) As Boolean Implements ISAFObject.Find
+        Public Function Find(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = SAFFindDirectionEnum.SAFFindForward) As Boolean Implements ISAFObject.Find
             Dim parts() As String = vFind.Split("="c, 2)
             Dim name As String = parts(0).Trim()
             Dim value As String = parts(1).Trim().Trim("'"c)

@@ -27,7 +27,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         Function NextRec() As Boolean
         ReadOnly Property Count() As Integer
         Function Requery(Optional ByVal memberQuery As Boolean = True, Optional ByVal deep As Boolean = False, Optional ByVal localQuery As Boolean = False) As Boolean
-        Function Find(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = 0) As Boolean
+        Function Find(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = SAFFindDirectionEnum.SAFFindForward) As Boolean
         Function ChangeStructure(ByVal newFields As ISAFFields) As Boolean
         ReadOnly Property LinkProperty() As ISAFProperty
         Function GetRows(Optional ByVal rows As Integer = -1, Optional ByVal start As Object = Nothing, Optional ByVal fields As Object = Nothing, Optional ByVal includeBookmarks As Boolean = True) As Object

@@ -165,8 +165,8 @@ Public Class CommandTests
         Assert.True(CBool(r.Result))
         Assert.Equal(1, CInt(ParamsValue(r.Params, "ReturnID")))
         Assert.Empty(cb.Messages)
-        Assert.Equal(enuSAFNotifies.enuSAFNotify1, cb.Notifies.First())
-        Assert.Equal(enuSAFNotifies.enuSAFNotifyEnd, cb.Notifies.Last())
+        Assert.Equal(enuSAFNotifies.Analyzing, cb.Notifies.First())
+        Assert.Equal(enuSAFNotifies.Executed, cb.Notifies.Last())
         Assert.Equal("ID=1 IDGRProject=0 IDGRCompany=1 DocDate=2024-06-03 DealDate=2024-06-03 IDEREmployee=7 IDSAFUser=1 IDGRDocType=1 IDGRDocSeries=1 IDGRCurrency=0 IDPartner=1 PartnerName=Own PartnerAddr=Street 1",
                      Lines(s, "SELECT * FROM GDocument"), ignoreCase:=True)
         ' The output row first, then the material rows tied to it.
