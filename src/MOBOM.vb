@@ -20,7 +20,6 @@ Imports Mellaria.SAF.ServFunctions
     ''' mSAFConnect must already be set.
     ''' </summary>
     Private Function ISAFObject_Execute(ByVal name As String, Optional ByRef params As ISAFParams = Nothing, Optional ByVal pID As Integer = 0) As Object Implements ISAFObject.Execute
-        Dim vName As String
         If params Is Nothing Then
             params = mSAFConnect.parent.newISAFParams
             ' An Integer in a condition is true for any non-zero value. So 0 means no ID is
@@ -31,7 +30,6 @@ Imports Mellaria.SAF.ServFunctions
                 SAFServFunctions.ParamsValue(params, New String() {"ID", "1"}) = pID
             End If
         End If
-        vName = name
         ISAFObject_Execute = mData.Execute(name, params)
     End Function
 

@@ -444,16 +444,11 @@ Public Class MOCompletion
     End Function
 
     Private Function AddNew() As Boolean Implements SAFTypeLibNET.ISAFObject.AddNew
-        Dim result As Boolean = False
-        result = mData.AddNew
-        Return result
+        Return mData.AddNew
     End Function
 
     Private Function Update() As Boolean Implements SAFTypeLibNET.ISAFObject.Update
-        Dim result As Boolean = False
-        result = mData.Update
-
-        Return result
+        Return mData.Update
     End Function
     Private Function CancelUpdate() As Boolean Implements SAFTypeLibNET.ISAFObject.CancelUpdate
         Return mData.CancelUpdate

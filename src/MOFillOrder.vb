@@ -42,7 +42,6 @@ Imports System.Runtime.InteropServices
     ''' </summary>
     Function UpdateTableStruc(ByRef pParams As ISAFParams) As Object
         Dim myDate As Date
-        Dim RetVal As Object = Nothing
 
         ' CInt rounds the stored value to a whole day before conversion, so any time-of-day part
         ' of the option is lost.
@@ -69,8 +68,8 @@ Imports System.Runtime.InteropServices
         ' happened. Its return value is discarded.
         mData.Execute("UpdateTableStruc", pParams)
 
-        ' RetVal is never assigned, so callers always receive Nothing.
-        Return RetVal
+        ' Callers always receive Nothing.
+        Return Nothing
     End Function
 
     Private Function NewDatabaseTable(ByVal pParams As ISAFParams) As ISAFObject
@@ -630,15 +629,11 @@ Imports System.Runtime.InteropServices
     End Function
 
     Private Function AddNew() As Boolean Implements SAFTypeLibNET.ISAFObject.AddNew
-        Dim Ret As Boolean
-        Ret = mData.AddNew()
-        Return Ret
+        Return mData.AddNew()
     End Function
 
     Private Function Update() As Boolean Implements SAFTypeLibNET.ISAFObject.Update
-        Dim Ret As Boolean
-        Ret = mData.Update()
-        Return Ret
+        Return mData.Update()
     End Function
 
     Private Function CancelUpdate() As Boolean Implements SAFTypeLibNET.ISAFObject.CancelUpdate

@@ -39,7 +39,6 @@ Public Class MOMaterial
             SAFServFunctions.ParamsValue(params, "ID", "1") = pID
          End If
       End If
-      Dim s As String = name
       ISAFObject_Execute = mData.Execute(name, params)
    End Function
 
@@ -233,15 +232,11 @@ Public Class MOMaterial
    End Function
 
    Private Function ISAFObject_AddNew() As Boolean Implements ISAFObject.AddNew
-      Dim bRet As Boolean
-      bRet = mData.AddNew()
-      ISAFObject_AddNew = bRet
+      ISAFObject_AddNew = mData.AddNew()
    End Function
 
    Private Function ISAFObject_Update() As Boolean Implements ISAFObject.Update
-      Dim bRet As Boolean
-      bRet = mData.Update()
-      ISAFObject_Update = bRet
+      ISAFObject_Update = mData.Update()
    End Function
 
    Private Function ISAFObject_CancelUpdate() As Boolean Implements ISAFObject.CancelUpdate

@@ -22,7 +22,6 @@ Imports Mellaria.SAF.ServFunctions
             params = mSAFConnect.Parent.newISAFParams()
             If pID <> 0 Then SAFServFunctions.ParamsValue(params, "ID", "1") = pID
         End If
-        Dim payload = name
         Return mData.Execute(name, params)
     End Function
     ''' <summary>
@@ -460,12 +459,10 @@ Imports Mellaria.SAF.ServFunctions
         Return mData.Init()
     End Function
     Private Function ISAFObject_AddNew() As Boolean Implements ISAFObject.AddNew
-        Dim ret = mData.AddNew()
-        Return ret
+        Return mData.AddNew()
     End Function
     Private Function ISAFObject_Update() As Boolean Implements ISAFObject.Update
-        Dim ret = mData.Update()
-        Return ret
+        Return mData.Update()
     End Function
     Private Function ISAFObject_CancelUpdate() As Boolean Implements ISAFObject.CancelUpdate
         Return mData.CancelUpdate()
@@ -546,7 +543,7 @@ Imports Mellaria.SAF.ServFunctions
                     mData.Attributes(ISAFObjectAttributeEnum.SAF_FORCE_LINK) = True
                     Dim i = InStr(1, pIndex, ".")
                     Dim obj As ISAFObject
-                    obj = CType(mData.Field((Left(pIndex, i - 1))), ISAFObject)
+                    obj = mData.Field(Left(pIndex, i - 1))
                     obj.Field(Mid(pIndex, i + 1)) = value
                 Else
                     mData.Field(pIndex) = value

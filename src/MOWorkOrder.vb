@@ -688,15 +688,11 @@ ErrLabel:
     End Function
 
     Private Function ISAFObject_AddNew() As Boolean Implements SAFTypeLibNET.ISAFObject.AddNew
-        Dim AddNew As Boolean
-        AddNew = mData.AddNew()
-        Return AddNew
+        Return mData.AddNew()
     End Function
 
     Private Function ISAFObject_Update() As Boolean Implements SAFTypeLibNET.ISAFObject.Update
-        Dim Update As Boolean
-        Update = mData.Update()
-        Return Update
+        Return mData.Update()
     End Function
 
     Private Function ISAFObject_CancelUpdate() As Boolean Implements SAFTypeLibNET.ISAFObject.CancelUpdate

@@ -28,7 +28,6 @@ Public Class MPReportDay
 			params = mSAFConnect.Parent.newISAFParams
 			If pID <> 0 Then SAFServFunctions.ParamsValue(params, "ID", "1") = pID
 		End If
-		Dim we As String = name
 		Return mData.Execute(name, params)
 	End Function
 	

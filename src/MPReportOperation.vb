@@ -37,8 +37,6 @@ Public Class MPReportOperation
 	        End If
 	    End If
 	        
-	    Dim funcName As String = name
-
 	    '----- Standard Case -----
 	    ISAFObject_Execute = mData.Execute(name, params, 0)
 

@@ -53,8 +53,6 @@ Public Class MRBOM
 
 		End If
 
-		Dim s As String = name
-
 		Return mData.Execute(name, params)
 	End Function
 

@@ -305,13 +305,9 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
         '   AddNew code
         '
         '=========================================================================
-        Dim retval As Boolean
-
         ' The engine's result is returned as is, with no checks of its own. Update and the other
         ' record operations work the same way.
-        retval = mData.AddNew
-
-        AddNew = retval
+        AddNew = mData.AddNew
     End Function
 
     '----------------------------------------------------------------------------------
@@ -325,11 +321,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
         '   Update code
         '
         '=========================================================================
-        Dim retval As Boolean
-
-        retval = mData.Update
-
-        Update = retval
+        Update = mData.Update
     End Function
 
     '----------------------------------------------------------------------------------

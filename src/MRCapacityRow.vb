@@ -30,7 +30,6 @@ Public Class MRCapacityRow
             If pID Then ParamsValue(params, "ID", 1) = pID
         End If
 
-        Dim fName As String = name
         Return mData.Execute(name, params)
     End Function
 
@@ -234,13 +233,11 @@ Public Class MRCapacityRow
     End Function
 
     Private Function ISAFObject_AddNew() As Boolean Implements ISAFObject.AddNew
-        Dim ret = mData.AddNew()
-        Return ret
+        Return mData.AddNew()
     End Function
 
     Private Function ISAFObject_Update() As Boolean Implements ISAFObject.Update
-        Dim ret = mData.Update()
-        Return ret
+        Return mData.Update()
     End Function
 
     Private Function ISAFObject_CancelUpdate() As Boolean Implements ISAFObject.CancelUpdate

@@ -38,8 +38,6 @@ Public Class MROperation
             End If
         End If
 
-        Dim method_ As String = name
-
         Return mData.Execute(name, params)
     End Function
 
@@ -415,13 +413,11 @@ Public Class MROperation
     End Function
 
     Private Function ISAFObject_AddNew() As Boolean Implements ISAFObject.AddNew
-        Dim ret_val As Boolean = mData.AddNew
-        Return ret_val
+        Return mData.AddNew
     End Function
 
     Private Function ISAFObject_Update() As Boolean Implements ISAFObject.Update
-        Dim ret_val As Boolean = mData.Update
-        Return ret_val
+        Return mData.Update
     End Function
 
     Private Function ISAFObject_CancelUpdate() As Boolean Implements ISAFObject.CancelUpdate
@@ -500,7 +496,7 @@ Public Class MROperation
                 ' further dots are left to that object's own Field.
                 mData.Attributes(ISAFObjectAttributeEnum.SAF_FORCE_LINK) = True
                 Dim p As Integer = InStr(1, pIndex, ".")
-                Dim bk As ISAFObject = CType(mData.Field(Left(pIndex, p - 1)), ISAFObject)
+                Dim bk As ISAFObject = mData.Field(Left(pIndex, p - 1))
                 bk.Field(Mid(pIndex, p + 1)) = value
             Else
                 mData.Field(pIndex) = value

@@ -37,7 +37,7 @@ Imports Mellaria.SAF.SAFParamsTypeLib
           ' Only Code is tested here; NAME and DXCODE are flagged required but are not checked by
           ' this property.
           If IsDBNull(mData.Field("Code")) OrElse CStr(mData.Field("Code")) = "" Then
-            mErrorDescription = CStr(mSAFConnect.Parent.Translate("Code")) & _
+            mErrorDescription = mSAFConnect.Parent.Translate("Code") & _
                 mSAFConnect.Parent.Translate("Err_MustHaveAValue")
             Return False
           End If

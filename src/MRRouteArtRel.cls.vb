@@ -32,9 +32,6 @@ Public Class MRRouteArtRel
 		SAFServFunctions.ParamsValue(params, "ID", "1") = pID
 	    End If
 	End If
-	Dim methodName As String
-
-	    methodName = name
 		
 		Return mData.Execute(name, params)
 	

@@ -299,9 +299,7 @@ Partial Public Class MRWorkCentre
 
     Private Function MellaRia_ISAFObject_AddNew() As Boolean _
      Implements Mellaria.SAF.SAFTypeLibNET.ISAFObject.AddNew
-        Dim ret As Boolean
-        ret = mData.AddNew()
-        Return ret
+        Return mData.AddNew()
     End Function
 
     Private Function MellaRia_ISAFObject_Update() As Boolean _
@@ -320,14 +318,13 @@ Partial Public Class MRWorkCentre
         ' And 5 gives 5. A value of 5 without the bit becomes 261 after Xor, and 5 And 261 is
         ' still 5.
         mData.Field("SYS_FLAGS") = CInt(mData.Field("SYS_FLAGS")) And (CInt(mData.Field("SYS_FLAGS")) Xor 256) '0x0100
-        Dim ret As Boolean
         Dim fieldName As String
 
         ' A non-empty result names a clashing unique field. In that case the edit is cancelled and
         ' mData.Update is never called. DXCode, TS and SYS_FLAGS were already assigned above,
         ' before this check.
         fieldName = CheckUniqueFields(mData)
-        If (CStr(fieldName) <> "") Then
+        If (fieldName <> "") Then
             ' The unique-field clash ends the update here. The rollback flag is then reset and the
             ' error text set.
             MellaRia_ISAFObject_CancelUpdate()
@@ -338,8 +335,7 @@ Partial Public Class MRWorkCentre
             Return False
         End If
 
-        ret = mData.Update()
-        Return ret
+        Return mData.Update()
     End Function
 
     Private Function MellaRia_ISAFObject_CancelUpdate() As Boolean _

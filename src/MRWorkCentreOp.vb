@@ -59,7 +59,6 @@ Public Class MRWorkCentreOp
     End Property
 
    Function ISAFObject_Execute(ByVal name As String, Optional ByRef params As Mellaria.SAF.SAFParamsTypeLib.ISAFParams = Nothing, Optional ByVal pID As Integer = 0) As Object Implements Mellaria.SAF.SAFTypeLibNET.ISAFObject.Execute
-        Dim pName As String
 
         ' Because params is ByRef, the params object created here is also handed back to the
         ' caller.
@@ -71,8 +70,6 @@ Public Class MRWorkCentreOp
                 SAFServFunctions.ParamsValue(params, "ID", "1") = pID
             End If
         End If
-
-        pName = name
 
         ' The base call always receives 0 as its ID, so an ID reaches it only through params.
         Return mData.Execute(name, params, 0)
@@ -407,8 +404,7 @@ Public Class MRWorkCentreOp
     End Function
 
     Function ISAFObject_AddNew() As Boolean Implements ISAFObject.AddNew
-        Dim    r as boolean    =    mData.AddNew
-        Return r
+        Return mData.AddNew
     End Function
 
     Function ISAFObject_Update() As Boolean Implements ISAFObject.Update
@@ -552,13 +548,13 @@ Public Class MRWorkCentreOp
 
     ReadOnly Property ISAFObject_BOF() As Boolean Implements ISAFObject.BOF
         Get
-            Return CBool(mData.BOF())
+            Return mData.BOF()
         End Get
     End Property
 
     ReadOnly Property ISAFObject_EOF() As Boolean Implements ISAFObject.EOF
         Get
-            Return CBool(mData.EOF())
+            Return mData.EOF()
         End Get
     End Property
 
@@ -613,7 +609,7 @@ Public Class MRWorkCentreOp
 
 
                 Case SAF.SAFTypeLibNET.ISAFObjectAttributeEnum.isafObjectAttributePartialObject
-                    Return CBool(False)
+                    Return False
 
 
                 Case SAF.SAFTypeLibNET.ISAFObjectAttributeEnum.isafObjectRegisterFlags
@@ -670,7 +666,7 @@ Public Class MRWorkCentreOp
             Return mParent
         End Get
         Set(ByVal value As SAFTypeLibNET.ISAFObject)
-            mParent = CType(value, Mellaria.SAF.SAFTypeLibNET.ISAFObject)
+            mParent = value
         End Set
     End Property
 

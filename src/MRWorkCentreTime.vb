@@ -68,7 +68,6 @@ Imports Mellaria.SAF.ServFunctions
             ' non-zero. When the caller supplies params, pID is ignored.
             If pID <> 0 Then SAFServFunctions.ParamsValue(params, New String() {"ID", "1"}) = pID
         End If
-        Dim operation As String = name
         Return mData.Execute(name, params)
     End Function
 
