@@ -359,21 +359,21 @@ Imports Mellaria.SAF.ServFunctions
     ''' </summary>
     Private Property ISAFObject_Attributes(ByVal index As ISAFObjectAttributeEnum) As Object Implements ISAFObject.Attributes
         Get
-            Dim rules As ISAFParams
+            Dim params As ISAFParams
             Select Case index
                 ' A new params object is built on every read. Its three secondary index entries
                 ' match the fields marked IndexTypeEnum.SAFNormalIndex in InitFields. IDGRUNIT and
                 ' IDDRSTORE get no index entry.
                 Case ISAFObjectAttributeEnum.SAF_INDEXES
-                    rules = mSAFConnect.Parent.newISAFParams()
-                    SAFServFunctions.ParamsValue(rules, New String() {"Clustered"}) = "ID"
-                    SAFServFunctions.ParamsValue(rules, New String() {"Primary"}) = "ID"
+                    params = mSAFConnect.Parent.newISAFParams()
+                    SAFServFunctions.ParamsValue(params, New String() {"Clustered"}) = "ID"
+                    SAFServFunctions.ParamsValue(params, New String() {"Primary"}) = "ID"
                     ' The index names and field names are literal strings. A field renamed in
                     ' InitFields must be renamed here as well.
-                    SAFServFunctions.ParamsValue(rules, New String() {"I_MOBOM_IDMOOPERATION", "Field_1"}) = "IDMOOPERATION"
-                    SAFServFunctions.ParamsValue(rules, New String() {"I_MOBOM_IDGRARTICLECAT", "Field_1"}) = "IDGRARTICLECAT"
-                    SAFServFunctions.ParamsValue(rules, New String() {"I_MOBOM_IDGRARTICLE", "Field_1"}) = "IDGRARTICLE"
-                    ISAFObject_Attributes = rules
+                    SAFServFunctions.ParamsValue(params, New String() {"I_MOBOM_IDMOOPERATION", "Field_1"}) = "IDMOOPERATION"
+                    SAFServFunctions.ParamsValue(params, New String() {"I_MOBOM_IDGRARTICLECAT", "Field_1"}) = "IDGRARTICLECAT"
+                    SAFServFunctions.ParamsValue(params, New String() {"I_MOBOM_IDGRARTICLE", "Field_1"}) = "IDGRARTICLE"
+                    ISAFObject_Attributes = params
                 Case ISAFObjectAttributeEnum.SAFErrorDescription
                     ISAFObject_Attributes = mErrorDescription
                 Case ISAFObjectAttributeEnum.DeleteOnCascade

@@ -571,11 +571,11 @@ Public Class MOCompletion
                     ' For example, "MOOPERATION.CODE": pdot = 12, Left(…, 11) = "MOOPERATION",
                     ' Mid(…, 13) = "CODE". For "A.B.C" the sub-path "B.C" is passed on to A.
                     Dim pdot As Integer = InStr(1, pIndex, ".")
-                    Dim o As SAFTypeLibNET.ISAFObject
+                    Dim objLink As SAFTypeLibNET.ISAFObject
                     ' If the linked record is absent and this yields Nothing, the next line
                     ' throws.
-                    o = mData.Field(Left(pIndex, pdot - 1))
-                    o.Field(Mid(pIndex, pdot + 1)) = value
+                    objLink = mData.Field(Left(pIndex, pdot - 1))
+                    objLink.Field(Mid(pIndex, pdot + 1)) = value
                 Else
                     'will throw an error if pIndex is a navigation pattern and mData is the Proxy
                     mData.Field(pIndex) = value
@@ -674,14 +674,14 @@ Public Class MOCompletion
                     Return params
 
                 Case SAFTypeLibNET.ISAFObjectAttributeEnum.SAFRelations
-                    Dim obj As Object(,)
+                    Dim relations As Object(,)
                     ' Bounds (0, 2) give one row and three columns: the collection object name,
                     ' its foreign key field back to this record, and a False flag.
-                    obj = New Object(0, 2) {}
-                    obj(0, 0) = "MOMaterial"
-                    obj(0, 1) = "IDMOCOMPLETION"
-                    obj(0, 2) = False
-                    Return obj
+                    relations = New Object(0, 2) {}
+                    relations(0, 0) = "MOMaterial"
+                    relations(0, 1) = "IDMOCOMPLETION"
+                    relations(0, 2) = False
+                    Return relations
 
                 Case SAFTypeLibNET.ISAFObjectAttributeEnum.SAFErrorDescription
                     Return mErrorDescription

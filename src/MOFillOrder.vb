@@ -41,17 +41,17 @@ Imports System.Runtime.InteropServices
     ''' Purpose: This function is used to update the table's structure
     ''' </summary>
     Function UpdateTableStruc(ByRef pParams As ISAFParams) As Object
-        Dim myDate As Date
+        Dim lastStrucChange As Date
 
         ' CInt rounds the stored value to a whole day before conversion, so any time-of-day part
         ' of the option is lost.
-        myDate = Date.FromOADate(CInt(mSAFConnect.GetOption(IDOpt:=0, Section:="Database", Entry:="LastStrucChange", _
+        lastStrucChange = Date.FromOADate(CInt(mSAFConnect.GetOption(IDOpt:=0, Section:="Database", Entry:="LastStrucChange", _
                 DefVal:=0, NoDefaultInit:=False)))
         ' The structure change date read above must lie strictly between the two bounds. An option
         ' value of 0, the default, converts to a date below the lower bound, so a database with no
         ' recorded change never has its table dropped. The lowest value that passes is 3, because
         ' FromOADate(2) is exactly the lower bound and the test is strict.
-        If myDate > #1/1/1900# And myDate < #7/10/2012# Then
+        If lastStrucChange > #1/1/1900# And lastStrucChange < #7/10/2012# Then
             ' Option Compare Text makes this comparison case-insensitive, so "update_table" also
             ' triggers the drop.
             If CStr(ParamsValue(pParams, "Action")) = "Update_Table" Then
@@ -713,14 +713,14 @@ Imports System.Runtime.InteropServices
                 ' This attribute is set on mData before the link field is read and is left set
                 ' afterwards.
                 mData.Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.SAF_FORCE_LINK) = True
-                ' The name is split at its first dot. For "WORKER.NAME", Index is 7, the link
+                ' The name is split at its first dot. For "WORKER.NAME", pos is 7, the link
                 ' field is "WORKER" (Left 6) and the target is "NAME" (Mid from 8). For "A.B.C",
                 ' the remainder "B.C" is passed on to the linked object.
-                Dim Index As Integer = InStr(1, pIndex, ".")
+                Dim pos As Integer = InStr(1, pIndex, ".")
                 ' The prefix must name an Object link field. A plain field fails the cast, and an
-                ' empty link leaves Ref as Nothing.
-                Dim Ref As ISAFObject = CType(mData.Field(Left(pIndex, Index - 1)), ISAFObject)
-                Ref.Field(Mid(pIndex, Index + 1)) = Value
+                ' empty link leaves objLink as Nothing.
+                Dim objLink As ISAFObject = CType(mData.Field(Left(pIndex, pos - 1)), ISAFObject)
+                objLink.Field(Mid(pIndex, pos + 1)) = Value
             Else
                 mData.Field(pIndex) = Value
                 Exit Property
@@ -771,20 +771,20 @@ Imports System.Runtime.InteropServices
     Private ReadOnly Property IsValid() As Boolean Implements SAFTypeLibNET.ISAFObject.IsValid
         Get
             'Next line should find out if the record is valid.
-            Dim iRet As Boolean = mData.IsValid
+            Dim result As Boolean = mData.IsValid
 
-            If iRet = False Then
+            If result = False Then
                 ' The engine's error text is copied so that SAFErrorDescription can report it. A
                 ' later valid check does not clear it, so the text holds the last failure.
                 mErrorDescription = CStr(mData.Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.SAFErrorDescription))
                 Return False
             End If
 
-            ' iRet is already True at this point, so both branches return True.
+            ' result is already True at this point, so both branches return True.
             If mData.EOF() Then
                 Return True
             Else
-                Return iRet
+                Return result
             End If
         End Get
     End Property
@@ -866,8 +866,8 @@ Imports System.Runtime.InteropServices
         Get
             Return mSAFConnect
         End Get
-        Set(ByVal s As ISAFConnect)
-            mSAFConnect = s
+        Set(ByVal Value As ISAFConnect)
+            mSAFConnect = Value
             If mData Is Nothing Then
                 mData = mSAFConnect.GetISAFObjectImpl()
                 ' Parent and SAFConnect are set on mData before InitFields, which reads
@@ -886,8 +886,8 @@ Imports System.Runtime.InteropServices
         Get
             Return mParent
         End Get
-        Set(ByVal ParentInput As SAFTypeLibNET.ISAFObject)
-            mParent = ParentInput
+        Set(ByVal Value As SAFTypeLibNET.ISAFObject)
+            mParent = Value
         End Set
     End Property
 #End Region

@@ -313,14 +313,14 @@ Public Class MOMaterial
             mData.Field(pIndex) = Value
          Else
             ' A dotted name writes into a linked object. Only the first dot splits it:
-            ' "GRUNIT.NAME" gives dotPos 7, so NAME is set on field GRUNIT, while "A.B.C" passes
+            ' "GRUNIT.NAME" gives pos 7, so NAME is set on field GRUNIT, while "A.B.C" passes
             ' "B.C" on to A. The part before the dot must hold an ISAFObject, or the cast fails.
             If InStr(1, pIndex, ".") > 0 Then
                'PR a sub-attribute
                mData.Attributes(SAF_FORCE_LINK) = True
-               Dim dotPos = InStr(1, pIndex, ".")
-               Dim obj As ISAFObject = mData.Field(Left(pIndex, dotPos - 1))
-               obj.Field(Mid(pIndex, dotPos + 1)) = Value
+               Dim pos = InStr(1, pIndex, ".")
+               Dim objLink As ISAFObject = mData.Field(Left(pIndex, pos - 1))
+               objLink.Field(Mid(pIndex, pos + 1)) = Value
             Else
                mData.Field(pIndex) = Value
             End If
@@ -396,19 +396,19 @@ Public Class MOMaterial
 
    Private Property ISAFObject_Attributes(ByVal index As ISAFObjectAttributeEnum) As Object Implements ISAFObject.Attributes
       Get
-         Dim pars As ISAFParams
+         Dim params As ISAFParams
          Select Case index
             ' These index descriptions must match InitFields. Clustered and primary keys are on
             ' ID, and only the three link fields given an IndexType there get a named index.
             ' IDGRUNIT and IDDRSTORE have none.
             Case SAF_INDEXES
-               pars = mSAFConnect.Parent.newISAFParams
-               SAFServFunctions.ParamsValue(pars, "Clustered") = "ID"
-               SAFServFunctions.ParamsValue(pars, "Primary") = "ID"
-               SAFServFunctions.ParamsValue(pars, "I_MOMaterial_IDMOCOMPLETION", "Field_1") = "IDMOCOMPLETION"
-               SAFServFunctions.ParamsValue(pars, "I_MOMaterial_IDDDSTOREDROW", "Field_1") = "IDDDSTOREDROW"
-               SAFServFunctions.ParamsValue(pars, "I_MOMaterial_IDGRARTICLE", "Field_1") = "IDGRARTICLE"
-               ISAFObject_Attributes = pars
+               params = mSAFConnect.Parent.newISAFParams
+               SAFServFunctions.ParamsValue(params, "Clustered") = "ID"
+               SAFServFunctions.ParamsValue(params, "Primary") = "ID"
+               SAFServFunctions.ParamsValue(params, "I_MOMaterial_IDMOCOMPLETION", "Field_1") = "IDMOCOMPLETION"
+               SAFServFunctions.ParamsValue(params, "I_MOMaterial_IDDDSTOREDROW", "Field_1") = "IDDDSTOREDROW"
+               SAFServFunctions.ParamsValue(params, "I_MOMaterial_IDGRARTICLE", "Field_1") = "IDGRARTICLE"
+               ISAFObject_Attributes = params
             Case SAFErrorDescription
                ISAFObject_Attributes = mErrorDescription
             ' EOF and BOF always read False through Attributes. The EOF and BOF properties ask the

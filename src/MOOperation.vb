@@ -533,7 +533,7 @@ Imports Mellaria.SAF.ServFunctions
             If IsReference(value) AndAlso Not TypeOf value Is String Then
                 mData.Field(pIndex) = value
             Else
-                ' A dotted name writes through a linked object. For "MOORDER.NAME", i is 8, Left
+                ' A dotted name writes through a linked object. For "MOORDER.NAME", pos is 8, Left
                 ' gives "MOORDER" and Mid gives "NAME". Only the first dot splits the name, so any
                 ' further dots are left for the linked object to resolve. The dotted path is
                 ' examined only for plain values, because object values take the branch above.
@@ -541,10 +541,10 @@ Imports Mellaria.SAF.ServFunctions
                     ' External field updates are switched on here and never switched off, so they
                     ' stay allowed on mData after the first dotted write.
                     mData.Attributes(ISAFObjectAttributeEnum.SAF_FORCE_LINK) = True
-                    Dim i = InStr(1, pIndex, ".")
-                    Dim obj As ISAFObject
-                    obj = mData.Field(Left(pIndex, i - 1))
-                    obj.Field(Mid(pIndex, i + 1)) = value
+                    Dim pos = InStr(1, pIndex, ".")
+                    Dim objLink As ISAFObject
+                    objLink = mData.Field(Left(pIndex, pos - 1))
+                    objLink.Field(Mid(pIndex, pos + 1)) = value
                 Else
                     mData.Field(pIndex) = value
                 End If
@@ -640,14 +640,14 @@ Imports Mellaria.SAF.ServFunctions
                     ' type, that child's field that refers to this record's ID, and a flag that is
                     ' False for both. The rows mirror the one-to-many MOCOMPLETION and MOBOM
                     ' links.
-                    Dim res(1, 2) As Object
-                    res(0, 0) = "MOCompletion"
-                    res(0, 1) = "IDMOOPERATION"
-                    res(0, 2) = False
-                    res(1, 0) = "MOBOM"
-                    res(1, 1) = "IDMOOPERATION"
-                    res(1, 2) = False
-                    Return res
+                    Dim relations(1, 2) As Object
+                    relations(0, 0) = "MOCompletion"
+                    relations(0, 1) = "IDMOOPERATION"
+                    relations(0, 2) = False
+                    relations(1, 0) = "MOBOM"
+                    relations(1, 1) = "IDMOOPERATION"
+                    relations(1, 2) = False
+                    Return relations
                 Case ISAFObjectAttributeEnum.SAFErrorDescription
                     ' This returns the wrapper's own text and not mData's, so it is filled only
                     ' after IsValid has failed.

@@ -18,7 +18,6 @@ Imports Mellaria.SAF.ServFunctions
     Private mParent As ISAFObject
     Private mErrorDescription As String = ""
 
-#Region "Part 14 ADDITIONS"
 
 #Region "Validation"
     Private ReadOnly Property IsValid() As Boolean Implements ISAFObject.IsValid
@@ -102,7 +101,7 @@ Imports Mellaria.SAF.ServFunctions
                 If CStr(varRS.Field("SourceDocNo")) = "" And varIDDocSeries <> 0 Then
                     varSS = mSAFConnect.Parent.InitObject("SELECT BeginPeriod, EndPeriod, EndNum, SDLastNoPrev, SDLastNoNow, SDLastNoNext, DocNoBegin FROM GRDocSeries WHERE ID=" & varIDDocSeries, "", "", "", SAFRecordSetType.SAFForwardRecordSet)
                     With varSS
-                        Dim dDateBegin As Date, dDateEnd As Date, varDocNo As String
+                        Dim dDateBegin As Date, dDateEnd As Date, varCounterField As String
                         If Not .EOF Then
                             GetFiscalDates(dDateBegin, dDateEnd)
 
@@ -119,11 +118,11 @@ Imports Mellaria.SAF.ServFunctions
                             ' SDLastNoPrev, dates after it use SDLastNoNext, and dates inside it,
                             ' including both bounds, use SDLastNoNow.
                             If CDate(varRS.Field("ExpectedDate")) < dDateBegin Then
-                                varDocNo = "SDLastNoPrev"
+                                varCounterField = "SDLastNoPrev"
                             ElseIf CDate(varRS.Field("ExpectedDate")) > dDateEnd Then
-                                varDocNo = "SDLastNoNext"
+                                varCounterField = "SDLastNoNext"
                             Else
-                                varDocNo = "SDLastNoNow"
+                                varCounterField = "SDLastNoNow"
                             End If
 
                             ' The nested transaction groups the counter increment with the write
@@ -132,16 +131,16 @@ Imports Mellaria.SAF.ServFunctions
                             varInTrans = True
                             ' A counter of 0 is set to BeginNum, or to 1 when BeginNum is also 0.
                             ' Any other value is incremented by one. The counter column name comes
-                            ' from varDocNo, so only the three SDLastNo names chosen above ever
+                            ' from varCounterField, so only the three SDLastNo names chosen above ever
                             ' reach this SQL.
-                            mSAFConnect.ExecuteSQL("UPDATE GRDocSeries SET " & varDocNo & "=case when " & varDocNo & "=0 then case when BeginNum=0 then 1 else BeginNum end else " & varDocNo & "+1 end WHERE ID=" & varIDDocSeries, SQLExecuteEnum.SAF_sqlDefault)
+                            mSAFConnect.ExecuteSQL("UPDATE GRDocSeries SET " & varCounterField & "=case when " & varCounterField & "=0 then case when BeginNum=0 then 1 else BeginNum end else " & varCounterField & "+1 end WHERE ID=" & varIDDocSeries, SQLExecuteEnum.SAF_sqlDefault)
                             ' The new number is DocNoBegin followed by the chosen counter's field
                             ' value plus one. It is zero-padded to the character length of EndNum.
                             ' For example, with EndNum 9999 and a counter of 41, the result is
                             ' "0042". Once the counter is already above EndNum, the number is
                             ' written without padding. Single quotes in the prefix are doubled so
                             ' they stay inside the N'' literal.
-                            mSAFConnect.ExecuteSQL("UPDATE MOOrder SET SourceDocNo=N'" & Replace(CStr(.Field("DocNoBegin")), "'", "''") & If(CInt(.Field(varDocNo)) > CInt(.Field("EndNum")), CStr(CInt(.Field(varDocNo)) + 1), Format(CInt(.Field(varDocNo)) + 1, New String("0"c, Len(CStr(.Field("EndNum")))))) & "' WHERE ID=" & varID, SQLExecuteEnum.sqlExecuteNoRecords)
+                            mSAFConnect.ExecuteSQL("UPDATE MOOrder SET SourceDocNo=N'" & Replace(CStr(.Field("DocNoBegin")), "'", "''") & If(CInt(.Field(varCounterField)) > CInt(.Field("EndNum")), CStr(CInt(.Field(varCounterField)) + 1), Format(CInt(.Field(varCounterField)) + 1, New String("0"c, Len(CStr(.Field("EndNum")))))) & "' WHERE ID=" & varID, SQLExecuteEnum.sqlExecuteNoRecords)
                             mSAFConnect.CommitTrans(False)
                             varInTrans = False
                         End If
@@ -174,7 +173,6 @@ ExitSub:
         On Error Resume Next
         If varInTrans Then mSAFConnect.Rollback()
     End Function
-#End Region
 
 #Region "Fiscal Dates Helper"
     ''' <summary>
@@ -702,11 +700,11 @@ ExitSub:
                 Case ISAFObjectAttributeEnum.SAFRelations
                     ' The table has three rows of table name, column referring to this order, and
                     ' flag.
-                    Dim varSrch(2, 2)
-                    varSrch(0, 0) = "MOOperation" : varSrch(0, 1) = "IDMOORDER" : varSrch(0, 2) = False
-                    varSrch(1, 0) = "MPReport" : varSrch(1, 1) = "IDMOORDER" : varSrch(1, 2) = False
-                    varSrch(2, 0) = "MPReportOperation" : varSrch(2, 1) = "IDMOORDER" : varSrch(2, 2) = False
-                    Attributes = varSrch
+                    Dim varRelations(2, 2)
+                    varRelations(0, 0) = "MOOperation" : varRelations(0, 1) = "IDMOORDER" : varRelations(0, 2) = False
+                    varRelations(1, 0) = "MPReport" : varRelations(1, 1) = "IDMOORDER" : varRelations(1, 2) = False
+                    varRelations(2, 0) = "MPReportOperation" : varRelations(2, 1) = "IDMOORDER" : varRelations(2, 2) = False
+                    Attributes = varRelations
                 Case ISAFObjectAttributeEnum.SAFErrorDescription
                     Attributes = mErrorDescription
 

@@ -80,7 +80,7 @@ Public Class MOWorkOrder
                             ' already exceeds EndNum. Example: EndNum 9999 and an old counter of
                             ' 41 give DocNoBegin followed by 0042, while an old counter of 10000
                             ' gives 10001 unpadded.
-                            Dim Field As String
+                            Dim CounterField As String
 
 11:                         GetFiscalDates(Begin, Last)
 
@@ -92,22 +92,22 @@ Public Class MOWorkOrder
 17:                         End If
 
 18:                         If CDate(oWO("DocDate")) < Begin Then
-19:                             Field = "SDLastNoPrev"
+19:                             CounterField = "SDLastNoPrev"
 20:                         ElseIf CDate(oWO("DocDate")) > Last Then
-21:                             Field = "SDLastNoNext"
+21:                             CounterField = "SDLastNoNext"
 22:                         Else
-23:                             Field = "SDLastNoNow"
+23:                             CounterField = "SDLastNoNow"
 24:                         End If
 
 25:                         mSAFConnect.BeginTrans(SAFTransactionType.SAF_transNestedTrans)
                             InTrans = True
 
-26:                         mSAFConnect.ExecuteSQL("UPDATE GRDocSeries SET " & Field &
-                                "=case when " & Field & "=0 then case when BeginNum=0 then 1 else BeginNum end else " & Field & "+1 end " &
+26:                         mSAFConnect.ExecuteSQL("UPDATE GRDocSeries SET " & CounterField &
+                                "=case when " & CounterField & "=0 then case when BeginNum=0 then 1 else BeginNum end else " & CounterField & "+1 end " &
                                 " WHERE ID=" & IDGRDocSeries, SQLExecuteEnum.SAF_sqlDefault)
 
 27:                         mSAFConnect.ExecuteSQL("UPDATE MOWorkOrder SET SourceDocNo=N'" & Replace(CStr(.Field("DocNoBegin")), "'", "''") &
-                                If(CInt(.Field(Field)) > CInt(.Field("EndNum")), CStr(CInt(.Field(Field)) + 1), Format(CInt(.Field(Field)) + 1, New String("0"c, Len(CStr(.Field("EndNum")))))) &
+                                If(CInt(.Field(CounterField)) > CInt(.Field("EndNum")), CStr(CInt(.Field(CounterField)) + 1), Format(CInt(.Field(CounterField)) + 1, New String("0"c, Len(CStr(.Field("EndNum")))))) &
                                 "' WHERE ID=" & ID, SQLExecuteEnum.sqlExecuteNoRecords)
 
 28:                         mSAFConnect.CommitTrans()
@@ -295,7 +295,7 @@ ErrLabel:
         ' Each completion whose ID is the SourceIDFirst of a line in the new document is then set
         ' to 'D' and linked to that line. The document's own AfterUpdate then runs with its ID and
         ' IsCreated.
-        Dim oGD As ISAFParams
+        Dim oDocParams As ISAFParams
 
 65:     While oDoc.EOF = False
 66:         DocType = oDoc("DocName")
@@ -370,10 +370,10 @@ ErrLabel:
                 " inner join DDStoreDRow R with (nolock) on C.ID=R.SourceIDFirst" & vbCrLf &
                 "where T.DocID=" & IDDoc & " and R.IDDoc=" & IDDoc, SQLExecuteEnum.SQLInsUpdDelExec)
 
-99:             oGD = mSAFConnect.Parent.newISAFParams()
-100:            ParamsValue(oGD, "ID", "1") = IDDoc
-101:            ParamsValue(oGD, "IsCreated") = True
-102:            .Execute("AfterUpdate", oGD)
+99:             oDocParams = mSAFConnect.Parent.newISAFParams()
+100:            ParamsValue(oDocParams, "ID", "1") = IDDoc
+101:            ParamsValue(oDocParams, "IsCreated") = True
+102:            .Execute("AfterUpdate", oDocParams)
 103:            If mSAFConnect.GetAudit(0, "Document", DocType, 0, 8) = 8 Then
 104:                mSAFConnect.WriteLog(LogActionEnum.SAFLogUpdate, DocType, IDDoc, DocType & " Created ID:" & IDDoc & " from MOWorkOrder ID:" & iMOWorkOrderID)
 105:            End If
@@ -422,7 +422,7 @@ ErrLabel:
 128:        vFailedMessage = mSAFConnect.Parent.Translate("Err_CreateDoc", SAFLanguageEnum.SAFUserLanguage, SAFLanguageEnum.SAFSystemLanguage) & " (" & vErl & ")" & vbCrLf & vErrDescription
 129:    End If
 
-130:    oGD = Nothing
+130:    oDocParams = Nothing
 131:    oDoc = Nothing
 
 132:    ParamsValue(pParams, "ReturnID") = ParamsValue(pParams, "ID", "1")
@@ -770,9 +770,9 @@ ErrLabel:
                 mData.Field(pIndex) = value
             ElseIf InStr(1, pIndex, ".") > 0 Then
                 mData.Attributes(ISAFObjectAttributeEnum.SAF_FORCE_LINK) = True
-                Dim i As Integer = InStr(1, pIndex, ".")
-                Dim p As ISAFObject = mData.Field(Left(pIndex, i - 1))
-                p.Field(Mid(pIndex, i + 1)) = value
+                Dim pos As Integer = InStr(1, pIndex, ".")
+                Dim objLink As ISAFObject = mData.Field(Left(pIndex, pos - 1))
+                objLink.Field(Mid(pIndex, pos + 1)) = value
             Else
                 mData.Field(pIndex) = value
             End If
@@ -846,7 +846,7 @@ ErrLabel:
     ''' SAF_INDEXES names the clustered and primary key and one index per SAFNormalIndex
     ''' field of InitFields. Keep both lists in step.
     ''' </summary>
-    Private Property ISAFObject_RowAttrib(ByVal Index As ISAFObjectAttributeEnum) As Object Implements SAFTypeLibNET.ISAFObject.Attributes
+    Private Property ISAFObject_Attributes(ByVal Index As ISAFObjectAttributeEnum) As Object Implements SAFTypeLibNET.ISAFObject.Attributes
         Get
             Dim params As ISAFParams
 
@@ -861,12 +861,12 @@ ErrLabel:
                     Return params
                 Case Is = ISAFObjectAttributeEnum.SAFRelations
                     ' One relation: MOCompletion rows refer to this object through IDMOWORKORDER.
-                    Dim retArr(0, 2)
+                    Dim relations(0, 2)
 
-                    retArr(0, 0) = "MOCompletion"
-                    retArr(0, 1) = "IDMOWORKORDER"
-                    retArr(0, 2) = False
-                    Return retArr
+                    relations(0, 0) = "MOCompletion"
+                    relations(0, 1) = "IDMOWORKORDER"
+                    relations(0, 2) = False
+                    Return relations
                 Case Is = ISAFObjectAttributeEnum.SAFErrorDescription
                     Return mErrorDescription
                 Case Is = ISAFObjectAttributeEnum.SAFDeleteReadOnly

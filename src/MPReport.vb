@@ -24,25 +24,25 @@ Public Class MPReport
         Dim fInserted As Boolean
         Dim vCriteria1 As String, vCriteria2 As String, vCriteria3 As String
         Dim vCriteria4 As String, vCriteria5 As String, vCriteria6 As String
-        Dim mReport As ISAFObject
+        Dim vReport As ISAFObject
         Dim vWhere As String, vDimensions As String, vGroup As String
-        Dim mCallBack As ISAFCallback = Nothing
+        Dim vCallBack As ISAFCallback = Nothing
         Dim sError As String = ""
         On Error GoTo handle
-        If pParams.Exists("CallBack") Then mCallBack = ParamsValue(pParams, "CallBack")
-        If Not mCallBack Is Nothing Then mCallBack.Notify(1001, enuSAFNotifies.Analyzing, , 7)
+        If pParams.Exists("CallBack") Then vCallBack = ParamsValue(pParams, "CallBack")
+        If Not vCallBack Is Nothing Then vCallBack.Notify(1001, enuSAFNotifies.Analyzing, , 7)
         Select Case ParamsCount(pParams, "ID")
             Case Is >= 1
-                mReport = mSAFConnect.Parent.InitObject("SELECT * FROM MPReport WHERE ID=@p0", New Object() {ParamsValue(pParams, "ID", 1)}, , , SAFRecordSetType.SAFSnapshot)
+                vReport = mSAFConnect.Parent.InitObject("SELECT * FROM MPReport WHERE ID=@p0", New Object() {ParamsValue(pParams, "ID", 1)}, , , SAFRecordSetType.SAFSnapshot)
                 vCriteria1 = "" : vCriteria2 = "" : vCriteria3 = "" : vCriteria4 = "" : vCriteria5 = "" : vCriteria6 = "" : vDimensions = "" : vGroup = "" : vWhere = ""
-                With mReport
+                With vReport
                     If .EOF Then GoTo handle
-                    If Not mCallBack Is Nothing Then mCallBack.Notify(1001, enuSAFNotifies.Executing)
+                    If Not vCallBack Is Nothing Then vCallBack.Notify(1001, enuSAFNotifies.Executing)
                     '' BORRAR MPReport
                     mSAFConnect.ExecuteSQL("DELETE FROM MPReportRow WHERE IDMPReport=" & .Field("ID"), SQLExecuteEnum.ieAdoExecute)
                     mSAFConnect.ExecuteSQL("DELETE FROM MPReportDay WHERE IDMPReport=" & .Field("ID"), SQLExecuteEnum.ieAdoExecute)
                     mSAFConnect.ExecuteSQL("DELETE FROM MPReportOperation WHERE IDMPReport=" & .Field("ID"), SQLExecuteEnum.ieAdoExecute)
-                    If Not mCallBack Is Nothing Then mCallBack.Notify(1001, enuSAFNotifies.Executing)
+                    If Not vCallBack Is Nothing Then vCallBack.Notify(1001, enuSAFNotifies.Executing)
                     '' FECHA - BUILD CRITERIO1
                     If .Field("DateFilter") = "D" Then
                         If CDate(.Field("BeginDate")) > #1/1/1900# Then vCriteria1 = " AND R.ExpectedEnd>={ d '" & Format(.Field("BeginDate"), "yyyy-MM-dd") & "'}"
@@ -124,7 +124,7 @@ Public Class MPReport
                         " left join MOBOM B with (nolock) on R.ID=B.IDMOOperation" & vCriteria6 & vbCrLf & _
                         "where 1=1" & _
                             vCriteria1 & vCriteria2 & vCriteria4 & vCriteria3 & vCriteria5, SQLExecuteEnum.ieAdoCommandNoWait)
-                    If Not mCallBack Is Nothing Then mCallBack.Notify(1001, enuSAFNotifies.Executing)
+                    If Not vCallBack Is Nothing Then vCallBack.Notify(1001, enuSAFNotifies.Executing)
                     '' INSERTAR LOS DÍAS
                     If CDate(.Field("BeginDate")) > #12/30/1899# AndAlso CDate(.Field("EndDate")) > #12/30/1899# Then
                         mSAFConnect.ExecuteSQL( _
@@ -137,7 +137,7 @@ Public Class MPReport
                         " group by IDMPReport, IDMRWorkCentre) W ON P.ID=W.IDMPReport" & vbCrLf & _
                         "WHERE P.ID=" & .Field("ID"), SQLExecuteEnum.ieAdoCommandNoWait)
                     End If
-                    If Not mCallBack Is Nothing Then mCallBack.Notify(1001, enuSAFNotifies.Executing)
+                    If Not vCallBack Is Nothing Then vCallBack.Notify(1001, enuSAFNotifies.Executing)
                     '' INSERTAR LOS TOTALES (MPReportRow)
                     mSAFConnect.ExecuteSQL( _
                            "INSERT INTO MPReportRow (IDMPReport, IDGRArticle, IDMaterial, IDMRWorkCentre, IDGRProject, BeginPeriod, EndPeriod, MaterialQty, MaterialBalance, ResourceQty, ResourceTotal)" & _
@@ -145,7 +145,7 @@ Public Class MPReport
                            " FROM MPReportOperation R WITH (NOLOCK) INNER JOIN MOOrder D WITH (NOLOCK) ON D.ID=R.IDMOOrder INNER JOIN GDocument O WITH (NOLOCK) ON O.ID=D.IDSDOrder" & _
                            " WHERE R.IDMPReport=" & .Field("ID") & _
                            " GROUP BY " & vGroup, SQLExecuteEnum.ieAdoCommandNoWait)
-                    If Not mCallBack Is Nothing Then mCallBack.Notify(1001, enuSAFNotifies.Executing)
+                    If Not vCallBack Is Nothing Then vCallBack.Notify(1001, enuSAFNotifies.Executing)
                     '' ACTUALIZAR ENLACE RapportOperation->MPReportRow
                     mSAFConnect.ExecuteSQL( _
                         "UPDATE RO SET IDMPReportRow=R.ID" & _
@@ -153,7 +153,7 @@ Public Class MPReport
                         " INNER JOIN MOOrder D WITH (NOLOCK) ON D.ID=RO.IDMOOrder" & _
                         " INNER JOIN GDocument O WITH (NOLOCK) ON O.ID=D.IDSDOrder" & _
                         " WHERE " & vWhere, SQLExecuteEnum.ieAdoCommandNoWait)
-                    If Not mCallBack Is Nothing Then mCallBack.Notify(1001, enuSAFNotifies.Executing)
+                    If Not vCallBack Is Nothing Then vCallBack.Notify(1001, enuSAFNotifies.Executing)
                     ParamsValue(pParams, "ReturnID") = .Field("ID")
                 End With
                 mSAFConnect.Attributes(ISAFConnectAttributeEnum.CacheCleanEntity) = "MPReportRow"
@@ -162,18 +162,18 @@ Public Class MPReport
 handle:
         If Err.Description <> "" Then sError = sError & vbCrLf & Err.Description
         On Error Resume Next
-        mReport = Nothing
-        If Not mCallBack Is Nothing Then
-            mCallBack.Notify(1001, enuSAFNotifies.Executing)
+        vReport = Nothing
+        If Not vCallBack Is Nothing Then
+            vCallBack.Notify(1001, enuSAFNotifies.Executing)
 
             If Not fInserted Then
                 If sError = "" Then
-                    mCallBack.MsgBox(1001, mSAFConnect.Parent.Translate("Mes_ReportError", SAFLanguageEnum.SAFUserLanguage, SAFLanguageEnum.SAFSystemLanguage), MsgBoxStyle.Exclamation)
+                    vCallBack.MsgBox(1001, mSAFConnect.Parent.Translate("Mes_ReportError", SAFLanguageEnum.SAFUserLanguage, SAFLanguageEnum.SAFSystemLanguage), MsgBoxStyle.Exclamation)
                 Else
-                    mCallBack.MsgBox(1001, sError, MsgBoxStyle.Exclamation)
+                    vCallBack.MsgBox(1001, sError, MsgBoxStyle.Exclamation)
                 End If
             End If
-            mCallBack.Notify(1001, enuSAFNotifies.Executed)
+            vCallBack.Notify(1001, enuSAFNotifies.Executed)
         End If
     End Function
 
@@ -190,10 +190,10 @@ handle:
     End Function
 
     Public Function AfterUpdate(ByRef pParams As ISAFParams)
-        Dim mData As ISAFObject
-        mData = mSAFConnect.Parent.InitObject(SAFType, New Object() {ParamsValue(pParams, "ID", 1)}, "ID=@p0", , SAFRecordSetType.SAFDynaset)
-        If FillCodes(mData) Then ParamsValue(pParams, "ReturnID") = mData("ID")
-        mData = Nothing
+        Dim vReport As ISAFObject
+        vReport = mSAFConnect.Parent.InitObject(SAFType, New Object() {ParamsValue(pParams, "ID", 1)}, "ID=@p0", , SAFRecordSetType.SAFDynaset)
+        If FillCodes(vReport) Then ParamsValue(pParams, "ReturnID") = vReport("ID")
+        vReport = Nothing
     End Function
 
     ''' <summary>
@@ -660,10 +660,10 @@ handle:
                 mData.Field(pIndex) = Value
             ElseIf InStr(1, pIndex, ".", CompareMethod.Binary) > 0 Then
                 mData.Attributes(ISAFObjectAttributeEnum.SAF_FORCE_LINK) = True
-                Dim vIndex As Integer
-                vIndex = InStr(1, pIndex, ".", CompareMethod.Binary)
-                With CType(mData(Left(pIndex, vIndex - 1)), ISAFObject)
-                    .Field(Mid(pIndex, vIndex + 1)) = Value
+                Dim vPos As Integer
+                vPos = InStr(1, pIndex, ".", CompareMethod.Binary)
+                With CType(mData(Left(pIndex, vPos - 1)), ISAFObject)
+                    .Field(Mid(pIndex, vPos + 1)) = Value
                 End With
             Else
                 mData.Field(pIndex) = Value
@@ -751,17 +751,17 @@ handle:
                     ISAFObject_Attributes = params
 
                 Case ISAFObjectAttributeEnum.SAFRelations
-                    Dim list(2, 2)
-                    list(0, 0) = "MPReportRow"
-                    list(0, 1) = "IDMPREPORT"
-                    list(0, 2) = False
-                    list(1, 0) = "MPReportDay"
-                    list(1, 1) = "IDMPREPORT"
-                    list(1, 2) = False
-                    list(2, 0) = "MPReportOperation"
-                    list(2, 1) = "IDMPREPORT"
-                    list(2, 2) = False
-                    ISAFObject_Attributes = list
+                    Dim vRelations(2, 2)
+                    vRelations(0, 0) = "MPReportRow"
+                    vRelations(0, 1) = "IDMPREPORT"
+                    vRelations(0, 2) = False
+                    vRelations(1, 0) = "MPReportDay"
+                    vRelations(1, 1) = "IDMPREPORT"
+                    vRelations(1, 2) = False
+                    vRelations(2, 0) = "MPReportOperation"
+                    vRelations(2, 1) = "IDMPREPORT"
+                    vRelations(2, 2) = False
+                    ISAFObject_Attributes = vRelations
                 Case ISAFObjectAttributeEnum.SAFErrorDescription
                     ISAFObject_Attributes = mErrorDescription
                 Case ISAFObjectAttributeEnum.ObjectIsModified

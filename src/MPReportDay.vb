@@ -35,7 +35,7 @@ Public Class MPReportDay
 	Private Sub InitFields()
 		Dim fs As ISAFFields
         Dim field As ISAFField
-        Dim ol As ISAFField
+        Dim linkField As ISAFField
 		Dim p As ISAFProperty
 		
         fs = mData.Fields
@@ -103,8 +103,8 @@ Public Class MPReportDay
 
         ' The link resolves "ID=<?>" with the value of the field named in p.Value. That string
         ' must match the IDMPREPORT field name declared above.
-        ol = fs.newField()
-        With ol
+        linkField = fs.newField()
+        With linkField
             .Name = "MPREPORT"
             .FType = SAFDataType.SAFLink
             .LinkObject = "MPREPORT"
@@ -114,11 +114,11 @@ Public Class MPReportDay
             p.Name = "ID"
             p.Value = "IDMPREPORT"
         End With
-        fs.Add(ol)
+        fs.Add(linkField)
 
         ' Same pattern as MPREPORT, fed by IDMRWORKCENTRE.
-        ol = fs.newField()
-        With ol
+        linkField = fs.newField()
+        With linkField
             .Name = "MRWORKCENTRE"
             .FType = SAFDataType.SAFLink
             .LinkObject = "MRWORKCENTRE"
@@ -128,7 +128,7 @@ Public Class MPReportDay
             p.Name = "ID"
             p.Value = "IDMRWORKCENTRE"
         End With
-        fs.Add(ol)
+        fs.Add(linkField)
 
         ' The base query is set after all fields are declared.
         mData.Query = "SELECT * FROM MPREPORTDAY"
@@ -231,12 +231,12 @@ Public Class MPReportDay
 				' The path is split at the first dot only. For example, "MPREPORT.ID" reads the
 				' linked object from field "MPREPORT" and sets its field "ID". With "A.B.C", the
 				' string "B.C" goes unchanged to the object in field A.
-				Dim pt As Integer
-				pt = InStr(1, pIndex, ".", CompareMethod.Binary)
+				Dim pos As Integer
+				pos = InStr(1, pIndex, ".", CompareMethod.Binary)
 				
-				Dim lazyO As ISAFObject
-				lazyO = mData.Field(Left(pIndex, pt - 1))
-				lazyO.Field(Mid(pIndex, pt + 1)) = Value
+				Dim objLink As ISAFObject
+				objLink = mData.Field(Left(pIndex, pos - 1))
+				objLink.Field(Mid(pIndex, pos + 1)) = Value
 			Else
 				' Strings and value types go through the Field setter, while non-string references take
 				' the Set-style branch above.

@@ -399,9 +399,9 @@ Public Class MPReportOperation
                 ' Link handling is switched on before the link field is read, so that the read
                 ' below gets the linked object rather than a plain value.
                 mData.Attributes(ISAFObjectAttributeEnum.SAF_FORCE_LINK) = True
-                Dim pointIndex As Integer = InStr(1, pIndex, ".")
-                Dim LObject As ISAFObject = mData.Field(Left(pIndex, pointIndex - 1))
-                LObject.Field(Mid(pIndex, pointIndex + 1)) = value
+                Dim pos As Integer = InStr(1, pIndex, ".")
+                Dim objLink As ISAFObject = mData.Field(Left(pIndex, pos - 1))
+                objLink.Field(Mid(pIndex, pos + 1)) = value
             Else
                 mData.Field(pIndex) = value
             End If
@@ -528,14 +528,14 @@ Public Class MPReportOperation
                 Case ISAFObjectAttributeEnum.SAF_INDEXES  'Init parameters
                     ' A new params object is built on every read, so changes a caller makes to it
                     ' do not carry over to the next read.
-                    Dim pParams As ISAFParams = mSAFConnect.Parent.newISAFParams()
-                    ParamsValue(pParams, "Clustered") = "ID"
-                    ParamsValue(pParams, "Primary") = "ID"
+                    Dim params As ISAFParams = mSAFConnect.Parent.newISAFParams()
+                    ParamsValue(params, "Clustered") = "ID"
+                    ParamsValue(params, "Primary") = "ID"
                     ' The index name and its Field_1 column must match a field defined in
                     ' InitFields with a secondary index.
-                    ParamsValue(pParams, "I_MPReportOperation_IDMPREPORTROW", "Field_1") = "IDMPREPORTROW"
-                    ParamsValue(pParams, "I_MPReportOperation_IDMPREPORT", "Field_1") = "IDMPREPORT"
-                    Return pParams
+                    ParamsValue(params, "I_MPReportOperation_IDMPREPORTROW", "Field_1") = "IDMPREPORTROW"
+                    ParamsValue(params, "I_MPReportOperation_IDMPREPORT", "Field_1") = "IDMPREPORT"
+                    Return params
 
                 Case ISAFObjectAttributeEnum.SAFErrorDescription   'Error description for IIsValid
                     Return mErrorDescription

@@ -346,15 +346,15 @@ Imports Mellaria.SAF.ServFunctions
                 ' These flags are set on this object's data before the write is passed to the
                 ' linked object. They are not reset within this setter.
                 mData.Attributes(ISAFObjectAttributeEnum.SAF_FORCE_LINK) = True
-                ' Only the first dot splits the name. For example, "MPREPORT.ID" gives ind = 9, so
+                ' Only the first dot splits the name. For example, "MPREPORT.ID" gives pos = 9, so
                 ' the link field is "MPREPORT" and "ID" is written on the linked object. Any
                 ' further dots stay in the part passed on.
-                Dim ind As Integer = InStr(1, pIndex, ".")
-                Dim l_Field As ISAFObject
+                Dim pos As Integer = InStr(1, pIndex, ".")
+                Dim objLink As ISAFObject
                 ' If the part before the dot is not an object field, the next line has no object
                 ' to write to.
-                l_Field = mData.Field(Left(pIndex, ind - 1))
-                l_Field.Field(Mid(pIndex, ind + 1)) = value
+                objLink = mData.Field(Left(pIndex, pos - 1))
+                objLink.Field(Mid(pIndex, pos + 1)) = value
             Else
                 mData.Field(pIndex) = value
             End If
@@ -402,11 +402,11 @@ Imports Mellaria.SAF.ServFunctions
 
     Private ReadOnly Property ISAFObject_IsValid() As Boolean Implements ISAFObject.IsValid
         Get
-            Dim temp As Boolean
+            Dim result As Boolean
 
-            temp = mData.IsValid()
+            result = mData.IsValid()
 
-            If Not temp Then
+            If Not result Then
                 ' The error text is kept so a later read of SAFErrorDescription can
                 ' return it.
                 mErrorDescription = mData.Attributes(ISAFObjectAttributeEnum.SAFErrorDescription)
@@ -418,7 +418,7 @@ Imports Mellaria.SAF.ServFunctions
             If mData.EOF Then
                 Return True
             Else
-                Return temp
+                Return result
             End If
 
         End Get
@@ -452,11 +452,11 @@ Imports Mellaria.SAF.ServFunctions
                 Case ISAFObjectAttributeEnum.SAFRelations
                     ' The array has one row and three columns: the related object name, its field
                     ' that links back to this row, and a False flag.
-                    Dim queryFields(0, 2) As Object
-                    queryFields(0, 0) = "MPReportOperation"
-                    queryFields(0, 1) = "IDMPREPORTROW"
-                    queryFields(0, 2) = False
-                    Return queryFields
+                    Dim relations(0, 2) As Object
+                    relations(0, 0) = "MPReportOperation"
+                    relations(0, 1) = "IDMPREPORTROW"
+                    relations(0, 2) = False
+                    Return relations
 
                 Case ISAFObjectAttributeEnum.SAFErrorDescription
                     Return mErrorDescription

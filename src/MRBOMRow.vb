@@ -566,17 +566,17 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
                 ' nothing here switches it off again. From then on it stays set on the engine for
                 ' every later call.
                 mData.Attributes(ISAFObjectAttributeEnum.SAF_FORCE_LINK) = True
-                Dim aPos As Integer
-                ' The name is split at the first dot only. For example, "GRUNIT.CODE" gives aPos =
+                Dim pos As Integer
+                ' The name is split at the first dot only. For example, "GRUNIT.CODE" gives pos =
                 ' 7, so the link field is "GRUNIT" and "CODE" is set on the linked object. With
                 ' "MRBOM.A.B" the linked object receives "A.B" and resolves any further dots
                 ' itself.
-                aPos = InStr(1, pIndex, ".")
+                pos = InStr(1, pIndex, ".")
                 ' The part before the dot must name a field whose value is an ISAFObject, such as
                 ' one of the link fields declared in InitFields. A plain column name here cannot
                 ' be converted by CType.
-                With CType(mData.Field(Left(pIndex, aPos - 1)), ISAFObject)
-                    .Field(Mid(pIndex, aPos + 1)) = Value
+                With CType(mData.Field(Left(pIndex, pos - 1)), ISAFObject)
+                    .Field(Mid(pIndex, pos + 1)) = Value
                 End With
             Else
                 mData.Field(pIndex) = Value
@@ -794,11 +794,11 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
                     ' This is a 1 x 3 array holding one order: its name, a column name and a flag.
                     ' More orders need a larger first dimension, with the same three columns per
                     ' row.
-                    Dim lOrders(0, 2) As Object
-                    lOrders(0, 0) = "MOFillOrder"
-                    lOrders(0, 1) = "IDMRBOMROW"
-                    lOrders(0, 2) = True
-                    ISAFObject_Attributes = lOrders
+                    Dim relations(0, 2) As Object
+                    relations(0, 0) = "MOFillOrder"
+                    relations(0, 1) = "IDMRBOMROW"
+                    relations(0, 2) = True
+                    ISAFObject_Attributes = relations
                 Case ISAFObjectAttributeEnum.SAFErrorDescription
                     ISAFObject_Attributes = mErrorDescription
                 ' These two attributes are answered here with False and never reach the engine.

@@ -269,9 +269,9 @@ Imports Mellaria.SAF.SAFTypeLibNET
                     mData.Attributes(ISAFObjectAttributeEnum.SAF_FORCE_LINK) = True
                     Dim Pos As Integer
                     Pos = InStr(1, pIndex, ".", CompareMethod.Binary)
-                    Dim vChildObj As ISAFObject
-                    vChildObj = mData.Field(Left(pIndex, Pos - 1))
-                    vChildObj.Field(Mid(pIndex, Pos + 1)) = Value
+                    Dim objLink As ISAFObject
+                    objLink = mData.Field(Left(pIndex, Pos - 1))
+                    objLink.Field(Mid(pIndex, Pos + 1)) = Value
                 Else
                     mData.Field(pIndex) = Value
                 End If
@@ -329,35 +329,35 @@ Imports Mellaria.SAF.SAFTypeLibNET
 
     Private Property ISAFObject_Attributes(ByVal index As ISAFObjectAttributeEnum) As Object Implements IsafObject.Attributes
         Get
-            Dim mParams As SafParamsTypeLib.ISAFParams
+            Dim params As SafParamsTypeLib.ISAFParams
             Select Case index
                 Case ISAFObjectAttributeEnum.SAF_INDEXES
-                    mParams = mSAFConnect.Parent.NewISAFParams
-                    ParamsValue(mParams, {"Clustered"}) = "ID"
-                    ParamsValue(mParams, {"Primary"}) = "ID"
+                    params = mSAFConnect.Parent.NewISAFParams
+                    ParamsValue(params, {"Clustered"}) = "ID"
+                    ParamsValue(params, {"Primary"}) = "ID"
                     ' Uniqueness of DXCODE and CODE is declared here as two separate single-field
                     ' constraints, not through the field index types.
-                    ParamsValue(mParams, {"U_MRCapacity_DXCODE", "Unique"}) = True
-                    ParamsValue(mParams, {"U_MRCapacity_DXCODE", "Field_1"}) = "DXCODE"
+                    ParamsValue(params, {"U_MRCapacity_DXCODE", "Unique"}) = True
+                    ParamsValue(params, {"U_MRCapacity_DXCODE", "Field_1"}) = "DXCODE"
 
-                    ParamsValue(mParams, {"U_MRCapacity_CODE", "Unique"}) = True
-                    ParamsValue(mParams, {"U_MRCapacity_CODE", "Field_1"}) = "CODE"
-                    Return mParams
+                    ParamsValue(params, {"U_MRCapacity_CODE", "Unique"}) = True
+                    ParamsValue(params, {"U_MRCapacity_CODE", "Field_1"}) = "CODE"
+                    Return params
                 Case ISAFObjectAttributeEnum.SAFRelations
                     ' The bounds (2, 2) give three rows of three columns. Each row holds the child
                     ' object name, the column that points back at this record, and a flag.
-                    Dim mChildrenToDelete(2, 2) As Object
-                    mChildrenToDelete(0, 0) = "MRCapacityRow"
-                    mChildrenToDelete(0, 1) = "IDMRCAPACITY"
-                    mChildrenToDelete(0, 2) = False
+                    Dim relations(2, 2) As Object
+                    relations(0, 0) = "MRCapacityRow"
+                    relations(0, 1) = "IDMRCAPACITY"
+                    relations(0, 2) = False
 
-                    mChildrenToDelete(1, 0) = "MRWorkCentre"
-                    mChildrenToDelete(1, 1) = "IDMRCAPACITY"
-                    mChildrenToDelete(1, 2) = True
-                    mChildrenToDelete(2, 0) = "MRResource"
-                    mChildrenToDelete(2, 1) = "IDMRCAPACITY"
-                    mChildrenToDelete(2, 2) = True
-                    Return mChildrenToDelete
+                    relations(1, 0) = "MRWorkCentre"
+                    relations(1, 1) = "IDMRCAPACITY"
+                    relations(1, 2) = True
+                    relations(2, 0) = "MRResource"
+                    relations(2, 1) = "IDMRCAPACITY"
+                    relations(2, 2) = True
+                    Return relations
                 Case ISAFObjectAttributeEnum.SAFErrorDescription
                     Return mErrorDescription
 

@@ -320,8 +320,8 @@ Public Class MRCapacityRow
                     ' here switches it back off.
                     mData.Attributes(ISAFObjectAttributeEnum.SAF_FORCE_LINK) = True
                     Dim pos = InStr(1, pIndex, ".")
-                    Dim iLink As ISAFObject = mData.Field(Left(pIndex, pos - 1))
-                    iLink.Field(Mid(pIndex, pos + 1)) = value
+                    Dim objLink As ISAFObject = mData.Field(Left(pIndex, pos - 1))
+                    objLink.Field(Mid(pIndex, pos + 1)) = value
                 Else
                     mData.Field(pIndex) = value
                 End If

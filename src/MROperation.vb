@@ -495,9 +495,9 @@ Public Class MROperation
                 ' read from this record as a linked object, and "CODE" is assigned on it. Any
                 ' further dots are left to that object's own Field.
                 mData.Attributes(ISAFObjectAttributeEnum.SAF_FORCE_LINK) = True
-                Dim p As Integer = InStr(1, pIndex, ".")
-                Dim bk As ISAFObject = mData.Field(Left(pIndex, p - 1))
-                bk.Field(Mid(pIndex, p + 1)) = value
+                Dim pos As Integer = InStr(1, pIndex, ".")
+                Dim objLink As ISAFObject = mData.Field(Left(pIndex, pos - 1))
+                objLink.Field(Mid(pIndex, pos + 1)) = value
             Else
                 mData.Field(pIndex) = value
             End If
@@ -606,17 +606,17 @@ Public Class MROperation
                     ' The bounds are inclusive, so this is 3 rows by 3 columns. Each row holds an
                     ' object type, the field in it that stores this record's ID, and a flag.
                     ' Adding a type means raising the first bound.
-                    Dim p(2, 2) As Object
-                    p(0, 0) = "MOFillOrder"
-                    p(0, 1) = "IDMROPERATION"
-                    p(0, 2) = True
-                    p(1, 0) = "MOOperation"
-                    p(1, 1) = "IDMROPERATION"
-                    p(1, 2) = True
-                    p(2, 0) = "MRBOMRow"
-                    p(2, 1) = "IDMROPERATION"
-                    p(2, 2) = True
-                    Return p
+                    Dim relations(2, 2) As Object
+                    relations(0, 0) = "MOFillOrder"
+                    relations(0, 1) = "IDMROPERATION"
+                    relations(0, 2) = True
+                    relations(1, 0) = "MOOperation"
+                    relations(1, 1) = "IDMROPERATION"
+                    relations(1, 2) = True
+                    relations(2, 0) = "MRBOMRow"
+                    relations(2, 1) = "IDMROPERATION"
+                    relations(2, 2) = True
+                    Return relations
 
                 Case ISAFObjectAttributeEnum.SAFErrorDescription
                     Return mErrorDescription

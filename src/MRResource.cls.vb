@@ -370,18 +370,18 @@ Imports Mellaria.SAF.SAFParamsTypeLib
       End Get
     End Property
 
-    Private Function IsISAFObject_Init() As Boolean Implements ISAFObject.Init
+    Private Function ISAFObject_Init() As Boolean Implements ISAFObject.Init
       Return mData.Init
     End Function
 
-    Private Function IsISAFObject_AddNew() As Boolean Implements ISAFObject.AddNew
+    Private Function ISAFObject_AddNew() As Boolean Implements ISAFObject.AddNew
 
-      IsISAFObject_AddNew = mData.AddNew()
+      ISAFObject_AddNew = mData.AddNew()
 
     End Function
 
     Private Function ISAFObject_Update() As Boolean Implements ISAFObject.Update
-      Dim lStr As String
+      Dim uniqueFieldsError As String
 
       ' An empty DXCode gets a generated code. A non-empty one is overwritten with Code only when
       ' the user option UpdateRegisterXML is on.
@@ -398,15 +398,15 @@ Imports Mellaria.SAF.SAFParamsTypeLib
 
       ' The uniqueness check runs after DXCode and TS are filled, so the generated DXCode is
       ' checked too.
-      lStr = CheckUniqueFields(mData)
-      If lStr <> "" Then
+      uniqueFieldsError = CheckUniqueFields(mData)
+      If uniqueFieldsError <> "" Then
         ' CancelUpdate discards the pending edit, including the DXCode and TS set above. The error
         ' goes onto mData after read-only is cleared, and into this object's ErrorDescription;
         ' mData.Update is never called.
         ISAFObject_CancelUpdate()
         mData.Attributes(ISAFObjectAttributeEnum.SAFOIsNew) = False
-        mData.Attributes(ISAFObjectAttributeEnum.SAFErrorDescription) = lStr
-        mErrorDescription = lStr
+        mData.Attributes(ISAFObjectAttributeEnum.SAFErrorDescription) = uniqueFieldsError
+        mErrorDescription = uniqueFieldsError
         Return False
       End If
 
@@ -472,11 +472,11 @@ Imports Mellaria.SAF.SAFParamsTypeLib
           mData.Field(pIndex) = Value
         ElseIf InStr(1, pIndex, ".", CompareMethod.Binary) > 0 Then
           mData.Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.SAF_FORCE_LINK) = True
-          Dim p As Integer = InStr(1, pIndex, ".", CompareMethod.Binary)
+          Dim pos As Integer = InStr(1, pIndex, ".", CompareMethod.Binary)
           ' If the part before the dot is not an ISAFObject field, CType throws
           ' InvalidCastException.
-          With CType(mData.Field(Left(pIndex, p - 1)), SAFTypeLibNET.ISAFObject)
-            .Field(Mid(pIndex, p + 1)) = Value
+          With CType(mData.Field(Left(pIndex, pos - 1)), SAFTypeLibNET.ISAFObject)
+            .Field(Mid(pIndex, pos + 1)) = Value
           End With
         Else
           mData.Field(pIndex) = Value
@@ -536,38 +536,38 @@ Imports Mellaria.SAF.SAFParamsTypeLib
           ' These index definitions must match the IndexType settings in InitFields. DXCODE and
           ' CODE are unique, and the three ID link columns have normal indexes.
           Case ISAFObjectAttributeEnum.SAF_INDEXES
-            Dim pa As ISAFParams
-            pa = mSAFConnect.Parent.newISAFParams
-            ParamsValue(pa, "Clustered") = "ID"
-            ParamsValue(pa, "Primary") = "ID"
-            ParamsValue(pa, "U_MRResource_DXCODE", "Unique") = True
-            ParamsValue(pa, "U_MRResource_DXCODE", "Field_1") = "DXCODE"
-            ParamsValue(pa, "U_MRResource_CODE", "Unique") = True
-            ParamsValue(pa, "U_MRResource_CODE", "Field_1") = "CODE"
-            ParamsValue(pa, "I_MRResource_IDMRCAPACITY", "Field_1") = "IDMRCAPACITY"
-            ParamsValue(pa, "I_MRResource_IDWORKER", "Field_1") = "IDWORKER"
-            ParamsValue(pa, "I_MRResource_IDMRWORKCENTRE", "Field_1") = "IDMRWORKCENTRE"
-            Return pa
+            Dim params As ISAFParams
+            params = mSAFConnect.Parent.newISAFParams
+            ParamsValue(params, "Clustered") = "ID"
+            ParamsValue(params, "Primary") = "ID"
+            ParamsValue(params, "U_MRResource_DXCODE", "Unique") = True
+            ParamsValue(params, "U_MRResource_DXCODE", "Field_1") = "DXCODE"
+            ParamsValue(params, "U_MRResource_CODE", "Unique") = True
+            ParamsValue(params, "U_MRResource_CODE", "Field_1") = "CODE"
+            ParamsValue(params, "I_MRResource_IDMRCAPACITY", "Field_1") = "IDMRCAPACITY"
+            ParamsValue(params, "I_MRResource_IDWORKER", "Field_1") = "IDWORKER"
+            ParamsValue(params, "I_MRResource_IDMRWORKCENTRE", "Field_1") = "IDMRWORKCENTRE"
+            Return params
 
           Case ISAFObjectAttributeEnum.SAFRelations
             ' Bounds of 2 give a 3x3 zero-based array. Each row holds a child object name, its
             ' foreign key column to this resource, and a flag that is False only for
             ' MRResourceRow.
-            Dim arr(2, 2) As Object
+            Dim relations(2, 2) As Object
 
-            arr(0, 0) = "MRResourceRow"
-            arr(0, 1) = "IDMRRESOURCE"
-            arr(0, 2) = False
+            relations(0, 0) = "MRResourceRow"
+            relations(0, 1) = "IDMRRESOURCE"
+            relations(0, 2) = False
 
-            arr(1, 0) = "MOCompletion"
-            arr(1, 1) = "IDMRRESOURCE"
-            arr(1, 2) = True
+            relations(1, 0) = "MOCompletion"
+            relations(1, 1) = "IDMRRESOURCE"
+            relations(1, 2) = True
 
-            arr(2, 0) = "MOWorkOrder"
-            arr(2, 1) = "IDMRRESOURCE"
-            arr(2, 2) = True
+            relations(2, 0) = "MOWorkOrder"
+            relations(2, 1) = "IDMRRESOURCE"
+            relations(2, 2) = True
 
-            Return arr
+            Return relations
 
           Case ISAFObjectAttributeEnum.SAFErrorDescription
             Return mErrorDescription

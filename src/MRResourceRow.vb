@@ -258,87 +258,87 @@ Public Class MRResourceRow
 
     ' Implementacion de los metodos de ISAFObject.
 
-    Private ReadOnly Property mSAFType() As String Implements ISAFObject.SAFType
+    Private ReadOnly Property ISAFObject_SAFType() As String Implements ISAFObject.SAFType
         Get
             ' This type name is constant and does not depend on mData.
-            mSAFType = "MRResourceRow"
+            ISAFObject_SAFType = "MRResourceRow"
         End Get
     End Property
 
-    Private Function mInit() As Boolean Implements ISAFObject.Init
-        mInit = mData.Init()
+    Private Function ISAFObject_Init() As Boolean Implements ISAFObject.Init
+        ISAFObject_Init = mData.Init()
     End Function
 
-    Private Function mAddNew() As Boolean Implements ISAFObject.AddNew
-        mAddNew = mData.AddNew()
-    End Function
-
-
-    Private Function mUpdate() As Boolean Implements ISAFObject.Update
-        mUpdate = mData.Update()
-    End Function
-
-    Private Function mCancelUpdate() As Boolean Implements ISAFObject.CancelUpdate
-        mCancelUpdate = mData.CancelUpdate()
+    Private Function ISAFObject_AddNew() As Boolean Implements ISAFObject.AddNew
+        ISAFObject_AddNew = mData.AddNew()
     End Function
 
 
-    Private Function mDelete() As Boolean Implements ISAFObject.Delete
-        mDelete = mData.Delete()
+    Private Function ISAFObject_Update() As Boolean Implements ISAFObject.Update
+        ISAFObject_Update = mData.Update()
+    End Function
+
+    Private Function ISAFObject_CancelUpdate() As Boolean Implements ISAFObject.CancelUpdate
+        ISAFObject_CancelUpdate = mData.CancelUpdate()
+    End Function
+
+
+    Private Function ISAFObject_Delete() As Boolean Implements ISAFObject.Delete
+        ISAFObject_Delete = mData.Delete()
     End Function
 
 
     ''' <summary>
     ''' The offset and start bookmark go to the host unchanged.
     ''' </summary>
-    Private Function mMove(ByVal off As Integer, Optional ByVal start As Object = Nothing) As Boolean Implements ISAFObject.Move
-        mMove = mData.Move(off, start)
+    Private Function ISAFObject_Move(ByVal off As Integer, Optional ByVal start As Object = Nothing) As Boolean Implements ISAFObject.Move
+        ISAFObject_Move = mData.Move(off, start)
     End Function
 
 
-    Private Function mFirstRec() As Boolean Implements ISAFObject.FirstRec
-        mFirstRec = mData.FirstRec()
+    Private Function ISAFObject_FirstRec() As Boolean Implements ISAFObject.FirstRec
+        ISAFObject_FirstRec = mData.FirstRec()
     End Function
 
 
-    Private Function mLastRec() As Boolean Implements ISAFObject.LastRec
-        mLastRec = mData.LastRec()
+    Private Function ISAFObject_LastRec() As Boolean Implements ISAFObject.LastRec
+        ISAFObject_LastRec = mData.LastRec()
     End Function
 
-    Private Function mPrevRec() As Boolean Implements ISAFObject.PrevRec
-        mPrevRec = mData.PrevRec()
-    End Function
-
-
-    Private Function mNextRec() As Boolean Implements ISAFObject.NextRec
-        mNextRec = mData.NextRec()
+    Private Function ISAFObject_PrevRec() As Boolean Implements ISAFObject.PrevRec
+        ISAFObject_PrevRec = mData.PrevRec()
     End Function
 
 
-    Private ReadOnly Property mCount() As Integer Implements ISAFObject.Count
+    Private Function ISAFObject_NextRec() As Boolean Implements ISAFObject.NextRec
+        ISAFObject_NextRec = mData.NextRec()
+    End Function
+
+
+    Private ReadOnly Property ISAFObject_Count() As Integer Implements ISAFObject.Count
         Get
-            mCount = mData.Count()
+            ISAFObject_Count = mData.Count()
         End Get
     End Property
 
     ''' <summary>
     ''' The defaults here are sent as given: member query on, deep and local off.
     ''' </summary>
-    Private Function mRequery(Optional ByVal memberQuery As Boolean = True, Optional ByVal deep As Boolean = False, Optional ByVal localQuery As Boolean = False) As Boolean Implements ISAFObject.Requery
-        mRequery = mData.Requery(memberQuery, deep, localQuery)
+    Private Function ISAFObject_Requery(Optional ByVal memberQuery As Boolean = True, Optional ByVal deep As Boolean = False, Optional ByVal localQuery As Boolean = False) As Boolean Implements ISAFObject.Requery
+        ISAFObject_Requery = mData.Requery(memberQuery, deep, localQuery)
     End Function
 
-    Private Function mFind(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = SAFFindDirectionEnum.SAFFindForward) As Boolean Implements ISAFObject.Find
-        mFind = mData.Find(vFind, direction)
+    Private Function ISAFObject_Find(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = SAFFindDirectionEnum.SAFFindForward) As Boolean Implements ISAFObject.Find
+        ISAFObject_Find = mData.Find(vFind, direction)
     End Function
 
-    Private Function mChangeStructure(ByVal newFields As ISAFFields) As Boolean Implements ISAFObject.ChangeStructure
-        mChangeStructure = mData.ChangeStructure(newFields)
+    Private Function ISAFObject_ChangeStructure(ByVal newFields As ISAFFields) As Boolean Implements ISAFObject.ChangeStructure
+        ISAFObject_ChangeStructure = mData.ChangeStructure(newFields)
     End Function
 
-    Private ReadOnly Property mLinkProperty() As ISAFProperty Implements ISAFObject.LinkProperty
+    Private ReadOnly Property ISAFObject_LinkProperty() As ISAFProperty Implements ISAFObject.LinkProperty
         Get
-            mLinkProperty = mData.LinkProperty
+            ISAFObject_LinkProperty = mData.LinkProperty
         End Get
     End Property
 
@@ -346,13 +346,13 @@ Public Class MRResourceRow
     ''' <summary>
     ''' rows -1 and the other defaults pass straight to the host, which decides how they are read.
     ''' </summary>
-    Private Function mGetRows(Optional ByVal rows As Integer = -1, Optional ByVal start As Object = Nothing, Optional ByVal fields As Object = Nothing, Optional ByVal includeBookmarks As Boolean = True) As Object Implements ISAFObject.GetRows
-        mGetRows = mData.GetRows(rows, start, fields, includeBookmarks)
+    Private Function ISAFObject_GetRows(Optional ByVal rows As Integer = -1, Optional ByVal start As Object = Nothing, Optional ByVal fields As Object = Nothing, Optional ByVal includeBookmarks As Boolean = True) As Object Implements ISAFObject.GetRows
+        ISAFObject_GetRows = mData.GetRows(rows, start, fields, includeBookmarks)
     End Function
 
-    Private ReadOnly Property mFields() As ISAFFields Implements ISAFObject.Fields
+    Private ReadOnly Property ISAFObject_Fields() As ISAFFields Implements ISAFObject.Fields
         Get
-            mFields = mData.Fields
+            ISAFObject_Fields = mData.Fields
         End Get
     End Property
 
@@ -360,9 +360,9 @@ Public Class MRResourceRow
     ''' <summary>
     ''' Reads always come from mData, including dotted names.
     ''' </summary>
-    Private Property mField(ByVal pIndex As String) As Object Implements ISAFObject.Field
+    Private Property ISAFObject_Field(ByVal pIndex As String) As Object Implements ISAFObject.Field
         Get
-            mField = mData.Field(pIndex)
+            ISAFObject_Field = mData.Field(pIndex)
         End Get
         Set(ByVal Value As Object)
             ' Objects other than strings go through the reference setter. Strings and value types
@@ -378,9 +378,9 @@ Public Class MRResourceRow
                     ' The own and sub-property attributes are set on mData before the linked
                     ' object is written.
                     mData.Attributes(ISAFObjectAttributeEnum.SAF_FORCE_LINK) = True
-                    Dim i As Integer = InStr(1, pIndex, ".")
-                    Dim lRef As ISAFObject = mData.Field(Left(pIndex, i - 1))
-                    lRef.Field(Mid(pIndex, i + 1)) = Value
+                    Dim pos As Integer = InStr(1, pIndex, ".")
+                    Dim objLink As ISAFObject = mData.Field(Left(pIndex, pos - 1))
+                    objLink.Field(Mid(pIndex, pos + 1)) = Value
                 Else
                     mData.Field(pIndex) = Value
                 End If
@@ -388,9 +388,9 @@ Public Class MRResourceRow
         End Set
     End Property
 
-    Private Property mOrder() As String Implements ISAFObject.Order
+    Private Property ISAFObject_Order() As String Implements ISAFObject.Order
         Get
-            mOrder = mData.Order
+            ISAFObject_Order = mData.Order
         End Get
         Set(ByVal Value As String)
             mData.Order = Value
@@ -398,18 +398,18 @@ Public Class MRResourceRow
     End Property
 
 
-    Private Property mFilter() As String Implements ISAFObject.Filter
+    Private Property ISAFObject_Filter() As String Implements ISAFObject.Filter
         Get
-            mFilter = mData.Filter
+            ISAFObject_Filter = mData.Filter
         End Get
         Set(ByVal Value As String)
             mData.Filter = Value
         End Set
     End Property
 
-    Private Property mQuery() As String Implements ISAFObject.Query
+    Private Property ISAFObject_Query() As String Implements ISAFObject.Query
         Get
-            mQuery = mData.Query
+            ISAFObject_Query = mData.Query
         End Get
         Set(ByVal Value As String)
             mData.Query = Value
@@ -417,20 +417,20 @@ Public Class MRResourceRow
     End Property
 
 
-    Private ReadOnly Property mBOF() As Boolean Implements ISAFObject.BOF
+    Private ReadOnly Property ISAFObject_BOF() As Boolean Implements ISAFObject.BOF
         Get
-            mBOF = mData.BOF
+            ISAFObject_BOF = mData.BOF
         End Get
     End Property
 
-    Private ReadOnly Property mEOF() As Boolean Implements ISAFObject.EOF
+    Private ReadOnly Property ISAFObject_EOF() As Boolean Implements ISAFObject.EOF
         Get
-            mEOF = mData.EOF
+            ISAFObject_EOF = mData.EOF
         End Get
     End Property
 
 
-    Private ReadOnly Property mValid() As Boolean Implements ISAFObject.IsValid
+    Private ReadOnly Property ISAFObject_IsValid() As Boolean Implements ISAFObject.IsValid
         Get
             Dim lValid As Boolean = mData.IsValid
             If Not lValid Then
@@ -449,9 +449,9 @@ Public Class MRResourceRow
         End Get
     End Property
 
-    Private Property mBookmark() As Object Implements ISAFObject.Bookmark
+    Private Property ISAFObject_Bookmark() As Object Implements ISAFObject.Bookmark
         Get
-            mBookmark = mData.Bookmark
+            ISAFObject_Bookmark = mData.Bookmark
         End Get
         Set(ByVal Value As Object)
             mData.Bookmark = Value
@@ -459,7 +459,7 @@ Public Class MRResourceRow
     End Property
 
 
-    Private Property mAttributes(ByVal index As ISAFObjectAttributeEnum) As Object Implements ISAFObject.Attributes
+    Private Property ISAFObject_Attributes(ByVal index As ISAFObjectAttributeEnum) As Object Implements ISAFObject.Attributes
         Get
             ' Four attributes are answered here and the rest come from mData. Writes through the
             ' setter still reach mData, but reading these four never shows them.
@@ -467,10 +467,10 @@ Public Class MRResourceRow
                 Case ISAFObjectAttributeEnum.SAF_INDEXES
                     ' Each call returns a new params object naming IDMRResource as the clustered
                     ' key and ID as the primary key.
-                    Dim lResult As ISAFParams = mSAFConnect.Parent.newISAFParams
-                    ParamsValue(lResult, "Clustered") = "IDMRResource"
-                    ParamsValue(lResult, "Primary") = "ID"
-                    Return lResult
+                    Dim params As ISAFParams = mSAFConnect.Parent.newISAFParams
+                    ParamsValue(params, "Clustered") = "IDMRResource"
+                    ParamsValue(params, "Primary") = "ID"
+                    Return params
                 Case ISAFObjectAttributeEnum.SAFErrorDescription
                     Return mErrorDescription
                 ' Updating and exists always read False, whatever state mData has.
@@ -495,9 +495,9 @@ Public Class MRResourceRow
     End Property
 
 
-    Private Property mTag() As Object Implements ISAFObject.Tag
+    Private Property ISAFObject_Tag() As Object Implements ISAFObject.Tag
         Get
-            mTag = mData.Tag
+            ISAFObject_Tag = mData.Tag
         End Get
         Set(ByVal Value As Object)
             mData.Tag = Value
@@ -505,9 +505,9 @@ Public Class MRResourceRow
     End Property
 
 
-    Private Property mSAFConnect1() As ISAFConnect Implements ISAFObject.SAFConnect
+    Private Property ISAFObject_SAFConnect() As ISAFConnect Implements ISAFObject.SAFConnect
         Get
-            mSAFConnect1 = mSAFConnect
+            ISAFObject_SAFConnect = mSAFConnect
         End Get
         Set(ByVal Value As ISAFConnect)
             ' mData is built only on the first connection assignment, so every other member needs
@@ -526,9 +526,9 @@ Public Class MRResourceRow
     End Property
 
 
-    Private Property mParent1() As ISAFObject Implements ISAFObject.Parent
+    Private Property ISAFObject_Parent() As ISAFObject Implements ISAFObject.Parent
         Get
-            mParent1 = mParent
+            ISAFObject_Parent = mParent
         End Get
         Set(ByVal value As ISAFObject)
             ' The parent is only stored here and is not passed on to mData.

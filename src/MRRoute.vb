@@ -251,7 +251,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
     ''' would be written.
     ''' </summary>
     Private Function ISAFObject_Update() As Boolean Implements ISAFObject.Update
-        Dim ret As String
+        Dim uniqueFieldsError As String
 
         ' An empty DXCode is generated. A non-empty one is overwritten with Code only when the
         ' user option is on, so Code must then also be unique under the DXCODE index.
@@ -272,12 +272,12 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
         ' A non-empty result is the duplicate message. The pending edit is cancelled, the new-record flag is
         ' cleared and the message is stored, so the caller gets False and the user's changes are
         ' discarded.
-        ret = CheckUniqueFields(mData)
-        If ret <> "" Then
+        uniqueFieldsError = CheckUniqueFields(mData)
+        If uniqueFieldsError <> "" Then
             ISAFObject_CancelUpdate()
             mData.Attributes(SAFOIsNew) = False
-            mData.Attributes(SAFErrorDescription) = ret
-            mErrorDescription = ret
+            mData.Attributes(SAFErrorDescription) = uniqueFieldsError
+            mErrorDescription = uniqueFieldsError
             ISAFObject_Update = False
         Else
             ISAFObject_Update = mData.Update
@@ -352,7 +352,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
         End Get
         Set(ByVal Value As Object)
             Dim pos As Integer
-            Dim mSAFObject As ISAFObject
+            Dim objLink As ISAFObject
 
             ' Object references other than strings are assigned as references. Strings and plain
             ' values go through the Field setter or a subobject.
@@ -364,8 +364,8 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
                 pos = InStr(1, pIndex, ".", CompareMethod.Binary)
                 If pos > 0 Then
                     mData.Attributes(SAF_FORCE_LINK) = True
-                    mSAFObject = mData.Field(Left$(pIndex, pos - 1))
-                    mSAFObject.Field(Mid$(pIndex, pos + 1)) = Value
+                    objLink = mData.Field(Left$(pIndex, pos - 1))
+                    objLink.Field(Mid$(pIndex, pos + 1)) = Value
                 Else
                     mData.Field(pIndex) = Value
                 End If
@@ -423,38 +423,38 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
 
     Private Property ISAFObject_Attributes(ByVal index As SAFTypeLibNET.ISAFObjectAttributeEnum) As Object Implements ISAFObject.Attributes
         Get
-            Dim retParams As SAFParamsTypeLib.ISAFParams
-            Dim strArr(,) As Object
+            Dim params As SAFParamsTypeLib.ISAFParams
+            Dim relations(,) As Object
 
             Select Case index
                 ' The primary and clustered key is ID. DXCODE and CODE each get a single-field
                 ' unique descriptor.
                 Case SAF_INDEXES
-                    retParams = mSAFConnect.Parent.newISAFParams
-                    ParamsValue(retParams, "Clustered") = "ID"
-                    ParamsValue(retParams, "Primary") = "ID"
+                    params = mSAFConnect.Parent.newISAFParams
+                    ParamsValue(params, "Clustered") = "ID"
+                    ParamsValue(params, "Primary") = "ID"
 
-                    ParamsValue(retParams, "U_MRRoute_DXCODE", "Unique") = True
-                    ParamsValue(retParams, "U_MRRoute_DXCODE", "Field_1") = "DXCODE"
+                    ParamsValue(params, "U_MRRoute_DXCODE", "Unique") = True
+                    ParamsValue(params, "U_MRRoute_DXCODE", "Field_1") = "DXCODE"
 
-                    ParamsValue(retParams, "U_MRRoute_CODE", "Unique") = True
-                    ParamsValue(retParams, "U_MRRoute_CODE", "Field_1") = "CODE"
+                    ParamsValue(params, "U_MRRoute_CODE", "Unique") = True
+                    ParamsValue(params, "U_MRRoute_CODE", "Field_1") = "CODE"
 
-                    ISAFObject_Attributes = retParams
+                    ISAFObject_Attributes = params
 
                 Case SAFRelations
                     ' VB upper bounds, so this gives 7 rows of object, linking field and flag. Row
                     ' count and ReDim must change together. MROperation appears twice, through
                     ' IDMRROUTE and through IDFROMROUTE.
-                    ReDim strArr(6, 2)
-                    strArr(0, 0) = "MROperation" : strArr(0, 1) = "IDMRROUTE" : strArr(0, 2) = False
-                    strArr(1, 0) = "SDOrderRow" : strArr(1, 1) = "IDMRROUTE" : strArr(1, 2) = True
-                    strArr(2, 0) = "MROperation" : strArr(2, 1) = "IDFROMROUTE" : strArr(2, 2) = True
-                    strArr(3, 0) = "MOOperation" : strArr(3, 1) = "IDMRROUTE" : strArr(3, 2) = True
-                    strArr(4, 0) = "MRRouteArtRel" : strArr(4, 1) = "IDMRROUTE" : strArr(4, 2) = False
-                    strArr(5, 0) = "MRBOM" : strArr(5, 1) = "IDMRROUTE" : strArr(5, 2) = True
-                    strArr(6, 0) = "MOOrder" : strArr(6, 1) = "IDMRROUTE" : strArr(6, 2) = True
-                    ISAFObject_Attributes = strArr
+                    ReDim relations(6, 2)
+                    relations(0, 0) = "MROperation" : relations(0, 1) = "IDMRROUTE" : relations(0, 2) = False
+                    relations(1, 0) = "SDOrderRow" : relations(1, 1) = "IDMRROUTE" : relations(1, 2) = True
+                    relations(2, 0) = "MROperation" : relations(2, 1) = "IDFROMROUTE" : relations(2, 2) = True
+                    relations(3, 0) = "MOOperation" : relations(3, 1) = "IDMRROUTE" : relations(3, 2) = True
+                    relations(4, 0) = "MRRouteArtRel" : relations(4, 1) = "IDMRROUTE" : relations(4, 2) = False
+                    relations(5, 0) = "MRBOM" : relations(5, 1) = "IDMRROUTE" : relations(5, 2) = True
+                    relations(6, 0) = "MOOrder" : relations(6, 1) = "IDMRROUTE" : relations(6, 2) = True
+                    ISAFObject_Attributes = relations
 
                 Case SAFErrorDescription
                     ISAFObject_Attributes = mErrorDescription

@@ -42,74 +42,74 @@ Public Class MRRouteArtRel
 	''' does not add duplicates.
 	''' </summary>
 	Private Sub InitFields()
-	Dim NewField As ISAFField, pFields As ISAFFields
-	  pFields = mData.Fields
-	  pFields.Clear()
+	Dim field As ISAFField, fields As ISAFFields
+	  fields = mData.Fields
+	  fields.Clear()
 	  
-		NewField = pFields.newField()
+		field = fields.newField()
 		' ID
-		With NewField
+		With field
 		    .Name = "ID"
 		    .FType = SAFDataType.SAFLong
 		    .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
 		    .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
 		    .IndexType = IndexTypeEnum.SAFPrimaryIndex
 		End With
-		pFields.Add(NewField)
-		NewField = pFields.newField()
+		fields.Add(field)
+		field = fields.newField()
 		' FLAGS
-		With NewField
+		With field
 		    .Name = "SYS_FLAGS"
 		    .FType = SAFDataType.SAFShort
 		    .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
 		End With
-		pFields.Add(NewField)
-		NewField = pFields.newField()
+		fields.Add(field)
+		field = fields.newField()
 		' SAFETYLEADTIME
-		With NewField
+		With field
 		    .Name = "SAFETYLEADTIME"
 		    .FType = SAFDataType.SAFLong
 		    .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
 		End With
-		pFields.Add(NewField)
-		NewField = pFields.newField()
+		fields.Add(field)
+		field = fields.newField()
 		' PRIORITY
-		With NewField
+		With field
 		    .Name = "PRIORITY"
 		    .FType = SAFDataType.SAFLong
 		    .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
 		End With
-		pFields.Add(NewField)
-		NewField = pFields.newField()
+		fields.Add(field)
+		field = fields.newField()
 		' LEADTIME
-		With NewField
+		With field
 		    .Name = "LEADTIME"
 		    .FType = SAFDataType.SAFLong
 		    .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
 		End With
-		pFields.Add(NewField)
-		NewField = pFields.newField()
+		fields.Add(field)
+		field = fields.newField()
 		' EXDOCTYPE
-		With NewField
+		With field
 		    .Name = "EXDOCTYPE"
 		    ' A single-character field.
 		    .FType = SAFDataType.SAFText
 		    .Size = 1
 		    .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
 		End With
-		pFields.Add(NewField)
-		NewField = pFields.newField()
+		fields.Add(field)
+		field = fields.newField()
 		' DESCRIPTION
-		With NewField
+		With field
 		    .Name = "DESCRIPTION"
 		    .FType = SAFDataType.SAFText
 		    .Size = 255
 		    .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
 		End With
-		pFields.Add(NewField)
-		NewField = pFields.newField()
+		fields.Add(field)
+		field = fields.newField()
 		' IDGRARTICLE
-		With NewField
+		With field
 		    .Name = "IDGRARTICLE"
 		    .FType = SAFDataType.SAFLong
 		    .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
@@ -118,29 +118,29 @@ Public Class MRRouteArtRel
 		    ' for SAF_INDEXES. IDDRSTORE has no index.
 		    .IndexType = IndexTypeEnum.SAFNormalIndex
 		End With
-		pFields.Add(NewField)
-		NewField = pFields.newField()
+		fields.Add(field)
+		field = fields.newField()
 		' IDMRROUTE
-		With NewField
+		With field
 		    .Name = "IDMRROUTE"
 		    .FType = SAFDataType.SAFLong
 		    .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
 		    .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
 		    .IndexType = IndexTypeEnum.SAFNormalIndex
 		End With
-		pFields.Add(NewField)
-		NewField = pFields.newField()
+		fields.Add(field)
+		field = fields.newField()
 		' IDDRSTORE
-		With NewField
+		With field
 		    .Name = "IDDRSTORE"
 		    .FType = SAFDataType.SAFLong
 		    .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
 		    .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
 		End With
-		pFields.Add(NewField)
-		NewField = pFields.newField()
+		fields.Add(field)
+		field = fields.newField()
 		' GRARTICLE
-		With NewField
+		With field
 		    .Name = "GRARTICLE"
 		    .FType = SAFDataType.SAFLink
 		    .LinkObject = "GRARTICLE"
@@ -153,10 +153,10 @@ Public Class MRRouteArtRel
 		        .Value = "IDGRARTICLE"
 		    End With
 		End With
-		pFields.Add(NewField)
-		NewField = pFields.newField()
+		fields.Add(field)
+		field = fields.newField()
 		' MRROUTE
-		With NewField
+		With field
 		    .Name = "MRROUTE"
 		    .FType = SAFDataType.SAFLink
 		    .LinkObject = "MRROUTE"
@@ -167,10 +167,10 @@ Public Class MRRouteArtRel
 		        .Value = "IDMRROUTE"
 		    End With
 		End With
-		pFields.Add(NewField)
-		NewField = pFields.newField()
+		fields.Add(field)
+		field = fields.newField()
 		' DRSTORE
-		With NewField
+		With field
 		    .Name = "DRSTORE"
 		    .FType = SAFDataType.SAFLink
 		    .LinkObject = "DRSTORE"
@@ -181,7 +181,7 @@ Public Class MRRouteArtRel
 		        .Value = "IDDRSTORE"
 		    End With
 		End With
-		pFields.Add(NewField)
+		fields.Add(field)
 		
 		' The query is set only after every field is added.
 		mData.Query = "SELECT * FROM MRROUTEARTREL"
@@ -284,11 +284,11 @@ Public Class MRRouteArtRel
 	            If InStr(1, pIndex, ".") > 0 Then
 	                ' This attribute is set on mData before the link field is read.
 	                mData.Attributes(ISAFObjectAttributeEnum.SAF_FORCE_LINK) = True
-	                Dim pPos As Integer
-	                pPos = InStr(1, pIndex, ".")
-	                Dim tSAF As ISAFObject
-	                tSAF = mData.Field(Left(pIndex, pPos - 1))
-	                tSAF.Field(Mid(pIndex, pPos + 1)) = value
+	                Dim pos As Integer
+	                pos = InStr(1, pIndex, ".")
+	                Dim objLink As ISAFObject
+	                objLink = mData.Field(Left(pIndex, pos - 1))
+	                objLink.Field(Mid(pIndex, pos + 1)) = value
 	            Else
 	                mData.Field(pIndex) = value
 	            End If
@@ -368,18 +368,18 @@ Public Class MRRouteArtRel
 	
 	Private Property ISAFObject_Attributes(ByVal index As ISAFObjectAttributeEnum) As Object Implements ISAFObject.Attributes
 		Get
-			Dim tParams As ISAFParams
+			Dim params As ISAFParams
 			
 			Select Case index
 				' This describes the indexes. ID is both the clustered and the primary key. Each
 				' secondary index has one field, matching the IndexType values set in InitFields.
 				Case ISAFObjectAttributeEnum.SAF_INDEXES
-					tParams = mSAFConnect.Parent.newISAFParams
-					SAFServFunctions.ParamsValue(tParams, "Clustered") = "ID"
-					SAFServFunctions.ParamsValue(tParams, "Primary") = "ID"
-					SAFServFunctions.ParamsValue(tParams, "I_MRRouteArtRel_IDGRARTICLE", "Field_1") = "IDGRARTICLE"
-					SAFServFunctions.ParamsValue(tParams, "I_MRRouteArtRel_IDMRROUTE", "Field_1") = "IDMRROUTE"
-					ISAFObject_Attributes = tParams
+					params = mSAFConnect.Parent.newISAFParams
+					SAFServFunctions.ParamsValue(params, "Clustered") = "ID"
+					SAFServFunctions.ParamsValue(params, "Primary") = "ID"
+					SAFServFunctions.ParamsValue(params, "I_MRRouteArtRel_IDGRARTICLE", "Field_1") = "IDGRARTICLE"
+					SAFServFunctions.ParamsValue(params, "I_MRRouteArtRel_IDMRROUTE", "Field_1") = "IDMRROUTE"
+					ISAFObject_Attributes = params
 					Exit Property
 				Case ISAFObjectAttributeEnum.SAFErrorDescription
 					ISAFObject_Attributes = mErrorDescription

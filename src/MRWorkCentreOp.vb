@@ -509,9 +509,9 @@ Public Class MRWorkCentreOp
                     mData.Attributes(SAF_FORCE_LINK) = True
                     ' The split happens at the first dot. "MRWORKCENTRE.CODE" sets CODE on the
                     ' MRWORKCENTRE link, and for "A.B.C" the linked object A receives "B.C".
-                    Dim pPos As Int32 = InStr(1, pIndex, ".")
-                    Dim pData As ISAFObject = mData.Field(Left(pIndex, pPos - 1))
-                    pData.Field(Mid(pIndex, pPos + 1)) = Value
+                    Dim pos As Int32 = InStr(1, pIndex, ".")
+                    Dim objLink As ISAFObject = mData.Field(Left(pIndex, pos - 1))
+                    objLink.Field(Mid(pIndex, pos + 1)) = Value
                 Else
                     mData.Field(pIndex) = Value
                 End If
@@ -574,32 +574,32 @@ Public Class MRWorkCentreOp
                 Case Mellaria.SAF.SAFTypeLibNET.ISAFObjectAttributeEnum.SAF_INDEXES
                     ' Each entry here mirrors an IndexType set in InitFields, so an index change
                     ' needs both places updated.
-                    Dim pOutParams As ISAFParams
-                    pOutParams = mSAFConnect.Parent.newISAFParams
-                    SAFServFunctions.ParamsValue(pOutParams, "Clustered") = "ID"
-                    SAFServFunctions.ParamsValue(pOutParams, "Primary") = "ID"
-                    SAFServFunctions.ParamsValue(pOutParams, "U_MRWorkCentreOp_DXCODE", "Unique") = True
-                    SAFServFunctions.ParamsValue(pOutParams, "U_MRWorkCentreOp_DXCODE", "Field_1") = "DXCODE"
-                    SAFServFunctions.ParamsValue(pOutParams, "U_MRWorkCentreOp_CODE", "Unique") = True
-                    SAFServFunctions.ParamsValue(pOutParams, "U_MRWorkCentreOp_CODE", "Field_1") = "CODE"
-                    SAFServFunctions.ParamsValue(pOutParams, "I_MRWorkCentreOp_IDMRWORKCENTRE", "Field_1") = "IDMRWORKCENTRE"
-                    Return pOutParams
+                    Dim params As ISAFParams
+                    params = mSAFConnect.Parent.newISAFParams
+                    SAFServFunctions.ParamsValue(params, "Clustered") = "ID"
+                    SAFServFunctions.ParamsValue(params, "Primary") = "ID"
+                    SAFServFunctions.ParamsValue(params, "U_MRWorkCentreOp_DXCODE", "Unique") = True
+                    SAFServFunctions.ParamsValue(params, "U_MRWorkCentreOp_DXCODE", "Field_1") = "DXCODE"
+                    SAFServFunctions.ParamsValue(params, "U_MRWorkCentreOp_CODE", "Unique") = True
+                    SAFServFunctions.ParamsValue(params, "U_MRWorkCentreOp_CODE", "Field_1") = "CODE"
+                    SAFServFunctions.ParamsValue(params, "I_MRWorkCentreOp_IDMRWORKCENTRE", "Field_1") = "IDMRWORKCENTRE"
+                    Return params
 
                 Case Mellaria.SAF.SAFTypeLibNET.ISAFObjectAttributeEnum.SAFRelations
                     ' Foreign members, object name and foreign key name
-                    Dim pOutArr(,) As Object
+                    Dim relations(,) As Object
                     ' VB array bounds are inclusive, so this gives 4 rows of 3 columns. Adding a
                     ' member means raising the first bound.
-                    ReDim pOutArr(3, 2)
+                    ReDim relations(3, 2)
 
                     ' Each row holds the member object, its foreign key to this ID, and a flag
                     ' that is False only for MRWorkCentreTime.
-                    pOutArr(0, 0) = "MRWorkCentreTime" : pOutArr(0, 1) = "IDMRWORKCENTREOP" : pOutArr(0, 2) = False
-                    pOutArr(1, 0) = "MOFillOrder" : pOutArr(1, 1) = "IDMRWORKCENTREOP" : pOutArr(1, 2) = True
-                    pOutArr(2, 0) = "MOOperation" : pOutArr(2, 1) = "IDMRWORKCENTREOP" : pOutArr(2, 2) = True
-                    pOutArr(3, 0) = "MROperation" : pOutArr(3, 1) = "IDMRWORKCENTREOP" : pOutArr(3, 2) = True
+                    relations(0, 0) = "MRWorkCentreTime" : relations(0, 1) = "IDMRWORKCENTREOP" : relations(0, 2) = False
+                    relations(1, 0) = "MOFillOrder" : relations(1, 1) = "IDMRWORKCENTREOP" : relations(1, 2) = True
+                    relations(2, 0) = "MOOperation" : relations(2, 1) = "IDMRWORKCENTREOP" : relations(2, 2) = True
+                    relations(3, 0) = "MROperation" : relations(3, 1) = "IDMRWORKCENTREOP" : relations(3, 2) = True
 
-                    Return pOutArr
+                    Return relations
                     'TCK#0907-0019 
                 Case Mellaria.SAF.SAFTypeLibNET.ISAFObjectAttributeEnum.SAFErrorDescription
                     Return mErrorDescription

@@ -29,7 +29,7 @@ Imports Mellaria.SAF.ServFunctions
     Private mParent As ISAFObject
 
     ''' <summary>
-    ''' Holds the text of the last IsValid failure. No shown code clears it, so a later successful
+    ''' Holds the text of the last IsValid failure. Nothing in this class clears it, so a later successful
     ''' check leaves the old text in place.
     ''' </summary>
     Private mErrorDescription As String = ""
@@ -276,7 +276,7 @@ Imports Mellaria.SAF.ServFunctions
         End Get
     End Property
 
-    Private Property ISAFObject_Item(ByVal pIndex As String) As Object Implements ISAFObject.Field
+    Private Property ISAFObject_Field(ByVal pIndex As String) As Object Implements ISAFObject.Field
         Get
             Return mData.Field(pIndex)
         End Get
@@ -295,8 +295,8 @@ Imports Mellaria.SAF.ServFunctions
                     ' "Colour" in the bag held by field "Props". A dotted name with an object
                     ' value takes the by-reference branch and is not split.
                     Dim pos As Integer = InStr(1, pIndex, ".")
-                    Dim propertyBag As ISAFObject = mData.Field(Left(pIndex, pos - 1))
-                    propertyBag.Field(Mid(pIndex, pos + 1)) = value
+                    Dim objLink As ISAFObject = mData.Field(Left(pIndex, pos - 1))
+                    objLink.Field(Mid(pIndex, pos + 1)) = value
                 Else
                     mData.Field(pIndex) = value
                 End If
