@@ -46,9 +46,9 @@ Imports Mellaria.SAF.ServFunctions
             With vField
                 .Name = "ID"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-                ' ID is the only primary key, and it is read-only and hidden. The
+                .Attributes(ISAFFieldAttributeEnum.ReadOnly) = True
+                .Attributes(ISAFFieldAttributeEnum.AutoInc) = True
+                ' ID is the only primary key, and it is read-only and auto-incremented. The
                 ' "Clustered" and "Primary" entries in SAF_INDEXES also name it.
                 .IndexType = IndexTypeEnum.SAFPrimaryIndex
             End With
@@ -57,44 +57,45 @@ Imports Mellaria.SAF.ServFunctions
             With vField
                 .Name = "SYS_FLAGS"
                 .FType = SAFDataType.SAFShort
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.AutoInc) = True
             End With
             .Add(vField)
             vField = .newField
             With vField
                 .Name = "SPECIFIC"
                 .FType = SAFDataType.SAFBoolean
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.WasChanged) = True
             End With
             .Add(vField)
             vField = .newField
             With vField
                 .Name = "QUANTITY"
                 .FType = SAFDataType.SAFCurrency
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.WasChanged) = True
             End With
             .Add(vField)
             vField = .newField
             With vField
                 .Name = "FIXQUANTITY"
                 .FType = SAFDataType.SAFCurrency
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.WasChanged) = True
             End With
             .Add(vField)
             vField = .newField
             With vField
                 .Name = "DESCRIPTION"
                 .FType = SAFDataType.SAFMemo
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.WasChanged) = True
             End With
             .Add(vField)
             vField = .newField
-            ' The link IDs are the keys of the operation, unit, category, article and store.
+            ' The link IDs allow null, so a line may exist without an operation, unit, category,
+            ' article or store.
             With vField
                 .Name = "IDMOOPERATION"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+                .Attributes(ISAFFieldAttributeEnum.AutoInc) = True
+                .Attributes(ISAFFieldAttributeEnum.AllowNull) = True
                 .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(vField)
@@ -102,16 +103,16 @@ Imports Mellaria.SAF.ServFunctions
             With vField
                 .Name = "IDGRUNIT"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+                .Attributes(ISAFFieldAttributeEnum.AutoInc) = True
+                .Attributes(ISAFFieldAttributeEnum.AllowNull) = True
             End With
             .Add(vField)
             vField = .newField
             With vField
                 .Name = "IDGRARTICLECAT"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+                .Attributes(ISAFFieldAttributeEnum.AutoInc) = True
+                .Attributes(ISAFFieldAttributeEnum.AllowNull) = True
                 .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(vField)
@@ -119,8 +120,8 @@ Imports Mellaria.SAF.ServFunctions
             With vField
                 .Name = "IDGRARTICLE"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+                .Attributes(ISAFFieldAttributeEnum.AutoInc) = True
+                .Attributes(ISAFFieldAttributeEnum.AllowNull) = True
                 .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(vField)
@@ -128,8 +129,8 @@ Imports Mellaria.SAF.ServFunctions
             With vField
                 .Name = "IDDRSTORE"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+                .Attributes(ISAFFieldAttributeEnum.AutoInc) = True
+                .Attributes(ISAFFieldAttributeEnum.AllowNull) = True
             End With
             .Add(vField)
             '.newField :INIZIO CAMPI LOOKUP VERSO OGGETTI IN RELAZIONE O CHE HANNO DEI FIGLI

@@ -61,8 +61,8 @@ Public Class MOCompletion
         With field
             .Name = "ID"
             .FType = SAFTypeLibNET.SAFDataType.SAFLong
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFReadOnly) = True
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFISAutoIncrement) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsPrimaryKey) = True
             .IndexType = SAFTypeLibNET.IndexTypeEnum.SAFPrimaryIndex
         End With
         fieldList.Add(field)
@@ -72,7 +72,9 @@ Public Class MOCompletion
         With field
             .Name = "SYS_FLAGS"
             .FType = SAFTypeLibNET.SAFDataType.SAFShort
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFHidden) = True
+            ' SAFIIsPrimaryKey is set on many fields, but only ID carries IndexType SAFPrimaryIndex and
+            ' is named as Primary and Clustered in the class attributes.
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsPrimaryKey) = True
         End With
         fieldList.Add(field)
 
@@ -81,7 +83,7 @@ Public Class MOCompletion
             .Name = "STATUS"
             .FType = SAFTypeLibNET.SAFDataType.SAFText
             .Size = 1
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFINotNullable) = True
         End With
         fieldList.Add(field)
 
@@ -91,7 +93,7 @@ Public Class MOCompletion
         With field
             .Name = "SORTNO"
             .FType = SAFTypeLibNET.SAFDataType.SAFLong
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFINotNullable) = True
         End With
         fieldList.Add(field)
 
@@ -100,7 +102,7 @@ Public Class MOCompletion
         With field
             .Name = "REALQUANTITY"
             .FType = SAFTypeLibNET.SAFDataType.SAFCurrency
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFINotNullable) = True
         End With
         fieldList.Add(field)
 
@@ -109,7 +111,7 @@ Public Class MOCompletion
         With field
             .Name = "REALPRODQUANTITY"
             .FType = SAFTypeLibNET.SAFDataType.SAFCurrency
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFINotNullable) = True
         End With
         fieldList.Add(field)
 
@@ -118,7 +120,7 @@ Public Class MOCompletion
         With field
             .Name = "QUANTITY"
             .FType = SAFTypeLibNET.SAFDataType.SAFCurrency
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFINotNullable) = True
         End With
         fieldList.Add(field)
 
@@ -127,7 +129,7 @@ Public Class MOCompletion
         With field
             .Name = "PRODQUANTITY"
             .FType = SAFTypeLibNET.SAFDataType.SAFCurrency
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFINotNullable) = True
         End With
         fieldList.Add(field)
 
@@ -136,7 +138,7 @@ Public Class MOCompletion
         With field
             .Name = "LOSSQUANTITY"
             .FType = SAFTypeLibNET.SAFDataType.SAFCurrency
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFINotNullable) = True
         End With
         fieldList.Add(field)
 
@@ -145,7 +147,7 @@ Public Class MOCompletion
             .Name = "EXDOCTYPE"
             .FType = SAFTypeLibNET.SAFDataType.SAFText
             .Size = 1
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFINotNullable) = True
         End With
         fieldList.Add(field)
 
@@ -154,7 +156,7 @@ Public Class MOCompletion
         With field
             .Name = "ENDTIME"
             .FType = SAFTypeLibNET.SAFDataType.SAFDate
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFINotNullable) = True
         End With
         fieldList.Add(field)
 
@@ -163,7 +165,7 @@ Public Class MOCompletion
         With field
             .Name = "ENDDATE"
             .FType = SAFTypeLibNET.SAFDataType.SAFDate
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFINotNullable) = True
         End With
         fieldList.Add(field)
 
@@ -172,7 +174,7 @@ Public Class MOCompletion
         With field
             .Name = "DESCRIPTION"
             .FType = SAFTypeLibNET.SAFDataType.SAFMemo
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFINotNullable) = True
         End With
         fieldList.Add(field)
 
@@ -180,7 +182,7 @@ Public Class MOCompletion
         With field
             .Name = "BEGINTIME"
             .FType = SAFTypeLibNET.SAFDataType.SAFDate
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFINotNullable) = True
         End With
         fieldList.Add(field)
 
@@ -189,7 +191,7 @@ Public Class MOCompletion
         With field
             .Name = "BEGINDATE"
             .FType = SAFTypeLibNET.SAFDataType.SAFDate
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFINotNullable) = True
         End With
         fieldList.Add(field)
 
@@ -197,8 +199,8 @@ Public Class MOCompletion
         With field
             .Name = "IDMOOPERATION"
             .FType = SAFTypeLibNET.SAFDataType.SAFLong
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFHidden) = True
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsPrimaryKey) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsRequired) = True
             ' Each field given IndexType SAFNormalIndex has a matching I_MOCompletion_ entry in the
             ' SAF_INDEXES params; keep the two lists in step when adding or removing an
             ' index.
@@ -211,8 +213,8 @@ Public Class MOCompletion
         With field
             .Name = "IDMOWORKORDER"
             .FType = SAFTypeLibNET.SAFDataType.SAFLong
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFHidden) = True
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsPrimaryKey) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsRequired) = True
             .IndexType = SAFTypeLibNET.IndexTypeEnum.SAFNormalIndex
         End With
         fieldList.Add(field)
@@ -222,8 +224,8 @@ Public Class MOCompletion
         With field
             .Name = "IDWORKER"
             .FType = SAFTypeLibNET.SAFDataType.SAFLong
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFHidden) = True
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsPrimaryKey) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsRequired) = True
             .IndexType = SAFTypeLibNET.IndexTypeEnum.SAFNormalIndex
         End With
         fieldList.Add(field)
@@ -233,8 +235,8 @@ Public Class MOCompletion
         With field
             .Name = "IDWORKER2"
             .FType = SAFTypeLibNET.SAFDataType.SAFLong
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFHidden) = True
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsPrimaryKey) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsRequired) = True
             .IndexType = SAFTypeLibNET.IndexTypeEnum.SAFNormalIndex
         End With
         fieldList.Add(field)
@@ -244,8 +246,8 @@ Public Class MOCompletion
         With field
             .Name = "IDMRRESOURCE"
             .FType = SAFTypeLibNET.SAFDataType.SAFLong
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFHidden) = True
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsPrimaryKey) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsRequired) = True
             .IndexType = SAFTypeLibNET.IndexTypeEnum.SAFNormalIndex
         End With
         fieldList.Add(field)
@@ -255,8 +257,8 @@ Public Class MOCompletion
         With field
             .Name = "IDDDSTOREDROW"
             .FType = SAFTypeLibNET.SAFDataType.SAFLong
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFHidden) = True
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsPrimaryKey) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsRequired) = True
             .IndexType = SAFTypeLibNET.IndexTypeEnum.SAFNormalIndex
         End With
         fieldList.Add(field)
@@ -266,10 +268,10 @@ Public Class MOCompletion
         With field
             .Name = "IDGRARTICLE"
             .FType = SAFTypeLibNET.SAFDataType.SAFLong
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsPrimaryKey) = True
             ' IDGRARTICLE and IDDRSTORE get no IndexType and no index entry in the class
             ' attributes.
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsRequired) = True
         End With
         fieldList.Add(field)
 
@@ -278,8 +280,8 @@ Public Class MOCompletion
         With field
             .Name = "IDDRSTORE"
             .FType = SAFTypeLibNET.SAFDataType.SAFLong
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFHidden) = True
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsPrimaryKey) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFIIsRequired) = True
         End With
         fieldList.Add(field)
 

@@ -129,8 +129,8 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "ID"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.faKey) = True
+            .Attributes(ISAFFieldAttributeEnum.faHidden) = True
             ' ID is the hidden key that the Clustered and Primary entries of the index list refer to.
             .IndexType = IndexTypeEnum.SAFPrimaryIndex
         End With
@@ -140,7 +140,7 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "SYS_FLAGS"
             .FType = SAFDataType.SAFShort
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.faHidden) = True
         End With
         fields.Add(newField)
 
@@ -148,7 +148,7 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "SPECIFIC"
             .FType = SAFDataType.SAFBoolean
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
         End With
         fields.Add(newField)
 
@@ -156,7 +156,7 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "SHIFT"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
         End With
         fields.Add(newField)
 
@@ -165,8 +165,8 @@ Imports System.Runtime.InteropServices
             .Name = "SETUPDURATIONSTR"
             .FType = SAFDataType.SAFText
             .Size = 127
-            .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.faRepositoryHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
         End With
         fields.Add(newField)
 
@@ -174,7 +174,7 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "SETUPDURATION"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
         End With
         fields.Add(newField)
 
@@ -182,7 +182,7 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "SAFETYLEADTIME"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
         End With
         fields.Add(newField)
 
@@ -190,7 +190,7 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "QUANTITY"
             .FType = SAFDataType.SAFDouble
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
         End With
         fields.Add(newField)
 
@@ -198,7 +198,7 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "OPNO"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
         End With
         fields.Add(newField)
 
@@ -206,7 +206,7 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "NEXTOPNO"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
         End With
         fields.Add(newField)
 
@@ -215,8 +215,8 @@ Imports System.Runtime.InteropServices
             .Name = "NAME"
             .FType = SAFDataType.SAFText
             .Size = 127
-            .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.faRepositoryHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
         End With
         fields.Add(newField)
 
@@ -224,7 +224,7 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "LOSSPERCENTAGE"
             .FType = SAFDataType.SAFDouble
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
         End With
         fields.Add(newField)
 
@@ -232,7 +232,7 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "LEADTIME"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
         End With
         fields.Add(newField)
 
@@ -240,7 +240,7 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "FIXQUANTITY"
             .FType = SAFDataType.SAFDouble
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
         End With
         fields.Add(newField)
 
@@ -248,7 +248,7 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "EXPECTEDEND"
             .FType = SAFDataType.SAFDate
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
         End With
         fields.Add(newField)
 
@@ -256,7 +256,7 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "EXPECTEDBEGIN"
             .FType = SAFDataType.SAFDate
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
         End With
         fields.Add(newField)
 
@@ -265,8 +265,8 @@ Imports System.Runtime.InteropServices
             .Name = "DURATIONSTR"
             .FType = SAFDataType.SAFText
             .Size = 127
-            .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.faRepositoryHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
         End With
         fields.Add(newField)
 
@@ -274,7 +274,7 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "DURATION"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
         End With
         fields.Add(newField)
 
@@ -282,7 +282,7 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "DESCRIPTION2"
             .FType = SAFDataType.SAFMemo
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
         End With
         fields.Add(newField)
 
@@ -290,7 +290,7 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "DESCRIPTION"
             .FType = SAFDataType.SAFMemo
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.faClientScr) = True
         End With
         fields.Add(newField)
 
@@ -298,8 +298,8 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "IDSAFUSER"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+            .Attributes(ISAFFieldAttributeEnum.faHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.faTrackChangesHidden) = True
         End With
         fields.Add(newField)
 
@@ -307,8 +307,8 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "IDWORKER"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+            .Attributes(ISAFFieldAttributeEnum.faHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.faTrackChangesHidden) = True
             ' Only ID columns marked SAFNormalIndex get a named index in SAF_INDEXES. IDSAFUSER,
             ' IDPRODSTORE, IDDRSTORE, IDGRUNIT and IDSETUPUNIT have none.
             .IndexType = IndexTypeEnum.SAFNormalIndex
@@ -319,8 +319,8 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "IDPRODSTORE"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+            .Attributes(ISAFFieldAttributeEnum.faHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.faTrackChangesHidden) = True
         End With
         fields.Add(newField)
 
@@ -328,8 +328,8 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "IDDRSTORE"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+            .Attributes(ISAFFieldAttributeEnum.faHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.faTrackChangesHidden) = True
         End With
         fields.Add(newField)
 
@@ -337,8 +337,8 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "IDMRBOMROW"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+            .Attributes(ISAFFieldAttributeEnum.faHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.faTrackChangesHidden) = True
             .IndexType = IndexTypeEnum.SAFNormalIndex
         End With
         fields.Add(newField)
@@ -347,8 +347,8 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "IDGRARTICLE"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+            .Attributes(ISAFFieldAttributeEnum.faHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.faTrackChangesHidden) = True
             .IndexType = IndexTypeEnum.SAFNormalIndex
         End With
         fields.Add(newField)
@@ -357,8 +357,8 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "IDPRODARTICLE"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+            .Attributes(ISAFFieldAttributeEnum.faHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.faTrackChangesHidden) = True
             .IndexType = IndexTypeEnum.SAFNormalIndex
         End With
         fields.Add(newField)
@@ -367,8 +367,8 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "IDMROPERATION"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+            .Attributes(ISAFFieldAttributeEnum.faHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.faTrackChangesHidden) = True
             .IndexType = IndexTypeEnum.SAFNormalIndex
         End With
         fields.Add(newField)
@@ -377,8 +377,8 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "IDMRWORKCENTRE"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+            .Attributes(ISAFFieldAttributeEnum.faHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.faTrackChangesHidden) = True
             .IndexType = IndexTypeEnum.SAFNormalIndex
         End With
         fields.Add(newField)
@@ -387,8 +387,8 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "IDMRWORKCENTREOP"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+            .Attributes(ISAFFieldAttributeEnum.faHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.faTrackChangesHidden) = True
             .IndexType = IndexTypeEnum.SAFNormalIndex
         End With
         fields.Add(newField)
@@ -397,8 +397,8 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "IDGRUNIT"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+            .Attributes(ISAFFieldAttributeEnum.faHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.faTrackChangesHidden) = True
         End With
         fields.Add(newField)
 
@@ -406,8 +406,8 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "IDSETUPUNIT"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+            .Attributes(ISAFFieldAttributeEnum.faHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.faTrackChangesHidden) = True
         End With
         fields.Add(newField)
 
@@ -415,8 +415,8 @@ Imports System.Runtime.InteropServices
         With newField
             .Name = "IDSDORDERROW"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+            .Attributes(ISAFFieldAttributeEnum.faHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.faTrackChangesHidden) = True
             .IndexType = IndexTypeEnum.SAFNormalIndex
         End With
         fields.Add(newField)

@@ -54,8 +54,8 @@ Public Class MOMaterial
          With newField
             .Name = "ID"
             .FType = SAFLong
-            .Attributes(SAFReadOnly) = True
-            .Attributes(SAFHidden) = True
+            .Attributes(SAFFieldPrimaryKey) = True
+            .Attributes(SAFFieldAutoIncrement) = True
             .IndexType = SAFPrimaryIndex
          End With
          .Add(newField)
@@ -64,15 +64,16 @@ Public Class MOMaterial
          With newField
             .Name = "SYS_FLAGS"
             .FType = SAFShort
-            .Attributes(SAFHidden) = True
+            .Attributes(SAFFieldAutoIncrement) = True
          End With
          .Add(newField)
 
+         ' REALQUANTITY, QUANTITY and DESCRIPTION are marked synthetic, unlike the ID columns.
          newField = .newField
          With newField
             .Name = "REALQUANTITY"
             .FType = SAFDecimal
-            .Attributes(SAFUpdatableField) = True
+            .Attributes(SAFFieldSynthetic) = True
          End With
          .Add(newField)
 
@@ -80,7 +81,7 @@ Public Class MOMaterial
          With newField
             .Name = "QUANTITY"
             .FType = SAFDecimal
-            .Attributes(SAFUpdatableField) = True
+            .Attributes(SAFFieldSynthetic) = True
          End With
          .Add(newField)
 
@@ -88,18 +89,18 @@ Public Class MOMaterial
          With newField
             .Name = "DESCRIPTION"
             .FType = SAFMemo
-            .Attributes(SAFUpdatableField) = True
+            .Attributes(SAFFieldSynthetic) = True
          End With
          .Add(newField)
 
-         ' Each ID column below is a foreign key and the key source for one link field further
+         ' Each ID column below is read-only and is the key source for one link field further
          ' down. Renaming one means renaming the matching LinkProperty.Value.
          newField = .newField
          With newField
             .Name = "IDMOCOMPLETION"
             .FType = SAFLong
-            .Attributes(SAFHidden) = True
-            .Attributes(SAFForeignKeyField) = True
+            .Attributes(SAFFieldAutoIncrement) = True
+            .Attributes(SAFFieldReadOnly) = True
             .IndexType = SAFNormalIndex
          End With
          .Add(newField)
@@ -108,8 +109,8 @@ Public Class MOMaterial
          With newField
             .Name = "IDGRUNIT"
             .FType = SAFLong
-            .Attributes(SAFHidden) = True
-            .Attributes(SAFForeignKeyField) = True
+            .Attributes(SAFFieldAutoIncrement) = True
+            .Attributes(SAFFieldReadOnly) = True
          End With
          .Add(newField)
 
@@ -117,8 +118,8 @@ Public Class MOMaterial
          With newField
             .Name = "IDDDSTOREDROW"
             .FType = SAFLong
-            .Attributes(SAFHidden) = True
-            .Attributes(SAFForeignKeyField) = True
+            .Attributes(SAFFieldAutoIncrement) = True
+            .Attributes(SAFFieldReadOnly) = True
             .IndexType = SAFNormalIndex
          End With
          .Add(newField)
@@ -127,8 +128,8 @@ Public Class MOMaterial
          With newField
             .Name = "IDGRARTICLE"
             .FType = SAFLong
-            .Attributes(SAFHidden) = True
-            .Attributes(SAFForeignKeyField) = True
+            .Attributes(SAFFieldAutoIncrement) = True
+            .Attributes(SAFFieldReadOnly) = True
             .IndexType = SAFNormalIndex
          End With
          .Add(newField)
@@ -137,8 +138,8 @@ Public Class MOMaterial
          With newField
             .Name = "IDDRSTORE"
             .FType = SAFLong
-            .Attributes(SAFHidden) = True
-            .Attributes(SAFForeignKeyField) = True
+            .Attributes(SAFFieldAutoIncrement) = True
+            .Attributes(SAFFieldReadOnly) = True
          End With
          .Add(newField)
 
@@ -313,14 +314,14 @@ Public Class MOMaterial
             mData.Field(pIndex) = Value
          Else
             ' A dotted name writes into a linked object. Only the first dot splits it:
-            ' "GRUNIT.NAME" gives pos 7, so NAME is set on field GRUNIT, while "A.B.C" passes
+            ' "GRUNIT.NAME" gives dotPos 7, so NAME is set on field GRUNIT, while "A.B.C" passes
             ' "B.C" on to A. The part before the dot must hold an ISAFObject, or the cast fails.
             If InStr(1, pIndex, ".") > 0 Then
                'PR a sub-attribute
                mData.Attributes(SAF_FORCE_LINK) = True
-               Dim pos = InStr(1, pIndex, ".")
-               Dim objLink As ISAFObject = mData.Field(Left(pIndex, pos - 1))
-               objLink.Field(Mid(pIndex, pos + 1)) = Value
+               Dim dotPos = InStr(1, pIndex, ".")
+               Dim obj As ISAFObject = mData.Field(Left(pIndex, dotPos - 1))
+               obj.Field(Mid(pIndex, dotPos + 1)) = Value
             Else
                mData.Field(pIndex) = Value
             End If

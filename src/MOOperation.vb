@@ -38,8 +38,8 @@ Imports Mellaria.SAF.ServFunctions
             With lField
                 .Name = "ID"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeReadOnly) = True
+                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeHidden) = True
                 ' ID is the only unique index, and the one-to-many child links join on it.
                 .IndexType = IndexTypeEnum.SAFPrimaryIndex
             End With
@@ -49,7 +49,7 @@ Imports Mellaria.SAF.ServFunctions
             With lField
                 .Name = "SYS_FLAGS"
                 .FType = SAFDataType.SAFShort
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeHidden) = True
             End With
             .Add(lField)
 
@@ -58,7 +58,7 @@ Imports Mellaria.SAF.ServFunctions
                 .Name = "STATUS"
                 .FType = SAFDataType.SAFText
                 .Size = 1
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
             End With
             .Add(lField)
 
@@ -66,7 +66,7 @@ Imports Mellaria.SAF.ServFunctions
             With lField
                 .Name = "SHIFT"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
             End With
             .Add(lField)
 
@@ -74,7 +74,7 @@ Imports Mellaria.SAF.ServFunctions
             With lField
                 .Name = "SETUPDURATION"
                 .FType = SAFDataType.SAFDate
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
             End With
             .Add(lField)
 
@@ -83,7 +83,7 @@ Imports Mellaria.SAF.ServFunctions
             With lField
                 .Name = "SAFETYLEADTIME"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
             End With
             .Add(lField)
 
@@ -91,7 +91,7 @@ Imports Mellaria.SAF.ServFunctions
             With lField
                 .Name = "REALDURATION"
                 .FType = SAFDataType.SAFDate
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
             End With
             .Add(lField)
 
@@ -99,7 +99,7 @@ Imports Mellaria.SAF.ServFunctions
             With lField
                 .Name = "QUANTITY"
                 .FType = SAFDataType.SAFCurrency
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
             End With
             .Add(lField)
 
@@ -107,7 +107,7 @@ Imports Mellaria.SAF.ServFunctions
             With lField
                 .Name = "OPNO"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
                 .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(lField)
@@ -116,7 +116,7 @@ Imports Mellaria.SAF.ServFunctions
             With lField
                 .Name = "NEXTOPNO"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
             End With
             .Add(lField)
 
@@ -125,8 +125,8 @@ Imports Mellaria.SAF.ServFunctions
                 .Name = "NAME"
                 .FType = SAFDataType.SAFText
                 .Size = 127
-                .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeIndispensable) = True
+                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
             End With
             .Add(lField)
 
@@ -134,7 +134,7 @@ Imports Mellaria.SAF.ServFunctions
             With lField
                 .Name = "LOSSPERCENTAGE"
                 .FType = SAFDataType.SAFCurrency
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
             End With
             .Add(lField)
 
@@ -142,7 +142,7 @@ Imports Mellaria.SAF.ServFunctions
             With lField
                 .Name = "LEADTIME"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
             End With
             .Add(lField)
 
@@ -150,7 +150,7 @@ Imports Mellaria.SAF.ServFunctions
             With lField
                 .Name = "EXPECTEDEND"
                 .FType = SAFDataType.SAFDate
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
             End With
             .Add(lField)
 
@@ -158,7 +158,7 @@ Imports Mellaria.SAF.ServFunctions
             With lField
                 .Name = "EXPECTEDBEGIN"
                 .FType = SAFDataType.SAFDate
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
             End With
             .Add(lField)
 
@@ -167,7 +167,7 @@ Imports Mellaria.SAF.ServFunctions
                 .Name = "EXDOCTYPE"
                 .FType = SAFDataType.SAFText
                 .Size = 1
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
             End With
             .Add(lField)
 
@@ -175,22 +175,22 @@ Imports Mellaria.SAF.ServFunctions
             With lField
                 .Name = "DURATION"
                 .FType = SAFDataType.SAFDate
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
             End With
             .Add(lField)
             lField = .newField
             With lField
                 .Name = "DESCRIPTION"
                 .FType = SAFDataType.SAFMemo
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeMandatory) = True
             End With
             .Add(lField)
             lField = .newField
             With lField
                 .Name = "IDSDORDER"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeInternal) = True
                 .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(lField)
@@ -199,8 +199,8 @@ Imports Mellaria.SAF.ServFunctions
             With lField
                 .Name = "IDMOORDER"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeInternal) = True
                 .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(lField)
@@ -209,8 +209,8 @@ Imports Mellaria.SAF.ServFunctions
             With lField
                 .Name = "IDMROPERATION"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeInternal) = True
                 .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(lField)
@@ -219,8 +219,8 @@ Imports Mellaria.SAF.ServFunctions
             With lField
                 .Name = "IDMRROUTE"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeInternal) = True
                 .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(lField)
@@ -229,8 +229,8 @@ Imports Mellaria.SAF.ServFunctions
             With lField
                 .Name = "IDMRWORKCENTRE"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeInternal) = True
                 .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(lField)
@@ -239,8 +239,8 @@ Imports Mellaria.SAF.ServFunctions
             With lField
                 .Name = "IDEREMPLOYEE"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeInternal) = True
                 .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(lField)
@@ -249,8 +249,8 @@ Imports Mellaria.SAF.ServFunctions
             With lField
                 .Name = "IDGRARTICLE"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeInternal) = True
                 .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(lField)
@@ -260,8 +260,8 @@ Imports Mellaria.SAF.ServFunctions
             With lField
                 .Name = "IDDRSTORE"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeInternal) = True
             End With
             .Add(lField)
 
@@ -269,8 +269,8 @@ Imports Mellaria.SAF.ServFunctions
             With lField
                 .Name = "IDMRWORKCENTREOP"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.ISAFFieldAttributeInternal) = True
                 .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(lField)
@@ -542,9 +542,9 @@ Imports Mellaria.SAF.ServFunctions
                     ' stay allowed on mData after the first dotted write.
                     mData.Attributes(ISAFObjectAttributeEnum.SAF_FORCE_LINK) = True
                     Dim pos = InStr(1, pIndex, ".")
-                    Dim objLink As ISAFObject
-                    objLink = mData.Field(Left(pIndex, pos - 1))
-                    objLink.Field(Mid(pIndex, pos + 1)) = value
+                    Dim obj As ISAFObject
+                    obj = mData.Field(Left(pIndex, pos - 1))
+                    obj.Field(Mid(pIndex, pos + 1)) = value
                 Else
                     mData.Field(pIndex) = value
                 End If

@@ -239,8 +239,8 @@ ExitSub:
         With varField
             .Name = "ID"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAF_fdClusteredIndex) = True
+            .Attributes(ISAFFieldAttributeEnum.SAF_fdPrimaryKey) = True
             .IndexType = IndexTypeEnum.SAFPrimaryIndex
         End With
         varFields.Add(varField)
@@ -249,7 +249,7 @@ ExitSub:
         With varField
             .Name = "SYS_FLAGS"
             .FType = SAFDataType.SAFShort
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAF_fdPrimaryKey) = True
         End With
         varFields.Add(varField)
 
@@ -259,7 +259,7 @@ ExitSub:
             .FType = SAFDataType.SAFText
             .Size = 127
             .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.SAF_fdNotNull) = True
         End With
         varFields.Add(varField)
 
@@ -268,7 +268,7 @@ ExitSub:
             .Name = "STATUS"
             .FType = SAFDataType.SAFText
             .Size = 1
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.SAF_fdNotNull) = True
         End With
         varFields.Add(varField)
 
@@ -278,7 +278,7 @@ ExitSub:
             .FType = SAFDataType.SAFText
             .Size = 127
             .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.SAF_fdNotNull) = True
         End With
         varFields.Add(varField)
 
@@ -286,7 +286,7 @@ ExitSub:
         With varField
             .Name = "QUANTITY"
             .FType = SAFDataType.SAFDouble
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.SAF_fdNotNull) = True
         End With
         varFields.Add(varField)
 
@@ -294,7 +294,7 @@ ExitSub:
         With varField
             .Name = "PRODUCTIONDATE"
             .FType = SAFDataType.SAFDate
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.SAF_fdNotNull) = True
         End With
         varFields.Add(varField)
 
@@ -302,7 +302,7 @@ ExitSub:
         With varField
             .Name = "EXPECTEDDATE"
             .FType = SAFDataType.SAFDate
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.SAF_fdNotNull) = True
         End With
         varFields.Add(varField)
 
@@ -311,7 +311,7 @@ ExitSub:
             .Name = "EXDOCTYPE"
             .FType = SAFDataType.SAFText
             .Size = 1
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.SAF_fdNotNull) = True
         End With
         varFields.Add(varField)
 
@@ -319,7 +319,7 @@ ExitSub:
         With varField
             .Name = "DOCGUID"
             .FType = SAFDataType.SAFGUID
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAF_fdPrimaryKey) = True
             .IndexType = IndexTypeEnum.SAFNormalIndex
         End With
         varFields.Add(varField)
@@ -328,7 +328,7 @@ ExitSub:
         With varField
             .Name = "DESCRIPTION"
             .FType = SAFDataType.SAFMemo
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.SAF_fdNotNull) = True
         End With
         varFields.Add(varField)
         ''''''''''''''''''''''''''''''''
@@ -338,8 +338,8 @@ ExitSub:
         With varField
             .Name = "IDSDORDER"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+            .Attributes(ISAFFieldAttributeEnum.SAF_fdPrimaryKey) = True
+            .Attributes(ISAFFieldAttributeEnum.SAF_fdHidden) = True
             .IndexType = IndexTypeEnum.SAFNormalIndex
         End With
         varFields.Add(varField)
@@ -348,8 +348,8 @@ ExitSub:
         With varField
             .Name = "IDDRSTORE"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+            .Attributes(ISAFFieldAttributeEnum.SAF_fdPrimaryKey) = True
+            .Attributes(ISAFFieldAttributeEnum.SAF_fdHidden) = True
         End With
         varFields.Add(varField)
 
@@ -357,8 +357,8 @@ ExitSub:
         With varField
             .Name = "IDSDORDERROW"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+            .Attributes(ISAFFieldAttributeEnum.SAF_fdPrimaryKey) = True
+            .Attributes(ISAFFieldAttributeEnum.SAF_fdHidden) = True
             .IndexType = IndexTypeEnum.SAFNormalIndex
         End With
         varFields.Add(varField)
@@ -367,8 +367,8 @@ ExitSub:
         With varField
             .Name = "IDGRDOCSERIES"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+            .Attributes(ISAFFieldAttributeEnum.SAF_fdPrimaryKey) = True
+            .Attributes(ISAFFieldAttributeEnum.SAF_fdHidden) = True
             .IndexType = IndexTypeEnum.SAFNormalIndex
         End With
         varFields.Add(varField)
@@ -377,8 +377,8 @@ ExitSub:
         With varField
             .Name = "IDGRARTICLE"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+            .Attributes(ISAFFieldAttributeEnum.SAF_fdPrimaryKey) = True
+            .Attributes(ISAFFieldAttributeEnum.SAF_fdHidden) = True
             .IndexType = IndexTypeEnum.SAFNormalIndex
         End With
         varFields.Add(varField)
@@ -387,8 +387,8 @@ ExitSub:
         With varField
             .Name = "IDMRROUTE"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+            .Attributes(ISAFFieldAttributeEnum.SAF_fdPrimaryKey) = True
+            .Attributes(ISAFFieldAttributeEnum.SAF_fdHidden) = True
             .IndexType = IndexTypeEnum.SAFNormalIndex
         End With
         varFields.Add(varField)

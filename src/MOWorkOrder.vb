@@ -295,7 +295,7 @@ ErrLabel:
         ' Each completion whose ID is the SourceIDFirst of a line in the new document is then set
         ' to 'D' and linked to that line. The document's own AfterUpdate then runs with its ID and
         ' IsCreated.
-        Dim oDocParams As ISAFParams
+        Dim oGD As ISAFParams
 
 65:     While oDoc.EOF = False
 66:         DocType = oDoc("DocName")
@@ -370,10 +370,10 @@ ErrLabel:
                 " inner join DDStoreDRow R with (nolock) on C.ID=R.SourceIDFirst" & vbCrLf &
                 "where T.DocID=" & IDDoc & " and R.IDDoc=" & IDDoc, SQLExecuteEnum.SQLInsUpdDelExec)
 
-99:             oDocParams = mSAFConnect.Parent.newISAFParams()
-100:            ParamsValue(oDocParams, "ID", "1") = IDDoc
-101:            ParamsValue(oDocParams, "IsCreated") = True
-102:            .Execute("AfterUpdate", oDocParams)
+99:             oGD = mSAFConnect.Parent.newISAFParams()
+100:            ParamsValue(oGD, "ID", "1") = IDDoc
+101:            ParamsValue(oGD, "IsCreated") = True
+102:            .Execute("AfterUpdate", oGD)
 103:            If mSAFConnect.GetAudit(0, "Document", DocType, 0, 8) = 8 Then
 104:                mSAFConnect.WriteLog(LogActionEnum.SAFLogUpdate, DocType, IDDoc, DocType & " Created ID:" & IDDoc & " from MOWorkOrder ID:" & iMOWorkOrderID)
 105:            End If
@@ -422,7 +422,7 @@ ErrLabel:
 128:        vFailedMessage = mSAFConnect.Parent.Translate("Err_CreateDoc", SAFLanguageEnum.SAFUserLanguage, SAFLanguageEnum.SAFSystemLanguage) & " (" & vErl & ")" & vbCrLf & vErrDescription
 129:    End If
 
-130:    oDocParams = Nothing
+130:    oGD = Nothing
 131:    oDoc = Nothing
 
 132:    ParamsValue(pParams, "ReturnID") = ParamsValue(pParams, "ID", "1")
@@ -471,8 +471,8 @@ ErrLabel:
             With f
                 .Name = "ID"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFKey) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFNotNull) = True
                 .IndexType = IndexTypeEnum.SAFPrimaryIndex
             End With
             .Add(f)
@@ -481,7 +481,7 @@ ErrLabel:
             With f
                 .Name = "SYS_FLAGS"
                 .FType = SAFDataType.SAFShort
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFNotNull) = True
             End With
             .Add(f)
 
@@ -489,7 +489,7 @@ ErrLabel:
             With f
                 .Name = "TS"
                 .FType = SAFDataType.SAFDate
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFSystem) = True
             End With
             .Add(f)
 
@@ -498,7 +498,7 @@ ErrLabel:
                 .Name = "STATUS"
                 .FType = SAFDataType.SAFText
                 .Size = 1
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFSystem) = True
             End With
             .Add(f)
 
@@ -507,8 +507,8 @@ ErrLabel:
                 .Name = "SOURCEDOCNO"
                 .FType = SAFDataType.SAFText
                 .Size = 127
-                .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFSysLanguageDependence) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFSystem) = True
             End With
             .Add(f)
 
@@ -516,7 +516,7 @@ ErrLabel:
             With f
                 .Name = "EXPLANATION"
                 .FType = SAFDataType.SAFMemo
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFSystem) = True
             End With
             .Add(f)
 
@@ -524,7 +524,7 @@ ErrLabel:
             With f
                 .Name = "DOCDATE"
                 .FType = SAFDataType.SAFDate
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFSystem) = True
             End With
             .Add(f)
 
@@ -532,8 +532,8 @@ ErrLabel:
             With f
                 .Name = "IDGRDOCSERIES"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFNotNull) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFRequired) = True
                 .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(f)
@@ -542,8 +542,8 @@ ErrLabel:
             With f
                 .Name = "IDEREMPLOYEE"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFNotNull) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFRequired) = True
             End With
             .Add(f)
 
@@ -551,8 +551,8 @@ ErrLabel:
             With f
                 .Name = "IDWORKER"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFNotNull) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFRequired) = True
             End With
             .Add(f)
 
@@ -560,8 +560,8 @@ ErrLabel:
             With f
                 .Name = "IDMRRESOURCE"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFNotNull) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFRequired) = True
                 .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(f)
@@ -570,8 +570,8 @@ ErrLabel:
             With f
                 .Name = "IDMRWORKCENTRE"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFNotNull) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFRequired) = True
                 .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(f)

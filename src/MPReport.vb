@@ -245,8 +245,8 @@ handle:
             With mField
                 .Name = "ID"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.Indexed) = True
+                .Attributes(ISAFFieldAttributeEnum.SysField) = True
                 .IndexType = IndexTypeEnum.SAFPrimaryIndex
             End With
             .Add(mField)
@@ -254,35 +254,35 @@ handle:
             With mField
                 .Name = "SYS_FLAGS"
                 .FType = SAFDataType.SAFShort
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SysField) = True
             End With
             .Add(mField)
             mField = .newField
             With mField
                 .Name = "WORKCENTREIDS"
                 .FType = SAFDataType.SAFMemo
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
             .Add(mField)
             mField = .newField
             With mField
                 .Name = "WORKCENTREGROUP"
                 .FType = SAFDataType.SAFBoolean
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
             .Add(mField)
             mField = .newField
             With mField
                 .Name = "WORKCENTRECODES"
                 .FType = SAFDataType.SAFMemo
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
             .Add(mField)
             mField = .newField
             With mField
                 .Name = "PROJECTCODES"
                 .FType = SAFDataType.SAFMemo
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
             .Add(mField)
             mField = .newField
@@ -290,8 +290,8 @@ handle:
                 .Name = "PERIODNAME"
                 .FType = SAFDataType.SAFText
                 .Size = 127
-                .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.NotNull) = True
+                .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
             .Add(mField)
             mField = .newField
@@ -299,29 +299,29 @@ handle:
                 .Name = "PERIODGROUP"
                 .FType = SAFDataType.SAFText
                 .Size = 127
-                .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.NotNull) = True
+                .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
             .Add(mField)
             mField = .newField
             With mField
                 .Name = "PERIODCOUNT"
                 .FType = SAFDataType.SAFDecimal
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
             .Add(mField)
             mField = .newField
             With mField
                 .Name = "MATERIALIDS"
                 .FType = SAFDataType.SAFMemo
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
             .Add(mField)
             mField = .newField
             With mField
                 .Name = "MATERIALGROUP"
                 .FType = SAFDataType.SAFBoolean
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
             .Add(mField)
             mField = .newField
@@ -329,36 +329,36 @@ handle:
                 .Name = "MATERIALCTGR"
                 .FType = SAFDataType.SAFText
                 .Size = 127
-                .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.NotNull) = True
+                .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
             .Add(mField)
             mField = .newField
             With mField
                 .Name = "MATERIALCODES"
                 .FType = SAFDataType.SAFMemo
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
             .Add(mField)
             mField = .newField
             With mField
                 .Name = "MATERIALCATIDS"
                 .FType = SAFDataType.SAFMemo
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
             .Add(mField)
             mField = .newField
             With mField
                 .Name = "GRPROJECTIDS"
                 .FType = SAFDataType.SAFMemo
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
             .Add(mField)
             mField = .newField
             With mField
                 .Name = "GRPROJECTGROUP"
                 .FType = SAFDataType.SAFBoolean
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
             .Add(mField)
             mField = .newField
@@ -366,29 +366,29 @@ handle:
                 .Name = "GRPROJECTCTGR"
                 .FType = SAFDataType.SAFText
                 .Size = 127
-                .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.NotNull) = True
+                .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
             .Add(mField)
             mField = .newField
             With mField
                 .Name = "GRPROJECTCATIDS"
                 .FType = SAFDataType.SAFMemo
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
             .Add(mField)
             mField = .newField
             With mField
                 .Name = "GRARTICLEIDS"
                 .FType = SAFDataType.SAFMemo
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
             .Add(mField)
             mField = .newField
             With mField
                 .Name = "GRARTICLEGROUP"
                 .FType = SAFDataType.SAFBoolean
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
             .Add(mField)
             mField = .newField
@@ -396,22 +396,22 @@ handle:
                 .Name = "GRARTICLECTGR"
                 .FType = SAFDataType.SAFText
                 .Size = 127
-                .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.NotNull) = True
+                .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
             .Add(mField)
             mField = .newField
             With mField
                 .Name = "GRARTICLECATIDS"
                 .FType = SAFDataType.SAFMemo
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
             .Add(mField)
             mField = .newField
             With mField
                 .Name = "ENDDATE"
                 .FType = SAFDataType.SAFDate
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
             .Add(mField)
             mField = .newField
@@ -419,61 +419,61 @@ handle:
                 .Name = "DATEFILTER"
                 .FType = SAFDataType.SAFText
                 .Size = 127
-                .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.NotNull) = True
+                .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
             .Add(mField)
             mField = .newField
             With mField
                 .Name = "COMPLETE"
                 .FType = SAFDataType.SAFBoolean
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
             .Add(mField)
             mField = .newField
             With mField
                 .Name = "BEGINDATE"
                 .FType = SAFDataType.SAFDate
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
             .Add(mField)
             mField = .newField
             With mField
                 .Name = "ARTICLECODES"
                 .FType = SAFDataType.SAFMemo
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
             .Add(mField)
             mField = .newField
             With mField
                 .Name = "IDSAFUSER"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+                .Attributes(ISAFFieldAttributeEnum.SysField) = True
+                .Attributes(ISAFFieldAttributeEnum.ForeignKey) = True
             End With
             .Add(mField)
             mField = .newField
             With mField
                 .Name = "IDSDORDERROW"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+                .Attributes(ISAFFieldAttributeEnum.SysField) = True
+                .Attributes(ISAFFieldAttributeEnum.ForeignKey) = True
             End With
             .Add(mField)
             mField = .newField
             With mField
                 .Name = "IDMOORDER"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+                .Attributes(ISAFFieldAttributeEnum.SysField) = True
+                .Attributes(ISAFFieldAttributeEnum.ForeignKey) = True
             End With
             .Add(mField)
             mField = .newField
             With mField
                 .Name = "IDSAFShortCut"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+                .Attributes(ISAFFieldAttributeEnum.SysField) = True
+                .Attributes(ISAFFieldAttributeEnum.ForeignKey) = True
                 .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(mField)
@@ -481,8 +481,8 @@ handle:
             With mField
                 .Name = "IDSAFForms"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+                .Attributes(ISAFFieldAttributeEnum.SysField) = True
+                .Attributes(ISAFFieldAttributeEnum.ForeignKey) = True
                 .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(mField)
@@ -491,7 +491,7 @@ handle:
                 .Name = "CurrencyMode"
                 .FType = SAFDataType.SAFText
                 .Size = 10
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.CanBeEmpty) = True
             End With
             .Add(mField)
             mField = .newField
@@ -660,10 +660,10 @@ handle:
                 mData.Field(pIndex) = Value
             ElseIf InStr(1, pIndex, ".", CompareMethod.Binary) > 0 Then
                 mData.Attributes(ISAFObjectAttributeEnum.SAF_FORCE_LINK) = True
-                Dim vPos As Integer
-                vPos = InStr(1, pIndex, ".", CompareMethod.Binary)
-                With CType(mData(Left(pIndex, vPos - 1)), ISAFObject)
-                    .Field(Mid(pIndex, vPos + 1)) = Value
+                Dim vIndex As Integer
+                vIndex = InStr(1, pIndex, ".", CompareMethod.Binary)
+                With CType(mData(Left(pIndex, vIndex - 1)), ISAFObject)
+                    .Field(Mid(pIndex, vIndex + 1)) = Value
                 End With
             Else
                 mData.Field(pIndex) = Value

@@ -50,8 +50,8 @@ Public Class MPReportDay
             .FType = SAFDataType.SAFLong
             ' ID is the key. Its index matches the "Primary" and "Clustered" entries in
             ' SAF_INDEXES.
-            .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.saFieldKey) = True
+            .Attributes(ISAFFieldAttributeEnum.saFieldUpdatable) = True
             .IndexType = IndexTypeEnum.SAFPrimaryIndex
         End With
         fs.Add(field)
@@ -60,7 +60,7 @@ Public Class MPReportDay
         With field
             .Name = "SYS_FLAGS"
             .FType = SAFDataType.SAFShort
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.saFieldUpdatable) = True
         End With
         fs.Add(field)
 
@@ -68,7 +68,7 @@ Public Class MPReportDay
         With field
             .Name = "HOURCOUNT"
             .FType = SAFDataType.SAFCurrency
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.saFieldNondefault) = True
         End With
         fs.Add(field)
 
@@ -76,7 +76,7 @@ Public Class MPReportDay
         With field
             .Name = "CDAY"
             .FType = SAFDataType.SAFDate
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.saFieldNondefault) = True
         End With
         fs.Add(field)
 
@@ -84,8 +84,8 @@ Public Class MPReportDay
         With field
             .Name = "IDMPREPORT"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+            .Attributes(ISAFFieldAttributeEnum.saFieldUpdatable) = True
+            .Attributes(ISAFFieldAttributeEnum.saFieldRequired) = True
             ' A duplicated index allows many day rows per report. It corresponds to
             ' I_MPReportDay_IDMPREPORT in SAF_INDEXES, so the two must stay in step.
             .IndexType = IndexTypeEnum.SAFNormalIndex
@@ -96,8 +96,8 @@ Public Class MPReportDay
         With field
             .Name = "IDMRWORKCENTRE"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+            .Attributes(ISAFFieldAttributeEnum.saFieldUpdatable) = True
+            .Attributes(ISAFFieldAttributeEnum.saFieldRequired) = True
         End With
         fs.Add(field)
 

@@ -60,8 +60,8 @@ Public Class MPReportOperation
             ' for SAF_INDEXES.
             .Name = "ID"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFFIELDKEY) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFFIELDMANDATORY) = True
             .IndexType = IndexTypeEnum.SAFPrimaryIndex
         End With
         FFields.Add(FField)
@@ -70,7 +70,7 @@ Public Class MPReportOperation
         With FField
             .Name = "SYS_FLAGS"
             .FType = SAFDataType.SAFShort
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFFIELDMANDATORY) = True
         End With
         FFields.Add(FField)
 
@@ -78,7 +78,7 @@ Public Class MPReportOperation
         With FField
             .Name = "TERM"
             .FType = SAFDataType.SAFDate
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFFIELDSAVEHISTORY) = True
         End With
         FFields.Add(FField)
 
@@ -86,7 +86,7 @@ Public Class MPReportOperation
         With FField
             .Name = "RESOURCEQTY"
             .FType = SAFDataType.SAFCurrency
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFFIELDSAVEHISTORY) = True
         End With
         FFields.Add(FField)
 
@@ -94,7 +94,7 @@ Public Class MPReportOperation
         With FField
             .Name = "MATERIALQTY"
             .FType = SAFDataType.SAFCurrency
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFFIELDSAVEHISTORY) = True
         End With
         FFields.Add(FField)
 
@@ -102,7 +102,7 @@ Public Class MPReportOperation
         With FField
             .Name = "EXPECTEDBEGIN"
             .FType = SAFDataType.SAFDate
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFFIELDSAVEHISTORY) = True
         End With
         FFields.Add(FField)
 
@@ -110,8 +110,8 @@ Public Class MPReportOperation
         With FField
             .Name = "IDMPREPORTROW"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFFIELDMANDATORY) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFFIELDINDEXED) = True
             ' The duplicate-allowing secondary index is for the many operation rows that can share
             ' one report row. It matches the I_MPReportOperation_IDMPREPORTROW entry in the init
             ' parameters.
@@ -123,8 +123,8 @@ Public Class MPReportOperation
         With FField
             .Name = "IDMATERIAL"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFFIELDMANDATORY) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFFIELDINDEXED) = True
         End With
         FFields.Add(FField)
 
@@ -132,8 +132,8 @@ Public Class MPReportOperation
         With FField
             .Name = "IDMPREPORT"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFFIELDMANDATORY) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFFIELDINDEXED) = True
             ' This index matches the I_MPReportOperation_IDMPREPORT entry in the init parameters.
             ' If a field or index name changes, both places must be changed.
             .IndexType = IndexTypeEnum.SAFNormalIndex
@@ -144,8 +144,8 @@ Public Class MPReportOperation
         With FField
             .Name = "IDMRWORKCENTRE"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFFIELDMANDATORY) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFFIELDINDEXED) = True
         End With
         FFields.Add(FField)
 
@@ -153,8 +153,8 @@ Public Class MPReportOperation
         With FField
             .Name = "IDMOORDER"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFFIELDMANDATORY) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFFIELDINDEXED) = True
         End With
         FFields.Add(FField)
 

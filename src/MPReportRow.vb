@@ -44,8 +44,8 @@ Imports Mellaria.SAF.ServFunctions
             .FType = SAFDataType.SAFLong
             ' ID is the key, is not editable, and carries the clustered unique index. It must stay
             ' in step with the Clustered and Primary entries in the Attributes getter.
-            .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFKeyFieldAttribute) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFNOTEDITABLEFieldAttribute) = True
             .IndexType = IndexTypeEnum.SAFPrimaryIndex
         End With
         fields.Add(field)
@@ -54,15 +54,17 @@ Imports Mellaria.SAF.ServFunctions
         With field
             .Name = "SYS_FLAGS"
             .FType = SAFDataType.SAFShort
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFNOTEDITABLEFieldAttribute) = True
         End With
         fields.Add(field)
 
         field = fields.newField
         With field
+            ' Fields marked not persistent hold their values on this object and are not written
+            ' back with the row.
             .Name = "RESOURCETOTAL"
             .FType = SAFDataType.SAFDecimal
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFFieldIsNotPersistent) = True
         End With
         fields.Add(field)
 
@@ -70,7 +72,7 @@ Imports Mellaria.SAF.ServFunctions
         With field
             .Name = "RESOURCEQTY"
             .FType = SAFDataType.SAFDecimal
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFFieldIsNotPersistent) = True
         End With
         fields.Add(field)
 
@@ -78,7 +80,7 @@ Imports Mellaria.SAF.ServFunctions
         With field
             .Name = "MATERIALQTY"
             .FType = SAFDataType.SAFDecimal
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFFieldIsNotPersistent) = True
         End With
         fields.Add(field)
 
@@ -86,7 +88,7 @@ Imports Mellaria.SAF.ServFunctions
         With field
             .Name = "MATERIALBALANCE"
             .FType = SAFDataType.SAFDecimal
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFFieldIsNotPersistent) = True
         End With
         fields.Add(field)
 
@@ -94,7 +96,7 @@ Imports Mellaria.SAF.ServFunctions
         With field
             .Name = "ENDPERIOD"
             .FType = SAFDataType.SAFDate
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFFieldIsNotPersistent) = True
         End With
         fields.Add(field)
 
@@ -102,7 +104,7 @@ Imports Mellaria.SAF.ServFunctions
         With field
             .Name = "BEGINPERIOD"
             .FType = SAFDataType.SAFDate
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFFieldIsNotPersistent) = True
         End With
         fields.Add(field)
 
@@ -110,8 +112,8 @@ Imports Mellaria.SAF.ServFunctions
         With field
             .Name = "IDMPREPORT"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFNOTEDITABLEFieldAttribute) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFNOTNULLFieldAttribute) = True
             ' This index must stay in step with the I_MPReportRow_IDMPREPORT entry returned for
             ' SAF_INDEXES.
             .IndexType = IndexTypeEnum.SAFNormalIndex
@@ -122,10 +124,10 @@ Imports Mellaria.SAF.ServFunctions
         With field
             .Name = "IDGRPROJECT"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-            ' The project, article, material and work centre IDs are foreign keys. Each one drives
-            ' a lookup link defined below.
-            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFNOTEDITABLEFieldAttribute) = True
+            ' The project, article, material and work centre IDs are required and fixed once set.
+            ' Each one drives a one-to-one link defined below.
+            .Attributes(ISAFFieldAttributeEnum.SAFNOTNULLFieldAttribute) = True
         End With
         fields.Add(field)
 
@@ -133,8 +135,8 @@ Imports Mellaria.SAF.ServFunctions
         With field
             .Name = "IDGRARTICLE"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFNOTEDITABLEFieldAttribute) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFNOTNULLFieldAttribute) = True
         End With
         fields.Add(field)
 
@@ -142,8 +144,8 @@ Imports Mellaria.SAF.ServFunctions
         With field
             .Name = "IDMATERIAL"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFNOTEDITABLEFieldAttribute) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFNOTNULLFieldAttribute) = True
         End With
         fields.Add(field)
 
@@ -151,8 +153,8 @@ Imports Mellaria.SAF.ServFunctions
         With field
             .Name = "IDMRWORKCENTRE"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFNOTEDITABLEFieldAttribute) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFNOTNULLFieldAttribute) = True
         End With
         fields.Add(field)
 

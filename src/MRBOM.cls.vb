@@ -66,8 +66,8 @@ Public Class MRBOM
         With field
             .Name = "ID"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.READ_ONLY) = True
+            .Attributes(ISAFFieldAttributeEnum.NO_WRITE) = True
             .IndexType = IndexTypeEnum.SAFPrimaryIndex
         End With
         fields.Add(field)
@@ -75,7 +75,7 @@ Public Class MRBOM
         With field
             .Name = "SYS_FLAGS"
             .FType = SAFDataType.SAFShort
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.NO_WRITE) = True
         End With
         fields.Add(field)
         field = fields.newField
@@ -83,8 +83,8 @@ Public Class MRBOM
             .Name = "DESCRIPTION"
             .FType = SAFDataType.SAFText
             .Size = 127
-            .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.NULL_VALUE) = True
+            .Attributes(ISAFFieldAttributeEnum.COLUMN_EDITABLE) = True
         End With
         fields.Add(field)
         field = fields.newField
@@ -92,8 +92,8 @@ Public Class MRBOM
             .Name = "CODE"
             .FType = SAFDataType.SAFText
             .Size = 127
-            .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.NULL_VALUE) = True
+            .Attributes(ISAFFieldAttributeEnum.COLUMN_EDITABLE) = True
             .IndexType = IndexTypeEnum.SAFUniqueIndex
         End With
         fields.Add(field)
@@ -101,8 +101,8 @@ Public Class MRBOM
         With field
             .Name = "IDGRARTICLE"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-			.Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+            .Attributes(ISAFFieldAttributeEnum.NO_WRITE) = True
+			.Attributes(ISAFFieldAttributeEnum.NOT_NULL) = True
             .IndexType = IndexTypeEnum.SAFNormalIndex
 		End With
         fields.Add(field)
@@ -110,8 +110,8 @@ Public Class MRBOM
         With field
             .Name = "IDMRROUTE"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-			.Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+            .Attributes(ISAFFieldAttributeEnum.NO_WRITE) = True
+			.Attributes(ISAFFieldAttributeEnum.NOT_NULL) = True
 			.IndexType = IndexTypeEnum.SAFNormalIndex
 		End With
         fields.Add(field)

@@ -75,11 +75,11 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             With lField
                 .Name = "ID"
                 .FType = SAFDataType.SAFLong
-                ' ID is read-only and hidden and carries the primary index. The
+                ' ID is both the key and the cluster key and carries the primary index. The
                 ' Clustered and Primary entries returned for SAF_INDEXES name the same field, so
                 ' change both together.
-                .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFKeyField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFClusterKeyField) = True
                 .IndexType = IndexTypeEnum.SAFPrimaryIndex
             End With
             .Add(lField)
@@ -91,7 +91,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             With lField
                 .Name = "SYS_FLAGS"
                 .FType = SAFDataType.SAFShort
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFClusterKeyField) = True
             End With
 
             '	Resto dei campi
@@ -126,9 +126,10 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             With lField
                 .Name = "DESCRIPTION"
                 .FType = SAFDataType.SAFText
-                ' DESCRIPTION holds at most 127 characters.
+                ' DESCRIPTION holds at most 127 characters and is mandatory, so it must be filled
+                ' before a record is saved.
                 .Size = 127
-                .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFMandatoryField) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
             End With
             .Add(lField)
@@ -136,7 +137,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             With lField
                 .Name = "IDMRBOM"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFClusterKeyField) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
                 ' IDMRBOM is the only foreign-key column with a foreign index. IDGRARTICLE,
                 ' IDMROPERATION and IDGRARTICLECAT get secondary indexes, and IDDRSTORE and
@@ -150,7 +151,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             With lField
                 .Name = "IDDRSTORE"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFClusterKeyField) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
             End With
             .Add(lField)
@@ -158,7 +159,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             With lField
                 .Name = "IDGRARTICLE"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFClusterKeyField) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
                 .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
@@ -167,7 +168,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             With lField
                 .Name = "IDMROPERATION"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFClusterKeyField) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
                 .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
@@ -176,7 +177,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             With lField
                 .Name = "IDGRUNIT"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFClusterKeyField) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
             End With
             .Add(lField)
@@ -184,7 +185,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             With lField
                 .Name = "IDGRARTICLECAT"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFClusterKeyField) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
                 .IndexType = IndexTypeEnum.SAFNormalIndex
             End With

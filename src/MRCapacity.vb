@@ -58,8 +58,8 @@ Imports Mellaria.SAF.SAFTypeLibNET
         With mField
             .Name = "ID"
             .FType = SAFDataType.SAFLong
-            .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFFldAttrPrimaryKey) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFFldAttrIndexed) = True
             .IndexType = IndexTypeEnum.SAFPrimaryIndex
         End With
         mFields.Add(mField)
@@ -67,7 +67,7 @@ Imports Mellaria.SAF.SAFTypeLibNET
         With mField
             .Name = "SYS_FLAGS"
             .FType = SAFDataType.SAFShort
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFFldAttrIndexed) = True
         End With
         mFields.Add(mField)
         mField = mFields.NewField
@@ -75,14 +75,14 @@ Imports Mellaria.SAF.SAFTypeLibNET
             .Name = "RECORD_STATE"
             .FType = SAFDataType.SAFText
             .Size = 1
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFFldAttrProtectedOnInsert) = True
         End With
         mFields.Add(mField)
         mField = mFields.NewField
         With mField
             .Name = "TS"
             .FType = SAFDataType.SAFDate
-            .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFFldAttrIndexed) = True
         End With
         mFields.Add(mField)
         mField = mFields.NewField
@@ -90,15 +90,15 @@ Imports Mellaria.SAF.SAFTypeLibNET
             .Name = "NAME"
             .FType = SAFDataType.SAFText
             .Size = 127
-            .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFFldAttrMustHaveValue) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFFldAttrProtectedOnInsert) = True
         End With
         mFields.Add(mField)
         mField = mFields.NewField
         With mField
             .Name = "HOLIDAYS"
             .FType = SAFDataType.SAFShort
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFFldAttrProtectedOnInsert) = True
         End With
         mFields.Add(mField)
         mField = mFields.NewField
@@ -106,8 +106,8 @@ Imports Mellaria.SAF.SAFTypeLibNET
             .Name = "DXCODE"
             .FType = SAFDataType.SAFText
             .Size = 127
-            .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFFldAttrMustHaveValue) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFFldAttrProtectedOnInsert) = True
             ' Duplicates are allowed at the index level. Uniqueness comes from the
             ' U_MRCapacity_DXCODE constraint and from CheckUniqueFields on update.
             .IndexType = IndexTypeEnum.SAFUniqueIndex
@@ -117,7 +117,7 @@ Imports Mellaria.SAF.SAFTypeLibNET
         With mField
             .Name = "DESCRIPTION"
             .FType = SAFDataType.SAFMemo
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFFldAttrProtectedOnInsert) = True
         End With
         mFields.Add(mField)
         mField = mFields.NewField
@@ -125,8 +125,8 @@ Imports Mellaria.SAF.SAFTypeLibNET
             .Name = "CODE"
             .FType = SAFDataType.SAFText
             .Size = 127
-            .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
-            .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFFldAttrMustHaveValue) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFFldAttrProtectedOnInsert) = True
             ' Same as DXCODE: the index allows duplicates, and uniqueness is enforced by the
             ' constraint and on update.
             .IndexType = IndexTypeEnum.SAFUniqueIndex

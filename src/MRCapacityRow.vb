@@ -43,8 +43,8 @@ Public Class MRCapacityRow
             With field
                 .Name = "ID"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_ReadOnly) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_Clustered) = True
                 .IndexType = IndexTypeEnum.SAFPrimaryIndex
             End With
             .Add(field)
@@ -53,7 +53,7 @@ Public Class MRCapacityRow
             With field
                 .Name = "SYS_FLAGS"
                 .FType = SAFDataType.SAFShort
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_Clustered) = True
             End With
             .Add(field)
 
@@ -63,7 +63,7 @@ Public Class MRCapacityRow
                 ' the fields in the structure.
                 .Name = "WD7"
                 .FType = SAFDataType.SAFBoolean
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_UserField) = True
             End With
             .Add(field)
 
@@ -71,7 +71,7 @@ Public Class MRCapacityRow
             With field
                 .Name = "WD6"
                 .FType = SAFDataType.SAFBoolean
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_UserField) = True
             End With
             .Add(field)
 
@@ -79,21 +79,21 @@ Public Class MRCapacityRow
             With field
                 .Name = "WD5"
                 .FType = SAFDataType.SAFBoolean
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_UserField) = True
             End With
             .Add(field)
             field = .newField()
             With field
                 .Name = "WD4"
                 .FType = SAFDataType.SAFBoolean
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_UserField) = True
             End With
             .Add(field)
             field = .newField()
             With field
                 .Name = "WD3"
                 .FType = SAFDataType.SAFBoolean
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_UserField) = True
             End With
             .Add(field)
 
@@ -101,7 +101,7 @@ Public Class MRCapacityRow
             With field
                 .Name = "WD2"
                 .FType = SAFDataType.SAFBoolean
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_UserField) = True
             End With
             .Add(field)
 
@@ -109,7 +109,7 @@ Public Class MRCapacityRow
             With field
                 .Name = "WD1"
                 .FType = SAFDataType.SAFBoolean
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_UserField) = True
             End With
             .Add(field)
 
@@ -119,8 +119,8 @@ Public Class MRCapacityRow
                 .Name = "TYPE"
                 .FType = SAFDataType.SAFText
                 .Size = 127
-                .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_Concatenated) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_UserField) = True
             End With
             .Add(field)
 
@@ -129,8 +129,8 @@ Public Class MRCapacityRow
                 .Name = "SCHEDULE"
                 .FType = SAFDataType.SAFText
                 .Size = 127
-                .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_Concatenated) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_UserField) = True
             End With
             .Add(field)
 
@@ -138,7 +138,7 @@ Public Class MRCapacityRow
             With field
                 .Name = "HOURCOUNT"
                 .FType = SAFDataType.SAFShort
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_UserField) = True
             End With
             .Add(field)
 
@@ -146,7 +146,7 @@ Public Class MRCapacityRow
             With field
                 .Name = "FREQUENCY"
                 .FType = SAFDataType.SAFShort
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_UserField) = True
             End With
             .Add(field)
 
@@ -154,7 +154,7 @@ Public Class MRCapacityRow
             With field
                 .Name = "ENDDATE"
                 .FType = SAFDataType.SAFDate
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_UserField) = True
             End With
             .Add(field)
 
@@ -163,7 +163,7 @@ Public Class MRCapacityRow
                 .Name = "DESCRIPTION"
                 .FType = SAFDataType.SAFText
                 .Size = 255
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_UserField) = True
             End With
             .Add(field)
 
@@ -171,7 +171,7 @@ Public Class MRCapacityRow
             With field
                 .Name = "CMONTH"
                 .FType = SAFDataType.SAFShort
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_UserField) = True
             End With
             .Add(field)
 
@@ -179,7 +179,7 @@ Public Class MRCapacityRow
             With field
                 .Name = "CDAY"
                 .FType = SAFDataType.SAFShort
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_UserField) = True
             End With
             .Add(field)
 
@@ -187,7 +187,7 @@ Public Class MRCapacityRow
             With field
                 .Name = "BEGINDATE"
                 .FType = SAFDataType.SAFDate
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_UserField) = True
             End With
             .Add(field)
 
@@ -196,8 +196,8 @@ Public Class MRCapacityRow
             With field
                 .Name = "IDMRCAPACITY"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_Clustered) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttribute_Queriable) = True
             End With
             .Add(field)
 

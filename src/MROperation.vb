@@ -54,9 +54,9 @@ Public Class MROperation
             With f
                 .Name = "ID"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-                ' ID is the auto-increment primary key and is read-only. MRBOMROW links
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeProtected) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeInternal) = True
+                ' ID is the auto-increment primary key and is marked protected. MRBOMROW links
                 ' back to this record through it.
                 .IndexType = IndexTypeEnum.SAFPrimaryIndex
             End With
@@ -66,7 +66,7 @@ Public Class MROperation
             With f
                 .Name = "SYS_FLAGS"
                 .FType = SAFDataType.SAFShort
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeInternal) = True
             End With
             .Add(f)
 
@@ -75,8 +75,8 @@ Public Class MROperation
                 .Name = "SETUPDURATIONSTR"
                 .FType = SAFDataType.SAFText
                 .Size = 127
-                .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeCalculable) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeUpdatable) = True
             End With
             .Add(f)
 
@@ -84,7 +84,7 @@ Public Class MROperation
             With f
                 .Name = "SETUPDURATION"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeUpdatable) = True
             End With
             .Add(f)
 
@@ -92,7 +92,7 @@ Public Class MROperation
             With f
                 .Name = "SAFETYLEADTIME"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeUpdatable) = True
             End With
             .Add(f)
 
@@ -100,7 +100,7 @@ Public Class MROperation
             With f
                 .Name = "OPNO"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeUpdatable) = True
             End With
             .Add(f)
 
@@ -108,7 +108,7 @@ Public Class MROperation
             With f
                 .Name = "NEXTOPNO"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeUpdatable) = True
             End With
             .Add(f)
 
@@ -117,8 +117,8 @@ Public Class MROperation
                 .Name = "NAME"
                 .FType = SAFDataType.SAFText
                 .Size = 127
-                .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeCalculable) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeUpdatable) = True
             End With
             .Add(f)
 
@@ -126,7 +126,7 @@ Public Class MROperation
             With f
                 .Name = "LOSSPERCENTAGE"
                 .FType = SAFDataType.SAFDouble
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeUpdatable) = True
             End With
             .Add(f)
 
@@ -134,7 +134,7 @@ Public Class MROperation
             With f
                 .Name = "LEADTIME"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeUpdatable) = True
             End With
             .Add(f)
 
@@ -144,7 +144,7 @@ Public Class MROperation
                 .FType = SAFDataType.SAFText
                 ' Holds a single character.
                 .Size = 1
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeUpdatable) = True
             End With
             .Add(f)
 
@@ -153,8 +153,8 @@ Public Class MROperation
                 .Name = "DURATIONSTR"
                 .FType = SAFDataType.SAFText
                 .Size = 127
-                .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeCalculable) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeUpdatable) = True
             End With
             .Add(f)
 
@@ -162,7 +162,7 @@ Public Class MROperation
             With f
                 .Name = "DURATION"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeUpdatable) = True
             End With
             .Add(f)
 
@@ -170,7 +170,7 @@ Public Class MROperation
             With f
                 .Name = "DESCRIPTION"
                 .FType = SAFDataType.SAFMemo
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeUpdatable) = True
             End With
             .Add(f)
 
@@ -178,18 +178,18 @@ Public Class MROperation
             With f
                 .Name = "CAPACITY"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeUpdatable) = True
             End With
             .Add(f)
 
-            ' The key fields are hidden foreign keys. Five of them carry an index that
+            ' The key fields are internal and persistent. Five of them carry a lookup index that
             ' SAF_INDEXES reports by name.
             f = .newField
             With f
                 .Name = "IDMRROUTE"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeInternal) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributePersistent) = True
                 .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(f)
@@ -198,8 +198,8 @@ Public Class MROperation
             With f
                 .Name = "IDDRSTORE"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeInternal) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributePersistent) = True
             End With
             .Add(f)
 
@@ -207,8 +207,8 @@ Public Class MROperation
             With f
                 .Name = "IDFROMROUTE"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeInternal) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributePersistent) = True
                 .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(f)
@@ -217,8 +217,8 @@ Public Class MROperation
             With f
                 .Name = "IDMRWORKCENTRE"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeInternal) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributePersistent) = True
                 .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(f)
@@ -227,8 +227,8 @@ Public Class MROperation
             With f
                 .Name = "IDGRARTICLE"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeInternal) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributePersistent) = True
                 .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(f)
@@ -237,8 +237,8 @@ Public Class MROperation
             With f
                 .Name = "IDGRUNIT"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeInternal) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributePersistent) = True
             End With
             .Add(f)
 
@@ -246,8 +246,8 @@ Public Class MROperation
             With f
                 .Name = "IDSETUPUNIT"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeInternal) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributePersistent) = True
             End With
             .Add(f)
 
@@ -255,8 +255,8 @@ Public Class MROperation
             With f
                 .Name = "IDMRWORKCENTREOP"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributeInternal) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFieldAttributePersistent) = True
                 .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(f)

@@ -79,7 +79,7 @@ Imports Mellaria.SAF.SAFParamsTypeLib
         .Attributes( _
                      ISAFFieldAttributeEnum.SAFReadOnly) = True
 
-        .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+        .Attributes(ISAFFieldAttributeEnum.SAFSys_Field) = True
         .IndexType = IndexTypeEnum.SAFPrimaryIndex
       End With
       lFields.Add(lField)
@@ -92,7 +92,7 @@ Imports Mellaria.SAF.SAFParamsTypeLib
         .FType = SAFDataType.SAFShort
 
         .Attributes( _
-                     ISAFFieldAttributeEnum.SAFHidden) = True
+                     ISAFFieldAttributeEnum.SAFSys_Field) = True
       End With
       lFields.Add(lField)
 
@@ -104,7 +104,7 @@ Imports Mellaria.SAF.SAFParamsTypeLib
         .Size = 1
 
         .Attributes( _
-                     ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                     ISAFFieldAttributeEnum.SAFMapped) = True
       End With
       lFields.Add(lField)
 
@@ -115,7 +115,7 @@ Imports Mellaria.SAF.SAFParamsTypeLib
         .FType = SAFDataType.SAFBoolean
 
         .Attributes( _
-                     ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                     ISAFFieldAttributeEnum.SAFMapped) = True
       End With
       lFields.Add(lField)
 
@@ -126,7 +126,7 @@ Imports Mellaria.SAF.SAFParamsTypeLib
         .FType = SAFDataType.SAFDate
 
         .Attributes( _
-                     ISAFFieldAttributeEnum.SAFHidden) = True
+                     ISAFFieldAttributeEnum.SAFSys_Field) = True
       End With
       lFields.Add(lField)
 
@@ -137,7 +137,7 @@ Imports Mellaria.SAF.SAFParamsTypeLib
         .FType = SAFDataType.SAFDouble
 
         .Attributes( _
-                     ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                     ISAFFieldAttributeEnum.SAFMapped) = True
       End With
       lFields.Add(lField)
 
@@ -148,7 +148,7 @@ Imports Mellaria.SAF.SAFParamsTypeLib
         .FType = SAFDataType.SAFDouble
 
         .Attributes( _
-                     ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                     ISAFFieldAttributeEnum.SAFMapped) = True
       End With
       lFields.Add(lField)
 
@@ -159,7 +159,7 @@ Imports Mellaria.SAF.SAFParamsTypeLib
         .FType = SAFDataType.SAFDouble
 
         .Attributes( _
-                     ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                     ISAFFieldAttributeEnum.SAFMapped) = True
       End With
       lFields.Add(lField)
 
@@ -171,10 +171,10 @@ Imports Mellaria.SAF.SAFParamsTypeLib
         .Size = 127
 
         .Attributes( _
-                     ISAFFieldAttributeEnum.SAF_fdSearched) = True
+                     ISAFFieldAttributeEnum.SAFRequired) = True
 
         .Attributes( _
-                     ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                     ISAFFieldAttributeEnum.SAFMapped) = True
       End With
       lFields.Add(lField)
 
@@ -186,10 +186,10 @@ Imports Mellaria.SAF.SAFParamsTypeLib
         .Size = 127
 
         .Attributes( _
-                     ISAFFieldAttributeEnum.SAF_fdSearched) = True
+                     ISAFFieldAttributeEnum.SAFRequired) = True
 
         .Attributes( _
-                     ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                     ISAFFieldAttributeEnum.SAFMapped) = True
         ' DXCODE has a unique index, matching U_MRResource_DXCODE in SAF_INDEXES; Update
         ' also checks it through CheckUniqueFields.
         .IndexType = IndexTypeEnum.SAFUniqueIndex
@@ -204,7 +204,7 @@ Imports Mellaria.SAF.SAFParamsTypeLib
 
 
         .Attributes( _
-                     ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                     ISAFFieldAttributeEnum.SAFMapped) = True
       End With
       lFields.Add(lField)
 
@@ -215,7 +215,7 @@ Imports Mellaria.SAF.SAFParamsTypeLib
         .FType = SAFDataType.SAFDouble
 
         .Attributes( _
-                     ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                     ISAFFieldAttributeEnum.SAFMapped) = True
       End With
       lFields.Add(lField)
 
@@ -226,7 +226,7 @@ Imports Mellaria.SAF.SAFParamsTypeLib
         .FType = SAFDataType.SAFDouble
 
         .Attributes( _
-                     ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                     ISAFFieldAttributeEnum.SAFMapped) = True
       End With
       lFields.Add(lField)
 
@@ -239,10 +239,10 @@ Imports Mellaria.SAF.SAFParamsTypeLib
         .Size = 127
 
         .Attributes( _
-                     ISAFFieldAttributeEnum.SAF_fdSearched) = True
+                     ISAFFieldAttributeEnum.SAFRequired) = True
 
         .Attributes( _
-                     ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                     ISAFFieldAttributeEnum.SAFMapped) = True
         ' CODE has a unique index, matching U_MRResource_CODE in SAF_INDEXES.
         .IndexType = IndexTypeEnum.SAFUniqueIndex
       End With
@@ -255,10 +255,10 @@ Imports Mellaria.SAF.SAFParamsTypeLib
         .FType = SAFDataType.SAFLong
 
         .Attributes( _
-                     ISAFFieldAttributeEnum.SAFHidden) = True
+                     ISAFFieldAttributeEnum.SAFSys_Field) = True
 
         .Attributes( _
-                     ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+                     ISAFFieldAttributeEnum.SAFIndexed) = True
         .IndexType = IndexTypeEnum.SAFNormalIndex
       End With
       lFields.Add(lField)
@@ -270,10 +270,10 @@ Imports Mellaria.SAF.SAFParamsTypeLib
         .FType = SAFDataType.SAFLong
 
         .Attributes( _
-                     ISAFFieldAttributeEnum.SAFHidden) = True
+                     ISAFFieldAttributeEnum.SAFSys_Field) = True
 
         .Attributes( _
-                     ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+                     ISAFFieldAttributeEnum.SAFIndexed) = True
         .IndexType = IndexTypeEnum.SAFNormalIndex
       End With
       lFields.Add(lField)
@@ -285,10 +285,10 @@ Imports Mellaria.SAF.SAFParamsTypeLib
         .FType = SAFDataType.SAFLong
 
         .Attributes( _
-                     ISAFFieldAttributeEnum.SAFHidden) = True
+                     ISAFFieldAttributeEnum.SAFSys_Field) = True
 
         .Attributes( _
-                     ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+                     ISAFFieldAttributeEnum.SAFIndexed) = True
         .IndexType = IndexTypeEnum.SAFNormalIndex
       End With
       lFields.Add(lField)

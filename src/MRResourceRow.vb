@@ -51,7 +51,7 @@ Public Class MRResourceRow
                 .Name = "ID"
                 .FType = SAFDataType.SAFLong
                 ' ID is numbered automatically and hidden, so callers do not supply it on AddNew.
-                .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFAutoIncrement) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
                 .IndexType = IndexTypeEnum.SAFPrimaryIndex
             End With
@@ -73,7 +73,7 @@ Public Class MRResourceRow
             With lNewField
                 .Name = "WD7"
                 .FType = SAFDataType.SAFBoolean
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFNullable) = True
             End With
             .Add((lNewField))
 
@@ -82,7 +82,7 @@ Public Class MRResourceRow
             With lNewField
                 .Name = "WD6"
                 .FType = SAFDataType.SAFBoolean
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFNullable) = True
             End With
             .Add((lNewField))
 
@@ -91,7 +91,7 @@ Public Class MRResourceRow
             With lNewField
                 .Name = "WD5"
                 .FType = SAFDataType.SAFBoolean
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFNullable) = True
             End With
             .Add((lNewField))
 
@@ -100,7 +100,7 @@ Public Class MRResourceRow
             With lNewField
                 .Name = "WD4"
                 .FType = SAFDataType.SAFBoolean
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFNullable) = True
             End With
             .Add((lNewField))
 
@@ -109,7 +109,7 @@ Public Class MRResourceRow
             With lNewField
                 .Name = "WD3"
                 .FType = SAFDataType.SAFBoolean
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFNullable) = True
             End With
             .Add((lNewField))
 
@@ -118,7 +118,7 @@ Public Class MRResourceRow
             With lNewField
                 .Name = "WD2"
                 .FType = SAFDataType.SAFBoolean
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFNullable) = True
             End With
             .Add((lNewField))
 
@@ -127,7 +127,7 @@ Public Class MRResourceRow
             With lNewField
                 .Name = "WD1"
                 .FType = SAFDataType.SAFBoolean
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFNullable) = True
             End With
             .Add((lNewField))
 
@@ -137,8 +137,10 @@ Public Class MRResourceRow
                 .Name = "TYPE"
                 .FType = SAFDataType.SAFText
                 .Size = 127
-                .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                ' TYPE and SCHEDULE are both marked required and nullable. Changing either
+                ' attribute changes how the host validates a new row.
+                .Attributes(ISAFFieldAttributeEnum.SAFRequired) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFNullable) = True
             End With
             .Add((lNewField))
 
@@ -148,8 +150,8 @@ Public Class MRResourceRow
                 .Name = "SCHEDULE"
                 .FType = SAFDataType.SAFText
                 .Size = 127
-                .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFRequired) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFNullable) = True
             End With
             .Add((lNewField))
 
@@ -158,7 +160,7 @@ Public Class MRResourceRow
             With lNewField
                 .Name = "HOURCOUNT"
                 .FType = SAFDataType.SAFShort
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFNullable) = True
             End With
             .Add((lNewField))
 
@@ -167,7 +169,7 @@ Public Class MRResourceRow
             With lNewField
                 .Name = "FREQUENCY"
                 .FType = SAFDataType.SAFShort
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFNullable) = True
             End With
             .Add((lNewField))
 
@@ -176,7 +178,7 @@ Public Class MRResourceRow
             With lNewField
                 .Name = "ENDDATE"
                 .FType = SAFDataType.SAFDate
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFNullable) = True
             End With
             .Add((lNewField))
 
@@ -186,7 +188,7 @@ Public Class MRResourceRow
                 .Name = "DESCRIPTION"
                 .FType = SAFDataType.SAFText
                 .Size = 255
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFNullable) = True
             End With
             .Add((lNewField))
 
@@ -195,7 +197,7 @@ Public Class MRResourceRow
             With lNewField
                 .Name = "CMONTH"
                 .FType = SAFDataType.SAFShort
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFNullable) = True
             End With
             .Add((lNewField))
 
@@ -204,7 +206,7 @@ Public Class MRResourceRow
             With lNewField
                 .Name = "CDAY"
                 .FType = SAFDataType.SAFShort
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFNullable) = True
             End With
             .Add((lNewField))
 
@@ -213,7 +215,7 @@ Public Class MRResourceRow
             With lNewField
                 .Name = "BEGINDATE"
                 .FType = SAFDataType.SAFDate
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFNullable) = True
             End With
             .Add((lNewField))
 
@@ -225,8 +227,8 @@ Public Class MRResourceRow
                 .FType = SAFDataType.SAFLong
                 .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
                 ' IDMRRESOURCE holds the key that the MRRESOURCE link below uses to find its
-                ' resource.
-                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+                ' resource; a resource has many rows, so the key is not unique.
+                .Attributes(ISAFFieldAttributeEnum.SAFUnique) = False
             End With
             .Add((lNewField))
 

@@ -89,8 +89,8 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
         With mField
             .Name = "ID"
             .FType = SAFLong
-            .Attributes(SAFReadOnly) = True
-            .Attributes(SAFHidden) = True
+            .Attributes(DBKeyField) = True
+            .Attributes(ReadOnlyField) = True
             .IndexType = SAFPrimaryIndex
         End With
         mFields.Add(mField)
@@ -99,7 +99,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
         With mField
             .Name = "SYS_FLAGS"
             .FType = SAFShort
-            .Attributes(SAFHidden) = True
+            .Attributes(ReadOnlyField) = True
         End With
         mFields.Add(mField)
 
@@ -108,7 +108,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             .Name = "RECORD_STATE"
             .FType = SAFText
             .Size = 1
-            .Attributes(SAFUpdatableField) = True
+            .Attributes(ResourceField) = True
         End With
         mFields.Add(mField)
 
@@ -116,7 +116,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
         With mField
             .Name = "TS"
             .FType = SAFDate
-            .Attributes(SAFHidden) = True
+            .Attributes(ReadOnlyField) = True
         End With
         mFields.Add(mField)
 
@@ -125,8 +125,8 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             .Name = "NAME"
             .FType = SAFText
             .Size = 127
-            .Attributes(SAF_fdSearched) = True
-            .Attributes(SAFUpdatableField) = True
+            .Attributes(RequiredField) = True
+            .Attributes(ResourceField) = True
         End With
         mFields.Add(mField)
 
@@ -135,8 +135,8 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             .Name = "DXCODE"
             .FType = SAFText
             .Size = 127
-            .Attributes(SAF_fdSearched) = True
-            .Attributes(SAFUpdatableField) = True
+            .Attributes(RequiredField) = True
+            .Attributes(ResourceField) = True
             ' Unique index. Keep it matching the unique U_MRRoute_DXCODE descriptor.
             .IndexType = SAFUniqueIndex
         End With
@@ -146,7 +146,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
         With mField
             .Name = "DURATIONEND"
             .FType = SAFDate
-            .Attributes(SAFUpdatableField) = True
+            .Attributes(ResourceField) = True
         End With
         mFields.Add(mField)
 
@@ -154,7 +154,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
         With mField
             .Name = "DURATIONBEGIN"
             .FType = SAFDate
-            .Attributes(SAFUpdatableField) = True
+            .Attributes(ResourceField) = True
         End With
         mFields.Add(mField)
 
@@ -162,7 +162,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
         With mField
             .Name = "DESCRIPTION"
             .FType = SAFMemo
-            .Attributes(SAFUpdatableField) = True
+            .Attributes(ResourceField) = True
         End With
         mFields.Add(mField)
 
@@ -172,8 +172,8 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
             .Name = "CODE"
             .FType = SAFText
             .Size = 127
-            .Attributes(SAF_fdSearched) = True
-            .Attributes(SAFUpdatableField) = True
+            .Attributes(RequiredField) = True
+            .Attributes(ResourceField) = True
             ' Unique index. Keep it matching the unique U_MRRoute_CODE descriptor.
             .IndexType = SAFUniqueIndex
         End With

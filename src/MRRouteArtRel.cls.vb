@@ -42,105 +42,105 @@ Public Class MRRouteArtRel
 	''' does not add duplicates.
 	''' </summary>
 	Private Sub InitFields()
-	Dim field As ISAFField, fields As ISAFFields
-	  fields = mData.Fields
-	  fields.Clear()
+	Dim NewField As ISAFField, pFields As ISAFFields
+	  pFields = mData.Fields
+	  pFields.Clear()
 	  
-		field = fields.newField()
+		NewField = pFields.newField()
 		' ID
-		With field
+		With NewField
 		    .Name = "ID"
 		    .FType = SAFDataType.SAFLong
-		    .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
-		    .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+		    .Attributes(ISAFFieldAttributeEnum.SAF_FieldIsClusterKey) = True
+		    .Attributes(ISAFFieldAttributeEnum.SAF_FieldIsSystem) = True
 		    .IndexType = IndexTypeEnum.SAFPrimaryIndex
 		End With
-		fields.Add(field)
-		field = fields.newField()
+		pFields.Add(NewField)
+		NewField = pFields.newField()
 		' FLAGS
-		With field
+		With NewField
 		    .Name = "SYS_FLAGS"
 		    .FType = SAFDataType.SAFShort
-		    .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+		    .Attributes(ISAFFieldAttributeEnum.SAF_FieldIsSystem) = True
 		End With
-		fields.Add(field)
-		field = fields.newField()
+		pFields.Add(NewField)
+		NewField = pFields.newField()
 		' SAFETYLEADTIME
-		With field
+		With NewField
 		    .Name = "SAFETYLEADTIME"
 		    .FType = SAFDataType.SAFLong
-		    .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+		    .Attributes(ISAFFieldAttributeEnum.SAF_FieldCanDisplay) = True
 		End With
-		fields.Add(field)
-		field = fields.newField()
+		pFields.Add(NewField)
+		NewField = pFields.newField()
 		' PRIORITY
-		With field
+		With NewField
 		    .Name = "PRIORITY"
 		    .FType = SAFDataType.SAFLong
-		    .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+		    .Attributes(ISAFFieldAttributeEnum.SAF_FieldCanDisplay) = True
 		End With
-		fields.Add(field)
-		field = fields.newField()
+		pFields.Add(NewField)
+		NewField = pFields.newField()
 		' LEADTIME
-		With field
+		With NewField
 		    .Name = "LEADTIME"
 		    .FType = SAFDataType.SAFLong
-		    .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+		    .Attributes(ISAFFieldAttributeEnum.SAF_FieldCanDisplay) = True
 		End With
-		fields.Add(field)
-		field = fields.newField()
+		pFields.Add(NewField)
+		NewField = pFields.newField()
 		' EXDOCTYPE
-		With field
+		With NewField
 		    .Name = "EXDOCTYPE"
 		    ' A single-character field.
 		    .FType = SAFDataType.SAFText
 		    .Size = 1
-		    .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+		    .Attributes(ISAFFieldAttributeEnum.SAF_FieldCanDisplay) = True
 		End With
-		fields.Add(field)
-		field = fields.newField()
+		pFields.Add(NewField)
+		NewField = pFields.newField()
 		' DESCRIPTION
-		With field
+		With NewField
 		    .Name = "DESCRIPTION"
 		    .FType = SAFDataType.SAFText
 		    .Size = 255
-		    .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+		    .Attributes(ISAFFieldAttributeEnum.SAF_FieldCanDisplay) = True
 		End With
-		fields.Add(field)
-		field = fields.newField()
+		pFields.Add(NewField)
+		NewField = pFields.newField()
 		' IDGRARTICLE
-		With field
+		With NewField
 		    .Name = "IDGRARTICLE"
 		    .FType = SAFDataType.SAFLong
-		    .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-		    .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+		    .Attributes(ISAFFieldAttributeEnum.SAF_FieldIsSystem) = True
+		    .Attributes(ISAFFieldAttributeEnum.SAF_FieldIsRequired) = True
 		    ' This and IDMRROUTE get secondary indexes. They must match the index list returned
 		    ' for SAF_INDEXES. IDDRSTORE has no index.
 		    .IndexType = IndexTypeEnum.SAFNormalIndex
 		End With
-		fields.Add(field)
-		field = fields.newField()
+		pFields.Add(NewField)
+		NewField = pFields.newField()
 		' IDMRROUTE
-		With field
+		With NewField
 		    .Name = "IDMRROUTE"
 		    .FType = SAFDataType.SAFLong
-		    .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-		    .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+		    .Attributes(ISAFFieldAttributeEnum.SAF_FieldIsSystem) = True
+		    .Attributes(ISAFFieldAttributeEnum.SAF_FieldIsRequired) = True
 		    .IndexType = IndexTypeEnum.SAFNormalIndex
 		End With
-		fields.Add(field)
-		field = fields.newField()
+		pFields.Add(NewField)
+		NewField = pFields.newField()
 		' IDDRSTORE
-		With field
+		With NewField
 		    .Name = "IDDRSTORE"
 		    .FType = SAFDataType.SAFLong
-		    .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-		    .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+		    .Attributes(ISAFFieldAttributeEnum.SAF_FieldIsSystem) = True
+		    .Attributes(ISAFFieldAttributeEnum.SAF_FieldIsRequired) = True
 		End With
-		fields.Add(field)
-		field = fields.newField()
+		pFields.Add(NewField)
+		NewField = pFields.newField()
 		' GRARTICLE
-		With field
+		With NewField
 		    .Name = "GRARTICLE"
 		    .FType = SAFDataType.SAFLink
 		    .LinkObject = "GRARTICLE"
@@ -153,10 +153,10 @@ Public Class MRRouteArtRel
 		        .Value = "IDGRARTICLE"
 		    End With
 		End With
-		fields.Add(field)
-		field = fields.newField()
+		pFields.Add(NewField)
+		NewField = pFields.newField()
 		' MRROUTE
-		With field
+		With NewField
 		    .Name = "MRROUTE"
 		    .FType = SAFDataType.SAFLink
 		    .LinkObject = "MRROUTE"
@@ -167,10 +167,10 @@ Public Class MRRouteArtRel
 		        .Value = "IDMRROUTE"
 		    End With
 		End With
-		fields.Add(field)
-		field = fields.newField()
+		pFields.Add(NewField)
+		NewField = pFields.newField()
 		' DRSTORE
-		With field
+		With NewField
 		    .Name = "DRSTORE"
 		    .FType = SAFDataType.SAFLink
 		    .LinkObject = "DRSTORE"
@@ -181,7 +181,7 @@ Public Class MRRouteArtRel
 		        .Value = "IDDRSTORE"
 		    End With
 		End With
-		fields.Add(field)
+		pFields.Add(NewField)
 		
 		' The query is set only after every field is added.
 		mData.Query = "SELECT * FROM MRROUTEARTREL"

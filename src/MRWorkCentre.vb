@@ -89,8 +89,8 @@ Partial Public Class MRWorkCentre
             With field
                 .Name = "ID"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_VISIBLE) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_UNIQUE) = True
                 .IndexType = IndexTypeEnum.SAFPrimaryIndex
             End With
             .Add(field)
@@ -99,7 +99,7 @@ Partial Public Class MRWorkCentre
             With field
                 .Name = "SYS_FLAGS"
                 .FType = SAFDataType.SAFShort
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_UNIQUE) = True
             End With
             .Add(field)
 
@@ -108,7 +108,7 @@ Partial Public Class MRWorkCentre
                 .Name = "RECORD_STATE"
                 .FType = SAFDataType.SAFText
                 .Size = 1
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_KERNELVIEW) = True
             End With
             .Add(field)
 
@@ -117,8 +117,8 @@ Partial Public Class MRWorkCentre
                 .Name = "TYPE"
                 .FType = SAFDataType.SAFText
                 .Size = 127
-                .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_REQUIRED) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_KERNELVIEW) = True
             End With
             .Add(field)
 
@@ -126,7 +126,7 @@ Partial Public Class MRWorkCentre
             With field
                 .Name = "TS"
                 .FType = SAFDataType.SAFDate
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_UNIQUE) = True
             End With
             .Add(field)
 
@@ -134,7 +134,7 @@ Partial Public Class MRWorkCentre
             With field
                 .Name = "SETUPCOSTREF"
                 .FType = SAFDataType.SAFCurrency
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_KERNELVIEW) = True
             End With
             .Add(field)
 
@@ -142,7 +142,7 @@ Partial Public Class MRWorkCentre
             With field
                 .Name = "SETUPCOST"
                 .FType = SAFDataType.SAFCurrency
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_KERNELVIEW) = True
             End With
             .Add(field)
 
@@ -150,7 +150,7 @@ Partial Public Class MRWorkCentre
             With field
                 .Name = "OPERATORS"
                 .FType = SAFDataType.SAFBoolean
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_KERNELVIEW) = True
             End With
             .Add(field)
 
@@ -159,8 +159,8 @@ Partial Public Class MRWorkCentre
                 .Name = "NAME"
                 .FType = SAFDataType.SAFText
                 .Size = 127
-                .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_REQUIRED) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_KERNELVIEW) = True
             End With
             .Add(field)
 
@@ -169,8 +169,8 @@ Partial Public Class MRWorkCentre
                 .Name = "MODE"
                 .FType = SAFDataType.SAFText
                 .Size = 127
-                .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_REQUIRED) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_KERNELVIEW) = True
             End With
             .Add(field)
 
@@ -179,8 +179,8 @@ Partial Public Class MRWorkCentre
                 .Name = "DXCODE"
                 .FType = SAFDataType.SAFText
                 .Size = 127
-                .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_REQUIRED) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_KERNELVIEW) = True
                 .IndexType = IndexTypeEnum.SAFUniqueIndex
             End With
             .Add(field)
@@ -189,7 +189,7 @@ Partial Public Class MRWorkCentre
             With field
                 .Name = "DESCRIPTION"
                 .FType = SAFDataType.SAFMemo
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_KERNELVIEW) = True
             End With
             .Add(field)
 
@@ -197,7 +197,7 @@ Partial Public Class MRWorkCentre
             With field
                 .Name = "COSTREF"
                 .FType = SAFDataType.SAFCurrency
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_KERNELVIEW) = True
             End With
             .Add(field)
 
@@ -205,7 +205,7 @@ Partial Public Class MRWorkCentre
             With field
                 .Name = "COST"
                 .FType = SAFDataType.SAFCurrency
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_KERNELVIEW) = True
             End With
             .Add(field)
 
@@ -214,8 +214,8 @@ Partial Public Class MRWorkCentre
                 .Name = "CODE"
                 .FType = SAFDataType.SAFText
                 .Size = 127
-                .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_REQUIRED) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_KERNELVIEW) = True
                 .IndexType = IndexTypeEnum.SAFUniqueIndex
             End With
             .Add(field)
@@ -224,8 +224,8 @@ Partial Public Class MRWorkCentre
             With field
                 .Name = "IDMRCAPACITY"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_UNIQUE) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_ATTRIBUTE_NOTNULL) = True
                 .IndexType = IndexTypeEnum.SAFNormalIndex
             End With
             .Add(field)

@@ -92,8 +92,8 @@ Public Class MRWorkCentreOp
             With mField
                 .Name = "ID"
                 .FType = SAFDataType.SAFLong
-                .Attributes(SAFReadOnly) = True
-                .Attributes(SAFHidden) = True
+                .Attributes(isafFieldAttributeReadOnly) = True
+                .Attributes(isafFieldAttributeHidden) = True
                 ' This clustered index on ID matches the "Clustered" entry in the search fields
                 ' attribute.
                 .IndexType = IndexTypeEnum.SAFPrimaryIndex
@@ -106,7 +106,7 @@ Public Class MRWorkCentreOp
             With mField
                 .Name = "SYS_FLAGS"
                 .FType = SAFDataType.SAFShort
-                .Attributes(SAFHidden) = True
+                .Attributes(isafFieldAttributeHidden) = True
 
             End With
             .Add(mField)
@@ -116,7 +116,7 @@ Public Class MRWorkCentreOp
             With mField
                 .Name = "TS"
                 .FType = SAFDataType.SAFDate
-                .Attributes(SAFHidden) = True
+                .Attributes(isafFieldAttributeHidden) = True
 
             End With
             .Add(mField)
@@ -127,8 +127,8 @@ Public Class MRWorkCentreOp
                 .Name = "SETUPDURATIONSTR"
                 .FType = SAFDataType.SAFText
                 .Size = 127
-                .Attributes(SAF_fdSearched) = True
-                .Attributes(SAFUpdatableField) = True
+                .Attributes(isafFieldAttributeDoNotSave) = True
+                .Attributes(isafFieldAttributeDoNotTranslate) = True
 
             End With
             .Add(mField)
@@ -138,7 +138,7 @@ Public Class MRWorkCentreOp
             With mField
                 .Name = "SETUPDURATION"
                 .FType = SAFDataType.SAFLong
-                .Attributes(SAFUpdatableField) = True
+                .Attributes(isafFieldAttributeDoNotTranslate) = True
 
             End With
             .Add(mField)
@@ -148,7 +148,7 @@ Public Class MRWorkCentreOp
             With mField
                 .Name = "SAFETYLEADTIME"
                 .FType = SAFDataType.SAFLong
-                .Attributes(SAFUpdatableField) = True
+                .Attributes(isafFieldAttributeDoNotTranslate) = True
 
             End With
             .Add(mField)
@@ -158,7 +158,7 @@ Public Class MRWorkCentreOp
             With mField
                 .Name = "OPERATORS"
                 .FType = SAFDataType.SAFDouble
-                .Attributes(SAFUpdatableField) = True
+                .Attributes(isafFieldAttributeDoNotTranslate) = True
 
             End With
             .Add(mField)
@@ -169,8 +169,8 @@ Public Class MRWorkCentreOp
                 .Name = "NAME"
                 .FType = SAFDataType.SAFText
                 .Size = 127
-                .Attributes(SAF_fdSearched) = True
-                .Attributes(SAFUpdatableField) = True
+                .Attributes(isafFieldAttributeDoNotSave) = True
+                .Attributes(isafFieldAttributeDoNotTranslate) = True
 
             End With
             .Add(mField)
@@ -180,7 +180,7 @@ Public Class MRWorkCentreOp
             With mField
                 .Name = "LOSSPERCENTAGE"
                 .FType = SAFDataType.SAFDouble
-                .Attributes(SAFUpdatableField) = True
+                .Attributes(isafFieldAttributeDoNotTranslate) = True
 
             End With
             .Add(mField)
@@ -190,7 +190,7 @@ Public Class MRWorkCentreOp
             With mField
                 .Name = "LEADTIME"
                 .FType = SAFDataType.SAFLong
-                .Attributes(SAFUpdatableField) = True
+                .Attributes(isafFieldAttributeDoNotTranslate) = True
 
             End With
             .Add(mField)
@@ -200,7 +200,7 @@ Public Class MRWorkCentreOp
             With mField
                 .Name = "FORMULA"
                 .FType = SAFDataType.SAFMemo
-                .Attributes(SAFUpdatableField) = True
+                .Attributes(isafFieldAttributeDoNotTranslate) = True
 
             End With
             .Add(mField)
@@ -211,8 +211,8 @@ Public Class MRWorkCentreOp
                 .Name = "DXCODE"
                 .FType = SAFDataType.SAFText
                 .Size = 127
-                .Attributes(SAF_fdSearched) = True
-                .Attributes(SAFUpdatableField) = True
+                .Attributes(isafFieldAttributeDoNotSave) = True
+                .Attributes(isafFieldAttributeDoNotTranslate) = True
                 ' This unique index matches U_MRWorkCentreOp_DXCODE in the search fields
                 ' attribute, so the two must change together.
                 .IndexType = IndexTypeEnum.SAFUniqueIndex
@@ -226,8 +226,8 @@ Public Class MRWorkCentreOp
                 .Name = "DURATIONSTR"
                 .FType = SAFDataType.SAFText
                 .Size = 127
-                .Attributes(SAF_fdSearched) = True
-                .Attributes(SAFUpdatableField) = True
+                .Attributes(isafFieldAttributeDoNotSave) = True
+                .Attributes(isafFieldAttributeDoNotTranslate) = True
 
             End With
             .Add(mField)
@@ -237,7 +237,7 @@ Public Class MRWorkCentreOp
             With mField
                 .Name = "DURATION"
                 .FType = SAFDataType.SAFLong
-                .Attributes(SAFUpdatableField) = True
+                .Attributes(isafFieldAttributeDoNotTranslate) = True
 
             End With
             .Add(mField)
@@ -247,7 +247,7 @@ Public Class MRWorkCentreOp
             With mField
                 .Name = "DESCRIPTION"
                 .FType = SAFDataType.SAFMemo
-                .Attributes(SAFUpdatableField) = True
+                .Attributes(isafFieldAttributeDoNotTranslate) = True
 
             End With
             .Add(mField)
@@ -258,8 +258,8 @@ Public Class MRWorkCentreOp
                 .Name = "CODE"
                 .FType = SAFDataType.SAFText
                 .Size = 127
-                .Attributes(SAF_fdSearched) = True
-                .Attributes(SAFUpdatableField) = True
+                .Attributes(isafFieldAttributeDoNotSave) = True
+                .Attributes(isafFieldAttributeDoNotTranslate) = True
                 ' This unique index matches U_MRWorkCentreOp_CODE in the search fields attribute,
                 ' so the two must change together.
                 .IndexType = IndexTypeEnum.SAFUniqueIndex
@@ -272,7 +272,7 @@ Public Class MRWorkCentreOp
             With mField
                 .Name = "CAPACITY"
                 .FType = SAFDataType.SAFLong
-                .Attributes(SAFUpdatableField) = True
+                .Attributes(isafFieldAttributeDoNotTranslate) = True
 
             End With
             .Add(mField)
@@ -284,8 +284,8 @@ Public Class MRWorkCentreOp
             With mField
                 .Name = "IDMRWORKCENTRE"
                 .FType = SAFDataType.SAFLong
-                .Attributes(SAFHidden) = True
-                .Attributes(SAFForeignKeyField) = True
+                .Attributes(isafFieldAttributeHidden) = True
+                .Attributes(isafFieldAttributeKey) = True
                 ' This secondary index matches I_MRWorkCentreOp_IDMRWORKCENTRE in the search
                 ' fields attribute.
                 .IndexType = IndexTypeEnum.SAFNormalIndex
@@ -298,8 +298,8 @@ Public Class MRWorkCentreOp
             With mField
                 .Name = "IDGRUNIT"
                 .FType = SAFDataType.SAFLong
-                .Attributes(SAFHidden) = True
-                .Attributes(SAFForeignKeyField) = True
+                .Attributes(isafFieldAttributeHidden) = True
+                .Attributes(isafFieldAttributeKey) = True
 
             End With
             .Add(mField)
@@ -309,8 +309,8 @@ Public Class MRWorkCentreOp
             With mField
                 .Name = "IDSETUPUNIT"
                 .FType = SAFDataType.SAFLong
-                .Attributes(SAFHidden) = True
-                .Attributes(SAFForeignKeyField) = True
+                .Attributes(isafFieldAttributeHidden) = True
+                .Attributes(isafFieldAttributeKey) = True
 
             End With
             .Add(mField)

@@ -81,8 +81,8 @@ Imports Mellaria.SAF.ServFunctions
             With newField
                 .Name = "ID"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFReadOnly) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_FA_READONLY) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_FA_NODELETE) = True
                 .IndexType = SAFTypeLibNET.IndexTypeEnum.SAFPrimaryIndex
             End With
             Call .Add(newField)
@@ -90,7 +90,7 @@ Imports Mellaria.SAF.ServFunctions
             With newField
                 .Name = "SYS_FLAGS"
                 .FType = SAFDataType.SAFShort
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_FA_NODELETE) = True
             End With
             Call .Add(newField)
             newField = .newField
@@ -98,22 +98,22 @@ Imports Mellaria.SAF.ServFunctions
                 .Name = "SETUPDURATIONSTR"
                 .FType = SAFDataType.SAFText
                 .Size = 127
-                .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_FA_CALCULATED) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_FA_SERVERCALC) = True
             End With
             Call .Add(newField)
             newField = .newField
             With newField
                 .Name = "SETUPDURATION"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_FA_SERVERCALC) = True
             End With
             Call .Add(newField)
             newField = .newField
             With newField
                 .Name = "OPERATORS"
                 .FType = SAFDataType.SAFDouble
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_FA_SERVERCALC) = True
             End With
             Call .Add(newField)
             newField = .newField
@@ -121,22 +121,22 @@ Imports Mellaria.SAF.ServFunctions
                 .Name = "NAME"
                 .FType = SAFDataType.SAFText
                 .Size = 127
-                .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_FA_CALCULATED) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_FA_SERVERCALC) = True
             End With
             Call .Add(newField)
             newField = .newField
             With newField
                 .Name = "MINQUANTITY"
                 .FType = SAFDataType.SAFDouble
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_FA_SERVERCALC) = True
             End With
             Call .Add(newField)
             newField = .newField
             With newField
                 .Name = "MAXQUANTITY"
                 .FType = SAFDataType.SAFDouble
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_FA_SERVERCALC) = True
             End With
             Call .Add(newField)
             newField = .newField
@@ -144,15 +144,15 @@ Imports Mellaria.SAF.ServFunctions
                 .Name = "DURATIONSTR"
                 .FType = SAFDataType.SAFText
                 .Size = 127
-                .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_FA_CALCULATED) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_FA_SERVERCALC) = True
             End With
             Call .Add(newField)
             newField = .newField
             With newField
                 .Name = "DURATION"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_FA_SERVERCALC) = True
             End With
             Call .Add(newField)
             newField = .newField
@@ -160,8 +160,8 @@ Imports Mellaria.SAF.ServFunctions
                 .Name = "CODE"
                 .FType = SAFDataType.SAFText
                 .Size = 127
-                .Attributes(ISAFFieldAttributeEnum.SAF_fdSearched) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFUpdatableField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_FA_CALCULATED) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_FA_SERVERCALC) = True
                 .IndexType = SAFTypeLibNET.IndexTypeEnum.SAFNormalIndex
             End With
             Call .Add(newField)
@@ -171,8 +171,8 @@ Imports Mellaria.SAF.ServFunctions
                 ' I_MRWorkCentreTime_IDMRWORKCENTREOP entry in the container parameters.
                 .Name = "IDMRWORKCENTREOP"
                 .FType = SAFDataType.SAFLong
-                .Attributes(ISAFFieldAttributeEnum.SAFHidden) = True
-                .Attributes(ISAFFieldAttributeEnum.SAFForeignKeyField) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_FA_NODELETE) = True
+                .Attributes(ISAFFieldAttributeEnum.SAF_FA_HIDDEN) = True
                 .IndexType = SAFTypeLibNET.IndexTypeEnum.SAFNormalIndex
             End With
             Call .Add(newField)
