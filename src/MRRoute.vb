@@ -4,7 +4,6 @@ Imports System.Runtime.InteropServices
 Imports Mellaria.SAF.SAFTypeLibNET
 
 Imports Mellaria.SAF
-Imports Mellaria.SAF.SAFTypeLibNET.SAFStandardFunctionsEnum
 
 Imports Mellaria.SAF.SAFTypeLibNET.ISAFField
 Imports Mellaria.SAF.SAFTypeLibNET.ISAFFields

@@ -1,5 +1,6 @@
 ' Stand-in for the SAF framework's enums (Mellaria.SAF.SAFTypeLibNET): the members that the
-' Manufacturing module uses.
+' Manufacturing module uses. The field attributes and the object attributes that each class
+' answers itself keep each file's own words, since nothing reads them; each has a value of its own.
 Namespace Mellaria.SAF.SAFTypeLibNET
 
     ' Field types. The numbers are those of the classic database engine; 1000 marks a link to other records.
@@ -240,10 +241,6 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         safregDeepDescription = 102
         safregComposition = 103
         safregDXCode = 104
-    End Enum
-
-    Public Enum SAFStandardFunctionsEnum
-        SAFStdNone = 100
     End Enum
 
     Public Enum enuSAFNotifies

@@ -1,7 +1,6 @@
 ' Stand-in for the SAF framework's type library (Mellaria.SAF.SAFTypeLibNET): the interfaces,
 ' classes and enums that the Manufacturing module's objects use, written from their callers.
-' Each file of the module names the framework's values in its own words; every such name is
-' declared here, and the names that stand for one value share it (see SAFEnums.vb).
+' The enums are in SAFEnums.vb.
 Imports Mellaria.SAF.SAFParamsTypeLib
 
 Namespace Mellaria.SAF.SAFTypeLibNET
