@@ -85,6 +85,9 @@ Public Class RecordTests
         Dim row As Integer = AddCheck(s, "MPReportRow", "IDMPREPORT=" & rep, "MaterialQty=2")
         Dim op As Integer = AddCheck(s, "MPReportOperation", "IDMPREPORT=" & rep, "IDMPREPORTROW=" & row, "ResourceQty=1")
         Dim day As Integer = AddCheck(s, "MPReportDay", "IDMPREPORT=" & rep, "HourCount=8")
+        ' An operation's term is a date, as MakeReport fills it.
+        Assert.Equal("ID=" & op, SetFields(s, "MPReportOperation", op, "TERM=2024-06-05"))
+        Assert.Equal(#6/5/2024#, CDate(Open(s, "MPReportOperation", op)("TERM")))
         ChangeAndDelete(s, {("MPReportOperation", op, "ResourceQty=2"), ("MPReportDay", day, "HourCount=6"),
                             ("MPReportRow", row, "MaterialQty=3"), ("MPReport", rep, "PeriodCount=3")})
     End Sub
